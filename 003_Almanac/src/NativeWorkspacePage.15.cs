@@ -1,0 +1,370 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using Microsoft.UI.Xaml.Controls;
+using Newtonsoft.Json.Linq;
+
+namespace Almanac;
+
+public sealed partial class NativeWorkspacePage : Page
+{
+	private sealed partial class atl
+	{
+		internal async Task EditAsync()
+		{
+			// The list is reloaded only when the edit returns a result, so a cancelled edit leaves
+			// the list as it was.
+			if (await kwf.list.scope.kvg.EditRecordAsync(kwf.list.scope.prefix + kwf.list.module, row, null, null, null) != null)
+			{
+				await kwf.list.scope.kvg.Run(kwf.list.ReloadAsync, true);
+			}
+		}
+	}
+
+	private sealed class GroupEntryMatch
+	{
+		public JObject group;
+
+		public atj scope;
+
+		internal bool Matches(JObject e)
+		{
+			return scope.kvg.F(e, "group_id") == group["id"].ToString();
+		}
+	}
+
+	private sealed class EntryGroupMatch
+	{
+		public JObject e;
+
+		public atj scope;
+
+		internal bool Matches(JObject g)
+		{
+			return g["id"].ToString() == scope.kvg.F(e, "group_id");
+		}
+	}
+
+	private sealed class TermMatch
+	{
+		public JObject r;
+
+		public atj scope;
+
+		internal bool Matches(JObject t)
+		{
+			return t["id"].ToString() == scope.kvg.F(r, "term_id");
+		}
+	}
+
+	private sealed class EnrollmentMatch
+	{
+		public JObject b;
+
+		public atj scope;
+
+		internal bool Matches(JObject e)
+		{
+			return e["id"].ToString() == scope.kvg.F(b, "enrollment_id");
+		}
+	}
+
+	private sealed class BookingFilter
+	{
+		public string status;
+
+		public List<JObject> entries;
+
+		public atj scope;
+
+		internal bool MatchesFilter(JObject r)
+		{
+			// In center mode every date passes; otherwise only rows whose date text begins with
+			// today's value pass.
+			if (scope.kvg.Center || scope.kvg.F(r, "date").StartsWith(scope.today))
+			{
+				// A null status accepts any status.
+				return status == null || scope.kvg.F(r, "status") == status;
+			}
+			return false;
+		}
+
+		internal bool HasEntry(JObject b)
+		{
+			BookingEntryMatch match = new BookingEntryMatch();
+			match.filter = this;
+			match.b = b;
+			return entries.Any(match.Matches);
+		}
+	}
+
+	private sealed class BookingEntryMatch
+	{
+		public JObject b;
+
+		public BookingFilter filter;
+
+		internal bool Matches(JObject e)
+		{
+			return filter.scope.kvg.F(e, "booking_id") == b["id"].ToString();
+		}
+	}
+
+	private sealed class MetricListScope
+	{
+		public string label;
+
+		public List<JObject> rows;
+
+		public string module;
+
+		public string destination;
+
+		public atj scope;
+
+		internal async Task ShowAsync()
+		{
+			MetricResultsScope view = new MetricResultsScope();
+			view.list = this;
+			// The view is remembered before the null check, so going back returns here even when
+			// there were no rows to draw.
+			scope.kvg.RememberView(RestoreAsync);
+			// With no rows the previous screen's content is left in place untouched.
+			if (rows == null)
+			{
+				return;
+			}
+			scope.kvg._records.Children.Clear();
+			scope.kvg._tools.Children.Clear();
+			scope.kvg._records.Children.Add(scope.kvg.Text(scope.kvg.T(label), 25.0));
+			scope.kvg.ActionButton(scope.kvg._tools, "Освежи", RefreshAsync);
+			scope.kvg.ActionButton(scope.kvg._tools, "Назад", scope.kvy);
+			// Children get the card view instead of the searchable list, and no search box is
+			// created for them.
+			if (module == "children")
+			{
+				scope.kvg.RenderChildCards(rows, scope.prefix + module, ReloadAsync);
+				return;
+			}
+			view.search = new TextBox
+			{
+				Header = scope.kvg.T("Пребарај")
+			};
+			scope.kvg._records.Children.Add(view.search);
+			view.results = new StackPanel
+			{
+				Spacing = 12.0
+			};
+			scope.kvg._records.Children.Add(view.results);
+			view.search.TextChanged += view.OnSearchChanged;
+			view.Render();
+			await Task.CompletedTask;
+		}
+
+		/// <summary>
+		/// Restoring goes home first and then reopens the metric by its label; if the label is no
+		/// longer registered, the user stays on the home screen.
+		/// </summary>
+		internal async Task RestoreAsync()
+		{
+			await scope.kvg.HomeAsync();
+			if (scope.kvg._metricViews.TryGetValue(label, out Func<Task> metricView))
+			{
+				await metricView();
+			}
+		}
+
+		internal async Task ReloadAsync()
+		{
+			await scope.kvg.HomeAsync();
+			if (scope.kvg._metricViews.TryGetValue(label, out Func<Task> metricView))
+			{
+				await metricView();
+			}
+		}
+
+		internal Task RefreshAsync()
+		{
+			return scope.kvg.Run(ReloadAsync, true);
+		}
+
+		internal Task RunShowAsync()
+		{
+			return scope.kvg.Run(ShowAsync, true);
+		}
+
+		internal Task OpenAsync()
+		{
+			scope.kvg.OpenRequested?.Invoke(scope.kvg, destination);
+			return Task.CompletedTask;
+		}
+	}
+
+	private sealed class MetricResultsScope
+	{
+		public StackPanel results;
+
+		public TextBox search;
+
+		public MetricListScope list;
+
+		internal void Render()
+		{
+			results.Children.Clear();
+			// Rows are filtered on every render, so each keystroke in the search box rebuilds the
+			// whole result list from the full row set.
+			foreach (JObject row in list.rows.Where(Matches))
+			{
+				atl edit = new atl();
+				edit.kwf = this;
+				edit.row = row;
+				StackPanel stackPanel = new StackPanel
+				{
+					Spacing = 8.0
+				};
+				// A row with an empty title is shown by first and last name joined with a space,
+				// so a row with neither shows a single space.
+				stackPanel.Children.Add(list.scope.kvg.Text(list.scope.kvg.F(edit.row, "title") == ""
+					? string.Join(" ", list.scope.kvg.F(edit.row, "first_name"), list.scope.kvg.F(edit.row, "last_name"))
+					: list.scope.kvg.F(edit.row, "title"), 18.0));
+				// The amount line appears only for rows that carry a "_metricAmount" value.
+				JToken jToken = edit.row["_metricAmount"];
+				if (jToken != null)
+				{
+					stackPanel.Children.Add(list.scope.kvg.Text(list.scope.kvg.T(list.label) + ": " + $"{jToken}", 15.0));
+				}
+				stackPanel.Children.Add(list.scope.kvg.FieldsView(edit.row["fields"] as JObject ?? new JObject()));
+				list.scope.kvg.ActionButton(stackPanel, "Преглед / промена", edit.EditAsync);
+				results.Children.Add(stackPanel);
+			}
+		}
+
+		internal bool Matches(JObject r)
+		{
+			if (search.Text.Trim() != "")
+			{
+				// Search only looks at the serialized "fields" object; a row without "fields"
+				// matches only an empty query.
+				return (r["fields"]?.ToString() ?? "").Contains(search.Text.Trim(), StringComparison.CurrentCultureIgnoreCase);
+			}
+			return true;
+		}
+
+		internal void OnSearchChanged(object sender, TextChangedEventArgs e)
+		{
+			Render();
+		}
+	}
+
+	private sealed class AdmissionScope
+	{
+		public NativeWorkspacePage page;
+
+		public long recordId;
+
+		public Func<Task> back;
+
+		public JObject row;
+
+		public string kind;
+
+		internal async Task LoadAsync()
+		{
+			JObject admission = await page._service.PortalAsync("admission_get", new JObject
+			{
+				["id"] = recordId
+			});
+			await page.AdmissionDetailAsync(admission, back);
+		}
+
+		internal Task EditAsync()
+		{
+			return page.AdmissionEditAsync(row, kind, null, null, back);
+		}
+
+		internal Task SubmitAsync()
+		{
+			return page.Run(SubmitCoreAsync, true);
+		}
+
+		/// <summary>
+		/// The submit response replaces the shown record, so the detail view reflects what the
+		/// server returned.
+		/// </summary>
+		internal async Task SubmitCoreAsync()
+		{
+			JObject admission = await page._service.PortalAsync("admission_submit", Request(row));
+			await page.AdmissionDetailAsync(admission, back);
+		}
+
+		internal Task SignAsync()
+		{
+			return page.AdmissionDecisionAsync(row, "sign", back);
+		}
+
+		internal Task AnnexAsync()
+		{
+			// An annex starts a new edit with no row of its own and carries the current admission
+			// as its parent.
+			return page.AdmissionEditAsync(null, "annex", row, null, back);
+		}
+
+		internal Task ShowHistoryAsync()
+		{
+			return page.HistoryAsync("admission_history", row);
+		}
+
+		internal Task PreviewAsync()
+		{
+			return page.AdmissionPrintAsync(row, false);
+		}
+
+		internal Task PrintAsync()
+		{
+			return page.AdmissionPrintAsync(row, true);
+		}
+
+		/// <summary>
+		/// Without a stored back action, returning falls back to the admissions list for the
+		/// current mode.
+		/// </summary>
+		internal Task BackAsync()
+		{
+			return page.Run(back ?? new Func<Task>(ReturnToListAsync), true);
+		}
+
+		internal Task ReturnToListAsync()
+		{
+			return page.AdmissionsAsync(page._mode);
+		}
+	}
+
+	private sealed class AdmissionDecisionScope
+	{
+		public string action;
+
+		public AdmissionScope admission;
+
+		internal Task DecideAsync()
+		{
+			return admission.page.AdmissionDecisionAsync(admission.row, action, admission.back);
+		}
+	}
+
+	private sealed partial class aty
+	{
+		public long id;
+
+		public AdmissionScope kxy;
+
+		public Func<Task> kxz;
+
+		internal Task kya()
+		{
+			// The fallback is cached in the field on first use, so later calls reuse the same
+			// delegate.
+			return kxy.page.Run(kxz ?? (kxz = kyb), true);
+		}
+	}
+}

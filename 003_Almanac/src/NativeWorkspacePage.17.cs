@@ -1,0 +1,461 @@
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Linq;
+using System.Runtime.CompilerServices;
+using System.Runtime.InteropServices;
+using System.Threading.Tasks;
+using Windows.ApplicationModel.DataTransfer;
+using Microsoft.UI.Xaml.Media;
+using Microsoft.UI.Xaml.Markup;
+using Microsoft.UI;
+using Microsoft.UI.Dispatching;
+using Microsoft.UI.Input;
+using Microsoft.UI.Text;
+using Microsoft.UI.Xaml;
+using Microsoft.UI.Xaml.Controls;
+using Microsoft.UI.Xaml.Documents;
+using Microsoft.UI.Xaml.Input;
+using Microsoft.Windows.AppNotifications;
+
+namespace Almanac;
+
+public sealed partial class NativeWorkspacePage :
+  Page,
+  IComponentConnector
+{
+  private sealed partial class auu
+  {
+    public string action;
+    public Newtonsoft.Json.Linq.JObject period;
+
+    public aut lbs;
+
+    [AsyncStateMachine(typeof(bwb))]
+    internal Task lbt()
+    {
+      bwb lInstance = default;
+      lInstance.qnf = AsyncTaskMethodBuilder.Create();
+      lInstance.qng = this;
+      lInstance.qne = -1;
+      lInstance.qnf.Start(ref lInstance);
+      return lInstance.qnf.Task;
+    }
+
+    [StructLayout(LayoutKind.Auto)]
+    internal partial struct bwb : IAsyncStateMachine
+    {
+      public int qne;
+      public AsyncTaskMethodBuilder qnf;
+      public auu qng;
+      private TaskAwaiter<Newtonsoft.Json.Linq.JArray> qnh;
+
+      private TaskAwaiter qni;
+    }
+  }
+
+  private sealed class aut
+  {
+    public NativeWorkspacePage lau;
+    public long? selectedId;
+    public bool showArchived;
+    public bool binding;
+    public ListView list;
+    public Newtonsoft.Json.Linq.JArray periods;
+    public TextBlock empty;
+    public StackPanel detail;
+    public CheckBox archived;
+
+    internal Task laz()
+    {
+      return lau.Run(lau.HomeAsync, force: true);
+    }
+
+    internal Task lba()
+    {
+      return lau.Run(ReloadAsync, force: true);
+    }
+
+    internal Task ReloadAsync()
+    {
+      return lau.CenterPeriodsAsync(selectedId, showArchived);
+    }
+
+    internal Task lbc()
+    {
+      return lbg("period_save");
+    }
+
+    /// <summary>
+    /// The binding flag stays true while the list is rebuilt, so selection changes raised by Clear
+    /// and by setting SelectedItem do not reload the detail pane through lbp.
+    /// </summary>
+    internal void lbd()
+    {
+      binding = true;
+      list.Items.Clear();
+      foreach (var period in
+        periods.OfType<Newtonsoft.Json.Linq.JObject>().Where(IsVisible))
+        list.Items.Add(new ListViewItem
+        {
+          HorizontalContentAlignment = HorizontalAlignment.Stretch,
+          Tag = period,
+          Content = lau.PeriodRow(
+            period.Value<string>("name") ?? "",
+          lau.DisplayDate(period, "start"),
+          lau.DisplayDate(period, "end"))
+        });
+
+      // This keeps the previously selected period if it is still visible, and otherwise falls back
+      // to the first row. With an empty list the selection is null and the empty label shows.
+      list.SelectedItem = list.Items.OfType<ListViewItem>().FirstOrDefault(
+      IsSelected) ?? list.Items.FirstOrDefault();
+      empty.Visibility = list.Items.Count == 0 ? Visibility.Visible : Visibility.Collapsed;
+      binding = false;
+    }
+
+    internal bool IsVisible(Newtonsoft.Json.Linq.JObject period)
+    {
+      return showArchived || !period.Value<bool>("archived");
+    }
+
+    internal bool IsSelected(ListViewItem item)
+    {
+      // The HasValue check stops a null selectedId, read as 0, from matching a period whose id is
+      // 0.
+      return ((Newtonsoft.Json.Linq.JObject)item.Tag).Value<
+      long>("id") == selectedId.GetValueOrDefault()
+&&
+selectedId.HasValue;
+    }
+
+    internal Task lbg(string action, Newtonsoft.Json.Linq.JObject period = null)
+    {
+      auu lInstance = new auu();
+      lInstance.lbs = this;
+      lInstance.action = action;
+      lInstance.period = period;
+      return lau.Run(lInstance.lbt, force: false);
+    }
+
+    /// <summary>
+    /// True when no loaded period shares the item's id. Ids are compared as strings, so two rows
+    /// that both lack an id count as a match.
+    /// </summary>
+    internal bool lbh(Newtonsoft.Json.Linq.JObject item)
+    {
+      return !periods.OfType<Newtonsoft.Json.Linq.JObject>().Any(old =>
+      old["id"]?.ToString() ==
+        item["id"]?.ToString());
+    }
+
+    /// <summary>
+    /// This rebuilds the detail pane for the current selection and records the view for history and
+    /// refresh, even when nothing is selected.
+    /// </summary>
+    internal async Task lbi()
+    {
+      var state = new auw();
+      state.lbv = this;
+      detail.Children.Clear();
+      state.period = (list.SelectedItem as ListViewItem)?.Tag as Newtonsoft.Json.Linq.JObject;
+      selectedId = state.period?.Value<long>("id");
+      // Both closures read selectedId and showArchived when they run, not when they are created,
+      // so later toggles change what a refresh loads.
+      lau.RememberView(() => lau.CenterPeriodsAsync(selectedId, showArchived));
+      lau._refresh = () => lau.CenterPeriodsAsync(selectedId, showArchived);
+      if (state.period == null) return;
+
+      state.name = state.period.Value<string>("name") ?? "";
+      detail.Children.Add(lau.Text(state.name, 22));
+      detail.Children.Add(lau.Text(
+        lau.DisplayDate(state.period, "start") + " – " + lau.DisplayDate(state.period, "end") +
+        (state.period.Value<bool>("current")
+          ? " · " + lau.T("Тековен")
+          : state.period.Value<bool>("archived") ? " · " + lau.T("Архивиран") : ""),
+        15));
+      var actions = new FlowPanel
+      {
+        Spacing = 8
+      };
+      detail.Children.Add(actions);
+      // Archived periods cannot change their dates or become current. A current period cannot be
+      // archived, and so never gets the archive or restore button.
+      if (!state.period.Value<bool>("archived"))
+        lau.ActionButton(actions, "Датуми", state.lbw);
+      if (!state.period.Value<bool>("current"))
+      {
+        if (!state.period.Value<bool>("archived"))
+          lau.ActionButton(actions, "Постави како тековен", state.lbx);
+        lau.ActionButton(actions,
+          state.period.Value<bool>("archived") ? "Врати" : "Архивирај",
+          state.lby);
+      }
+
+      var modules = new (string Module, string Title)[]
+      {
+        ("ec_groups", "Групи по период"),
+        ("ec_programs", "Програми по група и предмет"),
+        ("ec_enrollments", "Запишувања"),
+        ("ec_terms", "Термини / часови"),
+        ("ec_bookings", "Избрани термини за деца"),
+        ("ec_attendance", "Присуство по термин"),
+        ("ec_progress", "Напредок по предмет")
+      }.Where(CanOpen).ToArray();
+
+      var ring = new ProgressRing
+      {
+        Width = 32,
+        Height = 32,
+        IsActive = true
+      };
+      detail.Children.Add(ring);
+      // The list and the archived checkbox are locked while module data loads, so a new selection
+      // cannot start an overlapping load. The finally block always unlocks them.
+      list.IsEnabled = archived.IsEnabled = false;
+      try
+      {
+        if (string.IsNullOrWhiteSpace(state.name)) return;
+        // Module lists load in parallel. The results keep the module order, which sets the order
+        // of the sections.
+        var results = await Task.WhenAll(modules.Select(state.lbz));
+        // The children section needs ec_enrollments. If that module was filtered out by CanOpen,
+        // the default tuple gives null and the section is skipped.
+        var enrollments = results.FirstOrDefault(result => result.Item1 == "ec_enrollments").Item3;
+        if (enrollments != null &&
+            SensitiveDataAccess.CanOpenModule(lau._navigation.School.Role, "ec_children"))
+        {
+          var children = new aux();
+          children.ids = enrollments.Select(ChildId).Where(id => id.Length > 0).ToHashSet();
+          // With no child ids from enrollments, the fetch of all children is skipped.
+          var rows = children.ids.Count == 0
+            ? new List<Newtonsoft.Json.Linq.JObject>()
+            : (await lau.AllAsync("ec_children", "")).Where(children.lca).ToList();
+          AddSection("Деца", rows.Select<Newtonsoft.Json.Linq.JObject, string>(NativeChildIdentity.Name));
+        }
+
+        foreach (var result in results)
+          AddSection(result.Item2, result.Item3.Select(Summary));
+      }
+      finally
+      {
+        detail.Children.Remove(ring);
+        list.IsEnabled = archived.IsEnabled = true;
+      }
+    }
+
+    internal bool CanOpen(
+    (string Module, string) item)
+    {
+      return SensitiveDataAccess.CanOpenModule(
+              lau._navigation.School.Role,
+              item.Module);
+    }
+
+    internal string ChildId(Newtonsoft.Json.Linq.JObject row)
+    {
+      return lau.F(row, "child_id");
+    }
+
+    internal string Summary(Newtonsoft.Json.Linq.JObject row)
+    {
+      var title = lau.F(row, "title");
+      // An untitled row falls back to its id, for example "#42". Date and a start–end time range
+      // are added only when present, for example "Math · 2024-01-10 · 09:00–10:00".
+      if (string.IsNullOrWhiteSpace(title)) title = $"#{row["id"]}";
+      var date = lau.F(row, "date");
+      var start = lau.F(row, "start_time");
+      var end = lau.F(row, "end_time");
+      return string.Join(" · ", new[]
+      {
+      title,
+      date,
+      start.Length > 0 && end.Length > 0 ? $"{start}–{end}" : "",
+    }.Where(value => value.Length > 0));
+    }
+
+    internal void AddSection(string label, IEnumerable<string> values)
+    {
+      var items = values.ToArray();
+      var children = new StackPanel
+      {
+        Spacing = 6
+      };
+      foreach (var value in items) children.Children.Add(lau.Text(value, 15));
+      detail.Children.Add(new Expander
+      {
+        Header = $"{lau.T(label)} · {items.Length}",
+        Content = children,
+        IsExpanded = items.Length > 0 &&
+            (label == "Деца" || label == "Програми по група и предмет"),
+        HorizontalAlignment = HorizontalAlignment.Stretch,
+        IsEnabled = items.Length > 0
+      });
+    }
+    /// <summary>
+    /// Async void event handler. Errors are dealt with inside Run, which reports them.
+    /// </summary>
+    internal async void lbp(
+    object sender,
+    SelectionChangedEventArgs args)
+    {
+      if (!binding) await lau.Run(lbi, force: false);
+    }
+
+    internal async void lbq(
+    object sender,
+    RoutedEventArgs args)
+    {
+      await lau.Run(ToggleArchivedAsync, force: false);
+    }
+
+    internal async Task ToggleArchivedAsync()
+    {
+      // An indeterminate checkbox counts as unchecked.
+      showArchived = archived.IsChecked.GetValueOrDefault();
+      lbd();
+      await lbi();
+    }
+  }
+
+  private sealed partial class auo
+  {
+    internal partial struct bvt : IAsyncStateMachine
+    {
+      /// <summary>
+      /// Resumes the toolbar-button flow: state -1 starts it, 0 resumes after TryGoBackAsync, 1
+      /// resumes after the button action, -2 is finished. Only a fresh start does the setup steps
+      /// below.
+      /// </summary>
+      void IAsyncStateMachine.MoveNext()
+      {
+        int lng = qls;
+        auo lInstance = qlu;
+        try
+        {
+          if ((uint)lng > 1U)
+          {
+            // Any new action other than back or refresh drops forward history. History replay also
+            // leaves it, so stepping through remembered views does not erase itself.
+            if (lInstance.title != "Назад" &&
+              lInstance.title != "Освежи" &&
+            !lInstance.lad._restoringHistory) lInstance.lad._forwardHistory.Clear();
+            qlv = lInstance.parent as NativeForm;
+            // A second click while the owning form is working ends at once, leaving button and
+            // form untouched, so one form runs only one action at a time.
+            if (qlv?.IsWorking == true)
+            {
+              qls = -2;
+              qlv = null;
+              qlt.SetResult();
+              return;
+            }
+            lInstance.button.IsEnabled = false;
+            if (qlv != null) qlv.IsWorking = true;
+          }
+
+          try
+          {
+            try
+            {
+              // The back button always goes through TryGoBackAsync and never through its own
+              // action delegate. The result of that call is ignored.
+              if (lng == 0 || (lng != 1 && lInstance.title == "Назад"))
+              {
+                TaskAwaiter<bool> awaiter;
+                if (lng == 0)
+                {
+                  awaiter = qlw;
+                  qlw = default;
+                  // Reset to -1 before GetResult so that, if the awaited work throws, the finally
+                  // block still sees a non-suspended state and re-enables the button.
+                  lng = qls = -1;
+                }
+                else
+                {
+                  awaiter = lInstance.lad.TryGoBackAsync().GetAwaiter();
+                  if (!awaiter.IsCompleted)
+                  {
+                    // Suspending with a non-negative state makes the finally block skip the
+                    // re-enable; the button stays disabled until the resumed call completes.
+                    lng = qls = 0;
+                    qlw = awaiter;
+                    qlt.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+                    return;
+                  }
+                }
+
+                awaiter.GetResult();
+              }
+              else
+              {
+                TaskAwaiter awaiter2;
+                if (lng == 1)
+                {
+                  awaiter2 = qlx;
+                  qlx = default;
+                  lng = qls = -1;
+                }
+                else
+                {
+                  awaiter2 = lInstance.action().GetAwaiter();
+                  if (!awaiter2.IsCompleted)
+                  {
+                    lng = qls = 1;
+                    qlx = awaiter2;
+                    qlt.AwaitUnsafeOnCompleted(ref awaiter2, ref this);
+                    return;
+                  }
+                }
+
+                awaiter2.GetResult();
+              }
+            }
+            catch (Exception ex)
+            {
+              // Errors show in the form's own InfoBar when it has one, with the message passed
+              // through T. Otherwise they go to the page-wide Error handler. Either way the
+              // exception is handled here, so the returned task still completes normally.
+              InfoBar infoBar = qlv?.Children.OfType<InfoBar>().FirstOrDefault();
+              if (infoBar != null)
+              {
+                infoBar.Message = lInstance.lad.T(ex.Message);
+                infoBar.IsOpen = true;
+                infoBar.Severity = InfoBarSeverity.Error;
+              }
+              else lInstance.lad.Error(ex);
+            }
+          }
+          finally
+          {
+            // Only a finished run (state below zero) restores the button and IsWorking; a
+            // suspension must keep them locked.
+            if (lng < 0)
+            {
+              if (qlv != null) qlv.IsWorking = false;
+              lInstance.button.IsEnabled = true;
+            }
+          }
+        }
+        catch (Exception exception)
+        {
+          qls = -2;
+          qlv = null;
+          qlt.SetException(exception);
+          return;
+        }
+
+        qls = -2;
+        qlv = null;
+        qlt.SetResult();
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
+      {
+        qlt.SetStateMachine(stateMachine);
+      }
+    }
+  }
+}

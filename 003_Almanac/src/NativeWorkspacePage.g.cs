@@ -1,0 +1,65 @@
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using Microsoft.UI.Xaml.Controls;
+using Newtonsoft.Json.Linq;
+
+namespace Almanac
+{
+    public sealed partial class NativeWorkspacePage : Page, global::Microsoft.UI.Xaml.Markup.IComponentConnector
+    {
+        private sealed partial class WorkspaceScope
+        {
+            internal async Task<List<JObject>> LoadLinkedChildRecordsAsync(NativeWorkspacePage.ChildSection link)
+            {
+                var linkScope = new NativeWorkspacePage.ChildLinkScope();
+                linkScope.owner = this;
+                linkScope.link = link;
+                if (linkScope.link.Shared)
+                {
+                    var sharedScope = new NativeWorkspacePage.SharedLinkScope();
+                    sharedScope.linkScope = linkScope;
+                    List<JObject> linkedParents = await LoadVisibleRecordsAsync(visible[sharedScope.linkScope.link.Parent]);
+                    sharedScope.parents = linkedParents;
+                    if (sharedScope.linkScope.link.Module == "ec_programs")
+                    {
+                        if (sharedScope.parents.Count == 0)
+                        {
+                            return new List<JObject>();
+                        }
+                        List<JObject> programs = await store.AllAsync(sharedScope.linkScope.link.Module, "");
+                        return programs.Where(sharedScope.IsProgramOfParents).ToList();
+                    }
+                    sharedScope.linkedIds = sharedScope.parents
+                        .Select(sharedScope.linkScope.LinkedIdOf)
+                        .Where(id => id > 0L)
+                        .ToHashSet();
+                    if (sharedScope.linkedIds.Count == 0)
+                    {
+                        return new List<JObject>();
+                    }
+                    List<JObject> shared = await store.AllAsync(sharedScope.linkScope.link.Module, "");
+                    return shared.Where(sharedScope.IsLinked).ToList();
+                }
+
+                HashSet<long> parentIds;
+                if (linkScope.link.Parent == module)
+                {
+                    parentIds = new HashSet<long> { childId };
+                }
+                else
+                {
+                    List<JObject> parentRows = await LoadVisibleRecordsAsync(visible[linkScope.link.Parent]);
+                    parentIds = parentRows.Select(row => row.Value<long>("id")).ToHashSet();
+                }
+                linkScope.parentIds = parentIds;
+                if (linkScope.parentIds.Count == 0)
+                {
+                    return new List<JObject>();
+                }
+                List<JObject> records = await store.AllAsync(linkScope.link.Module, "");
+                return records.Where(linkScope.IsInParents).ToList();
+            }
+        }
+    }
+}
