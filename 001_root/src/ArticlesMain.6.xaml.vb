@@ -7,8 +7,6 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 Imports MySql.Data.MySqlClient
 Imports Newtonsoft.Json
-Imports TranslateX.Communication
-Imports TranslateX.Database_Table
 
 Partial Public Class ArticlesMain
     Inherits UserControl

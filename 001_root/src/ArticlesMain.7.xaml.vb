@@ -9,8 +9,6 @@ Imports System.Windows.Shapes
 Partial Public Class ArticlesMain
     Inherits UserControl
 
-    Private _contentLoaded As Boolean
-
     Private Shared Function IsBooleanToggleProperty(propertyName As String) As Boolean
         Select Case propertyName
             Case "Is_Public", "Lot_Enabled", "Is_Service", "Is_Kitchen", "Is_Repro", "Is_Home_Made", "Is_Decimal_Quantity"

@@ -6,34 +6,6 @@ Imports System.Windows.Controls
 Partial Public Class ArticlesMain
     Inherits UserControl
 
-    Friend WithEvents RootControl As ArticlesMain
-    Friend WithEvents SearchTextBox As TextBox
-    Friend WithEvents SearchWatermarkTextBlock As TextBlock
-    Friend WithEvents NewArticleButton As Button
-    Friend WithEvents DeleteArticleButton As Button
-    Friend WithEvents HistoryButton As Button
-    Friend WithEvents ExportButton As Button
-    Friend WithEvents ImportButton As Button
-    Friend WithEvents SummaryTextBlock As TextBlock
-    Friend WithEvents ArticlesDataGrid As DataGrid
-    Friend WithEvents SummaryTitleTextBlock As TextBlock
-    Friend WithEvents StatsCountText As TitledLabelMultiLine
-    Friend WithEvents StatsServiceText As TitledLabelMultiLine
-    Friend WithEvents StatsStockQtyText As TitledLabel
-    Friend WithEvents StatsStockValueText As TitledLabelMultiLine
-    Friend WithEvents StatsStockStateText As TitledLabelMultiLine
-    Friend WithEvents StatsBarcodeText As TitledLabel
-    Friend WithEvents StatsGroupsText As TitledLabel
-    Friend WithEvents StatsHomeMadeText As TitledLabel
-    Friend WithEvents StatsKitchenBarText As TitledLabelMultiLine
-    Friend WithEvents StatsReproProductionText As TitledLabelMultiLine
-    Friend WithEvents StatsDecimalIntegerText As TitledLabelMultiLine
-    Friend WithEvents StatsPublicText As TitledLabel
-    Friend WithEvents StatsAveragePriceText As TitledLabelMultiLine
-    Friend WithEvents StatsTaxText As TitledLabelMultiLine
-    Friend WithEvents StatsEditedText As TitledLabel
-
-
 #Region "Constructor and Events"
 
     Private _allArticles As List(Of Article)

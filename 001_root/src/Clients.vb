@@ -68,7 +68,7 @@ Public Class Clients
     End Function
 
     Sub DeleteClient(ID As Integer)
-        Parent_Company.Delete_Row(New List(Of String) From {Parent_Company.Prefix & "clients"}, ID)
+        Parent_Company.Delete_Row(New List(Of String) From {Parent_Company.Prefix & "clients"}, ID, Nothing)
     End Sub
 
 End Class

@@ -32,19 +32,19 @@ Partial Public Class ControlsTestWindow
 
     Private Shared Function CreateLanguageOptions() As List(Of LanguageOption)
         Return New List(Of LanguageOption) From {
-            New LanguageOption(1, LanguageX.Македонски, "Македонски"),
-            New LanguageOption(2, LanguageX.Shqip, "Shqip"),
-            New LanguageOption(3, LanguageX.Türkçe, "Türkçe"),
-            New LanguageOption(4, LanguageX.English, "English"),
-            New LanguageOption(5, LanguageX.Deutsch, "Deutsch"),
-            New LanguageOption(6, LanguageX.Italiano, "Italiano"),
-            New LanguageOption(7, LanguageX.Français, "Français"),
-            New LanguageOption(8, LanguageX.Русский, "Русский"),
-            New LanguageOption(9, LanguageX.Español, "Español"),
-            New LanguageOption(10, LanguageX.Српски, "Српски"),
-            New LanguageOption(11, LanguageX.Ελληνικά, "Ελληνικά"),
-            New LanguageOption(12, LanguageX.中文, "中文"),
-            New LanguageOption(13, LanguageX.العربية, "العربية")
+            New LanguageOption(1, LanguageX.Makedonski, "Македонски"),
+            New LanguageOption(2, LanguageX.Albanski, "Shqip"),
+            New LanguageOption(3, LanguageX.Turski, "Türkçe"),
+            New LanguageOption(4, LanguageX.Angliski, "English"),
+            New LanguageOption(5, LanguageX.Germanski, "Deutsch"),
+            New LanguageOption(6, LanguageX.Italijanski, "Italiano"),
+            New LanguageOption(7, LanguageX.Francuski, "Français"),
+            New LanguageOption(8, LanguageX.Ruski, "Русский"),
+            New LanguageOption(9, LanguageX.Spanski, "Español"),
+            New LanguageOption(10, LanguageX.Srpski, "Српски"),
+            New LanguageOption(11, LanguageX.Grcki, "Ελληνικά"),
+            New LanguageOption(12, LanguageX.Kineski, "中文"),
+            New LanguageOption(13, LanguageX.Arapski, "العربية")
         }
     End Function
 
@@ -259,7 +259,7 @@ Partial Public Class ControlsTestWindow
     End Class
 
     ''' <summary>
-    ''' Code and Name are read through ItemCodeMemberPath and ItemTextMemberPath in the XAML.
+    ''' Code and Name are read through SelectedValuePath and DisplayMemberPath in the XAML.
     ''' </summary>
     Private NotInheritable Class SampleOption
         Public ReadOnly Property Code As String

@@ -19,6 +19,12 @@ Partial Public Class DateCardPicker
 	Public Shared ReadOnly ContentMarginProperty As DependencyProperty = DependencyProperty.Register(NameOf(ContentMargin), GetType(Thickness), GetType(DateCardPicker), New PropertyMetadata(New Thickness(1)))
 	Public Shared ReadOnly ValueMarginProperty As DependencyProperty = DependencyProperty.Register(NameOf(ValueMargin), GetType(Thickness), GetType(DateCardPicker), New PropertyMetadata(New Thickness(18, 0, 4, 0)))
 	Public Shared ReadOnly ValuePartsMarginProperty As DependencyProperty = DependencyProperty.Register(NameOf(ValuePartsMargin), GetType(Thickness), GetType(DateCardPicker), New PropertyMetadata(New Thickness(16, 0, 4, 0)))
+	Public Shared ReadOnly SegmentMinWidthProperty As DependencyProperty = DependencyProperty.Register(NameOf(SegmentMinWidth), GetType(Double), GetType(DateCardPicker), New PropertyMetadata(0.0))
+	Public Shared ReadOnly SegmentMaxWidthProperty As DependencyProperty = DependencyProperty.Register(NameOf(SegmentMaxWidth), GetType(Double), GetType(DateCardPicker), New PropertyMetadata(Double.PositiveInfinity))
+	''' <summary>
+	''' The picker has no time part, so only the value False is ever shown.
+	''' </summary>
+	Public Shared ReadOnly ShowTimeProperty As DependencyProperty = DependencyProperty.Register(NameOf(ShowTime), GetType(Boolean), GetType(DateCardPicker), New PropertyMetadata(False))
 
 	Public Event SelectedDateChanged As EventHandler
 	Public Event DateAccepted As EventHandler
@@ -112,6 +118,36 @@ Partial Public Class DateCardPicker
 		End Get
 		Set(value As Boolean)
 			SetValue(IsEmbeddedProperty, value)
+		End Set
+	End Property
+
+	''' <summary>
+	''' Width limits of the day, month and year boxes.
+	''' </summary>
+	Public Property SegmentMinWidth As Double
+		Get
+			Return CDbl(GetValue(SegmentMinWidthProperty))
+		End Get
+		Set(value As Double)
+			SetValue(SegmentMinWidthProperty, value)
+		End Set
+	End Property
+
+	Public Property SegmentMaxWidth As Double
+		Get
+			Return CDbl(GetValue(SegmentMaxWidthProperty))
+		End Get
+		Set(value As Double)
+			SetValue(SegmentMaxWidthProperty, value)
+		End Set
+	End Property
+
+	Public Property ShowTime As Boolean
+		Get
+			Return CBool(GetValue(ShowTimeProperty))
+		End Get
+		Set(value As Boolean)
+			SetValue(ShowTimeProperty, value)
 		End Set
 	End Property
 

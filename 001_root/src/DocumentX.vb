@@ -171,7 +171,7 @@ Public Class DocumentX
 
             Dim amount As Double = 0
 
-            For Each x In Items
+            For Each x As DocumentXItem In Items
                 If x.Tax_In Is Nothing Then Continue For
                 If Percent = x.Tax_In Then amount += x.Tax_In_Amount
             Next

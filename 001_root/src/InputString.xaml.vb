@@ -137,17 +137,17 @@ Public Class InputString
         Return Nothing
     End Function
 
-    Private Sub InputString_Loaded(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub InputString_Loaded(sender As Object, e As System.Windows.RoutedEventArgs)
         InputTextBox.Focus()
         ' Selecting an initial value lets the first keystroke replace it.
         If InputTextBox.Text.Length > 0 Then InputTextBox.SelectAll()
     End Sub
 
-    Private Sub ConfirmButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub ConfirmButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Confirm()
     End Sub
 
-    Private Sub CancelButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub CancelButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Me.DialogResult = False
     End Sub
 

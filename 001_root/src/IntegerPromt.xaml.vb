@@ -68,26 +68,26 @@ Public Class IntegerPromt
         InitializeComponent()
     End Sub
 
-    Private Sub Window_Loaded(sender As Object, e As Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub Window_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ValueTextBox.Focus()
         ' Selecting the default lets typing replace it.
         ValueTextBox.SelectAll()
         Keyboard.Focus(ValueTextBox)
     End Sub
 
-    Private Sub OkButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub OkButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Submit()
     End Sub
 
-    Private Sub CancelButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub CancelButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Cancel()
     End Sub
 
-    Private Sub DecrementButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub DecrementButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         StepValue(-1)
     End Sub
 
-    Private Sub IncrementButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub IncrementButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         StepValue(1)
     End Sub
 

@@ -34,7 +34,7 @@ Public Class MpinXmlGenerator
                 ' Utf8StringWriter makes the XML declaration say utf-8. A plain StringWriter would
                 ' make it say utf-16, because the writer's encoding, not settings.Encoding,
                 ' decides the declaration.
-                Using xmlWriter = XmlWriter.Create(stringWriter, settings)
+                Using xmlWriter = System.Xml.XmlWriter.Create(stringWriter, settings)
                     ' Dodaj XML namespace deklaracije (prazno za no namespace)
                     Dim namespaces = New XmlSerializerNamespaces()
                     ' The empty prefix/namespace pair stops XmlSerializer from adding the xsi and
@@ -73,7 +73,7 @@ Public Class MpinXmlGenerator
             }
 
             Using stringWriter = New Utf8StringWriter()
-                Using xmlWriter = XmlWriter.Create(stringWriter, settings)
+                Using xmlWriter = System.Xml.XmlWriter.Create(stringWriter, settings)
                     xmlWriter.WriteStartDocument()
                     ' KorisnickoIme is the first child of the root, ahead of every calculation
                     ' element.

@@ -9,6 +9,7 @@ Module Program
     Sub Main()
         Try
             Dim app = New Application()
+            app.Resources.MergedDictionaries.Add(CType(Application.LoadComponent(New Uri("/root;component/AppResources.xaml", UriKind.Relative)), ResourceDictionary))
             Dim startupWindow = New ControlsTestWindow()
             app.MainWindow = startupWindow
             app.Run(startupWindow)

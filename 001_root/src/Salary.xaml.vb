@@ -12,15 +12,6 @@ Partial Public Class SalaryWindow
     Private ActiveEmployee As Emploeyee_Result
     Private IsCommittingEdit As Boolean
 
-    Friend WithEvents CompaniesGrid As System.Windows.Controls.DataGrid
-    Friend WithEvents DetailsGrid As System.Windows.Controls.DataGrid
-    Friend WithEvents SelectedEmployeeMenuHeader As System.Windows.Controls.MenuItem
-    Friend WithEvents TotalHoursColumn As System.Windows.Controls.DataGridTextColumn
-    Friend WithEvents WorkedHoursColumn As System.Windows.Controls.DataGridTextColumn
-    Friend WithEvents BaseGrossColumn As System.Windows.Controls.DataGridTextColumn
-    Friend WithEvents EmployeesGrid As System.Windows.Controls.DataGrid
-    Friend WithEvents MunicipalityColumn As System.Windows.Controls.DataGridTextColumn
-
     ''' <summary>
     ''' Months outside 1..12 and a missing company are ignored.
     ''' </summary>

@@ -44,7 +44,7 @@ Partial Public Class SalarySettingsWindow
         Dispatcher.BeginInvoke(New Action(Sub() PioRateTextBox.FocusContent()), DispatcherPriority.Input)
     End Sub
 
-    Private Sub SaveButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub SaveButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim pio As Decimal
         Dim health As Decimal
         Dim employment As Decimal
@@ -76,7 +76,7 @@ Partial Public Class SalarySettingsWindow
         Me.Close()
     End Sub
 
-    Private Sub CancelButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub CancelButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Me.DialogResult = False
         Me.Close()
     End Sub
@@ -133,15 +133,15 @@ Partial Public Class SalarySettingsWindow
                 ' Enter or Down on the last field saves. On any other field it moves focus to the
                 ' next one.
                 If ReferenceEquals(sender, PersonalTaxRateTextBox) Then
-                    SaveButton_Click(Me, New Windows.RoutedEventArgs())
+                    SaveButton_Click(Me, New System.Windows.RoutedEventArgs())
                 Else
-                    MoveToNextField(TryCast(sender, Windows.UIElement))
+                    MoveToNextField(TryCast(sender, System.Windows.UIElement))
                 End If
 
                 e.Handled = True
 
             Case Key.Up
-                MoveToPreviousField(TryCast(sender, Windows.UIElement))
+                MoveToPreviousField(TryCast(sender, System.Windows.UIElement))
                 e.Handled = True
         End Select
     End Sub
@@ -161,8 +161,8 @@ Partial Public Class SalarySettingsWindow
         }
     End Function
 
-    Private Sub MoveToNextField(currentField As Windows.UIElement)
-        Dim fields = SettingsFields().Cast(Of Windows.UIElement).ToList()
+    Private Sub MoveToNextField(currentField As System.Windows.UIElement)
+        Dim fields = SettingsFields().Cast(Of System.Windows.UIElement).ToList()
         Dim currentIndex = fields.IndexOf(currentField)
 
         ' On the last field, or on a sender not in the list, nothing moves.
@@ -171,8 +171,8 @@ Partial Public Class SalarySettingsWindow
         End If
     End Sub
 
-    Private Sub MoveToPreviousField(currentField As Windows.UIElement)
-        Dim fields = SettingsFields().Cast(Of Windows.UIElement).ToList()
+    Private Sub MoveToPreviousField(currentField As System.Windows.UIElement)
+        Dim fields = SettingsFields().Cast(Of System.Windows.UIElement).ToList()
         Dim currentIndex = fields.IndexOf(currentField)
 
         If currentIndex > 0 Then

@@ -26,14 +26,6 @@ Partial Public Class SalaryWindow
   Private ReadOnly JsonTraceEntries As List(Of SalaryJsonTraceEntry) = New List(Of SalaryJsonTraceEntry)()
   Public Property MpinXmlUploadAction As Func(Of String, String, String, Task(Of Boolean))
 
-  Friend WithEvents WindowTitleText As TextBlock
-  Friend WithEvents YearTextBox As TextBox
-  Friend WithEvents DetailsTitleText As TextBlock
-  Friend WithEvents CalculatedGrossColumn As DataGridTextColumn
-  Friend WithEvents SelectedCompanyText As TextBlock
-  Friend WithEvents EmployeeMetaText As TextBlock
-  Friend WithEvents CreateSalaryButton As Button
-
   Public Sub New()
     InitializeComponent()
     PopulateUi()

@@ -22,6 +22,16 @@ Partial Public Class StaffCard
             GetType(StaffCard),
             New PropertyMetadata(Nothing, AddressOf OnStaffUnitChanged))
 
+    ''' <summary>
+    ''' Display mode name set by the host (HumanResourcesWindow uses "Scheme"); the card itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly Style_ModeProperty As DependencyProperty =
+        DependencyProperty.Register(
+            NameOf(Style_Mode),
+            GetType(String),
+            GetType(StaffCard),
+            New PropertyMetadata(String.Empty))
+
     Public Property IsSelected As Boolean
         Get
             Return CBool(GetValue(IsSelectedProperty))
@@ -37,6 +47,15 @@ Partial Public Class StaffCard
         End Get
         Set(value As Staff_Unit)
             SetValue(StaffUnitProperty, value)
+        End Set
+    End Property
+
+    Public Property Style_Mode As String
+        Get
+            Return CStr(GetValue(Style_ModeProperty))
+        End Get
+        Set(value As String)
+            SetValue(Style_ModeProperty, value)
         End Set
     End Property
 

@@ -52,7 +52,7 @@ Partial Public Class StaffEditorControl
     Public Sub FocusFirstField()
         ' Fokus vo prv tekst poleto.
         Dispatcher.BeginInvoke(Sub()
-                                   NameTextBox.Focus()
+                                   NameTextBox.FocusContent()
                                    NameTextBox.SelectAll()
                                End Sub, DispatcherPriority.Input)
     End Sub
@@ -158,7 +158,7 @@ Partial Public Class StaffEditorControl
     ''' Only plain text boxes get the select-on-focus handlers. The dropdown and date picker are
     ''' left out.
     ''' </summary>
-    Private Function EditorFields() As TextBox()
+    Private Function EditorFields() As TitledTextbox()
         Return {
             NameTextBox,
             SurnameTextBox,
@@ -204,11 +204,11 @@ Partial Public Class StaffEditorControl
     End Function
 
     Private Shared Sub FocusInput(field As UIElement)
-        Dim box = TryCast(field, TextBox)
+        Dim box = TryCast(field, TitledTextbox)
 
         ' Fokus vo tekst poleto.
         If box IsNot Nothing Then
-            box.Focus()
+            box.FocusContent()
             box.SelectAll()
             Return
         End If
@@ -281,7 +281,7 @@ Partial Public Class StaffEditorControl
     End Function
 
     Private Sub EditorTextBox_GotKeyboardFocus(sender As Object, e As KeyboardFocusChangedEventArgs)
-        Dim box = TryCast(sender, TextBox)
+        Dim box = TryCast(sender, TitledTextbox)
         ' Selektiranje na tekstot.
         box?.SelectAll()
     End Sub
@@ -291,12 +291,12 @@ Partial Public Class StaffEditorControl
     ''' from GotKeyboardFocus. Later clicks place the caret normally.
     ''' </summary>
     Private Sub EditorTextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
-        Dim box = TryCast(sender, TextBox)
+        Dim box = TryCast(sender, TitledTextbox)
 
         ' Provera pred aktivnosta.
         If box IsNot Nothing AndAlso Not box.IsKeyboardFocusWithin Then
             e.Handled = True
-            box.Focus()
+            box.FocusContent()
         End If
     End Sub
 

@@ -12,7 +12,7 @@ Public Class TitledDatePicker
 
     Public Shared ReadOnly TitleProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(Title), GetType(String),
-                                    GetType(TitledDatePicker), New PropertyMetadata(String.Empty))
+                                    GetType(TitledDatePicker), New PropertyMetadata("Датум"))
 
     ''' <summary>
     ''' Outer bindings write the user's choice back without needing Mode=TwoWay. Nothing means no
@@ -38,6 +38,33 @@ Public Class TitledDatePicker
     Public Shared ReadOnly ValueFontSizeProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(ValueFontSize), GetType(Double),
                                     GetType(TitledDatePicker), New PropertyMetadata(13.0))
+
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(IsFormData),
+        GetType(Boolean),
+        GetType(TitledDatePicker),
+        New PropertyMetadata(False))
+
+    ''' <summary>
+    ''' Margin around the caption.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MinMargin),
+        GetType(Thickness),
+        GetType(TitledDatePicker),
+        New PropertyMetadata(New Thickness(1)))
+
+    ''' <summary>
+    ''' Margin around the date field.
+    ''' </summary>
+    Public Shared ReadOnly MaxMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MaxMargin),
+        GetType(Thickness),
+        GetType(TitledDatePicker),
+        New PropertyMetadata(New Thickness(1)))
 
 
     Public Sub New()
@@ -111,6 +138,33 @@ Public Class TitledDatePicker
         End Set
     End Property
 
+
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property MinMargin As Thickness
+        Get
+            Return CType(GetValue(MinMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return CType(GetValue(MaxMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
 
     Public Event SelectedDateChanged As EventHandler(Of RoutedPropertyChangedEventArgs(Of Date?))
 

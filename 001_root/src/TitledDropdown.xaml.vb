@@ -59,6 +59,69 @@ Partial Public Class TitledDropdown
         GetType(TitledDropdown),
         New PropertyMetadata(String.Empty, AddressOf OnSelectionTextChanged))
 
+    ''' <summary>
+    ''' Hint shown while nothing is selected.
+    ''' </summary>
+    Public Shared ReadOnly PlaceholderProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(Placeholder),
+        GetType(String),
+        GetType(TitledDropdown),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(IsFormData),
+        GetType(Boolean),
+        GetType(TitledDropdown),
+        New PropertyMetadata(False))
+
+    ''' <summary>
+    ''' Margin around the caption.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MinMargin),
+        GetType(Thickness),
+        GetType(TitledDropdown),
+        New PropertyMetadata(New Thickness(0)))
+
+    ''' <summary>
+    ''' Margin around the value.
+    ''' </summary>
+    Public Shared ReadOnly MaxMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MaxMargin),
+        GetType(Thickness),
+        GetType(TitledDropdown),
+        New PropertyMetadata(New Thickness(0)))
+
+    ''' <summary>
+    ''' Where the items come from ("Custom": the host sets ItemsSource); the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly DataTypeProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(DataType),
+        GetType(String),
+        GetType(TitledDropdown),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Item list given as text by the host; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly ItemsProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(Items),
+        GetType(String),
+        GetType(TitledDropdown),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Index of the selected item, passed to the list.
+    ''' </summary>
+    Public Shared ReadOnly SelectedIndexProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(SelectedIndex),
+        GetType(Integer),
+        GetType(TitledDropdown),
+        New PropertyMetadata(-1, AddressOf OnSelectedIndexChanged))
+
     Public Property UseAlmanacTheme As Boolean
         Get
             Return CBool(GetValue(UseAlmanacThemeProperty))
@@ -149,6 +212,69 @@ Partial Public Class TitledDropdown
         End Set
     End Property
 
+    Public Property DataType As String
+        Get
+            Return CStr(GetValue(DataTypeProperty))
+        End Get
+        Set(value As String)
+            SetValue(DataTypeProperty, value)
+        End Set
+    End Property
+
+    Public Property Items As String
+        Get
+            Return CStr(GetValue(ItemsProperty))
+        End Get
+        Set(value As String)
+            SetValue(ItemsProperty, value)
+        End Set
+    End Property
+
+    Public Property SelectedIndex As Integer
+        Get
+            Return CInt(GetValue(SelectedIndexProperty))
+        End Get
+        Set(value As Integer)
+            SetValue(SelectedIndexProperty, value)
+        End Set
+    End Property
+
+    Public Property Placeholder As String
+        Get
+            Return CStr(GetValue(PlaceholderProperty))
+        End Get
+        Set(value As String)
+            SetValue(PlaceholderProperty, value)
+        End Set
+    End Property
+
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property MinMargin As Thickness
+        Get
+            Return CType(GetValue(MinMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return CType(GetValue(MaxMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
+
     ''' <summary>
     ''' A selection made directly on this ComboBox still reaches SelectedItem through the
     ''' SelectionChanged handler.
@@ -181,6 +307,13 @@ Partial Public Class TitledDropdown
     Private Shared Sub OnSelectedItemChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim dropdown = TryCast(d, TitledDropdown)
         dropdown?.UpdateSelectionText()
+    End Sub
+
+    Private Shared Sub OnSelectedIndexChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim dropdown = TryCast(d, TitledDropdown)
+        If dropdown IsNot Nothing AndAlso dropdown.ContentComboBox IsNot Nothing Then
+            dropdown.ContentComboBox.SelectedIndex = CInt(e.NewValue)
+        End If
     End Sub
 
     Private Shared Sub OnDisplayMemberPathChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)

@@ -69,6 +69,43 @@ Public Class TitledDropdownButtoned
     Public Shared ReadOnly IsWarningActiveProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(IsWarningActive), GetType(Boolean), GetType(TitledDropdownButtoned), New PropertyMetadata(False))
 
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(IsFormData),
+        GetType(Boolean),
+        GetType(TitledDropdownButtoned),
+        New PropertyMetadata(False))
+
+    ''' <summary>
+    ''' Text of the title button.
+    ''' </summary>
+    Public Shared ReadOnly ButtonContentProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(ButtonContent),
+        GetType(String),
+        GetType(TitledDropdownButtoned),
+        New PropertyMetadata("..."))
+
+    Public Shared ReadOnly ContentMinWidthProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(ContentMinWidth),
+        GetType(Double),
+        GetType(TitledDropdownButtoned),
+        New PropertyMetadata(0.0))
+
+    Public Shared ReadOnly ContentMaxWidthProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(ContentMaxWidth),
+        GetType(Double),
+        GetType(TitledDropdownButtoned),
+        New PropertyMetadata(Double.PositiveInfinity))
+
+    ''' <summary>
+    ''' Space between the caption and the list.
+    ''' </summary>
+    Public Shared ReadOnly Title_ContentSeparatorProperty As DependencyProperty =
+        DependencyProperty.Register(NameOf(Title_ContentSeparator), GetType(Double), GetType(TitledDropdownButtoned),
+                                    New PropertyMetadata(0.0, AddressOf OnTitle_ContentSeparatorChanged))
+
     Public Event ButtonClicked As RoutedEventHandler
     Public Event CheckedChanged As RoutedEventHandler
 
@@ -210,6 +247,51 @@ Public Class TitledDropdownButtoned
         End Set
     End Property
 
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property ButtonContent As String
+        Get
+            Return CStr(GetValue(ButtonContentProperty))
+        End Get
+        Set(value As String)
+            SetValue(ButtonContentProperty, value)
+        End Set
+    End Property
+
+    Public Property ContentMinWidth As Double
+        Get
+            Return CDbl(GetValue(ContentMinWidthProperty))
+        End Get
+        Set(value As Double)
+            SetValue(ContentMinWidthProperty, value)
+        End Set
+    End Property
+
+    Public Property ContentMaxWidth As Double
+        Get
+            Return CDbl(GetValue(ContentMaxWidthProperty))
+        End Get
+        Set(value As Double)
+            SetValue(ContentMaxWidthProperty, value)
+        End Set
+    End Property
+
+    Public Property Title_ContentSeparator As Double
+        Get
+            Return CDbl(GetValue(Title_ContentSeparatorProperty))
+        End Get
+        Set(value As Double)
+            SetValue(Title_ContentSeparatorProperty, value)
+        End Set
+    End Property
+
     ''' <summary>
     ''' Written only through RefreshWarningState; the XAML trigger uses it to paint the combo box
     ''' border red.
@@ -284,6 +366,13 @@ Public Class TitledDropdownButtoned
 
         sender.SelectionText = sender.ResolveSelectionText(sender.SelectedItem)
         sender.RefreshWarningState()
+    End Sub
+
+    Private Shared Sub OnTitle_ContentSeparatorChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim sender = TryCast(d, TitledDropdownButtoned)
+        If sender Is Nothing OrElse sender.TitlePanel Is Nothing Then Return
+
+        sender.TitlePanel.Padding = New Thickness(0, 0, sender.Title_ContentSeparator, 0)
     End Sub
 
     Private Shared Sub OnShowButtonChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)

@@ -44,6 +44,87 @@ Public Class TitledInteger
                                                                                      FrameworkPropertyMetadataOptions.BindsTwoWayByDefault,
                                                                                      AddressOf OnDisplayTextChanged))
 
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(IsFormData),
+        GetType(Boolean),
+        GetType(TitledInteger),
+        New PropertyMetadata(False))
+
+    ''' <summary>
+    ''' Margin around the caption.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MinMargin),
+        GetType(Thickness),
+        GetType(TitledInteger),
+        New PropertyMetadata(New Thickness(0)))
+
+    ''' <summary>
+    ''' Margin around the value.
+    ''' </summary>
+    Public Shared ReadOnly MaxMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MaxMargin),
+        GetType(Thickness),
+        GetType(TitledInteger),
+        New PropertyMetadata(New Thickness(0)))
+
+    Public Shared ReadOnly ContentMinWidthProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(ContentMinWidth),
+        GetType(Double),
+        GetType(TitledInteger),
+        New PropertyMetadata(0.0))
+
+    Public Shared ReadOnly ContentMaxWidthProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(ContentMaxWidth),
+        GetType(Double),
+        GetType(TitledInteger),
+        New PropertyMetadata(Double.PositiveInfinity))
+
+    ''' <summary>
+    ''' When set, PageUp and PageDown in the entry step the value by StepFast.
+    ''' </summary>
+    Public Shared ReadOnly FastStepProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(FastStep),
+        GetType(Boolean),
+        GetType(TitledInteger),
+        New PropertyMetadata(False))
+
+    Public Shared ReadOnly StepFastProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(StepFast),
+        GetType(Integer),
+        GetType(TitledInteger),
+        New PropertyMetadata(10))
+
+    ''' <summary>
+    ''' Name of the element in the window that Tab in the entry moves to.
+    ''' </summary>
+    Public Shared ReadOnly NextControlProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(NextControl),
+        GetType(String),
+        GetType(TitledInteger),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Name of the element in the window that Shift+Tab in the entry moves to.
+    ''' </summary>
+    Public Shared ReadOnly PreviousControlProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(PreviousControl),
+        GetType(String),
+        GetType(TitledInteger),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Space between the caption and the entry.
+    ''' </summary>
+    Public Shared ReadOnly Title_ContentSeparatorProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(Title_ContentSeparator),
+        GetType(Double),
+        GetType(TitledInteger),
+        New PropertyMetadata(0.0, AddressOf OnTitle_ContentSeparatorChanged))
+
     Private IsSyncing As Boolean
 
     ''' <summary>
@@ -115,6 +196,96 @@ Public Class TitledInteger
         End Set
     End Property
 
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property MinMargin As Thickness
+        Get
+            Return CType(GetValue(MinMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return CType(GetValue(MaxMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property ContentMinWidth As Double
+        Get
+            Return CDbl(GetValue(ContentMinWidthProperty))
+        End Get
+        Set(value As Double)
+            SetValue(ContentMinWidthProperty, value)
+        End Set
+    End Property
+
+    Public Property ContentMaxWidth As Double
+        Get
+            Return CDbl(GetValue(ContentMaxWidthProperty))
+        End Get
+        Set(value As Double)
+            SetValue(ContentMaxWidthProperty, value)
+        End Set
+    End Property
+
+    Public Property FastStep As Boolean
+        Get
+            Return CBool(GetValue(FastStepProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(FastStepProperty, value)
+        End Set
+    End Property
+
+    Public Property StepFast As Integer
+        Get
+            Return CInt(GetValue(StepFastProperty))
+        End Get
+        Set(value As Integer)
+            SetValue(StepFastProperty, value)
+        End Set
+    End Property
+
+    Public Property NextControl As String
+        Get
+            Return CStr(GetValue(NextControlProperty))
+        End Get
+        Set(value As String)
+            SetValue(NextControlProperty, value)
+        End Set
+    End Property
+
+    Public Property PreviousControl As String
+        Get
+            Return CStr(GetValue(PreviousControlProperty))
+        End Get
+        Set(value As String)
+            SetValue(PreviousControlProperty, value)
+        End Set
+    End Property
+
+    Public Property Title_ContentSeparator As Double
+        Get
+            Return CDbl(GetValue(Title_ContentSeparatorProperty))
+        End Get
+        Set(value As Double)
+            SetValue(Title_ContentSeparatorProperty, value)
+        End Set
+    End Property
+
     Public Sub FocusContent()
         ContentTextBox.Focus()
         ContentTextBox.SelectAll()
@@ -175,6 +346,13 @@ Public Class TitledInteger
         End If
     End Sub
 
+    Private Shared Sub OnTitle_ContentSeparatorChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim targetControl = TryCast(d, TitledInteger)
+        If targetControl Is Nothing OrElse targetControl.TitlePanel Is Nothing Then Return
+
+        targetControl.TitlePanel.Padding = New Thickness(0, 0, targetControl.Title_ContentSeparator, 0)
+    End Sub
+
     Private Sub TitlePanel_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         FocusContent()
     End Sub
@@ -203,6 +381,28 @@ Public Class TitledInteger
         If Not IsIntegerText(GetTextAfterInput(pastedText)) Then
             e.CancelCommand()
         End If
+    End Sub
+
+    Private Sub ContentTextBox_PreviewKeyDown(sender As Object, e As KeyEventArgs)
+        Select Case e.Key
+            Case Key.PageUp, Key.PageDown
+                If Not FastStep Then Return
+                CommitText()
+                StepValue(If(e.Key = Key.PageUp, StepFast, -StepFast))
+                e.Handled = True
+            Case Key.Tab
+                Dim targetName = If(Keyboard.Modifiers.HasFlag(ModifierKeys.Shift), PreviousControl, NextControl)
+                If String.IsNullOrEmpty(targetName) Then Return
+                Dim target = TryCast(Window.GetWindow(Me)?.FindName(targetName), UIElement)
+                If target Is Nothing Then Return
+                CommitText()
+                If target.Focusable Then
+                    target.Focus()
+                Else
+                    target.MoveFocus(New TraversalRequest(FocusNavigationDirection.First))
+                End If
+                e.Handled = True
+        End Select
     End Sub
 
     Private Sub DecrementButton_Click(sender As Object, e As RoutedEventArgs)

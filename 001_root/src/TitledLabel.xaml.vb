@@ -32,6 +32,33 @@ Public Class TitledLabel
                                                        New PropertyMetadata(TextAlignment.Left))
 
     ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(IsFormData),
+        GetType(Boolean),
+        GetType(TitledLabel),
+        New PropertyMetadata(False))
+
+    ''' <summary>
+    ''' Margin around the caption.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MinMargin),
+        GetType(Thickness),
+        GetType(TitledLabel),
+        New PropertyMetadata(New Thickness(0)))
+
+    ''' <summary>
+    ''' Margin around the value.
+    ''' </summary>
+    Public Shared ReadOnly MaxMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MaxMargin),
+        GetType(Thickness),
+        GetType(TitledLabel),
+        New PropertyMetadata(New Thickness(0)))
+
+    ''' <summary>
     ''' Handlers get the original mouse args. The first press of a double click has ClickCount 1, so
     ''' the single-click event fires before the double-click one.
     ''' </summary>
@@ -120,6 +147,33 @@ Public Class TitledLabel
         End If
         e.Handled = True
     End Sub
+
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property MinMargin As Thickness
+        Get
+            Return CType(GetValue(MinMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return CType(GetValue(MaxMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
 
     Public Sub FocusContent()
         FocusField()

@@ -19,6 +19,16 @@ Partial Public Class TitledLabelButtoned
     Public Shared ReadOnly TitleWidthProperty As DependencyProperty = DependencyProperty.Register("TitleWidth", GetType(GridLength), GetType(TitledLabelButtoned), New PropertyMetadata(New GridLength(170)))
     Public Shared ReadOnly ContentAlignmentProperty As DependencyProperty = DependencyProperty.Register("ContentAlignment", GetType(TextAlignment), GetType(TitledLabelButtoned), New PropertyMetadata(TextAlignment.Left))
     Public Shared ReadOnly ShowButtonProperty As DependencyProperty = DependencyProperty.Register("ShowButton", GetType(Boolean), GetType(TitledLabelButtoned), New PropertyMetadata(True, AddressOf OnShowButtonChanged))
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register("IsFormData", GetType(Boolean), GetType(TitledLabelButtoned), New PropertyMetadata(False))
+    ''' <summary>
+    ''' Margins around the caption and around the value.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty As DependencyProperty = DependencyProperty.Register("MinMargin", GetType(Thickness), GetType(TitledLabelButtoned), New PropertyMetadata(New Thickness(0)))
+    Public Shared ReadOnly MaxMarginProperty As DependencyProperty = DependencyProperty.Register("MaxMargin", GetType(Thickness), GetType(TitledLabelButtoned), New PropertyMetadata(New Thickness(4, 0, 4, 0)))
+    Public Shared ReadOnly ButtonContentProperty As DependencyProperty = DependencyProperty.Register("ButtonContent", GetType(String), GetType(TitledLabelButtoned), New PropertyMetadata("..."))
 
     Public Sub New()
         InitializeComponent()
@@ -73,6 +83,42 @@ Partial Public Class TitledLabelButtoned
         End Get
         Set(value As Boolean)
             SetValue(ShowButtonProperty, value)
+        End Set
+    End Property
+
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property MinMargin As Thickness
+        Get
+            Return CType(GetValue(MinMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return CType(GetValue(MaxMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property ButtonContent As String
+        Get
+            Return CStr(GetValue(ButtonContentProperty))
+        End Get
+        Set(value As String)
+            SetValue(ButtonContentProperty, value)
         End Set
     End Property
 

@@ -68,6 +68,96 @@ Public Class TitledLabelMultiLine
         End Set
     End Property
 
+    ''' <summary>
+    ''' Caption above the rows; hidden while empty.
+    ''' </summary>
+    Public Shared ReadOnly TitleProperty = DependencyProperty.Register(
+        "Title",
+        GetType(String),
+        GetType(TitledLabelMultiLine),
+        New PropertyMetadata(String.Empty))
+
+    Public Property Title As String
+        Get
+            Return GetValue(TitleProperty)
+        End Get
+        Set(value As String)
+            SetValue(TitleProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty = DependencyProperty.Register(
+        "IsFormData",
+        GetType(Boolean),
+        GetType(TitledLabelMultiLine),
+        New PropertyMetadata(False))
+
+    Public Property IsFormData As Boolean
+        Get
+            Return GetValue(IsFormDataProperty)
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Space between two rows, split around the divider.
+    ''' </summary>
+    Public Shared ReadOnly ItemGapProperty = DependencyProperty.Register(
+        "ItemGap",
+        GetType(Double),
+        GetType(TitledLabelMultiLine),
+        New PropertyMetadata(CDbl(0), AddressOf OnLayoutPropertyChanged))
+
+    Public Property ItemGap As Double
+        Get
+            Return GetValue(ItemGapProperty)
+        End Get
+        Set(value As Double)
+            SetValue(ItemGapProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Margin around the caption.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty = DependencyProperty.Register(
+        "MinMargin",
+        GetType(Thickness),
+        GetType(TitledLabelMultiLine),
+        New PropertyMetadata(New Thickness(0)))
+
+    Public Property MinMargin As Thickness
+        Get
+            Return GetValue(MinMarginProperty)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Margin around the rows.
+    ''' </summary>
+    Public Shared ReadOnly MaxMarginProperty = DependencyProperty.Register(
+        "MaxMargin",
+        GetType(Thickness),
+        GetType(TitledLabelMultiLine),
+        New PropertyMetadata(New Thickness(0)))
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return GetValue(MaxMarginProperty)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
+
     Public Sub New()
         InitializeComponent()
         Items = New ObservableCollection(Of TitledLabelLine)
@@ -110,7 +200,7 @@ Public Class TitledLabelMultiLine
                 ' Hit testing is off, so clicks on a divider reach FieldBorder instead of a row.
                 RowsPanel.Children.Add(New Border() With {
                     .Height = 1,
-                    .Margin = New Thickness(16, 0, 14, 0),
+                    .Margin = New Thickness(16, ItemGap / 2, 14, ItemGap / 2),
                     .Background = New SolidColorBrush(Color.FromArgb(46, 143, 181, 201)),
                     .IsHitTestVisible = False
                 })
@@ -238,7 +328,7 @@ Public Class TitledLabelMultiLine
         Dispatcher.BeginInvoke(Sub()
                                    Keyboard.Focus(FieldBorder)
                                    FieldBorder.Focus()
-                               End Sub, Windows.Threading.DispatcherPriority.Input)
+                               End Sub, System.Windows.Threading.DispatcherPriority.Input)
     End Sub
 
 End Class

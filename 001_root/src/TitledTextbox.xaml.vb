@@ -57,6 +57,51 @@ Public Class TitledTextbox
         GetType(TitledTextbox),
         New PropertyMetadata(False, AddressOf OnIsPasswordChanged))
 
+    ''' <summary>
+    ''' Hint shown in the empty entry.
+    ''' </summary>
+    Public Shared ReadOnly PlaceholderProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(Placeholder),
+        GetType(String),
+        GetType(TitledTextbox),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Key naming the field for its host; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly OwnerProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(Owner),
+        GetType(String),
+        GetType(TitledTextbox),
+        New PropertyMetadata(String.Empty))
+
+    ''' <summary>
+    ''' Marks the field as part of its window's form data; the control itself does not read it.
+    ''' </summary>
+    Public Shared ReadOnly IsFormDataProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(IsFormData),
+        GetType(Boolean),
+        GetType(TitledTextbox),
+        New PropertyMetadata(False))
+
+    ''' <summary>
+    ''' Margin around the caption.
+    ''' </summary>
+    Public Shared ReadOnly MinMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MinMargin),
+        GetType(Thickness),
+        GetType(TitledTextbox),
+        New PropertyMetadata(New Thickness(0)))
+
+    ''' <summary>
+    ''' Margin around the entry.
+    ''' </summary>
+    Public Shared ReadOnly MaxMarginProperty As DependencyProperty = DependencyProperty.Register(
+        NameOf(MaxMargin),
+        GetType(Thickness),
+        GetType(TitledTextbox),
+        New PropertyMetadata(New Thickness(0)))
+
     Public Property UseAlmanacTheme As Boolean
         Get
             Return CBool(GetValue(UseAlmanacThemeProperty))
@@ -147,6 +192,62 @@ Public Class TitledTextbox
             SetValue(IsPasswordProperty, value)
         End Set
     End Property
+
+    Public Property Placeholder As String
+        Get
+            Return CStr(GetValue(PlaceholderProperty))
+        End Get
+        Set(value As String)
+            SetValue(PlaceholderProperty, value)
+        End Set
+    End Property
+
+    Public Property Owner As String
+        Get
+            Return CStr(GetValue(OwnerProperty))
+        End Get
+        Set(value As String)
+            SetValue(OwnerProperty, value)
+        End Set
+    End Property
+
+    Public Property IsFormData As Boolean
+        Get
+            Return CBool(GetValue(IsFormDataProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsFormDataProperty, value)
+        End Set
+    End Property
+
+    Public Property MinMargin As Thickness
+        Get
+            Return CType(GetValue(MinMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MinMarginProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxMargin As Thickness
+        Get
+            Return CType(GetValue(MaxMarginProperty), Thickness)
+        End Get
+        Set(value As Thickness)
+            SetValue(MaxMarginProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Selects the whole entry of the visible box.
+    ''' </summary>
+    Public Sub SelectAll()
+        If IsPassword Then
+            ContentPasswordBox.SelectAll()
+        Else
+            ContentTextBox.SelectAll()
+        End If
+    End Sub
 
     ''' <summary>
     ''' Only the box matching IsPassword is visible, so focus goes to that one.

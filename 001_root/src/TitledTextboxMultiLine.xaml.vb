@@ -76,7 +76,7 @@ Partial Public Class TitledTextboxMultiLine
     Public Shared ReadOnly RowHeightProperty As DependencyProperty = DependencyProperty.Register("RowHeight", GetType(Double), GetType(TitledTextboxMultiLine), New PropertyMetadata(42.0, AddressOf OnLayoutPropertyChanged))
     Public Property RowHeight As Double
         Get
-            Return CDouble(GetValue(RowHeightProperty))
+            Return CDbl(GetValue(RowHeightProperty))
         End Get
         Set
             SetValue(RowHeightProperty, Value)

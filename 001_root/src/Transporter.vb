@@ -240,7 +240,7 @@ Public Class Transporter
                 ' A Pravec outside these two cases leaves Bilet unchanged, yet Service is still
                 ' set and added.
                 Select Case Pravec
-                    Case Ticket_Type.EdenPravec
+                    Case root.Ticket_Type.EdenPravec
                         Select Case Vozrast
                             Case PatnikVozrast.Dete : Bilet = P.Price_Child
                             Case PatnikVozrast.Vozrasen : Bilet = P.Price
@@ -248,7 +248,7 @@ Public Class Transporter
                             ' Invalid pays no fare, but the service charge below is still added.
                             Case PatnikVozrast.Invalid : Bilet = 0
                         End Select
-                    Case Ticket_Type.Povratna
+                    Case root.Ticket_Type.Povratna
                         Select Case Vozrast
                             Case PatnikVozrast.Dete : Bilet = P.Returning_Child
                             Case PatnikVozrast.Vozrasen : Bilet = P.Returning

@@ -40,6 +40,14 @@ internal static class CalculatorExamples
     ];
 
     /// <summary>
+    /// Named keys for Text; key 0 is the heading of the examples menu.
+    /// </summary>
+    internal static class TextKey
+    {
+        internal const int Examples = 0;
+    }
+
+    /// <summary>
     /// Only the part before the first '-' or '_' is compared, so "en-US" and "en_GB" both map to
     /// "en". Blank or unknown languages fall back to row 0; a key outside 0 to 18 throws.
     /// </summary>

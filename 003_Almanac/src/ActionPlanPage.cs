@@ -37,7 +37,7 @@ namespace Almanac
             PagePresentation.Apply(this, language);
             _language = language;
             // Only this language switches the page to right-to-left.
-            FlowDirection = language == LanguageX.it_Italiano ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+            FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
             HeadingText.Text = T("Акциски план");
             RefreshButton.Content = T("Освежи");
             StudentBox.Header = T("Ученик");

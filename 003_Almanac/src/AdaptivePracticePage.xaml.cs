@@ -50,7 +50,7 @@ public sealed partial class AdaptivePracticePage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Адаптивна практика");
         RefreshButton.Content = T("Освежи");
         StudentBox.Header = T("Ученик");

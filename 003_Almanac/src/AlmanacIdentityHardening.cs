@@ -28,6 +28,9 @@ internal sealed record InstitutionId
     public override int GetHashCode() => Value.GetHashCode();
 }
 
+/// <summary>The kind of institution a scope belongs to, from the wire's institutionType.</summary>
+internal enum InstitutionKind { Unspecified, School, Kindergarten, EducationCenter }
+
 internal sealed record IdentityScope(InstitutionId Institution,
     InstitutionKind Kind)
 {

@@ -97,7 +97,7 @@ internal static class AlmanacValues
    internal static DateOnly Today => DateOnly.FromDateTime(BusinessNow.DateTime);
    internal static DateTime TodayDateTime => Today.ToDateTime(TimeOnly.MinValue);
    internal static DateTimeOffset TodayForPicker => ForPicker(Today);
-   internal static string LanguageTag(LanguageX language) => language switch {LanguageX.English => "en-GB", LanguageX.Albanian => "sq-AL", LanguageX.Romanian => "ro-RO", LanguageX.Turkish => "tr-TR", LanguageX.German => "de-DE", LanguageX.French => "fr-FR", LanguageX.Italian => "it-IT", LanguageX.Russian => "ru-RU", LanguageX.Spanish => "es-ES", LanguageX.Serbian => "sr-Cyrl-RS", LanguageX.Greek => "el-GR", LanguageX.Chinese => "zh-CN", LanguageX.Arabic => "ar-EG", _ => "mk-MK"};
+   internal static string LanguageTag(LanguageX language) => language switch {LanguageX.Angliski => "en-GB", LanguageX.Albanski => "sq-AL", LanguageX.Romanski => "ro-RO", LanguageX.Turski => "tr-TR", LanguageX.Germanski => "de-DE", LanguageX.Francuski => "fr-FR", LanguageX.Italijanski => "it-IT", LanguageX.Ruski => "ru-RU", LanguageX.Spanski => "es-ES", LanguageX.Srpski => "sr-Cyrl-RS", LanguageX.Grcki => "el-GR", LanguageX.Kineski => "zh-CN", LanguageX.Arapski => "ar-EG", _ => "mk-MK"};
    /// <summary>
    /// The Gregorian calendar is forced so cultures whose default calendar differs still show and
    /// parse yyyy-MM-dd dates the same way; the cached copy is read-only because it is shared across

@@ -40,7 +40,7 @@ namespace Almanac
         {
             PagePresentation.Apply(this, language);
             _language = language;
-            FlowDirection = language == LanguageX.Arabic
+            FlowDirection = language == LanguageX.Arapski
                 ? FlowDirection.RightToLeft
                 : FlowDirection.LeftToRight;
             HeadingText.Text = T("Аналитика и извештаи");

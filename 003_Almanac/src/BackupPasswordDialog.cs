@@ -25,7 +25,7 @@ internal static class BackupPasswordDialog
         {
             XamlRoot = root,
             RequestedTheme = theme,
-            FlowDirection = language == TranslateX.LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight,
+            FlowDirection = language == TranslateX.LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight,
             Title = Text(create ? "Заштита на архивски пакет" : "Отвори архивски пакет"),
             Content = panel,
             PrimaryButtonText = Text(create ? "Продолжи" : "Провери"),

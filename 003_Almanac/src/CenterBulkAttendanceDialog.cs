@@ -38,7 +38,7 @@ namespace Almanac {
             // are limited to this dialog's own batches.
             _scope=WriteRecovery.Scope(n.User.Username,"almanac.kindergarten",new() { ["companyGuid"]=n.School.Company_ID,["action"]="center_attendance_status" });
             // Only this language value switches the layout to right-to-left.
-            _body.FlowDirection=language==TranslateX.LanguageX.Mac_Cyrillic?FlowDirection.RightToLeft:FlowDirection.LeftToRight;
+            _body.FlowDirection=language==TranslateX.LanguageX.Arapski?FlowDirection.RightToLeft:FlowDirection.LeftToRight;
             _body.Children.Add(_error);
             Text(_body,T("Групно присуство"));Text(_body,T("Присуството на час е одделно од пристигнување и заминување. Прегледајте го секое дете; целиот внес се зачувува заедно или целосно се одбива."));
             _date.Header=T("Датум");ValueControls.Apply(_date,language);Id(_date,"BulkDay");_body.Children.Add(_date);

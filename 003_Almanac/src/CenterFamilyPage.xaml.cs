@@ -49,7 +49,7 @@ public sealed partial class CenterFamilyPage : Page
     readonly ProgressRing _loading = new();
     CenterFamilyService? _service;
     SchoolModuleNavigation? _navigation;
-    LanguageX _language = LanguageX.bg;
+    LanguageX _language = LanguageX.Makedonski;
     JObject? _data;
     int _epoch, _page;
     long _child;
@@ -80,8 +80,8 @@ public sealed partial class CenterFamilyPage : Page
     public void ApplyLanguage(LanguageX language)
     {
         _language = language;
-        // Right-to-left layout is applied only for tr.
-        FlowDirection = language == LanguageX.tr ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        // Right-to-left layout is applied only for Arabic.
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         bool parent = _navigation?.School.Role is User_Role.Parent;
         _heading.Text = T(parent ? "Мои деца во центарот" : "Мој напредок во центарот");
         _intro.Text = T(parent ? "Ги гледате само одобрените објави за деца со важечко право за преглед." : "Тука се твоите одобрени постигнувања. Ако ти треба помош, прашај го наставникот.");

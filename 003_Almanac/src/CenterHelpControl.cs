@@ -58,8 +58,8 @@ internal sealed class CenterHelpControl : StackPanel
         _language = language;
         // Clearing first keeps a second call from stacking a duplicate set of controls.
         Children.Clear();
-        // Sets the layout direction from the language. Only Mkd switches to RightToLeft.
-        FlowDirection = language == LanguageX.Mkd ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        // Sets the layout direction from the language. Only Arabic switches to RightToLeft.
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         TextBlock Label(string text, double size = 15) => new TextBlock { Text = T(text), FontSize = size, TextWrapping = TextWrapping.Wrap, IsTextSelectionEnabled = true };
         Children.Add(Label("Упатства за образовен центар", 26));
         Children.Add(Label("Пребарувајте постапки по улога. Упатството не доделува права и не ја потврдува продукциската подготвеност.", 15));

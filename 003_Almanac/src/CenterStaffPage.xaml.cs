@@ -233,8 +233,8 @@ public sealed partial class CenterStaffPage : Page
     private string T(string s) => KindergartenService.Translate(s, _language);
     public void ApplyLanguage(LanguageX language)
     {
-        // Maldivian is written right to left, and the whole page layout follows that.
-        _language = language; FlowDirection = language == LanguageX.Maldivian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        // Arabic is written right to left, and the whole page layout follows that.
+        _language = language; FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         _heading.Text = T("Мои часови во центарот");
         _explanation.Text = T("Доделени часови, присуство и мои белешки за напредок. Родителското објавување се одобрува одделно.");
         _date.Header = T("Датум"); ValueControls.Apply(_date, language);

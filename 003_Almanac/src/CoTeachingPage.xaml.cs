@@ -38,7 +38,7 @@ public sealed partial class CoTeachingPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.En_English ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Ко-настава");
         RefreshButton.Content = T("Освежи");
         ClassBox.Header = T("Паралелка");

@@ -67,7 +67,7 @@ public sealed partial class CurriculumContentPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Macedonian
+        FlowDirection = language == LanguageX.Arapski
             ? FlowDirection.RightToLeft
             : FlowDirection.LeftToRight;
         HeadingText.Text = T("Наставна содржина");

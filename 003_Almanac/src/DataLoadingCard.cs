@@ -31,7 +31,7 @@ public sealed class DataLoadingCard : UserControl
             Child = new StackPanel { Spacing = 16, VerticalAlignment = VerticalAlignment.Center, Children = { _ring,_message }
             }};
         // Setting the language here also fills the message text for the first time.
-        UiLanguage = LanguageX.Macedonian;
+        UiLanguage = LanguageX.Makedonski;
         IsLoading = false;
     }
 

@@ -63,6 +63,25 @@ internal sealed class DesktopUpdateNotice
         };
     }
 
+    internal static string GetIconPath() => Path.Combine(AppContext.BaseDirectory, "Assets", "AppIcon.ico");
+
+    /// <summary>
+    /// Waits for a release offer and opens the bar for it, unless the window closed or the
+    /// notice was dismissed meanwhile.
+    /// </summary>
+    internal async Task CheckAsync()
+    {
+        var release = await DesktopUpdate.Available;
+        if (_closed || _dismissed || release is null)
+        {
+            return;
+        }
+
+        _release = release;
+        Refresh();
+        _bar.IsOpen = true;
+    }
+
     internal void ApplyLanguage(LanguageX language)
     {
         _language = language;
@@ -338,5 +357,21 @@ internal sealed class DesktopUpdateNotice
         _action.Content = _download is not null
             ? labels.Cancel
             : _file is null ? labels.Download : labels.Explorer;
+    }
+}
+
+/// <summary>Texts of the update notice in the chosen language (Macedonian when none is chosen).</summary>
+internal sealed record DesktopUpdateText(string Available, string Download, string Explorer, string Failed, string Ready, string Cancel)
+{
+    internal static DesktopUpdateText Get(LanguageX? language)
+    {
+        string T(string text) => KindergartenService.Translate(text, language ?? LanguageX.Makedonski);
+        return new(
+            T("Достапна е нова верзија на Almanac."),
+            T("Преземи"),
+            T("Прикажи во Explorer"),
+            T("Преземањето или стартувањето на инсталерот не успеа."),
+            T("Инсталерот е преземен."),
+            T("Откажи"));
     }
 }

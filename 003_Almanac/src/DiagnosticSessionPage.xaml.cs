@@ -41,7 +41,7 @@ public sealed partial class DiagnosticSessionPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == TranslateX.LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == TranslateX.LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T(_module switch { "benchmark_diagnostics" => "Benchmark дијагностика", "realtime_diagnostics" => "Real-time дијагностика", _ => "Универзален скрининг" });
         RefreshButton.Content = T("Освежи");
         StudentBox.Header = T("Ученик");

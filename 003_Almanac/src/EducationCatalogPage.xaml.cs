@@ -24,7 +24,7 @@ public sealed partial class EducationCatalogPage : Page
         PagePresentation.Apply(this, language);
         // Store the language before any T call, since T reads _language.
         _language = language;
-        FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Струки и насоки");
         SectorsHeading.Text = T("Струки");
         QualificationsHeading.Text = T("Насоки / квалификации");

@@ -92,7 +92,7 @@ public sealed partial class FeedbackPage : Page
         PagePresentation.Apply(this, language);
         _language = language;
         // Arabic is the only language here that flips the layout to right-to-left.
-        FlowDirection = language == LanguageX.AR ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = LocalizationService.Get(language, "SupportTickets");
         RefreshButton.Content = T("Освежи");
         NewTicketHeading.Text = T("Нов тикет");

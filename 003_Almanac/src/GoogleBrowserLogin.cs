@@ -50,19 +50,19 @@ namespace Almanac
 
                 var localeCode = language switch
                 {
-                    LanguageX.ALBANIAN => "sq",
-                    LanguageX.TURKISH  => "tr",
-                    LanguageX.ENGLISH  => "en",
-                    LanguageX.GERMAN   => "de",
-                    LanguageX.ITALIAN  => "it",
-                    LanguageX.FRENCH   => "fr",
-                    LanguageX.RUSSIAN  => "ru",
-                    LanguageX.SPANISH  => "es",
-                    LanguageX.SERBIAN  => "sr",
-                    LanguageX.GREEK    => "el",
-                    LanguageX.CHINESE  => "zh",
-                    LanguageX.ARABIC   => "ar",
-                    LanguageX.ROMANIAN => "ro",
+                    LanguageX.Albanski => "sq",
+                    LanguageX.Turski  => "tr",
+                    LanguageX.Angliski  => "en",
+                    LanguageX.Germanski   => "de",
+                    LanguageX.Italijanski  => "it",
+                    LanguageX.Francuski   => "fr",
+                    LanguageX.Ruski  => "ru",
+                    LanguageX.Spanski  => "es",
+                    LanguageX.Srpski  => "sr",
+                    LanguageX.Grcki    => "el",
+                    LanguageX.Kineski  => "zh",
+                    LanguageX.Arapski   => "ar",
+                    LanguageX.Romanski => "ro",
                     _                  => "mk",
                 };
 

@@ -25,9 +25,9 @@ internal sealed class GuardianPickupDialog
     private GuardianPickupDialog(User user, User_Connection school, LanguageX language, long child)
     {
         _service = new GuardianRightsService(user, school); _language = language; _child = child;
-        // Only LanguageX.Me lays the body out right to left; every other language stays left to
+        // Only LanguageX.Arapski lays the body out right to left; every other language stays left to
         // right.
-        _body.FlowDirection = language == LanguageX.Me ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        _body.FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         _body.Children.Add(new TextBlock { Text = school.Short_Name, FontSize = 20, TextWrapping = TextWrapping.Wrap });
         _body.Children.Add(_status); _refresh.Content = T("Освежи"); _body.Children.Add(_refresh);
         _person.Header = T("Лице што го презема детето"); _body.Children.Add(_person); _body.Children.Add(_details);

@@ -38,7 +38,7 @@ public sealed partial class HomeworkPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == TranslateX.LanguageX.Arabic
+        FlowDirection = language == TranslateX.LanguageX.Arapski
             ? FlowDirection.RightToLeft
             : FlowDirection.LeftToRight;
         HeadingText.Text = T("Домашни задачи");

@@ -69,16 +69,16 @@ internal static class ImageEditorStrings
     internal static string Get(LanguageX language, string key)
     {
         // This language is served from its own literal and never indexes Rows.
-        if (language == LanguageX.RO)
+        if (language == LanguageX.Romanski)
             return "Editor de imagini|Trageți mânerele pentru redimensionare sau interiorul selecției pentru mutare.|Format decupare|Pătrat 1:1|Liber|Rotire la stânga|Rotire la dreapta|Oglindire orizontală|Resetare selecție|Se procesează imaginea…|Imaginea nu a putut fi procesată."
                 .Split('|')[Array.IndexOf(Keys, key)];
         // These three languages are mapped explicitly; every other language uses its enum value
         // directly as the row index.
         int index = language switch
         {
-            LanguageX.EN => 1,
-            LanguageX.SQ => 2,
-            LanguageX.TR => 3,
+            LanguageX.Angliski => 1,
+            LanguageX.Albanski => 2,
+            LanguageX.Turski => 3,
             _ => (int)language
         };
         // Indexes outside the table are clamped, so a low value falls back to the first row and a

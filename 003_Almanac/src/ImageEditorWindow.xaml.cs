@@ -127,7 +127,7 @@ public sealed partial class ImageEditorWindow : Window
     private void ApplyLanguage()
     {
         Title = TitleBox.Title = "Almanac";
-        Surface.FlowDirection = _language == TranslateX.LanguageX.R12new ? Microsoft.UI.Xaml.FlowDirection.RightToLeft : Microsoft.UI.Xaml.FlowDirection.LeftToRight;
+        Surface.FlowDirection = _language == TranslateX.LanguageX.Arapski ? Microsoft.UI.Xaml.FlowDirection.RightToLeft : Microsoft.UI.Xaml.FlowDirection.LeftToRight;
         TitleBox.Subtitle = E("title");
         InstructionText.Text = E("instruction"); CropModeBox.Header = E("cropMode");
         SquareCropItem.Content = E("square"); FreeCropItem.Content = E("free");

@@ -34,9 +34,9 @@ public sealed partial class ImplementationProgressPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        // Only cMmk switches to right-to-left; every other language resets to left-to-right, so
+        // Only Arabic switches to right-to-left; every other language resets to left-to-right, so
         // switching back restores the layout.
-        FlowDirection = language == LanguageX.cMmk ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Напредок на старата апликација");
         try
         {

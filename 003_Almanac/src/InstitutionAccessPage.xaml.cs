@@ -151,7 +151,7 @@ public sealed partial class InstitutionAccessPage : Page
     public void ApplyLanguage(LanguageX language)
     {
         _language = language;
-        FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         _heading.Text = T("Пристап и улоги");
         _refresh.Content = T("Освежи");
         _previous.Content = T("Претходна");

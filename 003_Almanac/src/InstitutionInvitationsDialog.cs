@@ -28,7 +28,7 @@ internal sealed class InstitutionInvitationsDialog
         _service = new(user, school);
         _school = school;
         _language = language;
-        _body.FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        _body.FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         if (school is not null) _body.Children.Add(new TextBlock { Text = school.Short_Name, FontSize = 20, TextWrapping = TextWrapping.Wrap });
         _body.Children.Add(new TextBlock { Text = T("Поканите се доставуваат во XNet сандачето на постојната сметка."), TextWrapping = TextWrapping.Wrap });
         _body.Children.Add(_status); _refresh.Content = T("Освежи"); _body.Children.Add(_refresh); _body.Children.Add(_rows);

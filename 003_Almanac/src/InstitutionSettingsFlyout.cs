@@ -44,7 +44,7 @@ static class InstitutionSettingsFlyout
         {
             Width = 500,
             Spacing = 14,
-            FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight
+            FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight
         };
         body.Children.Add(new TextBlock
         {
@@ -172,7 +172,7 @@ static class InstitutionSettingsFlyout
             {
                 Content = body,
                 MaxHeight = 700,
-                Padding = language == LanguageX.Arabic ? new Thickness(26, 0, 0, 12) : new Thickness(0, 0, 26, 12),
+                Padding = language == LanguageX.Arapski ? new Thickness(26, 0, 0, 12) : new Thickness(0, 0, 26, 12),
                 VerticalScrollBarVisibility = ScrollBarVisibility.Auto,
                 HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled
             },

@@ -133,7 +133,7 @@ public sealed partial class KindergartenPage
                     {
                         var item = new ComboBoxItem
                         {
-                            Content = _language == LanguageX.EN ? (string)option["en"] : T((string)option["mk"]),
+                            Content = _language == LanguageX.Angliski ? (string)option["en"] : T((string)option["mk"]),
                             Tag = (string)option["value"]
                         };
                         combo.Items.Add(item);

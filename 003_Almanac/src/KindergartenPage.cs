@@ -221,7 +221,7 @@ public sealed partial class KindergartenPage : Page
     public void ApplyLanguage(LanguageX language)
     {
         _language = language;
-        FlowDirection = language == LanguageX.Македонски_МК ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         _heading.Text = T(_definition?.Value<string>("mk") ?? "Тип на установа");
         _loading.UiLanguage = language;
         _year.Header = T(_center ? "Период" : "Воспитна година");

@@ -50,7 +50,7 @@ public sealed class ModuleCards : GridView
     /// The stored cards keep their untranslated text, so each language change translates from the
     /// source strings rather than from an earlier translation.
     /// </summary>
-    public void ApplyLanguage(LanguageX language) { FlowDirection = language == LanguageX.hungarian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight; ItemsSource = _cards.Select(card => card with { Title = KindergartenService.Translate(card.Title, language), Description = KindergartenService.Translate(card.Description, language) }).ToArray(); }
+    public void ApplyLanguage(LanguageX language) { FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight; ItemsSource = _cards.Select(card => card with { Title = KindergartenService.Translate(card.Title, language), Description = KindergartenService.Translate(card.Description, language) }).ToArray(); }
 }
 
 public sealed partial class SchoolCategoryPage : Page
@@ -83,7 +83,7 @@ public sealed partial class SchoolCategoryPage : Page
         if (_navigation is null) return;
         _heading.Text = KindergartenService.Translate(_navigation.Title, language);
         _description.Text = KindergartenService.Translate("Избери функционалност за да ги прегледаш записите или да внесеш нови податоци.", language);
-        FlowDirection = language == LanguageX.hungarian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         _cards.ApplyLanguage(language);
     }
 }

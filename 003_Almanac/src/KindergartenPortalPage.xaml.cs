@@ -54,9 +54,9 @@ public sealed partial class KindergartenPortalPage : Page
 
     private string T(string mk, string en, string ro) => _language switch
     {
-        LanguageX.English => en,
-        LanguageX.Romanian => ro,
-        LanguageX.Macedonian => mk,
+        LanguageX.Angliski => en,
+        LanguageX.Romanski => ro,
+        LanguageX.Makedonski => mk,
         _ => KindergartenService.Translate(mk, _language),
     };
 

@@ -225,5 +225,5 @@ public async Task<JObject> SendAsync(string action,string? module=null,object? f
  /// Lookup order: native workflow text if non-empty, then Romanian centre text, then English
  /// catalog text, then the general translation table.
  /// </summary>
- public static string Translate(string text, LanguageX language)=>NativeWorkflowLocalization.Find(text,language) is {Length:>0} native?native:language==LanguageX.Romanian&&(CenterRomanian.Value.TryGetValue(text,out var romanian)||CenterRomanianExtra.TryGetValue(text,out romanian))?romanian:language==LanguageX.English&&English.Value.TryGetValue(text,out var english)?english:TextTranslationData.Translate(text,language);
+ public static string Translate(string text, LanguageX language)=>NativeWorkflowLocalization.Find(text,language) is {Length:>0} native?native:language==LanguageX.Romanski&&(CenterRomanian.Value.TryGetValue(text,out var romanian)||CenterRomanianExtra.TryGetValue(text,out romanian))?romanian:language==LanguageX.Angliski&&English.Value.TryGetValue(text,out var english)?english:TextTranslationData.Translate(text,language);
 }

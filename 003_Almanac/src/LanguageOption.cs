@@ -2,6 +2,9 @@ using TranslateX;
 
 namespace Almanac;
 
+/// <summary>
+/// Pairs a language with its native display name for the picker.
+/// </summary>
 public sealed record LanguageOption(LanguageX Value, string Name)
 {
     /// <summary>

@@ -17,20 +17,20 @@ public static class LocalizationService
     /// </summary>
     private static readonly LanguageX[] ProfileLanguages =
     [
-        LanguageX.Macedonian,
-        LanguageX.Turkish,
-        LanguageX.English,
-        LanguageX.Albanian,
-        LanguageX.Deutch,
-        LanguageX.Italian,
-        LanguageX.French,
-        LanguageX.Russian,
-        LanguageX.Spanish,
-        LanguageX.Serbian,
-        LanguageX.Greek,
-        LanguageX.Chinese,
-        LanguageX.Arabic,
-        LanguageX.Romanian
+        LanguageX.Makedonski,
+        LanguageX.Turski,
+        LanguageX.Angliski,
+        LanguageX.Albanski,
+        LanguageX.Germanski,
+        LanguageX.Italijanski,
+        LanguageX.Francuski,
+        LanguageX.Ruski,
+        LanguageX.Spanski,
+        LanguageX.Srpski,
+        LanguageX.Grcki,
+        LanguageX.Kineski,
+        LanguageX.Arapski,
+        LanguageX.Romanski
     ];
     /// <summary>
     /// Loaded once when the class is first used; null means no valid choice was saved, so callers
@@ -157,20 +157,20 @@ public static class LocalizationService
     /// </summary>
     public static IReadOnlyList<LanguageOption> LanguageOptions { get; } =
     [
-        new(LanguageX.Macedonian, "Македонски"),
-        new(LanguageX.Albanian, "Shqip"),
-        new(LanguageX.Turkish, "Türkçe"),
-        new(LanguageX.English, "English"),
-        new(LanguageX.Deutch, "Deutsch"),
-        new(LanguageX.Italian, "Italiano"),
-        new(LanguageX.French, "Français"),
-        new(LanguageX.Russian, "Русский"),
-        new(LanguageX.Spanish, "Español"),
-        new(LanguageX.Serbian, "Српски"),
-        new(LanguageX.Romanian, "Română"),
-        new(LanguageX.Greek, "Ελληνικά"),
-        new(LanguageX.Chinese, "中文"),
-        new(LanguageX.Arabic, "العربية")
+        new(LanguageX.Makedonski, "Македонски"),
+        new(LanguageX.Albanski, "Shqip"),
+        new(LanguageX.Turski, "Türkçe"),
+        new(LanguageX.Angliski, "English"),
+        new(LanguageX.Germanski, "Deutsch"),
+        new(LanguageX.Italijanski, "Italiano"),
+        new(LanguageX.Francuski, "Français"),
+        new(LanguageX.Ruski, "Русский"),
+        new(LanguageX.Spanski, "Español"),
+        new(LanguageX.Srpski, "Српски"),
+        new(LanguageX.Romanski, "Română"),
+        new(LanguageX.Grcki, "Ελληνικά"),
+        new(LanguageX.Kineski, "中文"),
+        new(LanguageX.Arapski, "العربية")
     ];
 
     /// <summary>
@@ -247,7 +247,7 @@ public static class LocalizationService
     {
         // Only Romanian reads this table; any other language skips it even when the key is
         // present.
-        if (language == LanguageX.Romanian && RomanianText.TryGetValue(key, out string? romanian))
+        if (language == LanguageX.Romanski && RomanianText.TryGetValue(key, out string? romanian))
             return romanian;
         // A key in both this table and the Romanian one uses the Romanian text for Romanian and
         // the translated Macedonian text for every other language.
@@ -532,7 +532,3 @@ public static class LocalizationService
     }
 }
 
-/// <summary>
-/// Pairs a language with its native display name for the picker.
-/// </summary>
-public sealed record LanguageOption(LanguageX Language, string Name);

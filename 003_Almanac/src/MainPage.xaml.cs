@@ -77,9 +77,9 @@ public sealed partial class MainPage : Page
 
     private void ApplyLanguage()
     {
-        // Only LanguageX.MK switches the page to right-to-left; every other language stays
+        // Only LanguageX.Arapski switches the page to right-to-left; every other language stays
         // left-to-right.
-        FlowDirection = _language == LanguageX.MK ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = _language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         IntroductionText.Text = LocalizationService.Get(_language, "Hero");
         FeatureStudentsText.Text = LocalizationService.Get(_language, "FeatureStudents");
         FeatureGradesText.Text = LocalizationService.Get(_language, "FeatureGrades");

@@ -17,7 +17,7 @@ public sealed partial class MainWindow : Window
     [DllImport("user32.dll", EntryPoint = "GetDpiForWindow")]
     private static extern uint GetDpiForWindow(nint hwnd);
     public event EventHandler<LanguageX>? LanguageChanged;
-    public LanguageX SelectedLanguage { get; private set; } = LanguageX.Bosnian;
+    public LanguageX SelectedLanguage { get; private set; } = LanguageX.Makedonski;
     public MainWindow()
     {
         InitializeComponent();
@@ -85,6 +85,16 @@ public sealed partial class MainWindow : Window
         // The maximize caption depends on both the language and the window state, so it is
         // refreshed last.
         UpdateMaximizeButton();
+    }
+    private void BuildLanguageMenu()
+    {
+        foreach (LanguageOption option in LocalizationService.LanguageOptions)
+        {
+            var item = new ToggleMenuFlyoutItem { Text = option.Name, Tag = option.Value };
+            item.Click += Language_Click;
+            _languageMenu.Items.Add(item);
+        }
+        TitleBox.ThirdSecondaryButton.Flyout = _languageMenu;
     }
     private void FocusUsername()
     {

@@ -167,7 +167,7 @@ namespace Almanac
                 // Entry columns: 0 value, 1 source label passed through T, 2 to 4 English, Turkish
                 // and Albanian labels.
                 if (Catalog["choices"]?[type] is JArray choiceList)
-                    Choice(key, label, choiceList.OfType<JArray>().Select(c => (c[0]!.ToString(), _language is LanguageX.en ? c[2]!.ToString() : _language is LanguageX.tr ? c[3]!.ToString() : _language is LanguageX.albanian ? c[4]!.ToString() : T(c[1]!.ToString()))), current, required);
+                    Choice(key, label, choiceList.OfType<JArray>().Select(c => (c[0]!.ToString(), _language is LanguageX.Angliski ? c[2]!.ToString() : _language is LanguageX.Turski ? c[3]!.ToString() : _language is LanguageX.Albanski ? c[4]!.ToString() : T(c[1]!.ToString()))), current, required);
                 else if (_identityScope is not null && type == "period")
                     PeriodChoice(key, label, _identityScope, (references ?? new JArray()).OfType<JObject>()
                         .Where(r => r.Value<string>("module") == "period"), current, required,

@@ -17,7 +17,7 @@ internal static class NativeWorkflowLocalization
     static readonly Lazy<JObject> DesktopTexts = new(() => JObject.Parse(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Catalogs", "desktop-localization.json"))));
     internal static string Find(string text, LanguageX language)
     {
-        var code = language switch { LanguageX.en => "en", LanguageX.sq => "sq", LanguageX.ro => "ro", LanguageX.tr => "tr", LanguageX.de => "de", LanguageX.it => "it", LanguageX.fr => "fr", LanguageX.ru => "ru", LanguageX.es => "es", LanguageX.sr => "sr", LanguageX.el => "el", LanguageX.zh => "zh", LanguageX.ar => "ar", _ => "mk" };
+        var code = language switch { LanguageX.Angliski => "en", LanguageX.Albanski => "sq", LanguageX.Romanski => "ro", LanguageX.Turski => "tr", LanguageX.Germanski => "de", LanguageX.Italijanski => "it", LanguageX.Francuski => "fr", LanguageX.Ruski => "ru", LanguageX.Spanski => "es", LanguageX.Srpski => "sr", LanguageX.Grcki => "el", LanguageX.Kineski => "zh", LanguageX.Arapski => "ar", _ => "mk" };
         // Macedonian returns the key unchanged. Lookup order is desktop catalog, case-insensitive,
         // then native and centre catalogs, case-sensitive; null when none has the text.
         return code == "mk" ? text : DesktopTexts.Value.GetValue(text, StringComparison.OrdinalIgnoreCase)?.Value<string>(code) ?? Texts.Value[text]?.Value<string>(code) ?? CenterTexts.Value[text]?.Value<string>(code);

@@ -131,7 +131,7 @@ public sealed partial class NativeWorkspacePage : Page
     /// <summary>
     /// Any language not listed, including Macedonian, is sent as "mk".
     /// </summary>
-    string RootyLanguage() => _language switch { LanguageX.English => "en", LanguageX.Albanian => "sq", LanguageX.Romanian => "ro", LanguageX.Turkish => "tr", LanguageX.German => "de", LanguageX.French => "fr", LanguageX.Italian => "it", LanguageX.Russian => "ru", LanguageX.Spanish => "es", LanguageX.Serbian => "sr", LanguageX.Greek => "el", LanguageX.Chinese => "zh", LanguageX.Arabic => "ar", _ => "mk" };
+    string RootyLanguage() => _language switch { LanguageX.Angliski => "en", LanguageX.Albanski => "sq", LanguageX.Romanski => "ro", LanguageX.Turski => "tr", LanguageX.Germanski => "de", LanguageX.Francuski => "fr", LanguageX.Italijanski => "it", LanguageX.Ruski => "ru", LanguageX.Spanski => "es", LanguageX.Srpski => "sr", LanguageX.Grcki => "el", LanguageX.Kineski => "zh", LanguageX.Arapski => "ar", _ => "mk" };
     /// <summary>
     /// Only the two known keys are written back, so nothing else read into _rootyPreferences is
     /// persisted by this page.

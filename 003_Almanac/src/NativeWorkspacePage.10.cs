@@ -7,5 +7,5 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage
 {
-    private sealed partial record BackupPanelKey(string Id);
+    private sealed partial record BackupPanelKey;
 }

@@ -69,7 +69,7 @@ public sealed partial class NativeWorkspacePage : Page
     /// <summary>
     /// Wraps the Id so panel keys compare by value and can't be mixed up with other string keys.
     /// </summary>
-    private sealed record BackupPanelKey(string Id);
+    private sealed partial record BackupPanelKey(string Id);
 
     /// <summary>
     /// Describes one section of a child's file; Shared defaults to false, so a section counts as

@@ -63,9 +63,9 @@ public sealed partial class NativeWorkspacePage
 
             var unit = Scope!.page._language switch
             {
-                LanguageX.sq => "vjeç",
-                LanguageX.en => "years",
-                LanguageX.ro => "ani",
+                LanguageX.Albanski => "vjeç",
+                LanguageX.Angliski => "years",
+                LanguageX.Romanski => "ani",
                 _ => "години"
             };
             return $"{name} · {ages.Min}–{ages.Max} {unit}";

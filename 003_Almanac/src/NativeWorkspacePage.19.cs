@@ -14,7 +14,7 @@ public sealed partial class NativeWorkspacePage : Page
     {
         // Paging discards unsaved edits, so the user must confirm first; _dirty is cleared only
         // after confirmation.
-        if (!await CanDiscardAsync())
+        if (!await ConfirmDiscardAsync())
             return;
         _dirty = false;
         _centerIdentityPage = _centerIdentityPage + step;
@@ -23,7 +23,7 @@ public sealed partial class NativeWorkspacePage : Page
 
     private async Task SearchCenterIdentitiesAsync(TextBox search)
     {
-        if (!await CanDiscardAsync())
+        if (!await ConfirmDiscardAsync())
             return;
         _dirty = false;
         _centerIdentitySearch = search.Text.Trim();

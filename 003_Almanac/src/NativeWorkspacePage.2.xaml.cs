@@ -68,7 +68,7 @@ public sealed partial class NativeWorkspacePage : Page
 
     async Task DiscardAsync(Func<Task> reload)
     {
-        if (await CanDiscardAsync()) { _dirty = false; await Run(reload, true); }
+        if (await ConfirmDiscardAsync()) { _dirty = false; await Run(reload, true); }
     }
 
     async void InsertMedia(NativeDocumentEditor editor, string kind)

@@ -58,7 +58,7 @@ namespace Almanac
                 return;
             }
             // Unknown or empty language codes fall back to Macedonian.
-            LanguageX printLanguage = language switch { "en" => LanguageX.English, "sq" => LanguageX.Albanian, "ro" => LanguageX.Romanian, _ => LanguageX.Macedonian };
+            LanguageX printLanguage = language switch { "en" => LanguageX.Angliski, "sq" => LanguageX.Albanski, "ro" => LanguageX.Romanski, _ => LanguageX.Makedonski };
             string Lt(string s) => TP.Effective(printLanguage).Translate(s);
             // A confirmation reads confirmationEnrolled as a bool, so that flag must be present
             // for confirmations.

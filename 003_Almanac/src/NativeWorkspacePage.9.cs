@@ -9,7 +9,7 @@ using Microsoft.UI.Xaml.Media;
 using Microsoft.UI.Xaml.Navigation;
 using Newtonsoft.Json.Linq;
 using TranslateX;
-using TranslateX.XNetDesign;
+using root;
 using WinR = Windows.Foundation;
 
 namespace Almanac;
@@ -20,7 +20,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
     private void ConfigureSections()
     {
         _heading.Text = _navigation.School.Short_Name;
-        FlowDirection = _language == LanguageX.Arabic
+        FlowDirection = _language == LanguageX.Arapski
             ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         // Marks this rebuild as a change made in code. It is cleared after the final selection is
         // set.
@@ -28,39 +28,39 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         _sections.Items.Clear();
         // Items are added whether or not they are allowed. The allowed flag decides whether they
         // are enabled, and LoadSectionAsync rejects any section whose item is disabled or missing.
-        Add("access", "Пристап и улоги", Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "governance"));
-        Add("lifecycle", "Промени и пристап", Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "governance"));
-        Add("security_audit", "Ревизиска евиденција", Admin);
-        Add("security_backups", "Резервни копии и обновување", Admin);
-        Add("privacy_requests", "Барања за лични податоци", Admin);
-        Add("consents", "Согласности", Admin && SensitiveDataAccess.Allows(_navigation.School.Role, "guardianship", SensitiveDataAccess.Operation.Read));
-        Add("guardian_rights", "Старателски права", Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "governance") && SensitiveDataAccess.Allows(_navigation.School.Role, "guardianship", SensitiveDataAccess.Operation.Read));
-        Add("home", "Преглед");
-        Add("center_setup", "Поставување на центарот", Center && Admin, ["educationCenterVersion", "periodListVersion"]);
-        Add("center_calendar", "Календар на центарот", Center && Admin, ["educationCenterVersion", "periodListVersion"]);
-        Add(CurriculumSection, "Наставни програми", Center && Admin, ["educationCenterVersion", "lessonLibraryVersion"]);
-        Add("center_help", "Упатства за образовен центар", Center);
-        Add("center_identities", "Центарски XNet поврзувања", Center && Admin, ["educationCenterVersion", "centerIdentityVersion"]);
-        Add("center_publications", "Објавување напредок", Center && Admin, ["educationCenterVersion", "centerPublicationVersion"]);
-        Add("center_activities", "Модерација на активности", Center && Admin, ["educationCenterVersion", "centerActivityVersion"]);
-        Add("center_finance", "Задолжувања, фактури и уплати",
+        AddSection("access", "Пристап и улоги", Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "governance"));
+        AddSection("lifecycle", "Промени и пристап", Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "governance"));
+        AddSection("security_audit", "Ревизиска евиденција", Admin);
+        AddSection("security_backups", "Резервни копии и обновување", Admin);
+        AddSection("privacy_requests", "Барања за лични податоци", Admin);
+        AddSection("consents", "Согласности", Admin && SensitiveDataAccess.Allows(_navigation.School.Role, "guardianship", SensitiveDataAccess.Operation.Read));
+        AddSection("guardian_rights", "Старателски права", Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "governance") && SensitiveDataAccess.Allows(_navigation.School.Role, "guardianship", SensitiveDataAccess.Operation.Read));
+        AddSection("home", "Преглед");
+        AddSection("center_setup", "Поставување на центарот", Center && Admin, ["educationCenterVersion", "periodListVersion"]);
+        AddSection("center_calendar", "Календар на центарот", Center && Admin, ["educationCenterVersion", "periodListVersion"]);
+        AddSection(CurriculumSection, "Наставни програми", Center && Admin, ["educationCenterVersion", "lessonLibraryVersion"]);
+        AddSection("center_help", "Упатства за образовен центар", Center);
+        AddSection("center_identities", "Центарски XNet поврзувања", Center && Admin, ["educationCenterVersion", "centerIdentityVersion"]);
+        AddSection("center_publications", "Објавување напредок", Center && Admin, ["educationCenterVersion", "centerPublicationVersion"]);
+        AddSection("center_activities", "Модерација на активности", Center && Admin, ["educationCenterVersion", "centerActivityVersion"]);
+        AddSection("center_finance", "Задолжувања, фактури и уплати",
             Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "finance")
             && SensitiveDataAccess.Allows(_navigation.School.Role, "financial", SensitiveDataAccess.Operation.Read),
             ["educationCenterVersion", "centerFinanceVersion"]);
-        Add("center_payers", "Плаќачи и основи за плаќање",
+        AddSection("center_payers", "Плаќачи и основи за плаќање",
             Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "finance")
             && SensitiveDataAccess.Allows(_navigation.School.Role, "financial", SensitiveDataAccess.Operation.Read),
             ["educationCenterVersion", "centerPayerVersion"]);
-        Add("center_prices", "Ценовници на центарот",
+        AddSection("center_prices", "Ценовници на центарот",
             Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "finance")
             && SensitiveDataAccess.Allows(_navigation.School.Role, "financial", SensitiveDataAccess.Operation.Read),
             ["educationCenterVersion", "centerPricingVersion"]);
-        Add("center_resources", "Локации, простории и опрема", Center && Admin, ["educationCenterVersion", "centerResourceVersion"]);
-        Add("center_bulk_attendance", "Групно присуство", Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "center_bulk_attendance"), ["educationCenterVersion", "centerBulkAttendanceVersion"]);
-        Add("center_visits", "Посети, пристигнување и заминување", Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "center_visits"), ["educationCenterVersion", "centerVisitVersion"]);
-        Add("center_safety", "Контакти и безбедносни напомени", Center && Admin && SensitiveDataAccess.Allows(_navigation.School.Role, "health", SensitiveDataAccess.Operation.Read) && SensitiveDataAccess.Allows(_navigation.School.Role, "guardianship", SensitiveDataAccess.Operation.Read), ["educationCenterVersion", "centerSafetyVersion"]);
-        Add("years", "Воспитни години", Admin && !Center, ["yearLifecycleVersion"]);
-        Add("settings", "Поставки на установата", Admin);
+        AddSection("center_resources", "Локации, простории и опрема", Center && Admin, ["educationCenterVersion", "centerResourceVersion"]);
+        AddSection("center_bulk_attendance", "Групно присуство", Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "center_bulk_attendance"), ["educationCenterVersion", "centerBulkAttendanceVersion"]);
+        AddSection("center_visits", "Посети, пристигнување и заминување", Center && Admin && DesktopAccessPolicy.Allows(_navigation.School.Role, "center_visits"), ["educationCenterVersion", "centerVisitVersion"]);
+        AddSection("center_safety", "Контакти и безбедносни напомени", Center && Admin && SensitiveDataAccess.Allows(_navigation.School.Role, "health", SensitiveDataAccess.Operation.Read) && SensitiveDataAccess.Allows(_navigation.School.Role, "guardianship", SensitiveDataAccess.Operation.Read), ["educationCenterVersion", "centerSafetyVersion"]);
+        AddSection("years", "Воспитни години", Admin && !Center, ["yearLifecycleVersion"]);
+        AddSection("settings", "Поставки на установата", Admin);
         // Older profiles that lack either contract version have no per-user admission flags, so
         // admins keep admission access there.
         var admissionLegacy = !AlmanacContract.Supports(_profile, "educationCenterVersion")
@@ -70,7 +70,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         var approveAdmissions = DesktopAccessPolicy.Allows(_navigation.School.Role, "admissions_approve")
             && (_profile.Value<bool>("canApproveAdmissions") || (Admin && admissionLegacy));
         void Admission(string key, string title, bool allowed)
-            => Add(key, title, allowed, ["educationCenterVersion", "centerAdmissionVersion"]);
+            => AddSection(key, title, allowed, ["educationCenterVersion", "centerAdmissionVersion"]);
         Admission("application", "Апликации", prepareAdmissions);
         Admission("admission", "Одлуки за прием", prepareAdmissions);
         Admission("contract", "Договори", prepareAdmissions);
@@ -80,14 +80,14 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         Admission("pending", "За одобрување", prepareAdmissions && approveAdmissions);
         Admission("dossier", "Документи на детето", prepareAdmissions);
         Admission("templates", "Шаблони на договори", prepareAdmissions && approveAdmissions);
-        Add("complaints", Center ? "Пофалби и поплаки" : "Поплаки", Admin
-            || _navigation.School.Role is UserSchoolRole.Teacher or UserSchoolRole.Tutor,
+        AddSection("complaints", Center ? "Пофалби и поплаки" : "Поплаки", Admin
+            || _navigation.School.Role is User_Role.Teacher,
             ["complaintsVersion"]);
-        Add("lessons", "Лекции по предмет", Admin && Center, ["educationCenterVersion", "lessonLibraryVersion", "lessonWorkspaceVersion"]);
-        Add("child_history", "Историја на детето", Admin && _profile.Value<string>("institutionType") is "kindergarten" or "education_center");
-        Add("identities", "Поврзи XNet профил", Admin && _profile.Value<string>("institutionType") == "school");
-        Add("support", "Поддршка и тикети");
-        Add("rooty", "Прашај го Rooty", Center && Admin);
+        AddSection("lessons", "Лекции по предмет", Admin && Center, ["educationCenterVersion", "lessonLibraryVersion", "lessonWorkspaceVersion"]);
+        AddSection("child_history", "Историја на детето", Admin && _profile.Value<string>("institutionType") is "kindergarten" or "education_center");
+        AddSection("identities", "Поврзи XNet профил", Admin && _profile.Value<string>("institutionType") == "school");
+        AddSection("support", "Поддршка и тикети");
+        AddSection("rooty", "Прашај го Rooty", Center && Admin);
         // If the current mode is not in the list, the first item added is selected, even when that
         // item is disabled.
         _sections.SelectedItem = _sections.Items.OfType<ComboBoxItem>().FirstOrDefault(i => i.Tag?.ToString() == _mode) ?? _sections.Items[0];
@@ -239,7 +239,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         ActionButton(_tools, "Освежи", () => Run(async () =>
         {
             // Refresh asks before discarding edits, and reloads only after the user agrees.
-            if (await CanDiscardAsync()) { _dirty = false; await LoadSectionAsync(mode); }
+            if (await ConfirmDiscardAsync()) { _dirty = false; await LoadSectionAsync(mode); }
         }));
         return mode switch
         {
@@ -372,7 +372,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
     /// </summary>
     public Task<bool> CanLeaveAsync() => _busy || _dialogs > 0
         ? Task.FromResult(false)
-        : CanDiscardAsync();
+        : ConfirmDiscardAsync();
 
     public async Task OpenSettingsAsync() => await SwitchAsync("settings");
 
@@ -476,7 +476,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         // Reloads the current view only after a conflict, and only if unsaved edits may be
         // discarded.
         if (conflicted && _refresh is { } currentReload) reload = currentReload;
-        if (reload is not null && await CanDiscardAsync()) { _dirty = false; await reload(); }
+        if (reload is not null && await ConfirmDiscardAsync()) { _dirty = false; await reload(); }
         return saved;
     }
     /// <summary>

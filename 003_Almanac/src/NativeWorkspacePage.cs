@@ -15,9 +15,6 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
 using System.Linq;
-using Almanac.Desktop;
-using Almanac.Core.Services;
-using SchoolEducation.Almanac;
 using TranslateX;
 
 namespace Almanac;
@@ -70,22 +67,22 @@ public sealed partial class NativeWorkspacePage : Page
     string _lifecycleKind;
     int _lifecyclePage;
     long _complaintPeriodId;
-    readonly Dictionary<string, Func<Task>> _metricViews;
+    readonly Dictionary<string, Func<Task>> _metricViews = new();
     NativeRootyService _rooty;
-    JArray _rootyMessages;
+    JArray _rootyMessages = [];
     JObject _rootyPreferences;
     ProgressRing _homeLoading;
-    readonly HashSet<string> _homeMetricDestinations;
-    readonly StackPanel _body;
-    readonly Grid _workspaceRoot;
-    readonly ScrollViewer _workspaceScroll;
+    readonly HashSet<string> _homeMetricDestinations = new();
+    readonly StackPanel _body = new() { Spacing = 14, Padding = new(28) };
+    readonly Grid _workspaceRoot = new();
+    readonly ScrollViewer _workspaceScroll = new();
     Grid _curriculumSurface;
-    readonly StackPanel _records;
-    readonly FlowPanel _tools;
-    readonly ComboBox _sections;
-    readonly TextBlock _heading;
-    readonly InfoBar _status;
-    readonly ProgressRing _loading;
+    readonly StackPanel _records = new() { Spacing = 12 };
+    readonly FlowPanel _tools = new() { Spacing = 8 };
+    readonly ComboBox _sections = new() { MinWidth = 320 };
+    readonly TextBlock _heading = new() { FontSize = 26 };
+    readonly InfoBar _status = new() { IsClosable = true };
+    readonly ProgressRing _loading = new() { Width = 32, Height = 32, IsActive = false, Visibility = Visibility.Collapsed };
     SchoolModuleNavigation _navigation;
     KindergartenService _service;
     LanguageX _language;
@@ -101,11 +98,11 @@ public sealed partial class NativeWorkspacePage : Page
     bool _dirty;
     Func<Task> _refresh;
     string _pendingNavigation;
-    readonly Stack<string> _sectionHistory;
-    readonly Stack<ForwardLocation> _forwardHistory;
+    readonly Stack<string> _sectionHistory = new();
+    readonly Stack<ForwardLocation> _forwardHistory = new();
     Func<Task> _restoreCurrentView;
     bool _restoringHistory;
-    readonly ConditionalWeakTable<Button, Func<Task>> _backActions;
+    readonly ConditionalWeakTable<Button, Func<Task>> _backActions = new();
     CenterPayerDialog _centerPayerDialog;
     CenterPricingDialog _centerPricingDialog;
     PrivacyRequestService _privacyRequests;
@@ -207,7 +204,7 @@ public sealed partial class NativeWorkspacePage : Page
         _records.Children.Add(Text(AdmissionTitle(kind), 23));
         // Only applications and terminations can be started here. Other kinds come from existing
         // records.
-        if (kind is "application" or "termination") ActionButton(_tools, kind == "application" ? "Нова апликација" : "Нов предлог за прекин", () => AdmissionAsync(kind, null));
+        if (kind is "application" or "termination") ActionButton(_tools, kind == "application" ? "Нова апликација" : "Нов предлог за прекин", () => NewAdmissionAsync(kind));
         if (kind == "dossier")
         {
             var chooser = new ComboBox { Header = T("Дете"), MinWidth = 300 };
@@ -226,7 +223,7 @@ public sealed partial class NativeWorkspacePage : Page
             // Records without a number are shown as "#" plus their id. A missing state shows as an
             // empty label.
             var box = Card(row.Value<string>("number") ?? "#" + row["id"], string.Join(" ", F(row, "first_name"), F(row, "last_name")) + " · " + F(row, "year") + " · " + AdmissionState(row.Value<string>("state") ?? ""));
-            ActionButton(box, "Документ", () => ShowAdmissionAsync(row.Value<long>("id"), ""));
+            ActionButton(box, "Документ", () => AdmissionRowAsync(row));
         }
         // Paging re-runs the same kind, so the pending filter or the chosen child carries over
         // across pages.

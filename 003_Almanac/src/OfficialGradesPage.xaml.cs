@@ -44,7 +44,7 @@ public sealed partial class OfficialGradesPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Macedonian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Официјални оценки");
         RefreshButton.Content = T("Освежи");
         YearBox.Header = T("Учебна година");

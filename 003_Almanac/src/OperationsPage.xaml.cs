@@ -49,7 +49,7 @@ public sealed partial class OperationsPage : Page
 	{
 		PagePresentation.Apply(this, language);
 		_language = language;
-		FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+		FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
 		HeadingText.Text = T("Оперативно управување");
 		RefreshButton.Content = T("Освежи");
 		ScheduleTab.Header = T("Распоред");

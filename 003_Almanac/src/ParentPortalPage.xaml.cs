@@ -50,7 +50,7 @@ public sealed partial class ParentPortalPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == TranslateX.LanguageX.Arabic
+        FlowDirection = language == TranslateX.LanguageX.Arapski
             ? FlowDirection.RightToLeft
             : FlowDirection.LeftToRight;
         HeadingText.Text = T("Родителски портал");

@@ -234,7 +234,7 @@ internal static class PortalErrorLocalization
         // The Romanian texts are returned as written, without going through Translate, and only
         // when Romanian is chosen. For any other language these codes fall through to the
         // translated exception message.
-        if (language == LanguageX.Romanian &&
+        if (language == LanguageX.Romanski &&
             error is AlmanacApiException romanian &&
             Romanian.TryGetValue(romanian.Code, out var message))
             return message;

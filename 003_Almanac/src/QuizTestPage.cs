@@ -60,7 +60,7 @@ namespace Almanac {
             PagePresentation.Apply(this, language);
             _language = language;
             // Arabic is the only language that switches the page to right-to-left layout.
-            FlowDirection = language == LanguageX.Arabic
+            FlowDirection = language == LanguageX.Arapski
                 ? FlowDirection.RightToLeft
                 : FlowDirection.LeftToRight;
             HeadingText.Text = T(_module == "admin_tests" ? "Заеднички тестови" : "Наставнички квизови");

@@ -11,7 +11,7 @@ internal static class RememberedGoogleSession
     /// <summary>
     /// Any vault failure, including no stored item, is reported as no session.
     /// </summary>
-    internal static (string Username, string Token)? Read()
+    internal static (string Username, string Session)? Read()
     {
         try
         {

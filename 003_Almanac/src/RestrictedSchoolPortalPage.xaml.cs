@@ -87,9 +87,9 @@ namespace Almanac
         /// </summary>
         private string T(string mk, string en, string ro) => _language switch
         {
-            LanguageX.Mk => mk,
-            LanguageX.Ro => ro,
-            _ when _language != LanguageX.En => KindergartenService.Translate(mk, _language),
+            LanguageX.Makedonski => mk,
+            LanguageX.Romanski => ro,
+            _ when _language != LanguageX.Angliski => KindergartenService.Translate(mk, _language),
             _ => en
         };
 

@@ -43,7 +43,7 @@ public sealed partial class RoomsResourcesPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        this.FlowDirection = language is LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        this.FlowDirection = language is LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Училници и ресурси");
         RefreshButton.Content = T("Освежи");
         RoomHeading.Text = RoomsListHeading.Text = T("Простории");

@@ -48,7 +48,7 @@ public sealed partial class RosterSyncPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Albanian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("SIS синхронизација");
         RefreshButton.Content = T("Освежи");
         FolderBox.Header = T("OneRoster CSV папка");

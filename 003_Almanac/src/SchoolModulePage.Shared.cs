@@ -60,7 +60,7 @@ public sealed partial class SchoolHomePage : Page
 			_language = language;
 			// Only Arabic switches the page to right-to-left; every other language keeps
 			// left-to-right.
-			FlowDirection = language == LanguageX.Arabic_SaudiArabia ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+			FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
 			HeadingText.Text = T(KindergartenService.IsEducationCenter(_guid) ? "Преглед на образовниот центар" : KindergartenService.IsKindergarten(_guid) ? "Преглед на градинката" : "Преглед на училиштето");
 			CenterDescription.Visibility = Visibility.Collapsed;
 			CenterDescription.Text = T("Термините се избираат за секое дете. Нема дневен престој.");

@@ -239,7 +239,7 @@ public sealed partial class SchoolPage : Page
         _language = language;
         ApplySchoolIdentity();
         InstitutionLoadingCard.UiLanguage = language;
-        FlowDirection = language == LanguageX.Albanian
+        FlowDirection = language == LanguageX.Arapski
             ? FlowDirection.RightToLeft
             : FlowDirection.LeftToRight;
         SchoolHomeMenuItem.Content = LocalizationService.Get(language, "SchoolHome");

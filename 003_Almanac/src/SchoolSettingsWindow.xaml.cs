@@ -33,7 +33,7 @@ namespace Almanac
             _language = language;
             InitializeComponent();
             Surface.RequestedTheme = theme;
-            Surface.FlowDirection = language == TranslateX.LanguageX.bg ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+            Surface.FlowDirection = language == TranslateX.LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
             AppWindow.SetIcon(Path.Combine(AppContext.BaseDirectory, "Assets", "AppIcon.ico"));
             ExtendsContentIntoTitleBar = true;
             SetTitleBar(TitleBox.DragRegion);

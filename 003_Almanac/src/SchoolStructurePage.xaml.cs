@@ -44,7 +44,7 @@ public sealed partial class SchoolStructurePage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Macedonian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Училишна структура");
         RefreshButton.Content = T("Освежи");
         // The terms module is shown only to roles that may open academic years.

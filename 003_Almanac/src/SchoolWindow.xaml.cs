@@ -111,7 +111,7 @@ public sealed partial class SchoolWindow : Window
 
     private void ApplyLanguage()
     {
-        Surface.FlowDirection = _language == TranslateX.LanguageX.arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        Surface.FlowDirection = _language == TranslateX.LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         var user = _loginResult.User;
         string name = (user?.Name + " " + user?.Surname).Trim();
         TitleBox.Title = string.IsNullOrWhiteSpace(_school.Short_Name)

@@ -52,8 +52,8 @@ public sealed partial class SecurityCenterPage : Microsoft.UI.Xaml.Controls.Page
         PagePresentation.Apply(this, language);
 
         _language = language;
-        // Only Macedonian is laid out right to left here; every other language is left to right.
-        FlowDirection = language == LanguageX.Macedonian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        // Only Arabic is laid out right to left here; every other language is left to right.
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Безбедност и приватност");
         RefreshButton.Content = T("Освежи");
         AuditTab.Header=T("Дневник на активности");

@@ -37,8 +37,8 @@ public sealed partial class SkillAssignmentsPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        // Only Macedonian switches the page to right-to-left layout.
-        FlowDirection = language == LanguageX.Macedonian ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        // Only Arabic switches the page to right-to-left layout.
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Задачи по вештини");
         RefreshButton.Content = T("Освежи");
         ScopeBox.Header = T("Опфат");

@@ -44,7 +44,7 @@ public sealed partial class StudentPortalPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.ar
+        FlowDirection = language == LanguageX.Arapski
             ? FlowDirection.RightToLeft
             : FlowDirection.LeftToRight;
         HeadingText.Text = T("Ученички портал");

@@ -45,8 +45,8 @@ internal static class SupportTicketText
     {
         // A Romanian request for a phrase missing from the table falls through to machine
         // translation rather than returning Macedonian.
-        if (language == LanguageX.Romanian && Romanian.TryGetValue(mk, out var ro)) return ro;
-        if (language == LanguageX.Macedonian) return mk;
+        if (language == LanguageX.Romanski && Romanian.TryGetValue(mk, out var ro)) return ro;
+        if (language == LanguageX.Makedonski) return mk;
 
         var translated = KindergartenService.Translate(mk, language);
         // Machine translation that comes back empty, whitespace-only or unchanged from the

@@ -32,7 +32,7 @@ public sealed partial class TeacherCabinetPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Turkish ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Наставнички кабинет");
         RefreshButton.Content = T("Освежи");
         TeacherBox.Header = T("Наставник");

@@ -51,8 +51,8 @@ public sealed partial class TeachingRecordsPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        // Only LanguageX.TR flips the layout to right-to-left.
-        FlowDirection = language == LanguageX.TR ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        // Only LanguageX.Arapski flips the layout to right-to-left.
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Настава");
         RefreshButton.Content = T("Освежи");
         ModeBox.Header = T("Модул");

@@ -37,7 +37,7 @@ public sealed partial class TestLibraryPage : Page
     {
         PagePresentation.Apply(this, language);
         _language = language;
-        FlowDirection = language == LanguageX.Arabic ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Библиотека со тестови");
         RefreshButton.Content = T("Освежи");
         SubjectBox.Header = T("Предмет");

@@ -41,7 +41,7 @@ public sealed partial class TroubleSpotsPage : Page
         _language = language;
         // Only Arabic switches the page to right-to-left; every other language reads left to
         // right.
-        FlowDirection = language == LanguageX.arabski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
+        FlowDirection = language == LanguageX.Arapski ? FlowDirection.RightToLeft : FlowDirection.LeftToRight;
         HeadingText.Text = T("Критични вештини");
         ClassBox.Header = T("Паралелка");
         SubjectBox.Header = T("Предмет");

@@ -170,7 +170,7 @@ namespace Almanac
 
     static partial class AlmanacApiClient
     {
-        const string Endpoint =
+        const string DefaultEndpoint =
             "https://commands.example:50443/api/commands";
         static readonly object ReplayGate = new();
         static readonly Dictionary<string, Replay> Replays = [];
@@ -370,14 +370,14 @@ namespace Almanac
             if (remembered is (var rememberedUsername, var rememberedPassword) &&
                 rememberedUsername == oldUsername)
             {
-                _ = RememberedLogin.Save(username, rememberedPassword);
+                RememberedLogin.Save(username, rememberedPassword);
             }
             (string Username, string Token)? rememberedGoogle =
                 RememberedGoogleSession.Read();
             if (rememberedGoogle is (var sessionUsername, var sessionToken) &&
                 sessionUsername == oldUsername)
             {
-                _ = RememberedGoogleSession.Save(username, sessionToken);
+                RememberedGoogleSession.Save(username, sessionToken);
             }
         }
 
@@ -456,9 +456,9 @@ namespace Almanac
             }
             // Once the remembered Google session is stored, the remembered password login and
             // browser login are dropped, so only one way of resuming remains.
-            _ = RememberedGoogleSession.Save(username, session);
+            RememberedGoogleSession.Save(username, session);
             RestoreGoogle(username, session);
-            _ = RememberedLogin.Clear();
+            RememberedLogin.Clear();
             GoogleBrowserLogin.Forget();
         }
 
@@ -481,8 +481,8 @@ namespace Almanac
                 {
                 }
             }
-            _ = RememberedGoogleSession.Clear();
-            _ = RememberedLogin.Clear();
+            RememberedGoogleSession.Clear();
+            RememberedLogin.Clear();
             GoogleBrowserLogin.Forget();
             ClearGoogle();
         }

@@ -2,7 +2,7 @@ using Newtonsoft.Json.Linq;
 using System;
 using System.IO;
 using System.Linq;
-using static root;
+using root;
 
 namespace Almanac;
 

@@ -1,15 +1,15 @@
 Imports System.Text
 
 Partial Public Module TextTranslationData
-    Private ReadOnly AlmanacTextsBySource As Dictionary(Of String, Dictionary(Of LanguageX, String))
-    Private ReadOnly TextsBySource As Dictionary(Of String, Dictionary(Of LanguageX, String))
-    Private ReadOnly RosterTextsBySource As Dictionary(Of String, Dictionary(Of LanguageX, String))
-    Private ReadOnly AcademicPeriodTextsBySource As Dictionary(Of String, Dictionary(Of LanguageX, String))
-    Private ReadOnly StudentLifecycleTextsBySource As Dictionary(Of String, Dictionary(Of LanguageX, String))
-    Private ReadOnly EnglishFallbackBySource As Dictionary(Of String, String)
-    Private ReadOnly AlmanacPresentationEnglishBySource As Dictionary(Of String, String)
-    Private ReadOnly ArabicFallbackBySource As Dictionary(Of String, String)
-    Private ReadOnly CanonicalSourceKeys As Lazy(Of Dictionary(Of String, String))
+    Private ReadOnly AlmanacTextsBySource As New Dictionary(Of String, Dictionary(Of LanguageX, String))
+    Private ReadOnly TextsBySource As New Dictionary(Of String, Dictionary(Of LanguageX, String))
+    Private ReadOnly RosterTextsBySource As New Dictionary(Of String, Dictionary(Of LanguageX, String))
+    Private ReadOnly AcademicPeriodTextsBySource As New Dictionary(Of String, Dictionary(Of LanguageX, String))
+    Private ReadOnly StudentLifecycleTextsBySource As New Dictionary(Of String, Dictionary(Of LanguageX, String))
+    Private ReadOnly EnglishFallbackBySource As New Dictionary(Of String, String)
+    Private ReadOnly AlmanacPresentationEnglishBySource As New Dictionary(Of String, String)
+    Private ReadOnly ArabicFallbackBySource As New Dictionary(Of String, String)
+    Private ReadOnly CanonicalSourceKeys As New Lazy(Of Dictionary(Of String, String))(Function() New Dictionary(Of String, String)())
 
     ''' <summary>
     ''' Lookup order: exact catalog match on the untrimmed text, then the trimmed and canonical key

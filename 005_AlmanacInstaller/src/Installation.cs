@@ -36,10 +36,7 @@ internal static class Installation
         try
         {
             using var payload = typeof(Installation).Assembly.GetManifestResourceStream("Almanac.payload.zip") ?? throw new InvalidDataException("Almanac.payload.zip");
-            using var archive = new ZipArchive(payload);
-            archive.ExtractToDirectory(stage);
-            foreach (var required in new[] { "Almanac.exe", "Almanac.dll", "Almanac.pri", "desktop-contract-manifest.json" })
-                if (!File.Exists(Path.Combine(stage, required))) throw new InvalidDataException(required);
+            ExtractPayload(payload, stage);
             // A silent update must install exactly the requested version, not merely a newer one.
             if (updateVersion is not null && ReadVersion(Path.Combine(stage, "Almanac.exe")) != updateVersion)
                 throw new InvalidDataException("The staged Almanac version does not match the requested update.");
@@ -77,6 +74,14 @@ internal static class Installation
             // so the next EnsureCanModify can restore it.
             if (Installed) DeleteDirectory(previous);
         }
+    }
+
+    internal static void ExtractPayload(Stream payload, string stage)
+    {
+        using var archive = new ZipArchive(payload);
+        archive.ExtractToDirectory(stage);
+        foreach (var required in new[] { "Almanac.exe", "Almanac.dll", "Almanac.pri", "desktop-contract-manifest.json" })
+            if (!File.Exists(Path.Combine(stage, required))) throw new InvalidDataException(required);
     }
 
     internal static void Remove()

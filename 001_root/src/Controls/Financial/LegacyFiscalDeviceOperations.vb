@@ -293,7 +293,7 @@ Namespace Controls.Financial
             Dim previousDirectory = Environment.CurrentDirectory
             Try
                 Environment.CurrentDirectory = duna
-                Shell(fullPath, AppWinStyle.Hide, True, waitMs)
+                Interaction.Shell(fullPath, AppWinStyle.Hide, True, waitMs)
             Finally
                 If Not String.IsNullOrWhiteSpace(previousDirectory) AndAlso Directory.Exists(previousDirectory) Then
                     Environment.CurrentDirectory = previousDirectory

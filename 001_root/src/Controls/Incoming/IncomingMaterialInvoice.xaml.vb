@@ -1105,19 +1105,19 @@ Namespace Controls.Incoming
         ''' </summary>
         Private Function ResolveLanguage() As LanguageX
             Select Case If(_connection?.User?.Language_ID, 1)
-                Case 2 : Return LanguageX.Slovenian
-                Case 3 : Return LanguageX.French
-                Case 4 : Return LanguageX.Bulgarian
-                Case 5 : Return LanguageX.Romanian
-                Case 6 : Return LanguageX.Hungarian
-                Case 7 : Return LanguageX.Serbian_latin
-                Case 8 : Return LanguageX.Albanian
-                Case 9 : Return LanguageX.Greek
-                Case 10 : Return LanguageX.German
-                Case 11 : Return LanguageX.Italian
-                Case 12 : Return LanguageX.Serbian_cyrilic
-                Case 13 : Return LanguageX.Macedonian
-                Case Else : Return LanguageX.English
+                Case 2 : Return LanguageX.Albanski
+                Case 3 : Return LanguageX.Turski
+                Case 4 : Return LanguageX.Angliski
+                Case 5 : Return LanguageX.Germanski
+                Case 6 : Return LanguageX.Italijanski
+                Case 7 : Return LanguageX.Francuski
+                Case 8 : Return LanguageX.Ruski
+                Case 9 : Return LanguageX.Spanski
+                Case 10 : Return LanguageX.Srpski
+                Case 11 : Return LanguageX.Grcki
+                Case 12 : Return LanguageX.Kineski
+                Case 13 : Return LanguageX.Arapski
+                Case Else : Return LanguageX.Angliski
             End Select
         End Function
 
