@@ -19,7 +19,13 @@ Public Class Almanac_Student
     Public Property Middle_Name As String
     Public Property Last_Name As String
     Public Property Birth_Date As String
+    Public Property Gender As String
+    Public Property Email As String
+    Public Property Phone As String
+    Public Property Address As String
+    Public Property City As String
     Public Property Class_ID As Integer?
+    Public Property Class_Name As String
 
     Public ReadOnly Property Display_Name As String
         Get
@@ -34,6 +40,8 @@ Public Class Almanac_Staff
     Public Property First_Name As String
     Public Property Last_Name As String
     Public Property Role_Title As String
+    Public Property Email As String
+    Public Property Phone As String
 
     Public ReadOnly Property Display_Name As String
         Get

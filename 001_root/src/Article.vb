@@ -289,6 +289,13 @@ Retry:
         Return NewID
     End Function
 
+    ''' <summary>
+    ''' True when the typed barcode is not blank and differs from the stored one.
+    ''' </summary>
+    Public Function HasBarcodeChangePreview(ByVal NewBarcode As String) As Boolean
+        Return Not String.IsNullOrWhiteSpace(NewBarcode) AndAlso NewBarcode.Trim() <> If(Barcode, "")
+    End Function
+
     Public Sub UpdateBarcode(ByVal NewBarcode As String)
         Try
             Dim Table As String = String.Format("{0}articles", XX.Prefix)

@@ -71,13 +71,13 @@ Partial Public Class ArticlesMain
         Dim purchaseValue = materialArticles.Sum(Function(article) article.On_Stock.GetValueOrDefault(0D) * article.Price_In.GetValueOrDefault(0D))
         Dim saleValue = materialArticles.Sum(Function(article) article.On_Stock.GetValueOrDefault(0D) * article.Price_Out.GetValueOrDefault(0D))
         ' A missing On_Stock counts as zero stock here, not as unknown.
-        Dim zeroStockCount = materialArticles.Count(Function(article) article.On_Stock.GetValueOrDefault(0D) = 0D)
-        Dim negativeStockCount = materialArticles.Count(Function(article) article.On_Stock.GetValueOrDefault(0D) < 0D)
+        Dim zeroStockCount = materialArticles.AsEnumerable().Count(Function(article) article.On_Stock.GetValueOrDefault(0D) = 0D)
+        Dim negativeStockCount = materialArticles.AsEnumerable().Count(Function(article) article.On_Stock.GetValueOrDefault(0D) < 0D)
         ' Stock equal to the minimum counts as low. Articles without Min_Quantity are never
         ' counted, but missing stock is taken as 0.
-        Dim lowStockCount = materialArticles.Count(Function(article) article.Min_Quantity.HasValue AndAlso article.On_Stock.GetValueOrDefault(0D) <= article.Min_Quantity.Value)
-        Dim aboveMaxCount = materialArticles.Count(Function(article) article.Max_Quantity.HasValue AndAlso article.On_Stock.GetValueOrDefault(0D) > article.Max_Quantity.Value)
-        Dim barcodeCount = filtered.Count(Function(article) Not String.IsNullOrWhiteSpace(article.Barcode))
+        Dim lowStockCount = materialArticles.AsEnumerable().Count(Function(article) article.Min_Quantity.HasValue AndAlso article.On_Stock.GetValueOrDefault(0D) <= article.Min_Quantity.Value)
+        Dim aboveMaxCount = materialArticles.AsEnumerable().Count(Function(article) article.Max_Quantity.HasValue AndAlso article.On_Stock.GetValueOrDefault(0D) > article.Max_Quantity.Value)
+        Dim barcodeCount = filtered.AsEnumerable().Count(Function(article) Not String.IsNullOrWhiteSpace(article.Barcode))
         ' A missing Group_ID is counted as group 0, so ungrouped articles add at most one to the
         ' count.
         Dim groupsCount = filtered.Select(Function(article) article.Group_ID.GetValueOrDefault(0)).Distinct().Count()
@@ -104,25 +104,25 @@ Partial Public Class ArticlesMain
             New TitledLabelLine(Tr("над максимум"), FormatInt(aboveMaxCount), "aboveMax", True)})
         StatsBarcodeText.Text = FormatInt(barcodeCount)
         StatsGroupsText.Text = FormatInt(groupsCount)
-        StatsHomeMadeText.Text = FormatInt(filtered.Count(Function(a) a.Is_Home_Made.GetValueOrDefault(False)))
+        StatsHomeMadeText.Text = FormatInt(filtered.AsEnumerable().Count(Function(a) a.Is_Home_Made.GetValueOrDefault(False)))
         ' A missing Is_Kitchen counts as bar, so kitchen plus bar always equals the filtered
         ' count.
         StatsKitchenBarText.SetItems(New TitledLabelLine() {
-            New TitledLabelLine(Tr("кујна"), FormatInt(filtered.Count(Function(a) a.Is_Kitchen.GetValueOrDefault(False))), "kitchen", True),
-            New TitledLabelLine(Tr("шанк"), FormatInt(filtered.Count(Function(a) Not a.Is_Kitchen.GetValueOrDefault(False))), "bar", True)})
+            New TitledLabelLine(Tr("кујна"), FormatInt(filtered.AsEnumerable().Count(Function(a) a.Is_Kitchen.GetValueOrDefault(False))), "kitchen", True),
+            New TitledLabelLine(Tr("шанк"), FormatInt(filtered.AsEnumerable().Count(Function(a) Not a.Is_Kitchen.GetValueOrDefault(False))), "bar", True)})
         StatsReproProductionText.SetItems(New TitledLabelLine() {
-            New TitledLabelLine(Tr("репро"), FormatInt(filtered.Count(Function(a) a.Is_Repro.GetValueOrDefault(False))), "repro", True),
-            New TitledLabelLine(Tr("производствени"), FormatInt(filtered.Count(Function(a) a.Produced.GetValueOrDefault(0D) <> 0D OrElse a.Produced_Gray.GetValueOrDefault(0D) <> 0D)), "production", True)})
+            New TitledLabelLine(Tr("репро"), FormatInt(filtered.AsEnumerable().Count(Function(a) a.Is_Repro.GetValueOrDefault(False))), "repro", True),
+            New TitledLabelLine(Tr("производствени"), FormatInt(filtered.AsEnumerable().Count(Function(a) a.Produced.GetValueOrDefault(0D) <> 0D OrElse a.Produced_Gray.GetValueOrDefault(0D) <> 0D)), "production", True)})
         StatsDecimalIntegerText.SetItems(New TitledLabelLine() {
-            New TitledLabelLine(Tr("децимални"), FormatInt(filtered.Count(Function(a) a.Is_Decimal_Quantity)), "decimal", True),
-            New TitledLabelLine(Tr("целобројни"), FormatInt(filtered.Count(Function(a) Not a.Is_Decimal_Quantity)), "integer", True)})
-        StatsPublicText.Text = FormatInt(filtered.Count(Function(a) a.Is_Public))
+            New TitledLabelLine(Tr("децимални"), FormatInt(filtered.AsEnumerable().Count(Function(a) a.Is_Decimal_Quantity)), "decimal", True),
+            New TitledLabelLine(Tr("целобројни"), FormatInt(filtered.AsEnumerable().Count(Function(a) Not a.Is_Decimal_Quantity)), "integer", True)})
+        StatsPublicText.Text = FormatInt(filtered.AsEnumerable().Count(Function(a) a.Is_Public))
         StatsAveragePriceText.SetItems(New TitledLabelLine() {
             New TitledLabelLine(Tr("прос. набавна"), FormatMoney(AverageNullable(filtered, Function(a) a.Price_In)), Nothing, False),
             New TitledLabelLine(Tr("прос. продажна"), FormatMoney(AverageNullable(filtered, Function(a) a.Price_Out)), Nothing, False)})
         StatsTaxText.SetItems(New TitledLabelLine() {
-            New TitledLabelLine(Tr("без ДДВ влез"), FormatInt(filtered.Count(Function(article) article.Tax_In.GetValueOrDefault(0D) = 0D)), "taxInZero", True),
-            New TitledLabelLine(Tr("без ДДВ излез"), FormatInt(filtered.Count(Function(article) article.Tax_Out.GetValueOrDefault(0D) = 0D)), "taxOutZero", True)})
+            New TitledLabelLine(Tr("без ДДВ влез"), FormatInt(filtered.AsEnumerable().Count(Function(article) article.Tax_In.GetValueOrDefault(0D) = 0D)), "taxInZero", True),
+            New TitledLabelLine(Tr("без ДДВ излез"), FormatInt(filtered.AsEnumerable().Count(Function(article) article.Tax_Out.GetValueOrDefault(0D) = 0D)), "taxOutZero", True)})
         StatsEditedText.Text = If(lastEditDate = Date.MinValue, "-", $"{lastEditDate:dd.MM.yyyy HH:mm}")
     End Sub
 

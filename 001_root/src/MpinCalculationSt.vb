@@ -29,5 +29,6 @@ Public Class MpinCalculationSt
     ''' Keeps fractional hours, while the detail's BrojCasovi holds the truncated whole number.
     ''' </summary>
     Public Property RabotniCasoviVkVrab As Decimal
+    <System.Xml.Serialization.XmlElement("MpinCalculationStDetail")>
     Public Property MpinCalculationStDetail As List(Of MpinCalculationStDetail)
 End Class

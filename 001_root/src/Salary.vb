@@ -30,6 +30,7 @@ Public Class MpinCalculation
     ''' <summary>
     ''' Has no initializer, so this list is Nothing until assigned.
     ''' </summary>
+    <System.Xml.Serialization.XmlElement("MpinCalculationSt")>
     Public Property MpinCalculationSt As List(Of MpinCalculationSt)
 
 End Class

@@ -525,7 +525,7 @@ Partial Public Class SalaryWindow
         If year < 1 OrElse month < 1 OrElse month > 12 Then Return 0D
         Dim total As Decimal = 0D
         Dim daysInMonth = Date.DaysInMonth(year, month)
-        For day = 1 To daysInMonth
+        For day As Integer = 1 To daysInMonth
             Dim d = New Date(year, month, day)
             If d.DayOfWeek <> DayOfWeek.Saturday AndAlso d.DayOfWeek <> DayOfWeek.Sunday Then total += 8D
         Next

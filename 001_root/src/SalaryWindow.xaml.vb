@@ -421,7 +421,7 @@ Partial Public Class SalaryWindow
       ' The months are rebuilt on every call, so each company always ends with exactly 12 entries.
       company.Months.Clear()
 
-      For month = 1 To 12
+      For month As Integer = 1 To 12
         Dim detailsKey = SalaryDetailsPeriodKey(company, year, month)
         Dim uploadKey = SalaryUploadPeriodKey(company, year, month)
         ' Only the details key may fall back to the Key match. The upload key must match Key0.

@@ -150,7 +150,7 @@ Public Class User_Connection
         Return ""
     End Function
 
-    Default Public ReadOnly Property MySQLConnectionString(Optional UseGlobal As Boolean = False) As String
+    Default Public ReadOnly Property MySQLConnectionString(UseGlobal As Boolean) As String
         Get
             Dim forcedLocalConnectionString = Zallavex_Module.GetForcedLocalDatabaseConnectionString(If(UseGlobal, "00_x", Database))
             If forcedLocalConnectionString IsNot Nothing Then

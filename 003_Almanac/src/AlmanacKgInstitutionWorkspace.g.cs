@@ -78,7 +78,7 @@ namespace Almanac
 
         private async Task HomeAsync()
         {
-            HomeView home = new HomeView { page = this };
+            HomeDashboard home = new HomeDashboard { page = this };
             RememberView(HomeAsync);
             _homeMetricDestinations.Clear();
             bool loadingActive;
@@ -152,13 +152,13 @@ namespace Almanac
             section.Children.Add(overviewRow);
             if (!Admin || _profile.Value<string>("institutionType") == "school")
             {
-                home.Complete();
+                home.RefreshNavigation();
                 return;
             }
             if (Center && (!AlmanacContract.Supports(_profile, "educationCenterVersion") || !AlmanacContract.Supports(_profile, "periodListVersion")))
             {
                 section.Children.Add(Text(T("Оваа функција не е достапна со тековните верзии на клиентот и серверот. Потребно е усогласување."), 15.0));
-                home.Complete();
+                home.RefreshNavigation();
                 return;
             }
             JArray periods;
@@ -188,7 +188,7 @@ namespace Almanac
                     Tag = value
                 });
             }
-            home.period.SelectedItem = home.period.Items.OfType<ComboBoxItem>().FirstOrDefault(home.IsSelectedPeriod) ?? home.period.Items[0];
+            home.period.SelectedItem = home.period.Items.OfType<ComboBoxItem>().FirstOrDefault(home.IsSelectedYear) ?? home.period.Items[0];
             home.period.SelectionChanged += home.OnPeriodChanged;
             _records.Children.Add(home.period);
             home.prefix = Center ? "ec_" : "";
@@ -209,20 +209,20 @@ namespace Almanac
             if (home.listingError != null)
                 Error(home.listingError);
             home.today = AlmanacValues.WireDate(AlmanacValues.Today);
-            List<JObject> list = home.Sources("enrollments", home.IsCurrentEnrollment);
-            home.todayTerms = home.Sources("terms", home.IsTodayTerm);
-            home.bookings = (home.todayTerms == null) ? null : home.Sources("bookings", home.IsTodayBooking);
+            List<JObject> list = home.Filter("enrollments", home.IsCurrentEnrollment);
+            home.todayTerms = home.Filter("terms", home.IsTodayActive);
+            home.bookings = (home.todayTerms == null) ? null : home.Filter("bookings", home.IsBookedToday);
             home.cards = new FlowPanel
             {
                 Spacing = 12.0
             };
             _records.Children.Add(home.cards);
-            home.Section("Вкупно деца", "children", home.sources["children"], null, Center ? "kg_ec_children" : null);
-            home.Section(Center ? "Наставници" : "Вработени", "staff", home.sources["staff"], null, Center ? "kg_ec_staff" : null);
-            home.Section(Center ? "Родители / старатели" : "Записи за родители", "guardians", home.sources["guardians"], null, Center ? "kg_ec_guardians" : null);
-            home.Section("Активни деца", "children", home.Enrolled(list), null, null);
-            home.Section("На чекање", "children", home.Enrolled(home.Sources("enrollments", home.IsPendingEnrollment)), null, null);
-            home.Section(Center ? "Групи по период" : "Групи", "groups", home.sources["groups"], null, Center ? "kg_ec_groups" : null);
+            home.AddCard("Вкупно деца", "children", home.sources["children"], null, Center ? "kg_ec_children" : null);
+            home.AddCard(Center ? "Наставници" : "Вработени", "staff", home.sources["staff"], null, Center ? "kg_ec_staff" : null);
+            home.AddCard(Center ? "Родители / старатели" : "Записи за родители", "guardians", home.sources["guardians"], null, Center ? "kg_ec_guardians" : null);
+            home.AddCard("Активни деца", "children", home.ChildrenOf(list), null, null);
+            home.AddCard("На чекање", "children", home.ChildrenOf(home.Filter("enrollments", home.IsWaiting)), null, null);
+            home.AddCard(Center ? "Групи по период" : "Групи", "groups", home.sources["groups"], null, Center ? "kg_ec_groups" : null);
             if (_year != "")
             {
                 List<JObject> vacancies = new List<JObject>();
@@ -232,7 +232,7 @@ namespace Almanac
                 bool availabilityUnknown = capacityUnknown || list == null;
                 foreach (JObject group in home.sources["groups"] ?? new List<JObject>())
                 {
-                    HomeGroup groupScope = new HomeGroup { view = home, group = group };
+                    GroupEntryMatch groupScope = new GroupEntryMatch { scope = home, group = group };
                     long groupCapacity;
                     if (!long.TryParse(F(group, "capacity"), out groupCapacity) || groupCapacity < 0L)
                     {
@@ -241,7 +241,7 @@ namespace Almanac
                     }
                     capacity += groupCapacity;
                     group["_metricAmount"] = groupCapacity;
-                    long groupFreeSpace = Math.Max(0L, groupCapacity - ((list == null) ? 0L : list.Where(groupScope.InGroup).Select(home.ChildKey).Distinct().Count()));
+                    long groupFreeSpace = Math.Max(0L, groupCapacity - ((list == null) ? 0L : list.Where(groupScope.Matches).Select(home.EntryChildId).Distinct().Count()));
                     availableSpaces += groupFreeSpace;
                     if (groupFreeSpace <= 0L)
                         continue;
@@ -249,25 +249,25 @@ namespace Almanac
                     metricGroup["_metricAmount"] = groupFreeSpace;
                     vacancies.Add(metricGroup);
                 }
-                if (list != null && list.Any(home.IsPromiseOfEnrollment))
+                if (list != null && list.Any(home.IsUngrouped))
                     availabilityUnknown = true;
-                home.Section("Капацитет", "groups", capacityUnknown ? null : home.sources["groups"], capacity, null);
-                home.Section("Слободни места", "groups", availabilityUnknown ? null : vacancies, availableSpaces, null);
+                home.AddCard("Капацитет", "groups", capacityUnknown ? null : home.sources["groups"], capacity, null);
+                home.AddCard("Слободни места", "groups", availabilityUnknown ? null : vacancies, availableSpaces, null);
                 if (!Center)
                 {
-                    home.Section("Програми", "programs", home.sources["programs"], null, null);
+                    home.AddCard("Програми", "programs", home.sources["programs"], null, null);
                 }
             }
             if (Center)
             {
-                home.Section("Термини денес", "terms", home.todayTerms, null, null);
-                home.Section("Пријавени деца", "children", home.ActiveChildren(home.bookings), null, null);
+                home.AddCard("Термини денес", "terms", home.todayTerms, null, null);
+                home.AddCard("Пријавени деца", "children", home.BookedChildren(home.bookings), null, null);
             }
-            home.Section("Присутни деца", "children", home.Attendance("present"), null, null);
+            home.AddCard("Присутни деца", "children", home.ChildrenWithStatus("present"), null, null);
             if (!Center)
             {
-                home.Section("Отсутни деца", "children", home.Attendance("absent"), null, null);
-                home.Section("Евидентирани деца", "children", home.Attendance(null), null, null);
+                home.AddCard("Отсутни деца", "children", home.ChildrenWithStatus("absent"), null, null);
+                home.AddCard("Евидентирани деца", "children", home.ChildrenWithStatus(null), null, null);
             }
             string[] metricTypes = Center ? new string[]
             {
@@ -284,8 +284,8 @@ namespace Almanac
                 "guardians",
                 "programs"
             };
-            CountsChanged?.Invoke(this, (IReadOnlyList<SchoolCount>)metricTypes.Select(home.Count).ToArray());
-            home.Complete();
+            CountsChanged?.Invoke(this, (IReadOnlyList<SchoolCount>)metricTypes.Select(home.CountOf).ToArray());
+            home.RefreshNavigation();
         }
     }
 }

@@ -122,8 +122,8 @@ namespace Almanac
             // caller passes locationsAvailable as true; every other role gets false here and a
             // null location service.
             _locationsAvailable = locationsAvailable
-                && (n.School.Role == SchoolRole.Owner
-                 || n.School.Role == SchoolRole.Secretary);
+                && (n.School.Role == global::root.User_Role.Owner
+                 || n.School.Role == global::root.User_Role.Secretary);
 
             // The service stays null whenever _locationsAvailable is false, so any code that uses
             // it must check _locationsAvailable first.
@@ -138,8 +138,8 @@ namespace Almanac
             // Staff finance has the same role gate as locations, so staff registers are left out
             // of the register list below for every other role.
             _staffFinanceAvailable = staffFinanceAvailable
-                && (n.School.Role == SchoolRole.Owner
-                 || n.School.Role == SchoolRole.Secretary);
+                && (n.School.Role == global::root.User_Role.Owner
+                 || n.School.Role == global::root.User_Role.Secretary);
 
             _contractClosureAvailable = contractClosureAvailable;
             _packageClosureAvailable = packageClosureAvailable;
@@ -267,7 +267,7 @@ namespace Almanac
                 _export,
                 "Извези финансиски дневник",
                 "FinanceExport",
-                () => Navigate(FinanceExport));
+                () => Navigate(ExportJournal));
             _body.Children.Add(_rows);
             _body.Children.Add(_form);
 

@@ -266,7 +266,7 @@ namespace Almanac
         /// </summary>
         private void RecoveryFields()
         {
-            PaymentFields();
+            PaymentFields(null);
             Field("basisReference", "Основа за реално вратени средства", 250);
             Field("basisSha256", "SHA-256 на евидентираната основа", 64);
             BillingCheck("fundsReceived", "Потврдувам дека средствата се реално примени.", false);
@@ -388,7 +388,7 @@ namespace Almanac
         /// </summary>
         private bool ReportAllowed =>
             _reportsAvailable
-            && _navigation.School.Role is SchoolRole.Owner or SchoolRole.Administrator
+            && _navigation.School.Role is global::root.User_Role.Owner or global::root.User_Role.Administrator
             && SensitiveDataAccess.Allows(_navigation.School.Role, "financial",
                 SensitiveDataAccess.Operation.Read);
 
@@ -399,7 +399,7 @@ namespace Almanac
             Button(_managementReport, "Управен финансиски извештај", "FinanceManagementReport",
                 () => Navigate(ManagementReport));
             Button(_managementExport, "Извези управен извештај", "FinanceManagementExport",
-                ManagementExport);
+                ExportManagement);
             Button(_managementPrint, "Печати управен извештај", "FinanceManagementPrint",
                 ManagementPrint);
         }

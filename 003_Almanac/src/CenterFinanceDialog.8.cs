@@ -408,8 +408,8 @@ internal sealed partial class CenterFinanceDialog
                         var id = a.Value<long>("id");
                         return (id.ToString(CultureInfo.InvariantCulture),
                             a.Value<string>("periodStart") + "–" + a.Value<string>("periodEnd") +
-                            " · " + AlmanacDecimalInput.FromMinor(
-                                a.Value<long>("outstandingNetMinor"), _language) + " MKD");
+                            " · " + ManagementAmount(
+                                a.Value<long>("outstandingNetMinor")));
                     }),
                     "");
                 });

@@ -54,7 +54,7 @@ internal sealed partial class CenterFinanceDialog
         // Rates are always listed. Accruals are listed only while their payable balance is above
         // zero, and a missing balance counts as 0.00.
         foreach (var row in ((JArray)page["items"]).OfType<JObject>().Where(row => kind == "staff_rate"
-            || CenterFinanceContract.Money(row["balance"].Value<string>("payable") ?? "0.00", allowZero: true) > 0))
+            || CenterFinanceContract.Money(row["balance"].Value<string>("payable") ?? "0.00", zero: true) > 0))
         {
             var id = row.Value<long>("id");
             var label = row.Value<string>("number") + " · " + row["payload"]["source"]["staff"].Value<string>("name")

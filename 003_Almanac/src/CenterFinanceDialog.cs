@@ -159,7 +159,7 @@ internal sealed partial class CenterFinanceDialog
             Text(_fieldsHost,T("Правото на пакет потекнува од веќе издадено задолжување за пакет. Не создава нова наплата."));
             // The purchase choice starts with only the saved id, if any; the full list appears
             // only after the load button is pressed.
-            var selected=Value("purchaseChargeId");Choice("purchaseChargeId","Задолжување за купен пакет",selected.Length>0?new[]{(selected,"#"+selected)}:Array.Empty<(string,string)>(),selected);var option=new Button();Wire(option,"Вчитај издадени пакети","FinanceLoadPackagePurchases",LoadPackageOptions);_fieldsHost.Children.Add(option);
+            var selected=Value("purchaseChargeId");Choice("purchaseChargeId","Задолжување за купен пакет",selected.Length>0?new[]{(selected,"#"+selected)}:Array.Empty<(string,string)>(),selected);var option=new Button();Wire(option,"Вчитај издадени пакети","FinanceLoadPackagePurchases",()=>LoadPackagePurchases());_fieldsHost.Children.Add(option);
             DateField("validFrom","Важи од",Value("validFrom"));DateField("validUntil","Важи до",Value("validUntil"));return;
         }
         Text(_fieldsHost,T("Исходот се пресметува од заверениот час, присуството и одобреното правило. Трошење пакет не се задолжува повторно."));

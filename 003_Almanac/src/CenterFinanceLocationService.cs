@@ -15,15 +15,15 @@ namespace Almanac
 
     internal sealed class CenterFinanceLocationService
     {
-        private global::User _user;
-        private global::User_Connection _school;
+        private global::root.User _user;
+        private global::root.User_Connection _school;
         private readonly KindergartenService _api;
         private readonly int _actor;
-        private readonly global::User_Role _role;
+        private readonly global::root.User_Role _role;
         private readonly string _company, _username;
         private bool _active;
         private int _epoch;
-        public CenterFinanceLocationService(global::User user, global::User_Connection school)
+        public CenterFinanceLocationService(global::root.User user, global::root.User_Connection school)
         {
             // The identity and role are captured once. Require compares the live objects with
             // these values on every call.
@@ -37,7 +37,7 @@ namespace Almanac
         {
             // Any change of user, role or username, or a role other than Director or Assistant,
             // stops the call.
-            if (!_active || _user.ID != _actor || _school.Role != _role || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) || _role is not (global::User_Role.Director or global::User_Role.Assistant)) throw new DesktopAccessException();
+            if (!_active || _user.ID != _actor || _school.Role != _role || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) || _role is not (global::root.User_Role.Director or global::root.User_Role.Assistant)) throw new DesktopAccessException();
             AlmanacIdentityContract.RequireSameInstitution(_company, _school.Company_ID);
             DesktopAccessPolicy.Require(_role, "finance"); SensitiveDataAccess.Require(_role, "financial", SensitiveDataAccess.Operation.Read);
         }

@@ -93,6 +93,8 @@ internal sealed class CenterFinanceService
         SensitiveDataAccess.Require(_role, "financial", SensitiveDataAccess.Operation.Export);
         var q = Request("center_finance_export"); q["from"] = (JToken)from; q["until"] = (JToken)until; return Send(q);
     }
+    /// <summary>The records a staff payout form may link: approved staff rates, or issued staff accruals.</summary>
+    internal Task<JObject> ForUpdateAsync(string entity, long before) => PageAsync(entity, entity == "staff_rate" ? "approved" : "issued", before);
     internal Task<JObject> OptionsAsync() => Send(Request("center_finance_options"));
     internal Task<JObject> PageAsync(string entity, string state = "all", long before = 0) { var q = Request("center_finance_page"); q["entity"] = (JToken)entity; q["state"] = (JToken)state; q["beforeId"] = (JToken)before; return Send(q); }
     internal Task<JObject> GetAsync(long id) { var q = Request("center_finance_get"); q["id"] = (JToken)id; return Send(q); }

@@ -1,4 +1,5 @@
 using Newtonsoft.Json.Linq;
+using root;
 using System;
 using System.Linq;
 using System.Threading;

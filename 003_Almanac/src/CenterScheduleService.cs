@@ -1,5 +1,6 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 using System;
 using System.Threading;
 using System.Threading.Tasks;

@@ -45,6 +45,49 @@ internal static class CenterStaffContract
         // is rejected.
         Check(DateOnly.TryParseExact(S(d, "date", 10), "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, out _));
     }
+    /// <summary>
+    /// The day's workspace of a centre teacher: the reply must answer the requested date, and is
+    /// rebuilt from the checked terms, booked children and progress notes only.
+    /// </summary>
+    internal static JObject Validate(JObject request, JObject result)
+    {
+        try
+        {
+            ValidateInput(request);
+            Check(S(result, "date", 10) == request.Value<string>("date") && result["canWrite"] is { Type: JTokenType.Boolean } && result["terms"] is JArray { Count: <= 1000 });
+            long Zero(JObject o, string key) { Check(o[key] is { Type: JTokenType.Integer } && o.Value<long>(key) >= 0); return o.Value<long>(key); }
+            JArray List(JObject o, string key) { Check(o[key] is JArray a && a.All(i => i is JObject)); return (JArray)o[key]!; }
+            var terms = new JArray(); var termIds = new HashSet<long>();
+            foreach (JObject term in List(result, "terms"))
+            {
+                Check(termIds.Add(N(term, "id")));
+                foreach (var key in new[] { "name", "programName", "groupName", "room", "startTime", "endTime" }) S(term, key, 200, true);
+                var children = new JArray(); var bookings = new HashSet<long>();
+                foreach (JObject child in List(term, "children"))
+                {
+                    Check(bookings.Add(N(child, "bookingId"))); N(child, "childId"); S(child, "name", 200);
+                    Check(S(child, "attendanceStatus", 20) is "unrecorded" or "present" or "absent" or "announced");
+                    Check(Zero(child, "attendanceId") == 0 == (Zero(child, "attendanceRevision") == 0));
+                    Check(child["canRecordAttendance"] is { Type: JTokenType.Boolean } && child["canRecordProgress"] is { Type: JTokenType.Boolean });
+                    var notes = new JArray();
+                    foreach (JObject note in List(child, "progress"))
+                    {
+                        N(note, "id"); N(note, "revision"); Check(note["canEdit"] is { Type: JTokenType.Boolean });
+                        foreach (var key in new[] { "achievements", "familyNote", "internalNote" }) S(note, key, 12000, true);
+                        notes.Add(Keep(note, "id", "revision", "achievements", "familyNote", "internalNote", "canEdit"));
+                    }
+                    var kept = Keep(child, "bookingId", "childId", "name", "attendanceStatus", "attendanceId", "attendanceRevision", "canRecordAttendance", "canRecordProgress");
+                    kept["progress"] = notes; children.Add(kept);
+                }
+                var keptTerm = Keep(term, "id", "name", "programName", "groupName", "room", "startTime", "endTime");
+                keptTerm["children"] = children; terms.Add(keptTerm);
+            }
+            var response = Keep(result, "date", "canWrite");
+            response["terms"] = terms;
+            return response;
+        }
+        catch (AlmanacValueException) { throw new AlmanacContractException("Серверскиот одговор не е компатибилен со оваа верзија на апликацијата. Освежете или побарајте усогласување на верзиите.", false); }
+    }
 }
 
 /// <summary>

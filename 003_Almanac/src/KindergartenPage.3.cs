@@ -23,7 +23,7 @@ public sealed partial class KindergartenPage
     private static int SequenceOf(JObject r) => int.TryParse(r["fields"]?["sequence"]?.ToString(), out var sequence) ? sequence : 0;
 
     /// <summary>Prefixes a value that a spreadsheet would read as a formula with an apostrophe.</summary>
-    private static string ExportCell(string v) => CsvField(v.Length > 0 && "=+-@".Contains(v[0]) ? "'" + v : v);
+    private static string ExportCell(string v) => Csv(v.Length > 0 && "=+-@".Contains(v[0]) ? "'" + v : v);
 
     private static void UpdateArchivedGlyph(FontIcon glyph, ToggleButton toggle)
         => glyph.Glyph = toggle.IsChecked.GetValueOrDefault() ? "\uE73E" : "\uE711";
@@ -46,7 +46,6 @@ public sealed partial class KindergartenPage
     private void ApplyYearPick(ComboBox picker)
         => _year.Text = (picker.SelectedItem as ComboBoxItem)?.Tag?.ToString() ?? "";
 
-    private void ManagePeriods() => ManagePeriodsAsync();
 
     private void SaveInstitutionType(ComboBox type) => RunAsync(async () =>
     {

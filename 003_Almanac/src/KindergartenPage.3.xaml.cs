@@ -64,10 +64,7 @@ public sealed partial class KindergartenPage : Page {
             var subjectCard=_module=="ec_subjects";
             // Subject cards use detail buttons, which carry a coloured count when a value is
             // given. All other modules use plain icon buttons.
-            void Details(string label,string icon,Action action,string? value=null){actions.Children.Add(subjectCard
-                    ?(value is null?NativeChildIdentity.DetailButton(label,icon,action)
-                        :NativeChildIdentity.DetailButton(
-                            label,icon,action,NativeChildIdentity.DigitBrush(value),value)):IconButton(label,icon,action));}
+            void Details(string label,string icon,Action action,string? value=null){AddToolbarAction(label,icon,action,subjectCard,actions,value);}
             // When the lesson count is unknown for a subject, the button shows "—" rather than
             // zero.
             if(subjectCard){Details("Лекции по предмет","\uE82D",
@@ -84,7 +81,7 @@ public sealed partial class KindergartenPage : Page {
                 // throws if that module has no definition.
                 if(related is not null)Details(KindergartenService.CenterDefinitions.OfType<JObject>()
                         .First(m=>m.Value<string>("key")==related).Value<string>("mk")!,"\uE82D",
-                    ()=>_=RelatedLessonsAsync(row,related));}
+                    ()=>_=ViewRowsAsync(related,row));}
             if(_center&&_module is "ec_program_lessons" or "ec_term_lessons")actions.Children.Add(Button("Зачувана содржина на лекцијата",()=>_=ShowLessonSnapshotAsync(_module,row)));
             if(_module=="ec_groups"&&row.Value<string>("state")!="archived"){actions.Children.Add(Button("Предмети на групата",()=>_=GroupSubjectsAsync(row)));actions.Children.Add(Button("Активирај во нов период",()=>_=ActivateGroupAsync(row)));
                 if(_profile?.Value<bool>("canManage")==true&&AlmanacContract.Supports(_profile,"lessonLibraryVersion"))actions.Children.Add(Button("Наставна програма",()=>GroupCurriculumRequested?.Invoke(row.Value<long>("id"))));}
@@ -92,8 +89,8 @@ public sealed partial class KindergartenPage : Page {
             if(_definition?.Value<bool>("readOnly")!=true)Details("Историја на исправки","\uE81C",()=>_=HistoryAsync(row));
             // In the archives module, finalizing a draft closes the educational year, so it
             // carries a different label.
-            if(row.Value<string>("state")=="draft")Details(_module=="archives"?"Заклучи воспитна година":"Завери запис","\uE73E",()=>_=ChangeStateAsync(row,"finalize"));
-            if(row.Value<string>("state")!="archived"&&_definition?.Value<bool>("readOnly")!=true)Details("Архивирај","\uE7B8",()=>_=ChangeStateAsync(row,"archive"));
+            if(row.Value<string>("state")=="draft")Details(_module=="archives"?"Заклучи воспитна година":"Завери запис","\uE73E",()=>_=CorrectAsync("finalize",row));
+            if(row.Value<string>("state")!="archived"&&_definition?.Value<bool>("readOnly")!=true)Details("Архивирај","\uE7B8",()=>_=CorrectAsync("archive",row));
             // Subject cards place the actions in an auto-width column to the right of the details.
             // Other cards stack the actions below them.
             if(subjectCard){var layout=new Grid{ColumnSpacing=12};layout.ColumnDefinitions.Add(new());layout.ColumnDefinitions.Add(new() {Width=GridLength.Auto});
@@ -128,5 +125,5 @@ public sealed partial class KindergartenPage : Page {
         // and id, or returns a programme row whose lessons are then opened.
         try{var (edit,row)=await CenterStructureDialogs.SubjectsAsync(_service,XamlRoot,ActualTheme,_language,group);if(edit)
             await EditAsync(null,"ec_programs",new(){["year"]=group["fields"]?["year"],["group_id"]=group["id"]?.ToString()});
-            else if(row is not null)await RelatedLessonsAsync(row,"ec_program_lessons");}catch(Exception ex){_status.Message=T(ex.Message);_status.IsOpen=true;}}
+            else if(row is not null)await ViewRowsAsync("ec_program_lessons",row);}catch(Exception ex){_status.Message=T(ex.Message);_status.IsOpen=true;}}
 }

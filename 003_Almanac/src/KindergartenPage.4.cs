@@ -39,7 +39,7 @@ public sealed partial class KindergartenPage : Page
         {await RunAsync(()=>_service.AuditAsync(_module,new(){["action"]=action,["id"]=row.Value<string>("id"),["revision"]=row.Value<int>("revision"),["decision"]=decision.Text,["reason"]=reason.Text}),true);await LoadAsync();}
     }
 
-    private async Task ShowPrint(bool annual)
+    private async Task PrintAsync(bool annual = false)
     {
         try
         {

@@ -283,7 +283,7 @@ public sealed partial class KindergartenPage
                     _service.SelectionScope);
             // These stay null for every form but native groups; the save step and settings loop
             // use null-conditional calls for that reason.
-            Func<bool> normalizeGroup = null;
+            Action<JObject> normalizeGroup = null;
             Action refreshGroup = null;
             JObject groupConfiguration = null;
             if (!_center && module == "groups"
@@ -355,6 +355,7 @@ public sealed partial class KindergartenPage
                     _service, _owner, T, (string)row?["state"] is "archived" or "calculated");
             // updateAnnex runs once now so the form starts consistent with the stored annex
             // choice.
+            void updateAnnex() => new RecordEditContext { Module = module, Page = this, EditDefinition = editDefinition, Row = row }.UpdateAnnexFields();
             if (_fields.GetValueOrDefault("annex") is ComboBox annexBox)
             {
                 annexBox.SelectionChanged += (_, _) => { updateAnnex(); };
@@ -410,7 +411,7 @@ public sealed partial class KindergartenPage
                 }
                 // A failed group normalization or an unfinished upload keeps the dialog open
                 // without sending anything.
-                if (readOnly || normalizeGroup?.Invoke() == false || lessonUploading())
+                if (readOnly || lessonUploading())
                     return;
                 var fields = new JObject();
                 foreach (var pair in _fields)
@@ -420,18 +421,19 @@ public sealed partial class KindergartenPage
                     JToken value = pair.Value switch
                     {
                         CalendarDatePicker date => date.Date == null ? JValue.CreateNull()
-                            : new JValue(ValueControls.EnterpriseDate(date)),
+                            : new JValue(AlmanacValues.WireDate(date.Date)),
                         TimePicker time => time.SelectedTime == null ? JValue.CreateNull()
-                            : new JValue(ValueControls.EnterpriseTime((TimeSpan)time.SelectedTime)),
+                            : new JValue(AlmanacValues.WireTime(time.SelectedTime)),
                         // An empty optional reference is sent as null.
                         ComboBox combo when combo.SelectedItem is ComboBoxItem selected
                             && (selected.Tag ?? "").ToString() == "" => JValue.CreateNull(),
                         ComboBox { SelectedItem: ComboBoxItem { Tag: string choice } } => new JValue(choice),
                         ComboBox { SelectedItem: null } => JValue.CreateNull(),
-                        _ => ValueControls.ReferenceValue(pair.Value, pair.Key)
+                        _ => ValueControls.Value(pair.Value, _language)
                     };
                     fields[pair.Key] = value;
                 }
+                normalizeGroup?.Invoke(fields);
                 try
                 {
                     // A patch carries the loaded version, which is what lets the portal answer 409
@@ -443,11 +445,11 @@ public sealed partial class KindergartenPage
                         await _service.MutateAsync("patch", module,
                             new JObject {
                                 ["id"] = (long)row["id"],
-                                ["version"] = (long)row["version"],
+                                ["version"] = (long)row["revision"],
                                 ["fields"] = fields,
-                                ["decision_number"] = ValueControls.NullableText(decision),
-                                ["decision_reason"] = ValueControls.NullableText(reason),
-                                ["document_reference"] = ValueControls.NullableText(original)
+                                ["decision_number"] = decision.Text.Trim() is { Length: > 0 } number ? number : null,
+                                ["decision_reason"] = reason.Text.Trim() is { Length: > 0 } because ? because : null,
+                                ["document_reference"] = original.Text.Trim() is { Length: > 0 } signed ? signed : null
                             });
                     _status.Message = T("Податокот е зачуван.");
                     _status.IsOpen = true;
@@ -494,7 +496,7 @@ public sealed partial class KindergartenPage
                     openGroupSettings = true;
                     // Closing with the flag set reopens the same dialog below, keeping typed
                     // values.
-                    dialog.Close();
+                    dialog.Hide();
                 };
                 panel.Children.Add(groupsButton);
             }

@@ -1,5 +1,4 @@
 using Almanac;
-using Almanac.Models;
 using Microsoft.UI;
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
@@ -61,7 +60,6 @@ public sealed partial class KindergartenPage : Page
 
     public KindergartenPage()
     {
-        InitializeComponent();
         _pageSummaryHost = new Border { Child = _pageSummary };
         // Typing resets to the first page so the current page index never points past the filtered
         // results; ignored while a load is running.
@@ -236,7 +234,7 @@ public sealed partial class KindergartenPage : Page
         _tools.Children.Clear(); _filters.Children.Clear(); _paging.Children.Clear();
         if (_module == "profile")
         {
-            _tools.Children.Add(Button("Освежи", () => _ = AlmanacMessageDialog.ShowUpdatesAsync(_owner, null)));
+            _tools.Children.Add(Button("Освежи", () => _ = ProfileAsync()));
             if (_profile is not null) BindProfile();
             return;
         }
@@ -275,7 +273,7 @@ public sealed partial class KindergartenPage : Page
                 if (picker.SelectedItem is JObject selected && SchoolManagementSettings.SetSelectedYear(selected)) _ = ProfileAsync();
                 // Modules that do not depend on the year leave the page when the year changes, in
                 // place of reloading their records.
-                if (_definition?.Value<bool>("yearIndependent") == true) Back();
+                if (_definition?.Value<bool>("yearIndependent") == true) OnBackClick(this, new RoutedEventArgs());
                 else { _page = 0; _ = LoadAsync(); }
             };
             _filters.Children.Add(picker);
@@ -311,13 +309,13 @@ public sealed partial class KindergartenPage : Page
         if (_module is "ec_groups" or "ec_group_catalog")
         {
             var back = new Button { Content = T("Назад") };
-            back.Click += (_, _) => Back();
+            back.Click += OnBackClick;
             _tools.Children.Add(back);
         }
         _tools.Children.Add(ToolbarButton("Освежи", "\uE72C", () => _ = LoadAsync()));
         if (_definition?.Value<bool>("readOnly") != true)
         {
-            var add = ToolbarButton(_module == "ec_groups" ? "Активирај група во период" : _module == "groups" ? "Нова група" : "Нов запис", "\uE710", () => AddRecord(), true);
+            var add = ToolbarButton(_module == "ec_groups" ? "Активирај група во период" : _module == "groups" ? "Нова група" : "Нов запис", "\uE710", () => CreateNew(), true);
             if (!CompactChildren) add.MinHeight = 48;
             if (_module is "groups" or "ec_groups")
             {
@@ -329,18 +327,18 @@ public sealed partial class KindergartenPage : Page
             _tools.Children.Add(add);
         }
         if (!CompactChildren) _tools.Children.Add(Button("Филтер", ToggleFilters));
-        if (_center && !CompactChildren && _module != "ec_guardians") _tools.Children.Add(Button("Периоди", () => _ = EditPeriodsAsync()));
-        _tools.Children.Add(ToolbarButton("Извези CSV", "\uE896", () => _ = ExportAsync(false)));
-        _tools.Children.Add(ToolbarButton("Печати евиденција", "\uE749", () => _ = ExportAsync(true)));
+        if (_center && !CompactChildren && _module != "ec_guardians") _tools.Children.Add(Button("Периоди", () => _ = ManagePeriodsAsync()));
+        _tools.Children.Add(ToolbarButton("Извези CSV", "\uE896", () => _ = ExportAsync()));
+        _tools.Children.Add(ToolbarButton("Печати евиденција", "\uE749", () => _ = PrintAsync()));
         if (!_center && _module != "reports")
         {
-            _tools.Children.Add(Button("Извези годишен документ", () => _ = ExportYearReportAsync(false)));
-            _tools.Children.Add(Button("Печати годишен документ", () => _ = ExportYearReportAsync(true)));
+            _tools.Children.Add(Button("Извези годишен документ", () => _ = ExportDocumentAsync()));
+            _tools.Children.Add(Button("Печати годишен документ", () => _ = PrintAsync(true)));
         }
         // Previous only moves back through rows already bound, while Next may fetch more rows from
         // the server.
         _previous = ToolbarButton("Претходна", "\uE76B", () => { _page--; BindRecords(); });
-        _next = ToolbarButton("Следна", "\uE76C", () => _ = LoadMoreAsync(true));
+        _next = ToolbarButton("Следна", "\uE76C", NextPage);
         // NaN lets the page summary size itself outside the compact toolbar.
         _pageSummaryHost.Height = CompactChildren ? ChildToolbarHeight : double.NaN;
         _paging.Children.Add(_pageSummaryHost); _paging.Children.Add(_previous);

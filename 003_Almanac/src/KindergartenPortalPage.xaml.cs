@@ -1,5 +1,4 @@
 using System.Linq;
-using Almanac.Services;
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
 using Microsoft.UI.Xaml.Media;

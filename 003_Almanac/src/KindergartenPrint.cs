@@ -47,7 +47,7 @@ public static class KindergartenPrint
                 // loop, so it only advances one line height.
                 if(text.Length==0) { y+=font.GetHeight(g); index++;offset=0;continue;}
                 var size=new SizeF(m.Width,maxY-y);
-                var measured=g.MeasureString(text,font,size,format,out int chars,out _);
+                var measured=g.MeasureString(text,font,size,format,out int chars,out int _);
                 // No character fits in the remaining height; the rest of the line goes to the next
                 // page instead of looping without progress.
                 if(chars==0) break;

@@ -14,7 +14,6 @@ using Windows.ApplicationModel.DataTransfer;
 using Windows.Storage;
 using Windows.Storage.Pickers;
 using WinRT.Interop;
-using static NativeKindergartenShell;
 
 public sealed partial class NativeWorkspacePage {
 	private void Paging(JObject listing, Func<Task> load) {
@@ -34,7 +33,7 @@ public sealed partial class NativeWorkspacePage {
 		// module fields, generic names. Anything unmatched has its underscores turned into spaces,
 		// so "birth_place" becomes "birth place".
 		foreach (JArray row in (NativeForm.Catalog["common"] as JArray ?? []).OfType<JArray>()) {
-			if (row[0].ToString() == key) return Messages.TranslateMKCyrillic(row[1].ToString(), main);
+			if (row[0].ToString() == key) return TranslateIn(row[1].ToString(), main);
 		}
 		string? fallback = key switch {
 			"group_name" => "Група",
@@ -46,17 +45,17 @@ public sealed partial class NativeWorkspacePage {
 			"signer" => "Потписник",
 			_ => null
 		};
-		if (fallback is not null) return Messages.TranslateMKCyrillic(fallback, main);
+		if (fallback is not null) return TranslateIn(fallback, main);
 		foreach (JProperty family in (NativeForm.Catalog["fields"] as JObject ?? new JObject()).Properties()) {
 			foreach (JArray row in family.Value.OfType<JArray>()) {
-				if (row[0].ToString() == key) return Messages.TranslateMKCyrillic(row[1].ToString(), main);
+				if (row[0].ToString() == key) return TranslateIn(row[1].ToString(), main);
 			}
 		}
 		foreach (JObject module in (_profile["modules"] as JArray ?? []).OfType<JObject>()) {
 			foreach (JObject field in (module["fields"] as JArray ?? []).OfType<JObject>()) {
 				// A module field without "mk" text falls back to showing the key itself.
 				if (field.Value<string>("key") is string declared && declared == key)
-					return Messages.TranslateMKCyrillic(field.Value<string>("mk") ?? key, main);
+					return TranslateIn(field.Value<string>("mk") ?? key, main);
 			}
 		}
 		string value = key switch {
@@ -71,7 +70,7 @@ public sealed partial class NativeWorkspacePage {
 			"end_date" => "Крај",
 			_ => key.Replace('_', ' ')
 		};
-		return Messages.TranslateMKCyrillic(value, main);
+		return TranslateIn(value, main);
 	}
 
 	private StackPanel FieldsView(JObject fields) {
@@ -117,9 +116,10 @@ public sealed partial class NativeWorkspacePage {
 		// of adding to it.
 		_records.Children.Clear();
 		_tools.Children.Clear();
-		ActionButton(_tools, "Назад", ReloadAsync);
-		ActionButton(_tools, "Освежи", async () => { await LoadReloadAsync(); });
-		ActionButton(_tools, "Нов период", async () => { if (await PeriodEditAsync(null)) await LoadReloadAsync(); });
+		var view = new aut { lau = this, selectedId = selectedId, showArchived = showArchived };
+		ActionButton(_tools, "Назад", view.laz);
+		ActionButton(_tools, "Освежи", async () => { await view.lba(); });
+		ActionButton(_tools, "Нов период", async () => { if (await PeriodEditAsync(null)) await view.lba(); });
 		_records.Children.Add(Text(T("Периоди"), 24));
 		var grid = new Grid { ColumnSpacing = 18 };
 		grid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(360) });
@@ -187,15 +187,15 @@ public sealed partial class NativeWorkspacePage {
 						await SaveAsync(new() { ["id"] = selected.Value<long>("id"), ["status"] = "published" }, "periods-status");
 						await CenterPeriodsAsync(selected.Value<long>("id"), includeArchived);
 					});
-					ActionButton(detail, "Дуплирај", async () => { if (await PeriodEditAsync(null, selected.Value<long>("id"))) await LoadReloadAsync(); });
+					ActionButton(detail, "Дуплирај", async () => { if (await PeriodEditAsync(null, selected.Value<long>("id"))) await view.lba(); });
 					bool referenced = selected.Value<bool>("referenced");
 					ActionButton(detail, referenced ? "Избриши од администрација" : "Избриши", async () => {
 						// Periods that other records use need the stronger danger confirmation.
 						// Unreferenced ones only need a yes/no prompt.
-						if (referenced && !await DangerAsync(T("Избриши од администрација")
+						if (referenced && !await Confirm("Избриши од администрација", T("Избриши од администрација")
 							+ "\n\n" + T("Записите кои користат безбедносна одлука или фискален запис ќе останат во депо и ќе бидат означени како избришани.")
 							+ "\n\n" + T("Периодот е користен во обврски, записи, инвалидности, потпишувања, евиденции или прилози. Ако е избришан, истите ќе се висат."))) return;
-						if (!referenced && !await AskAsync(T("Избриши") + "?", selected.Value<string>("name") ?? "")) return;
+						if (!referenced && !await Confirm(T("Избриши") + "?", selected.Value<string>("name") ?? "")) return;
 						await SaveAsync(new() { ["id"] = selected.Value<long>("id"), ["confirm"] = true }, "periods-delete");
 						await CenterPeriodsAsync(null, includeArchived);
 					});
@@ -330,7 +330,7 @@ public sealed partial class NativeWorkspacePage {
 			// only after approval.
 			if (sensitiveWrite && row.Value<string>("status") is "submitted" or "approved") ActionButton(panel, "Одлука", () => Run(() => PrivacyDecisionAsync(row), true));
 			if (sensitiveWrite && row.Value<string>("status") == "approved") ActionButton(panel, "Евидентирај извршен исход", () => Run(() => PrivacyCompleteAsync(row), true));
-			ActionButton(panel, "Историја", () => Run(() => PrivacyHistoryAsync(row), true));
+			ActionButton(panel, "Историја", () => Run(() => PrivacyHistoryAsync(row, false), true));
 		}
 		if (((JArray)data["items"]!).Count == 0) _records.Children.Add(Text(T("Нема записи."), 15));
 		// Paging for requests uses its own _privacyPage, separate from _page.
@@ -375,7 +375,7 @@ public sealed partial class NativeWorkspacePage {
 		async Task LoadAsync() {
 			// Replaces the subject choices with the given page of results for the chosen kind and
 			// search text.
-			choices = await _privacyRequests!.SubjectsAsync((string)subjectKind.SelectedItem!, search.Text, page);
+			choices = (JArray)(await _privacyRequests!.OptionsAsync(form.Value("subjectKind"), search.Text, page))["items"]!;
 			if (_disposed) return;
 			ComboBox subject = (ComboBox)form.Inputs["subject"];
 			// ItemsSource is cleared before Items, because Items cannot be edited while a source
@@ -404,7 +404,7 @@ public sealed partial class NativeWorkspacePage {
 		PrivacyText(form, "scope", "Опфат на барањето");
 		PrivacyText(form, "requesterReference", "Барател / референца", max: 1000);
 		PrivacyText(form, "identityEvidence", "Проверка на идентитет и застапување");
-		form.Check("identityConfirmed", "Го проверив идентитетот и правото на застапување");
+		form.Check("identityConfirmed", "Го проверив идентитетот и правото на застапување", false);
 		form.Date("receivedOn", "Примено на", data.Value<string>("date")!);
 		form.Date("respondBy", "Рок за одговор");
 		form.Date("eventOn", "Датум на почетниот настан");
@@ -414,7 +414,7 @@ public sealed partial class NativeWorkspacePage {
 			// nationalId comes from the selected subject's tag. A JSON null or an absent value is
 			// sent as an empty string.
 			string nationalId = ((JObject)((ComboBoxItem)((ComboBox)form.Inputs["subject"]).SelectedItem!).Tag)["nationalId"] is { Type: not JTokenType.Null } value ? value.ToString() : "";
-			await _privacyRequests!.CreateAsync(new() {
+			await _privacyRequests!.ChangeAsync("create", (JObject)((ComboBoxItem)((ComboBox)form.Inputs["subject"]).SelectedItem!).Tag, new() {
 				["subjectKind"] = v["subjectKind"],
 				["subjectId"] = v["subject"],
 				["nationalId"] = nationalId,

@@ -21,10 +21,11 @@ public sealed partial class NativeWorkspacePage : Page
     void HomeNavigation()
     {
         var groups = new Dictionary<string, FlowPanel>();
+        var scope = new AdmissionCasesScope { page = this, groups = groups };
         // Group panels are created lazily on first use, so a heading with no cards never appears.
         // Headings appear in the order they are first requested, which puts the help group added
         // after the loop last.
-        FlowPanel Group(string name) => groups.TryGetValue(name, out FlowPanel existing) ? existing : groups[name] = HomeGroup(name);
+        FlowPanel Group(string name) => groups.TryGetValue(name, out FlowPanel existing) ? existing : groups[name] = scope.GetGroup(name);
         var cards = Center ? SchoolNavigationCatalog.ForCategory(_navigation.School.Role, "education_center", _navigation.School.Company_ID) : [];
         bool lessonsEnabled = _sections.Items.OfType<ComboBoxItem>().Any(item => item.Tag?.ToString() == "lessons" && item.IsEnabled);
         foreach (var (group, keys) in new[]
@@ -42,7 +43,7 @@ public sealed partial class NativeWorkspacePage : Page
             // and period list versions.
             if (group == "Поставки на установата" && Center && Admin)
             {
-                Button periods = HomeActionCard(Group(group), T("Периоди"), HomeModuleGlyph("years"), HomePeriodsAsync, false);
+                Button periods = HomeActionCard(Group(group), T("Периоди"), HomeModuleGlyph("years"), scope.List, false);
                 periods.IsEnabled = AlmanacContract.Supports(_profile, "educationCenterVersion") && AlmanacContract.Supports(_profile, "periodListVersion");
                 if (!periods.IsEnabled) ToolTipService.SetToolTip(periods, T("Оваа функција не е достапна со тековните верзии на клиентот и серверот. Потребно е усогласување."));
             }
@@ -54,7 +55,7 @@ public sealed partial class NativeWorkspacePage : Page
                 // catalog offers kg_ec_lessons, the catalog card replaces it. The matching check
                 // at line 59 drops that catalog card when the section item is enabled.
                 if (key == "lessons" && !lessonsEnabled && cards.Any(card => card.Key == "kg_ec_lessons")) continue;
-                Button button = HomeActionCard(Group(group), item.Content?.ToString() ?? "", HomeModuleGlyph(key), () => HomeNavigateAsync(key), key == "rooty");
+                Button button = HomeActionCard(Group(group), item.Content?.ToString() ?? "", HomeModuleGlyph(key), new OpenCasesSwitch { key = key, scope = scope }.Switch, key == "rooty");
                 // Section cards keep their combo item's enabled state, so a section switched off
                 // for version mismatch is shown disabled with a tooltip instead of being hidden.
                 button.IsEnabled = item.IsEnabled;
@@ -69,7 +70,7 @@ public sealed partial class NativeWorkspacePage : Page
                 // group. Each card therefore appears at most once, and never if it is already a
                 // home metric destination.
                 if (card_group != group || _homeMetricDestinations.Contains(card.Key) || (card.Key == "kg_ec_lessons" && lessonsEnabled)) continue;
-                HomeActionCard(Group(card_group), T(card.Title), card.Glyph, () => HomeNavigateAsync(card.Key));
+                HomeActionCard(Group(card_group), T(card.Title), card.Glyph, new OpenCasesRequest { key = card.Key, scope = scope }.Open);
             }
         }
         FlowPanel help = Group("Контакт и поддршка");
@@ -97,7 +98,7 @@ public sealed partial class NativeWorkspacePage : Page
     }
 
     void BindHomeCardActivation(Button button, Func<Task> action)
-        => button.Click += async (_, _) => { if (_busy) return; if (!await CanLeaveAsync()) return; await Run(action); };
+        => button.Click += async (_, _) => { if (_busy) return; if (!await CanLeaveAsync()) return; await action(); };
 
     async Task RootyAsync()
     {
@@ -107,18 +108,18 @@ public sealed partial class NativeWorkspacePage : Page
         // reach it.
         _rooty ??= new NativeRootyService(_navigation.User, _navigation.School.Company_ID, _navigation.School.Role, (JObject)_profile.DeepClone());
         JObject status = await _rooty.SendAsync("status", RootyLanguage(), []);
-        Panel panel = Card(T("Прашај го Rooty"), T("Твојот помошник за образовниот центар.")); StackPanel log = new() { Spacing = 12 }; panel.Children.Add(log); RenderRooty();
+        Panel panel = Card(T("Прашај го Rooty"), T("Твојот помошник за образовниот центар.")); StackPanel log = new() { Spacing = 12 }; panel.Children.Add(log); var chat = new ChatbotScope { log = log, page = this }; chat.ShowRootyMessages();
         panel.Children.Add(Text(T(status.Value<bool>("configured") ? "Подготвен" : "Подготвен за податоците на центарот. Слободниот AI разговор чека OpenAI клуч."), 15));
         TextBox input = new() { Header = T("Твоето прашање"), AcceptsReturn = true, TextWrapping = TextWrapping.Wrap, MaxLength = 4000, MinHeight = 100 };
         panel.Children.Add(input);
         FlowPanel secondary = new() { Spacing = 8 }; panel.Children.Add(secondary);
         // The actions block type depends on whether the service reports Available, so replies with
         // and without a model can be rendered differently.
-        Button ask = ActionButton(secondary, "Прашај", async () => { string text = input.Text.Trim(); if (text.Length == 0) throw new InvalidOperationException(T("Внеси прашање.")); input.Text = ""; if (!await CanLeaveAsync()) return; await RunReplace(async () => { _rootyMessages.Add(new JObject { ["role"] = "user", ["text"] = text }); RenderRooty(); JObject response = await _rooty.SendAsync("message", RootyLanguage(), _rootyMessages); _rootyMessages.Add(new JObject { ["role"] = "assistant", ["text"] = T("Дали доволно јасно сум одговорил?") }); JToken actions = response["actions"]; if (actions is not null) { _rootyMessages.Add(new JObject { ["role"] = "assistant", ["blocks"] = new JArray { new JObject { ["type"] = _rooty.Available ? "model_actions" : "actions", ["actions"] = actions } } }); } RenderRooty(); }); });
+        Button ask = ActionButton(secondary, "Прашај", async () => { string text = input.Text.Trim(); if (text.Length == 0) throw new InvalidOperationException(T("Внеси прашање.")); input.Text = ""; if (!await CanLeaveAsync()) return; await Run(async () => { _rootyMessages.Add(new JObject { ["role"] = "user", ["content"] = text }); chat.ShowRootyMessages(); JObject response = await _rooty.SendAsync("message", RootyLanguage(), _rootyMessages); _rootyMessages.Add(new JObject { ["role"] = "assistant", ["content"] = T("Дали доволно јасно сум одговорил?") }); JToken actions = response["actions"]; if (actions is not null) { _rootyMessages.Add(new JObject { ["role"] = "assistant", ["blocks"] = new JArray { new JObject { ["type"] = status.Value<bool>("available") ? "model_actions" : "actions", ["actions"] = actions } } }); } chat.ShowRootyMessages(); }); });
         // Asking is possible only when the status reply reports available. The page still renders
         // when it is not.
         ask.IsEnabled = status.Value<bool>("available");
-        ActionButton(secondary, "Нов разговор", async () => { if (!await CanLeaveAsync()) return; _rooty = null; _rootyMessages = []; Render(); await LoadSectionAsync("rooty"); }); ActionButton(secondary, "Поддршка и тикети", OpenSupportAsync);
+        ActionButton(secondary, "Нов разговор", async () => { if (!await CanLeaveAsync()) return; _rooty = null; _rootyMessages = []; chat.ShowRootyMessages(); await LoadSectionAsync("rooty"); }); ActionButton(secondary, "Поддршка и тикети", OpenSupportAsync);
         // A missing preference counts as on; only an explicit false leaves the box unchecked. The
         // same rule applies to motion.
         CheckBox sound = new() { Content = T("Звук"), IsChecked = _rootyPreferences.Value<bool?>("sound") != false };
@@ -195,7 +196,7 @@ public sealed partial class NativeWorkspacePage : Page
                 if (navigation.SubjectId > 0) { _mode = navigation.Section == SubjectCurriculumSection ? SubjectCurriculumSection : "lessons"; ConfigureSections(); await LoadSectionAsync(_mode); return; }
                 // A child dossier opens without the heading and section picker, which leaves only
                 // the record view.
-                if (navigation.ChildId > 0 && navigation.Section is "children" or "ec_children") { _heading.Visibility = _sections.Visibility = Visibility.Collapsed; await OpenChildDossierAsync(navigation.Section, navigation.ChildId, portal: null); return; }
+                if (navigation.ChildId > 0 && navigation.Section is "children" or "ec_children") { _heading.Visibility = _sections.Visibility = Visibility.Collapsed; await ShowChildDossierById(navigation.Section, navigation.ChildId, backToList: null); return; }
                 // Each named section is honoured only for an administrator, and rooty only for a
                 // center administrator. Anything else falls back to home.
                 _mode = navigation.Section == "security_backups" && Admin ? "security_backups" : navigation.Section == "security_audit" && Admin ? "security_audit" : navigation.Section == "privacy_requests" && Admin ? "privacy_requests" : navigation.Section == "consents" && Admin ? "consents" : navigation.Section == "rooty" && Center && Admin ? "rooty" : "home"; ConfigureSections(); opening?.Invoke("Се подготвува почетниот преглед…"); await LoadSectionAsync(_mode);

@@ -25,7 +25,7 @@ public sealed partial class NativeWorkspacePage
         public ComboBox? GroupBox;
         public bool Refreshing;
         public TextBlock? Curriculum;
-        public FormScope? Scope;
+        public AdmissionEditor? Scope;
 
         public int? Age(DateTime date)
         {
@@ -51,7 +51,7 @@ public sealed partial class NativeWorkspacePage
                 return;
 
             StartDate!.Date = AlmanacValues.TodayForPicker;
-            Scope.form.Set("end_date", Scope.FiscalYearEnd(year));
+            Scope.form.Set("end_date", Scope.EndDate(year));
         }
 
         public string GroupLabel(JObject group)
@@ -209,7 +209,7 @@ public sealed partial class NativeWorkspacePage
                     // Guardians are copied over only when the child has exactly one. With none, or
                     // with two or more, null is passed, so no guardian is chosen.
                     var guardians = Items(child, "guardians").OfType<JObject>().Take(2).ToArray();
-                    Draft!.Scope!.ApplyPortalGuardian(guardians.Length == 1 ? guardians[0] : null);
+                    Draft!.Scope!.ApplyGuardian(guardians.Length == 1 ? guardians[0] : null);
                     // After a pick the hit list is emptied, so the same child cannot be applied
                     // twice.
                     Results!.Children.Clear();
@@ -223,7 +223,7 @@ public sealed partial class NativeWorkspacePage
     {
         public JObject? Snapshot;
         public ComboBox? Template;
-        public FormScope? Scope;
+        public AdmissionEditor? Scope;
 
         public bool IsSnapshot(JObject template)
         {
@@ -241,7 +241,7 @@ public sealed partial class NativeWorkspacePage
             Template!.IsEnabled = false;
             try
             {
-                await Scope.ApplyTemplateAsync();
+                await Scope.DocumentSaveAsync();
             }
             catch (Exception ex)
             {
@@ -260,7 +260,7 @@ public sealed partial class NativeWorkspacePage
         public bool Generating;
         public bool Edited;
         public TextBox? Terms;
-        public FormScope? Scope;
+        public AdmissionEditor? Scope;
 
         public void TermsEdited(object sender, TextChangedEventArgs e)
         {
@@ -274,7 +274,7 @@ public sealed partial class NativeWorkspacePage
         {
             // The annex is refreshed on every trigger. The terms text is rewritten only while the
             // user has not edited it.
-            Scope!.RefreshAnnex();
+            Scope!.TypeSwitch();
             if (Edited)
                 return;
             Generating = true;

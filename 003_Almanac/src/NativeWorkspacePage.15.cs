@@ -15,9 +15,9 @@ public sealed partial class NativeWorkspacePage : Page
 		{
 			// The list is reloaded only when the edit returns a result, so a cancelled edit leaves
 			// the list as it was.
-			if (await kwf.list.scope.kvg.EditRecordAsync(kwf.list.scope.prefix + kwf.list.module, row, null, null, null) != null)
+			if (await kwf.list.scope.page.EditRecordAsync(kwf.list.scope.prefix + kwf.list.module, row, null, null, null) != null)
 			{
-				await kwf.list.scope.kvg.Run(kwf.list.ReloadAsync, true);
+				await kwf.list.scope.page.Run(kwf.list.ReloadAsync, true);
 			}
 		}
 	}
@@ -26,11 +26,11 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		public JObject group;
 
-		public atj scope;
+		public HomeDashboard scope;
 
 		internal bool Matches(JObject e)
 		{
-			return scope.kvg.F(e, "group_id") == group["id"].ToString();
+			return scope.page.F(e, "group_id") == group["id"].ToString();
 		}
 	}
 
@@ -38,11 +38,11 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		public JObject e;
 
-		public atj scope;
+		public HomeDashboard scope;
 
 		internal bool Matches(JObject g)
 		{
-			return g["id"].ToString() == scope.kvg.F(e, "group_id");
+			return g["id"].ToString() == scope.page.F(e, "group_id");
 		}
 	}
 
@@ -50,11 +50,11 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		public JObject r;
 
-		public atj scope;
+		public HomeDashboard scope;
 
 		internal bool Matches(JObject t)
 		{
-			return t["id"].ToString() == scope.kvg.F(r, "term_id");
+			return t["id"].ToString() == scope.page.F(r, "term_id");
 		}
 	}
 
@@ -62,11 +62,11 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		public JObject b;
 
-		public atj scope;
+		public HomeDashboard scope;
 
 		internal bool Matches(JObject e)
 		{
-			return e["id"].ToString() == scope.kvg.F(b, "enrollment_id");
+			return e["id"].ToString() == scope.page.F(b, "enrollment_id");
 		}
 	}
 
@@ -76,16 +76,16 @@ public sealed partial class NativeWorkspacePage : Page
 
 		public List<JObject> entries;
 
-		public atj scope;
+		public HomeDashboard scope;
 
 		internal bool MatchesFilter(JObject r)
 		{
 			// In center mode every date passes; otherwise only rows whose date text begins with
 			// today's value pass.
-			if (scope.kvg.Center || scope.kvg.F(r, "date").StartsWith(scope.today))
+			if (scope.page.Center || scope.page.F(r, "date").StartsWith(scope.today))
 			{
 				// A null status accepts any status.
-				return status == null || scope.kvg.F(r, "status") == status;
+				return status == null || scope.page.F(r, "status") == status;
 			}
 			return false;
 		}
@@ -107,7 +107,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal bool Matches(JObject e)
 		{
-			return filter.scope.kvg.F(e, "booking_id") == b["id"].ToString();
+			return filter.scope.page.F(e, "booking_id") == b["id"].ToString();
 		}
 	}
 
@@ -121,7 +121,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		public string destination;
 
-		public atj scope;
+		public HomeDashboard scope;
 
 		internal async Task ShowAsync()
 		{
@@ -129,34 +129,34 @@ public sealed partial class NativeWorkspacePage : Page
 			view.list = this;
 			// The view is remembered before the null check, so going back returns here even when
 			// there were no rows to draw.
-			scope.kvg.RememberView(RestoreAsync);
+			scope.page.RememberView(RestoreAsync);
 			// With no rows the previous screen's content is left in place untouched.
 			if (rows == null)
 			{
 				return;
 			}
-			scope.kvg._records.Children.Clear();
-			scope.kvg._tools.Children.Clear();
-			scope.kvg._records.Children.Add(scope.kvg.Text(scope.kvg.T(label), 25.0));
-			scope.kvg.ActionButton(scope.kvg._tools, "Освежи", RefreshAsync);
-			scope.kvg.ActionButton(scope.kvg._tools, "Назад", scope.kvy);
+			scope.page._records.Children.Clear();
+			scope.page._tools.Children.Clear();
+			scope.page._records.Children.Add(scope.page.Text(scope.page.T(label), 25.0));
+			scope.page.ActionButton(scope.page._tools, "Освежи", RefreshAsync);
+			scope.page.ActionButton(scope.page._tools, "Назад", scope.ReloadAsync);
 			// Children get the card view instead of the searchable list, and no search box is
 			// created for them.
 			if (module == "children")
 			{
-				scope.kvg.RenderChildCards(rows, scope.prefix + module, ReloadAsync);
+				scope.page.RenderChildCards(rows, scope.prefix + module, ReloadAsync);
 				return;
 			}
 			view.search = new TextBox
 			{
-				Header = scope.kvg.T("Пребарај")
+				Header = scope.page.T("Пребарај")
 			};
-			scope.kvg._records.Children.Add(view.search);
+			scope.page._records.Children.Add(view.search);
 			view.results = new StackPanel
 			{
 				Spacing = 12.0
 			};
-			scope.kvg._records.Children.Add(view.results);
+			scope.page._records.Children.Add(view.results);
 			view.search.TextChanged += view.OnSearchChanged;
 			view.Render();
 			await Task.CompletedTask;
@@ -168,8 +168,8 @@ public sealed partial class NativeWorkspacePage : Page
 		/// </summary>
 		internal async Task RestoreAsync()
 		{
-			await scope.kvg.HomeAsync();
-			if (scope.kvg._metricViews.TryGetValue(label, out Func<Task> metricView))
+			await scope.page.HomeAsync();
+			if (scope.page._metricViews.TryGetValue(label, out Func<Task> metricView))
 			{
 				await metricView();
 			}
@@ -177,8 +177,8 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal async Task ReloadAsync()
 		{
-			await scope.kvg.HomeAsync();
-			if (scope.kvg._metricViews.TryGetValue(label, out Func<Task> metricView))
+			await scope.page.HomeAsync();
+			if (scope.page._metricViews.TryGetValue(label, out Func<Task> metricView))
 			{
 				await metricView();
 			}
@@ -186,17 +186,17 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task RefreshAsync()
 		{
-			return scope.kvg.Run(ReloadAsync, true);
+			return scope.page.Run(ReloadAsync, true);
 		}
 
 		internal Task RunShowAsync()
 		{
-			return scope.kvg.Run(ShowAsync, true);
+			return scope.page.Run(ShowAsync, true);
 		}
 
 		internal Task OpenAsync()
 		{
-			scope.kvg.OpenRequested?.Invoke(scope.kvg, destination);
+			scope.page.OpenRequested?.Invoke(scope.page, destination);
 			return Task.CompletedTask;
 		}
 	}
@@ -225,17 +225,17 @@ public sealed partial class NativeWorkspacePage : Page
 				};
 				// A row with an empty title is shown by first and last name joined with a space,
 				// so a row with neither shows a single space.
-				stackPanel.Children.Add(list.scope.kvg.Text(list.scope.kvg.F(edit.row, "title") == ""
-					? string.Join(" ", list.scope.kvg.F(edit.row, "first_name"), list.scope.kvg.F(edit.row, "last_name"))
-					: list.scope.kvg.F(edit.row, "title"), 18.0));
+				stackPanel.Children.Add(list.scope.page.Text(list.scope.page.F(edit.row, "title") == ""
+					? string.Join(" ", list.scope.page.F(edit.row, "first_name"), list.scope.page.F(edit.row, "last_name"))
+					: list.scope.page.F(edit.row, "title"), 18.0));
 				// The amount line appears only for rows that carry a "_metricAmount" value.
 				JToken jToken = edit.row["_metricAmount"];
 				if (jToken != null)
 				{
-					stackPanel.Children.Add(list.scope.kvg.Text(list.scope.kvg.T(list.label) + ": " + $"{jToken}", 15.0));
+					stackPanel.Children.Add(list.scope.page.Text(list.scope.page.T(list.label) + ": " + $"{jToken}", 15.0));
 				}
-				stackPanel.Children.Add(list.scope.kvg.FieldsView(edit.row["fields"] as JObject ?? new JObject()));
-				list.scope.kvg.ActionButton(stackPanel, "Преглед / промена", edit.EditAsync);
+				stackPanel.Children.Add(list.scope.page.FieldsView(edit.row["fields"] as JObject ?? new JObject()));
+				list.scope.page.ActionButton(stackPanel, "Преглед / промена", edit.EditAsync);
 				results.Children.Add(stackPanel);
 			}
 		}
@@ -317,12 +317,12 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task PreviewAsync()
 		{
-			return page.AdmissionPrintAsync(row, false);
+			return page.PrintContractPdfAsync(row, false);
 		}
 
 		internal Task PrintAsync()
 		{
-			return page.AdmissionPrintAsync(row, true);
+			return page.PrintContractPdfAsync(row, true);
 		}
 
 		/// <summary>
@@ -352,7 +352,7 @@ public sealed partial class NativeWorkspacePage : Page
 		}
 	}
 
-	private sealed partial class aty
+	private sealed partial class ShowAdmissionCases
 	{
 		public long id;
 
@@ -364,7 +364,7 @@ public sealed partial class NativeWorkspacePage : Page
 		{
 			// The fallback is cached in the field on first use, so later calls reuse the same
 			// delegate.
-			return kxy.page.Run(kxz ?? (kxz = kyb), true);
+			return kxy.page.Run(kxz ?? (kxz = OpenAdmissionAsync), true);
 		}
 	}
 }

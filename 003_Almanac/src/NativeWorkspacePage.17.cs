@@ -52,6 +52,45 @@ public sealed partial class NativeWorkspacePage :
       private TaskAwaiter<Newtonsoft.Json.Linq.JArray> qnh;
 
       private TaskAwaiter qni;
+
+      /// <summary>
+      /// Drives ChangeAsync: state -1 starts it, 0 resumes after it, -2 is finished.
+      /// </summary>
+      void IAsyncStateMachine.MoveNext()
+      {
+        try
+        {
+          TaskAwaiter awaiter;
+          if (qne == 0)
+          {
+            awaiter = qni;
+            qni = default;
+            qne = -1;
+          }
+          else
+          {
+            awaiter = qng.ChangeAsync().GetAwaiter();
+            if (!awaiter.IsCompleted)
+            {
+              qne = 0;
+              qni = awaiter;
+              qnf.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+              return;
+            }
+          }
+          awaiter.GetResult();
+        }
+        catch (Exception exception)
+        {
+          qne = -2;
+          qnf.SetException(exception);
+          return;
+        }
+        qne = -2;
+        qnf.SetResult();
+      }
+
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) => qnf.SetStateMachine(stateMachine);
     }
   }
 
@@ -69,12 +108,12 @@ public sealed partial class NativeWorkspacePage :
 
     internal Task laz()
     {
-      return lau.Run(lau.HomeAsync, force: true);
+      return lau.Run(lau.HomeAsync, showLoading: true);
     }
 
     internal Task lba()
     {
-      return lau.Run(ReloadAsync, force: true);
+      return lau.Run(ReloadAsync, showLoading: true);
     }
 
     internal Task ReloadAsync()
@@ -136,7 +175,7 @@ selectedId.HasValue;
       lInstance.lbs = this;
       lInstance.action = action;
       lInstance.period = period;
-      return lau.Run(lInstance.lbt, force: false);
+      return lau.Run(lInstance.lbt, showLoading: false);
     }
 
     /// <summary>
@@ -156,8 +195,8 @@ selectedId.HasValue;
     /// </summary>
     internal async Task lbi()
     {
-      var state = new auw();
-      state.lbv = this;
+      var state = new PeriodScope();
+      state.owner = this;
       detail.Children.Clear();
       state.period = (list.SelectedItem as ListViewItem)?.Tag as Newtonsoft.Json.Linq.JObject;
       selectedId = state.period?.Value<long>("id");
@@ -183,14 +222,14 @@ selectedId.HasValue;
       // Archived periods cannot change their dates or become current. A current period cannot be
       // archived, and so never gets the archive or restore button.
       if (!state.period.Value<bool>("archived"))
-        lau.ActionButton(actions, "Датуми", state.lbw);
+        lau.ActionButton(actions, "Датуми", state.SaveAsync);
       if (!state.period.Value<bool>("current"))
       {
         if (!state.period.Value<bool>("archived"))
-          lau.ActionButton(actions, "Постави како тековен", state.lbx);
+          lau.ActionButton(actions, "Постави како тековен", state.MakeCurrentAsync);
         lau.ActionButton(actions,
           state.period.Value<bool>("archived") ? "Врати" : "Архивирај",
-          state.lby);
+          state.ArchiveAsync);
       }
 
       var modules = new (string Module, string Title)[]
@@ -219,19 +258,19 @@ selectedId.HasValue;
         if (string.IsNullOrWhiteSpace(state.name)) return;
         // Module lists load in parallel. The results keep the module order, which sets the order
         // of the sections.
-        var results = await Task.WhenAll(modules.Select(state.lbz));
+        var results = await Task.WhenAll(modules.Select(state.LoadAsync));
         // The children section needs ec_enrollments. If that module was filtered out by CanOpen,
         // the default tuple gives null and the section is skipped.
         var enrollments = results.FirstOrDefault(result => result.Item1 == "ec_enrollments").Item3;
         if (enrollments != null &&
             SensitiveDataAccess.CanOpenModule(lau._navigation.School.Role, "ec_children"))
         {
-          var children = new aux();
+          var children = new IdFilter();
           children.ids = enrollments.Select(ChildId).Where(id => id.Length > 0).ToHashSet();
           // With no child ids from enrollments, the fetch of all children is skipped.
           var rows = children.ids.Count == 0
             ? new List<Newtonsoft.Json.Linq.JObject>()
-            : (await lau.AllAsync("ec_children", "")).Where(children.lca).ToList();
+            : (await lau.AllAsync("ec_children", "")).Where(children.Contains).ToList();
           AddSection("Деца", rows.Select<Newtonsoft.Json.Linq.JObject, string>(NativeChildIdentity.Name));
         }
 
@@ -300,14 +339,14 @@ selectedId.HasValue;
     object sender,
     SelectionChangedEventArgs args)
     {
-      if (!binding) await lau.Run(lbi, force: false);
+      if (!binding) await lau.Run(lbi, showLoading: false);
     }
 
     internal async void lbq(
     object sender,
     RoutedEventArgs args)
     {
-      await lau.Run(ToggleArchivedAsync, force: false);
+      await lau.Run(ToggleArchivedAsync, showLoading: false);
     }
 
     internal async Task ToggleArchivedAsync()
@@ -319,10 +358,29 @@ selectedId.HasValue;
     }
   }
 
-  private sealed partial class auo
+  private sealed partial class RunPageAction
   {
+    [AsyncStateMachine(typeof(bvt))]
+    internal Task RunAsync()
+    {
+      bvt lInstance = default;
+      lInstance.qlt = AsyncTaskMethodBuilder.Create();
+      lInstance.qlu = this;
+      lInstance.qls = -1;
+      lInstance.qlt.Start(ref lInstance);
+      return lInstance.qlt.Task;
+    }
+
+    [StructLayout(LayoutKind.Auto)]
     internal partial struct bvt : IAsyncStateMachine
     {
+      public int qls;
+      public AsyncTaskMethodBuilder qlt;
+      public RunPageAction qlu;
+      private NativeForm qlv;
+      private TaskAwaiter<bool> qlw;
+      private TaskAwaiter qlx;
+
       /// <summary>
       /// Resumes the toolbar-button flow: state -1 starts it, 0 resumes after TryGoBackAsync, 1
       /// resumes after the button action, -2 is finished. Only a fresh start does the setup steps
@@ -331,7 +389,7 @@ selectedId.HasValue;
       void IAsyncStateMachine.MoveNext()
       {
         int lng = qls;
-        auo lInstance = qlu;
+        RunPageAction lInstance = qlu;
         try
         {
           if ((uint)lng > 1U)
@@ -340,7 +398,7 @@ selectedId.HasValue;
             // leaves it, so stepping through remembered views does not erase itself.
             if (lInstance.title != "Назад" &&
               lInstance.title != "Освежи" &&
-            !lInstance.lad._restoringHistory) lInstance.lad._forwardHistory.Clear();
+            !lInstance.page._restoringHistory) lInstance.page._forwardHistory.Clear();
             qlv = lInstance.parent as NativeForm;
             // A second click while the owning form is working ends at once, leaving button and
             // form untouched, so one form runs only one action at a time.
@@ -374,7 +432,7 @@ selectedId.HasValue;
                 }
                 else
                 {
-                  awaiter = lInstance.lad.TryGoBackAsync().GetAwaiter();
+                  awaiter = lInstance.page.TryGoBackAsync().GetAwaiter();
                   if (!awaiter.IsCompleted)
                   {
                     // Suspending with a non-negative state makes the finally block skip the
@@ -420,11 +478,11 @@ selectedId.HasValue;
               InfoBar infoBar = qlv?.Children.OfType<InfoBar>().FirstOrDefault();
               if (infoBar != null)
               {
-                infoBar.Message = lInstance.lad.T(ex.Message);
+                infoBar.Message = lInstance.page.T(ex.Message);
                 infoBar.IsOpen = true;
                 infoBar.Severity = InfoBarSeverity.Error;
               }
-              else lInstance.lad.Error(ex);
+              else lInstance.page.Error(ex);
             }
           }
           finally

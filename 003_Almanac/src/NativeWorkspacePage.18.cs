@@ -257,7 +257,7 @@ namespace Almanac
             }
         }
 
-        private sealed class BookingFilter
+        private sealed class BookingLookupMatch
         {
             public global::Newtonsoft.Json.Linq.JObject booking;
 

@@ -135,7 +135,7 @@ public sealed partial class NativeWorkspacePage : Page
             long childId = row.Value<long>("id");
             Button card = NativeChildIdentity.CreateCard(row, T, () => portraits.DisplayAsync(module, childId, serverPortraits));
             // childId is a per-iteration local, so each card's handlers open their own child.
-            BindHomeCardActivation(card, () => Run(() => OpenChildDossierAsync(module, childId, backToList, "overview"), true));
+            BindHomeCardActivation(card, () => Run(() => ShowChildDossierById(module, childId, backToList, "overview"), true));
             cards.Children.Add(card);
         }
         // Shows a marker instead of an empty panel when the filter matches nothing.

@@ -19,8 +19,8 @@ public sealed partial class NativeWorkspacePage : Page
         {
             // The view is remembered and the refresh delegate is replaced before anything loads,
             // so that going back or refreshing reopens this same section even if loading it fails.
-            llx.RememberView(() => llx.OpenChildDossierAsync(module, childId, backToList, key));
-            llx._refresh = () => llx.OpenChildDossierAsync(module, childId, backToList, key);
+            llx.RememberView(() => llx.ShowChildDossierById(module, childId, backToList, key));
+            llx._refresh = () => llx.ShowChildDossierById(module, childId, backToList, key);
             detail.Children.Clear();
             // Only the three fixed keys have built-in titles. Any other key must be present in
             // visible, or the indexer throws before the loading indicator appears.
@@ -141,7 +141,7 @@ public sealed partial class NativeWorkspacePage : Page
         public ParentLink parentLink;
         public bool HasEnrollment(JObject subject)
         {
-            EnrollmentMatch match = new() { enrollments = this, subject = subject };
+            SubjectEnrollmentMatch match = new() { enrollments = this, subject = subject };
             return parents.Any(match.Matches);
         }
         public bool IsLinked(JObject row)
@@ -150,7 +150,7 @@ public sealed partial class NativeWorkspacePage : Page
         }
     }
 
-    private sealed class EnrollmentMatch
+    private sealed class SubjectEnrollmentMatch
     {
         public JObject subject;
         public ParentEnrollments enrollments;
@@ -205,7 +205,7 @@ public sealed partial class NativeWorkspacePage : Page
             // open read-only. link must be set even on this path.
             if (!canWrite || row.Value<string>("state") is "archived" or "calculated")
             {
-                await owner.llx.ShowAsync(link!.Title, owner.llx.ChildRecordFields(row, definition));
+                await owner.llx.ShowReadOnlyDialogAsync(link!.Title, owner.llx.ChildRecordFields(row, definition));
                 return;
             }
             // The list reloads only when the editor returns a result, so cancelling the editor
@@ -238,7 +238,7 @@ public sealed partial class NativeWorkspacePage : Page
 
         public System.Threading.Tasks.Task OpenDossier()
         {
-            return owner.llx.OpenChildDossierAsync(owner.module, owner.childId, owner.backToList, key);
+            return owner.llx.ShowChildDossierById(owner.module, owner.childId, owner.backToList, key);
         }
     }
 

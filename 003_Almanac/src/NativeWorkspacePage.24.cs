@@ -59,7 +59,7 @@ namespace Almanac
             }
             // Unknown or empty language codes fall back to Macedonian.
             LanguageX printLanguage = language switch { "en" => LanguageX.Angliski, "sq" => LanguageX.Albanski, "ro" => LanguageX.Romanski, _ => LanguageX.Makedonski };
-            string Lt(string s) => TP.Effective(printLanguage).Translate(s);
+            string Lt(string s) => new EmbeddedPrintScope { page = this, printLanguage = printLanguage }.TranslateForPrint(s);
             // A confirmation reads confirmationEnrolled as a bool, so that flag must be present
             // for confirmations.
             string title = confirmation ? ((bool)data["confirmationEnrolled"] == true ? "Потврда за запишување" : "Потврда за одобрен прием") :

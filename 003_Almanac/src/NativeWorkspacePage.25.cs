@@ -1,5 +1,9 @@
 using System.Net.Http.Headers;
 using System.Runtime.CompilerServices;
+using Microsoft.UI.Xaml;
+using Microsoft.UI.Xaml.Automation;
+using Microsoft.UI.Xaml.Controls;
+using Newtonsoft.Json.Linq;
 #nullable enable
 #pragma warning disable CS0162
 

@@ -48,21 +48,12 @@ namespace Almanac
             panel.Children.Add(actions);
             string state = row.Value<string>("state") ?? "";
             string kind = row.Value<string>("kind") ?? "";
+            var admission = new AdmissionScope { page = this, recordId = recordId, back = back, row = row, kind = kind };
             // A draft can be edited or submitted by an approver or by its creator. Records of kind
             // "admission" never get these draft actions.
             if (state == "draft" && (_listing.Value<bool>("canApprove") || row.Value<long>("createdBy") == _listing.Value<long>("userId")) && kind != "admission")
             {
-                ActionButton(actions, "Уреди нацрт", async () =>
-                 {
-                     NativeForm form = new(_language);
-                     JObject values = Fields(form, row);
-                     if (kind == "application") NativeDocumentSchema.Put(values, _profile, row, _language);
-                     // The form's generated "_requestId" is moved into the request envelope and
-                     // removed from the data, so it is not merged in as a field. The detail
-                     // reloads only when the dialog reports a save.
-                     if (await EditAsync("Уреди нацрт", form, async data => { JObject r = Request(row); r["requestId"] = data["_requestId"]; data.Remove("_requestId"); r.Merge(data); await _service.PortalAsync("admission_decide", r); }, "Зачувај"))
-                         await Run(() => AdmissionDetailAsync(row, back), true);
-                 });
+                ActionButton(actions, "Уреди нацрт", admission.EditAsync);
                 // Each click sends a fresh request ID, so a second click is a separate submission
                 // rather than a repeat of the first.
                 ActionButton(actions, "Поднеси за одобрување", async () => { JObject r = Request(row); r["requestId"] = Guid.NewGuid().ToString("D"); await _service.PortalAsync("admission_submit", r); await Run(() => AdmissionDetailAsync(row, back), true); });
@@ -75,26 +66,19 @@ namespace Almanac
             // Signing is recorded only for approved contracts and annexes, and only by approvers.
             if (_listing.Value<bool>("canApprove") && state == "approved" && (kind == "contract" || kind == "annex")) ActionButton(actions, "Евидентирај потпишување", () => AdmissionDecisionAsync(row, "sign", back));
             // An annex can be started only from a signed contract.
-            if (kind == "contract" && state == "signed") ActionButton(actions, "Нов анекс", async () => await Run(() => AmendmentAsync(row), true));
-            ActionButton(actions, "Историја", async () =>
-            {
-                _records.Children.Clear();
-                JObject history = await _service.PortalAsync("admission_history", Request(row));
-                // The history cards are appended to the container that holds this detail card,
-                // under it. Any other records listed there were cleared just before.
-                foreach (JObject item in (JArray)history["items"]!) ((Panel)panel.Parent!).Children.Add(Card(AlmanacValues.DisplayInstant(item.Value<string>("at"), _language), AdmissionHistory(item.Value<string>("action")) + " · " + Text(item.Value<string>("reason"))));
-            });
+            if (kind == "contract" && state == "signed") ActionButton(actions, "Нов анекс", async () => await Run(admission.AnnexAsync, true));
+            ActionButton(actions, "Историја", admission.ShowHistoryAsync);
             // A printed document exists only once the record is approved or signed. A confirmation
             // prints only for approved admissions.
-            if (state == "approved" || state == "signed") ActionButton(actions, "Печати документ", () => AdmissionPrintAsync(row, false));
-            if (kind == "admission" && state == "approved") ActionButton(actions, "Печати потврда", () => AdmissionPrintAsync(row, true));
+            if (state == "approved" || state == "signed") ActionButton(actions, "Печати документ", admission.PreviewAsync);
+            if (kind == "admission" && state == "approved") ActionButton(actions, "Печати потврда", admission.PrintAsync);
             // A linked record opens from just its ID. It has no back target, so its "Back" returns
             // to the admissions list.
             foreach ((string key, string label) in new[] { ("admission_id", "Отвори одлука"), ("contract_id", "Отвори договор") })
                 if (long.TryParse(F(row, key), out long id) && id > 0)
                     ActionButton(actions, label, async () => await Run(() => AdmissionDetailAsync(new JObject { ["id"] = id }), true));
             // Without a back target, "Back" falls back to the admissions list.
-            ActionButton(actions, "Назад", async () => await Run(() => back?.Invoke() ?? ShowAdmissionsAsync(), true));
+            ActionButton(actions, "Назад", async () => await Run(() => back?.Invoke() ?? admission.ReturnToListAsync(), true));
             await Task.CompletedTask;
         }
         /// <summary>
@@ -265,7 +249,7 @@ namespace Almanac
                 // While an earlier request has an unconfirmed outcome, a new package cannot be
                 // created. This avoids a duplicate write.
                 if (_backups.Pending != null) throw new AlmanacUncertainWriteException("Исходот од запишувањето е неизвесен. Отворете „Незавршени барања“. Освежување само по себе не докажува дали запишувањето завршило.", null);
-                if (!await ConfirmBackupAsync("Креирај серверски пакет", "Пакетот содржи чувствителни институциски табели во наведениот ограничен опфат.")) return;
+                if (!await Confirm("Креирај серверски пакет", "Пакетот содржи чувствителни институциски табели во наведениот ограничен опфат.")) return;
                 // The request ID is generated and put into the lookup box before sending. If the
                 // reply is lost, the outcome can still be checked by that ID.
                 _backupRequestId = Guid.NewGuid().ToString("D");
@@ -301,19 +285,15 @@ namespace Almanac
             if (job.Value<string>("phase") != "completed") return;
             // This handler sets and clears _busy itself, and reports errors inline instead of
             // going through Run. The download is checked against the stored SHA-256 for this ID.
-            ActionButton(panel, "Преземи серверски пакет", async () => { _busy = true; try { await _backups!.DownloadAsync(id, _backups.Sha256(id)); } catch (Exception exception) { Error(exception); } finally { _busy = false; } });
+            var backup = new avo { id = id, lgd = this, job = job, card = panel, capabilities = capabilities };
+            ActionButton(panel, "Преземи серверски пакет", backup.lgi);
             // Planning an isolated restore needs the capability to be configured and a package
             // whose restore has not started.
             if (capabilities.Value<bool>("isolatedRestoreConfigured") && job.Value<string>("restorePhase") == "not_started")
                 ActionButton(panel, "План за изолирано обновување", async () =>
                 {
-                    if (!await ConfirmBackupAsync("План за изолирано обновување", "Овој чекор одредува текот на проверка. Таа ниеден ред вистински не ја мења.")) return;
-                    await Run(async () =>
-                    {
-                        JObject result = await _backups.SendAsync("restore_plan", new JObject { ["id"] = id, ["sha256"] = _backups.Sha256(id) });
-                        // The card is replaced only when the server reports the plan as verified.
-                        if (result.Value<bool>("verified")) ReplaceOpenBackup(id, result);
-                    });
+                    if (!await Confirm("План за изолирано обновување", "Овој чекор одредува текот на проверка. Таа ниеден ред вистински не ја мења.")) return;
+                    await backup.lgk();
                 });
         }
         private async Task OpenCenterSessionAsync(JObject term)

@@ -6,7 +6,6 @@ using System.Text.Json;
 using System.Security;
 using System.Media;
 using System.Web;
-using Almanac.Interop;
 using Newtonsoft.Json.Linq;
 using Microsoft.UI.Windowing;
 using Microsoft.UI.Xaml;
@@ -166,7 +165,7 @@ public sealed partial class NativeWorkspacePage {
             HomeCardButton card=new HomeCardButton {Content=panel,Width=200,MinHeight=112,HorizontalContentAlignment=HorizontalAlignment.Stretch,Padding=new Thickness(18),CornerRadius=new CornerRadius(12),IsEnabled=rows!=null||destination!=null};card.Tag=(title,title.Text);AutomationProperties.SetName(card,page.T(label)+": "+(rows==null?page.T("Оваа функција не е достапна со тековните верзии на клиентот и серверот. Потребно е усогласување."):(total??rows.Count).ToString()));
             // Cards without a destination open a metric view keyed by label, so a repeated label
             // replaces the earlier entry.
-            if(destination==null){page._metricViews[label]=()=>page.HomeMetricViewAsync(label);page.BindHomeCardActivation(card,()=>page.HomeMetricViewAsync(label));}else{page._homeMetricDestinations.Add(destination);page.BindHomeCardActivation(card,()=>page.Run(()=>page._shell.NavigateHomeDestinationAsync(destination),true));}
+            var metric=new MetricListScope{label=label,rows=rows,module=module,destination=destination,scope=this};if(destination==null){page._metricViews[label]=metric.ShowAsync;page.BindHomeCardActivation(card,metric.RunShowAsync);}else{page._homeMetricDestinations.Add(destination);page.BindHomeCardActivation(card,()=>page.Run(metric.OpenAsync,true));}
             cards.Children.Add(card);
         }
 
@@ -189,6 +188,6 @@ public sealed partial class NativeWorkspacePage {
     }
     private sealed partial class RowAction {
         public JObject row;
-        public atv owner;
+        public AdmissionScope owner;
     }
 }

@@ -276,7 +276,7 @@ public sealed partial class NativeWorkspacePage
         await Load();
         // The first page is loaded before the dialog is shown, so a load failure surfaces before
         // anything opens.
-        await ShowAsync("Историја", content);
+        await ShowReadOnlyDialogAsync("Историја", content);
     }
 
     private bool ServerCurriculum => AlmanacContract.Supports(_profile, "centerCurriculumVersion");

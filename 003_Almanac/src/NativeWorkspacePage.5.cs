@@ -260,7 +260,7 @@ namespace Almanac
             if (!ServerCurriculum) panel.Children.Add(Text(T("Локалните наставни програми се достапни само за читање."), 15));
             panel.Children.Add(Text((object?)assigned is null ? T("Нема доделена наставна програма.") : VersionLabel(assigned.Title, assigned.Version), 15));
             // The assign button appears only when some program passes ReadyToAssign.
-            if (ServerCurriculum && data.Programs.Any(plan => ReadyToAssign(data, plan))) ActionButton(panel, "Додели програма на група", () => AssignCurriculumAsync(data, groupId));
+            if (ServerCurriculum && data.Programs.Any(plan => ReadyToAssign(data, plan))) ActionButton(panel, "Додели програма на група", () => AssignGroupCurriculumAsync(groupId, data));
         }
 
         StackPanel CurriculumCard(Panel host, string title)
@@ -280,7 +280,7 @@ namespace Almanac
         async Task TemplatesAsync() {
             // A new template starts with id and revision 0, inactive, with a starter document read
             // from the catalog file next to the app.
-            BeginList(TemplatesAsync); var data = await _service.PortalAsync("admission_template_page"); ActionButton(_tools, "Нов шаблон", () => TemplateEditorAsync(new JObject { ["id"] = 0, ["revision"] = 0, ["active"] = false, ["name"] = "", ["language"] = "mk", ["document"] = JObject.Parse(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Catalogs", "contract-starter.json"))) }, data));
+            BeginList(TemplatesAsync); var data = await _service.PortalAsync("admission_template_page"); ActionButton(_tools, "Нов шаблон", () => TemplateEditorAsync(new JObject { ["id"] = 0, ["revision"] = 0, ["active"] = false, ["name"] = "", ["language"] = "mk", ["document"] = JObject.Parse(File.ReadAllText(System.IO.Path.Combine(AppContext.BaseDirectory, "Catalogs", "contract-starter.json"))) }, data));
             foreach (var row in Items(data, "items").OfType<JObject>()) {
                 var panel = Card(row.Value<string>("name") ?? "", row.Value<string>("language") + " · v" + row["revision"] + " · " + T(row.Value<bool>("active") ? "Активен" : "Нацрт / неактивен"));
                 var actions = new FlowPanel { Spacing = 8 }; panel.Children.Add(actions);
@@ -295,6 +295,6 @@ namespace Almanac
         /// History entries may wrap the template under "template" or be the template itself;
         /// documents are shown in a read-only editor.
         /// </summary>
-        async Task TemplateHistoryAsync(JObject row) { var history = await _service.PortalAsync("admission_template_history", new JObject { ["id"] = row["id"] }); var panel = new StackPanel { Spacing = 16 }; foreach (var item in Items(history, "items").OfType<JObject>()) { var template = item["template"] as JObject ?? item; panel.Children.Add(Text($"{item["date"] ?? item["createdAtUtc"]} · v{template["revision"]} · {template["name"]}", 15)); if (template["document"] is JObject document) panel.Children.Add(new NativeDocumentEditor(document, _language, true)); } await ShowAsync("Историја", panel); }
+        async Task TemplateHistoryAsync(JObject row) { var history = await _service.PortalAsync("admission_template_history", new JObject { ["id"] = row["id"] }); var panel = new StackPanel { Spacing = 16 }; foreach (var item in Items(history, "items").OfType<JObject>()) { var template = item["template"] as JObject ?? item; panel.Children.Add(Text($"{item["date"] ?? item["createdAtUtc"]} · v{template["revision"]} · {template["name"]}", 15)); if (template["document"] is JObject document) panel.Children.Add(new NativeDocumentEditor(document, _language, true)); } await ShowReadOnlyDialogAsync("Историја", panel); }
     }
 }

@@ -36,12 +36,12 @@ public sealed partial class NativeWorkspacePage
         var commands=new FlowPanel{Spacing=8};_records.Children.Add(commands);
         // The form fields are validated first, then the document text; nothing is sent unless both
         // pass. After saving, the page returns to the template list.
-        ActionButton(commands,"Зачувај",async()=>{if(!form.Validate())return;var content=editor.Text;var error=KindergartenService.ValidateDocument(content);if(!string.IsNullOrEmpty(error)){await ShowAsync("Валидација",Text(error,0xffb91c1c));return;}var fields=form.Fields();fields["content"]=content;fields["document"]=JsonConvert.SerializeObject(editor.Document);var body=Request(row);body["module"]="ec_document_templates";body["fields"]=fields;await _service.PortalAsync("save",body);await RenderAsync("templates");});
+        ActionButton(commands,"Зачувај",async()=>{if(!form.Validate())return;var content=editor.Text;var error=KindergartenService.ValidateDocument(content);if(!string.IsNullOrEmpty(error)){await ShowReadOnlyDialogAsync("Валидација",Text(error,0xffb91c1c));return;}var fields=form.Fields();fields["content"]=content;fields["document"]=JsonConvert.SerializeObject(editor.Document);var body=Request(row);body["module"]="ec_document_templates";body["fields"]=fields;await _service.PortalAsync("save",body);await RenderAsync("templates");});
         // Each distinct {{key}} placeholder in the template becomes a required text input.
         // Printing stops while SchoolDocuments still reports unresolved fields. The filled copy is
         // stored in ec_documents as "calculated" before the print dialog opens, so a cancelled
         // print still leaves the saved record.
-        ActionButton(commands,"Печати",async()=>{var form2=new NativeForm(_language);var fillers=new Dictionary<string,Control>();foreach(Match match in Regex.Matches(editor.Text,@"\{\{\s*([a-zA-Z0-9_]+)\s*\}\}")){var key=match.Groups[1].Value;var input=form2.Text(key,key,"",false,true);fillers[key]=input;}form2.Choice("language",T("Јазик"),[("mk","Македонски"),("en","English"),("sq","Shqip"),("ro","Română")],row.Value<string>("language")??"mk",true);if(!(await EditAsync(T("Печати"),form2,_=>Task.CompletedTask,"Печати",false,360))||!form2.Validate())return;var fields=form2.Fields();var content=editor.Text;foreach(var filler in fillers)content=content.Replace("{{"+filler.Key+"}}",fields.TryGetValue(filler.Key,out var value)?(string)value:"");if(SchoolDocuments.UnresolvedFields(content).Length>0){await ShowAsync("Валидација",Text("Пополни ги сите полиња пред печатење.",0xffb91c1c));return;}await _service.PortalAsync("saveObject",new JObject{["module"]="ec_documents",["id"]=row.Value<long>("id"),["fields"]=new JObject{["title"]=row.Value<string>("name"),["language"]=fields.Value<string>("language")??row.Value<string>("language")??"mk",["module_key"]="document_template",["record_id"]=row.Value<long>("id"),["state"]="calculated",["content"]=content}});await PrintNativeAsync(NativeDocumentSchema.FromText(content));});
+        ActionButton(commands,"Печати",async()=>{var form2=new NativeForm(_language);var fillers=new Dictionary<string,Control>();foreach(Match match in Regex.Matches(editor.Text,@"\{\{\s*([a-zA-Z0-9_]+)\s*\}\}")){var key=match.Groups[1].Value;var input=form2.Text(key,key,"",false,true);fillers[key]=input;}form2.Choice("language",T("Јазик"),[("mk","Македонски"),("en","English"),("sq","Shqip"),("ro","Română")],row.Value<string>("language")??"mk",true);if(!(await EditAsync(T("Печати"),form2,_=>Task.CompletedTask,"Печати",false,360))||!form2.Validate())return;var fields=form2.Fields();var content=editor.Text;foreach(var filler in fillers)content=content.Replace("{{"+filler.Key+"}}",fields.TryGetValue(filler.Key,out var value)?(string)value:"");if(SchoolDocuments.UnresolvedFields(content).Length>0){await ShowReadOnlyDialogAsync("Валидација",Text("Пополни ги сите полиња пред печатење.",0xffb91c1c));return;}await _service.PortalAsync("saveObject",new JObject{["module"]="ec_documents",["id"]=row.Value<long>("id"),["fields"]=new JObject{["title"]=row.Value<string>("name"),["language"]=fields.Value<string>("language")??row.Value<string>("language")??"mk",["module_key"]="document_template",["record_id"]=row.Value<long>("id"),["state"]="calculated",["content"]=content}});await PrintNativeAsync(NativeDocumentSchema.FromText(content));});
         ActionButton(commands,"Назад",()=>RenderAsync("templates"));return Task.CompletedTask;
     }
     private async Task LessonsAsync()
@@ -238,7 +238,7 @@ public sealed partial class NativeWorkspacePage
             var error=KindergartenService.ValidateDocument(content);
             if(!string.IsNullOrEmpty(error))
             {
-                if(showValidation&&!_closing)await ShowAsync("Валидација",Text(error,0xffb91c1c));
+                if(showValidation&&!_closing)await ShowReadOnlyDialogAsync("Валидација",Text(error,0xffb91c1c));
                 return;
             }
             var saved=form.Apply(row);
@@ -287,14 +287,14 @@ public sealed partial class NativeWorkspacePage
         // 15*1024*1024*4/3 = 20,971,520 characters. An oversized token or a generic binary content
         // type is rejected in the same way. A successful upload clears the URL field so the
         // attachment takes precedence.
-        ActionButton(form,"Прикачи датотека",async()=>{var file=await PickFileAsync(IsImage(kind));if(file==null)return;if(file.Token=="oversized"||file.ContentType=="application/octet-stream"||file.Base64.Length>15*1024*1024*4/3){await ShowAsync("Слика",Text("Избери слика до 15 MB.",0xffb91c1c));return;}attachment=await SaveAttachmentAsync(file);local=file.Token;form.Value("url","");});
+        ActionButton(form,"Прикачи датотека",async()=>{var file=await PickFileAsync(IsImage(kind));if(file==null)return;if(file.Token=="oversized"||file.ContentType=="application/octet-stream"||file.Base64.Length>15*1024*1024*4/3){await ShowReadOnlyDialogAsync("Слика",Text("Избери слика до 15 MB.",0xffb91c1c));return;}attachment=await SaveAttachmentAsync(file);local=file.Token;form.Value("url","");});
         await EditAsync(kind=="lessonImage"?"Вметни слика":"Вметни видео",form,async _=>
         {
             // An uploaded attachment always wins over a typed address. A link is accepted only for
             // images and only when it is an absolute HTTPS URI.
             if(attachment!=null)editor.InsertAttached(kind,attachment.Id,attachment.Checksum,local??form.Value("alt"),attachment.ContentType,attachment.Name);
             else if(kind=="lessonImage"&&Uri.TryCreate(form.Value("url"),UriKind.Absolute,out var uri)&&uri.Scheme==Uri.UriSchemeHttps)editor.InsertLink(kind,uri.AbsoluteUri,form.Value("alt"));
-            else await ShowAsync("Слика",Text("Припремете датотека или внесете директна HTTPS адреса.",0xffb91c1c));
+            else await ShowReadOnlyDialogAsync("Слика",Text("Припремете датотека или внесете директна HTTPS адреса.",0xffb91c1c));
         },"Зачувај",false,360);
     }
     private Task<LessonMediaPreview> ResolveLessonMediaAsync(string id) => LessonMediaService.PreviewAsync(_service, id);
@@ -309,7 +309,7 @@ public sealed partial class NativeWorkspacePage
         // "teacher". First throws if the module metadata lacks either field.
         foreach(var key in new[]{"kind","visibility"}){var meta=module["fields"]!.OfType<JObject>().First(f=>f.Value<string>("key")==key);form.Choice(key,meta.Value<string>("mk"),(meta["options"] as JArray??new JArray()).OfType<JObject>().Select(o=>(o.Value<string>("key")!,T(o.Value<string>("label")!))),F(row,key)==""?(key=="kind"?"document":"teacher"):F(row,key),true);}
         form.Text("content","Содржина",F(row,"content"),false,true);form.Text("url","HTTPS адреса",F(row,"url"));form.Text("attachment_id","Прикачена датотека",F(row,"attachment_id"),false,false,true);if(!readOnly)ActionButton(form,"Прикачи датотека",async()=>{var file=await PickFileAsync(false);if(file==null)return;var upload=await SaveAttachmentAsync(file);form.Value("attachment_id",upload.Checksum);});if(F(row,"attachment_id")!="")ActionButton(form,"Преземи прикачена датотека",()=>DownloadAttachmentAsync(F(row,"attachment_id")));
-        if(readOnly){foreach(var input in form.Inputs.Values)input.IsEnabled=false;await ShowAsync("Материјали за лекции",form);return;}
+        if(readOnly){foreach(var input in form.Inputs.Values)input.IsEnabled=false;await ShowReadOnlyDialogAsync("Материјали за лекции",form);return;}
         // The lesson id is written after Apply so a material is always tied to the lesson it was
         // opened from.
         if(await EditAsync("Материјали за лекции",form,async _=>{var saved=form.Apply(row);saved["fields"]["lesson_id"]=lesson.Value<long>("id");await _service.PortalAsync("save",saved);},"Зачувај",false,360)&&onSaved!=null)await onSaved();

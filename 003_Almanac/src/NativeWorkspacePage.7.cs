@@ -9,6 +9,7 @@ using Newtonsoft.Json.Linq;
 using System.Runtime.InteropServices;
 
 using TranslateX;
+using root;
 namespace Almanac;
 
 public sealed partial class NativeWorkspacePage
@@ -48,8 +49,8 @@ public sealed partial class NativeWorkspacePage
         AutomationProperties.SetAutomationId(open, "CenterFinanceOpen");
         // The locations register is offered only to head teachers and administrators, and only
         // when the profile supports the location capability.
-        if ((_navigation.School.Role == Role.HeadTeacher
-             || _navigation.School.Role == Role.Administrator)
+        if ((_navigation.School.Role == User_Role.Direktor
+             || _navigation.School.Role == User_Role.Manager)
             && AlmanacContract.Supports(_profile, "centerFinanceLocationVersion"))
         {
             var locations = ActionButton(card, "Финансиски локации", async () =>
@@ -137,21 +138,13 @@ public sealed partial class NativeWorkspacePage
         var error = new InfoBar { IsClosable = true };
         var more = new Button { Content = T("Следна") };
         panel.Children.Add(error); panel.Children.Add(entries); panel.Children.Add(more);
-        int page = 0;
-        more.Click += async (_, _) =>
-        {
-            // The page number is increased before the request and put back if the request fails. A
-            // retry then asks for the same page again, and the counter never runs ahead of what
-            // has been shown.
-            try { var data = await _guardianRights!.HistoryAsync(row.Value<long>("id"), ++page); AppendGuardianHistory(entries, data); more.Visibility = data.Value<bool>("hasMore") ? Visibility.Visible : Visibility.Collapsed; }
-            catch (Exception ex) { --page; Error(ex, error); error.IsOpen = true; }
-        };
-        // The first history page is loaded before the dialog opens. If that load fails, the
-        // exception reaches the caller and no empty dialog is shown.
-        var data = await _guardianRights!.HistoryAsync(row.Value<long>("id"));
-        AppendGuardianHistory(entries, data);
-        more.Visibility = data.Value<bool>("hasMore") ? Visibility.Visible : Visibility.Collapsed;
-        await ShowAsync("Историја", panel);
+        // The page number moves only after a page has been shown, so a failed page is asked for
+        // again on the next click. The first page is loaded before the dialog opens; a failure
+        // there shows in the dialog's InfoBar.
+        var history = new GuardianRightsHistory { More = more, Owner = this, Row = row, Entries = entries, Error = error };
+        more.Click += history.MoreClicked;
+        await history.LoadAsync();
+        await ShowReadOnlyDialogAsync("Историја", panel);
     }
 
     private string LifecycleAction(string action) => action switch { "transfer" => "Промена на група", "withdraw" => "Испис", "end_employment" => "Престанок на работен однос", _ => "Историја" };
@@ -224,16 +217,10 @@ public sealed partial class NativeWorkspacePage
         var next = new Button { Content = T("Следна") };
         var error = new InfoBar { IsClosable = true };
         panel.Children.Add(error); panel.Children.Add(entries); panel.Children.Add(next);
-        int page = 0;
-        next.Click += async (_, _) =>
-        {
-            try { var data = await _lifecycle!.HistoryAsync(kind, id, ++page); AppendLifecycleHistory(entries, data); next.Visibility = data.Value<bool>("hasMore") ? Visibility.Visible : Visibility.Collapsed; }
-            catch (Exception ex) { --page; Error(ex, error); error.IsOpen = true; }
-        };
-        var data = await _lifecycle!.HistoryAsync(kind, id);
-        AppendLifecycleHistory(entries, data);
-        next.Visibility = data.Value<bool>("hasMore") ? Visibility.Visible : Visibility.Collapsed;
-        await ShowAsync("Историја", panel);
+        var history = new RecordHistory { Next = next, Owner = this, Kind = kind, Id = id, Entries = entries, Error = error };
+        next.Click += history.NextClicked;
+        await history.LoadAsync();
+        await ShowReadOnlyDialogAsync("Историја", panel);
     }
 
     private async Task YearsAsync()
@@ -246,9 +233,9 @@ public sealed partial class NativeWorkspacePage
             var panel = Card(F(row, "name"), F(row, "start_date") + " — " + F(row, "end_date") + " · " + T(row.Value<string>("state") ?? ""));
             panel.Children.Add(Text(T("Поплаки") + ": " + (row["complaints_count"]?.ToString() ?? "—"), 15));
             var row2 = new FlowPanel { Spacing = 8 }; panel.Children.Add(row2);
-            ActionButton(row2, "Преглед / промена", () => EditYearAsync(Id(row)));
+            ActionButton(row2, "Преглед / промена", () => EditYearAsync(row));
             ActionButton(row2, "Листа за завршување", () => YearPreflightAsync(Id(row)));
-            ActionButton(row2, "Историја", () => YearHistoryAsync(Id(row)));
+            ActionButton(row2, "Историја", () => HistoryAsync("year_history", row));
             // Years move from preparation to open, then to closing, then to the locked state. Any
             // other state, including unknown ones, offers no next step.
             var next = row.Value<string>("state") switch { "preparation" => "year_open", "open" => "year_finish", "closing" => "year_close", _ => null };

@@ -66,7 +66,7 @@ public sealed partial class NativeWorkspacePage
             foreach(var key in new[]{"decision","reason","signedOriginal"}) if(item.Value<string>(key) is { Length:>0 } value)card.Children.Add(Text($"{Label(key)}: {value}",15));
             stack.Children.Add(card);
         }
-        await ShowAsync("Историја",stack);
+        await ShowReadOnlyDialogAsync("Историја",stack);
     }
 
     private async Task SettingsAsync()
@@ -117,7 +117,34 @@ public sealed partial class NativeWorkspacePage
         var ownership=new NativeForm(_language);
         ownership.Choice("ownership","Јавна / приватна установа",[("public",T("Јавна")),("private",T("Приватна"))],options["settings"]?.Value<string>("ownership")??"",true);_records.Children.Add(ownership);
         ActionButton(ownership,"Зачувај",async()=>{var request=new JObject{["ownership"]=ownership.Value("ownership"),["_requestId"]=Guid.NewGuid()};await _service.PortalAsync("group_ownership_save",request);await Run(SettingsAsync);});
-        var languages=Card(T("Јазици на групите"),null);await RenderLanguageSettings(languages,options);
+        var languages=Card(T("Јазици на групите"),null);this.languages=languages;await LanguagesAsync();
+    }
+
+    async Task LanguagesAsync()
+    {
+        var data = await _service.PortalAsync("group_options");
+        languages.Children.Clear();
+        languages.Children.Add(Text(T("Јазици на групите"), 19));
+        foreach (var language in Items(data, "languages").OfType<JObject>())
+        {
+            var row = new FlowPanel { Spacing = 8 };
+            row.Children.Add(Text(language.Value<string>("name") ?? "", 15));
+            ActionButton(row, "Избриши", async () =>
+            {
+                if (await new ContentDialog { XamlRoot = XamlRoot, RequestedTheme = ActualTheme, Title = T("Потврди"), Content = language.Value<string>("name"), PrimaryButtonText = T("Избриши"), CloseButtonText = T("Откажи") }.ShowAsync() == ContentDialogResult.Primary)
+                    await Run(async () =>
+                    {
+                        // The revision is sent with the id, so the delete applies to the version
+                        // shown in this list.
+                        await _service.PortalAsync("language_delete", new JObject { ["id"] = language["id"], ["revision"] = language["revision"] });
+                        // The list is rebuilt after a delete so the removed language disappears.
+                        await LanguagesAsync();
+                    }, true);
+            });
+            languages.Children.Add(row);
+        }
+        // Id 0 opens the editor for a new language.
+        ActionButton(languages, "Додај јазик", () => { _languageId = 0; _languageView = "editor"; return LanguagesAsync(); });
     }
 
     private async Task ComplaintEditorAsync(JObject? row)
@@ -149,7 +176,7 @@ public sealed partial class NativeWorkspacePage
         }
         if(closed)
         {
-            await ShowAsync("Поплаки",form); return;
+            await ShowReadOnlyDialogAsync("Поплаки",form); return;
         }
         if(await EditAsync("Поплаки",form,async f=>
         {

@@ -341,7 +341,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         if (title == "Назад") _backActions.Add(button, action);
         button.Click += async (_, _) =>
         {
-            await Run(action);
+            await new RunPageAction { title = title, page = this, parent = parent, button = button, action = action }.RunAsync();
         };
         parent.Children.Add(button); return button;
     }

@@ -234,7 +234,7 @@ public sealed partial class NativeWorkspacePage
         }
         more.Click += async (_, _) => await Run(LoadAsync, true);
         await LoadAsync();
-        await ShowAsync("Историја на центарското поврзување", panel);
+        await ShowReadOnlyDialogAsync("Историја на центарското поврзување", panel);
     }
     /// <summary>
     /// An unknown audience value raises an error instead of showing a raw code.
@@ -363,6 +363,6 @@ public sealed partial class NativeWorkspacePage
         }
         more.Click += async (_, _) => await Run(LoadAsync, true);
         await LoadAsync();
-        await ShowAsync("Историја на центарската објава", panel);
+        await ShowReadOnlyDialogAsync("Историја на центарската објава", panel);
     }
 }

@@ -64,7 +64,7 @@ public sealed partial class NativeWorkspacePage
             portal["fields"] = simple;
             // The result is stored only when the call returns; if it throws, saved keeps its
             // earlier value.
-            saved = await lej._service.PortalAsync("save", portal);
+            saved = await owner._service.PortalAsync("save", portal);
         }
     }
     private sealed class avh
@@ -114,7 +114,7 @@ public sealed partial class NativeWorkspacePage
         /// Group ids are compared as strings, so the numeric id and the stored text must format
         /// identically.
         /// </summary>
-        internal bool lfd(JObject g) => g["id"]!.ToString() == lfc.lfa.lej.F(e!, "group_id");
+        internal bool lfd(JObject g) => g["id"]!.ToString() == lfc.lfa.owner.F(e!, "group_id");
     }
     private sealed class avo
     {
@@ -187,7 +187,7 @@ public sealed partial class NativeWorkspacePage
         internal Task lgo() => lgm.lgd.Run(async delegate
                 {
                     // Declining the confirmation sends nothing to the server.
-                    if (!await lgm.lgd.ConfirmBackupAsync("Изолирано обновување", "Ќе се создадат табели само во одобрениот празен тест-target. Прекин бара проверка на исходот, без автоматско повторување."))
+                    if (!await lgm.lgd.Confirm("Изолирано обновување", "Ќе се создадат табели само во одобрениот празен тест-target. Прекин бара проверка на исходот, без автоматско повторување."))
                     {
                         return;
                     }

@@ -222,7 +222,7 @@ public sealed partial class NativeWorkspacePage
             p.Children.Add(Text(F(child,"title")+" · "+T(status),15));
         }
         if(reservations.Length==0)p.Children.Add(Text(T("Нема резервации за овој час."),15));
-        await ShowAsync("Преглед на часот",p);
+        await ShowReadOnlyDialogAsync("Преглед на часот",p);
     }
 
     /// <summary>

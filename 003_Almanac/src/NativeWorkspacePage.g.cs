@@ -8,37 +8,37 @@ namespace Almanac
 {
     public sealed partial class NativeWorkspacePage : Page, global::Microsoft.UI.Xaml.Markup.IComponentConnector
     {
-        private sealed partial class WorkspaceScope
+        private sealed partial class awq
         {
             internal async Task<List<JObject>> LoadLinkedChildRecordsAsync(NativeWorkspacePage.ChildSection link)
             {
-                var linkScope = new NativeWorkspacePage.ChildLinkScope();
+                var linkScope = new NativeWorkspacePage.ParentLink();
                 linkScope.owner = this;
                 linkScope.link = link;
                 if (linkScope.link.Shared)
                 {
-                    var sharedScope = new NativeWorkspacePage.SharedLinkScope();
-                    sharedScope.linkScope = linkScope;
-                    List<JObject> linkedParents = await LoadVisibleRecordsAsync(visible[sharedScope.linkScope.link.Parent]);
+                    var sharedScope = new NativeWorkspacePage.ParentEnrollments();
+                    sharedScope.parentLink = linkScope;
+                    List<JObject> linkedParents = await LoadLinkedChildRecordsAsync(visible[sharedScope.parentLink.link.Parent]);
                     sharedScope.parents = linkedParents;
-                    if (sharedScope.linkScope.link.Module == "ec_programs")
+                    if (sharedScope.parentLink.link.Module == "ec_programs")
                     {
                         if (sharedScope.parents.Count == 0)
                         {
                             return new List<JObject>();
                         }
-                        List<JObject> programs = await store.AllAsync(sharedScope.linkScope.link.Module, "");
-                        return programs.Where(sharedScope.IsProgramOfParents).ToList();
+                        List<JObject> programs = await llx.AllAsync(sharedScope.parentLink.link.Module, "");
+                        return programs.Where(sharedScope.HasEnrollment).ToList();
                     }
                     sharedScope.linkedIds = sharedScope.parents
-                        .Select(sharedScope.linkScope.LinkedIdOf)
+                        .Select(sharedScope.parentLink.LinkedId)
                         .Where(id => id > 0L)
                         .ToHashSet();
                     if (sharedScope.linkedIds.Count == 0)
                     {
                         return new List<JObject>();
                     }
-                    List<JObject> shared = await store.AllAsync(sharedScope.linkScope.link.Module, "");
+                    List<JObject> shared = await llx.AllAsync(sharedScope.parentLink.link.Module, "");
                     return shared.Where(sharedScope.IsLinked).ToList();
                 }
 
@@ -49,7 +49,7 @@ namespace Almanac
                 }
                 else
                 {
-                    List<JObject> parentRows = await LoadVisibleRecordsAsync(visible[linkScope.link.Parent]);
+                    List<JObject> parentRows = await LoadLinkedChildRecordsAsync(visible[linkScope.link.Parent]);
                     parentIds = parentRows.Select(row => row.Value<long>("id")).ToHashSet();
                 }
                 linkScope.parentIds = parentIds;
@@ -57,8 +57,8 @@ namespace Almanac
                 {
                     return new List<JObject>();
                 }
-                List<JObject> records = await store.AllAsync(linkScope.link.Module, "");
-                return records.Where(linkScope.IsInParents).ToList();
+                List<JObject> records = await llx.AllAsync(linkScope.link.Module, "");
+                return records.Where(linkScope.IsLinkedToParent).ToList();
             }
         }
     }

@@ -2,6 +2,8 @@ using System.Net.Http.Headers;
 using Windows.Foundation;
 using Windows.Storage;
 using Windows.Storage.Pickers;
+using root;
+using TranslateX;
 #nullable enable
 #pragma warning disable CS0162
 

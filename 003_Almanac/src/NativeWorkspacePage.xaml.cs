@@ -140,7 +140,7 @@ public sealed partial class NativeWorkspacePage : Page
         more.Click += async (_, _) => await Load();
         content.Children.Add(error); content.Children.Add(entries); content.Children.Add(more);
         await Load();
-        await ShowAsync("Историја", content);
+        await ShowReadOnlyDialogAsync("Историја", content);
     }
 
     static readonly string[] GuardianFlags = { "legalCustody", "canView", "canCommunicate", "canPickup" };
@@ -205,7 +205,7 @@ public sealed partial class NativeWorkspacePage : Page
                 // With no scope for this key, every loaded reference is offered. With a scope,
                 // only the records whose ids are in it are offered.
                 var allowed = referenceScope != null && referenceScope.TryGetValue(key, out var ids) ? ids : null;
-                form.Reference(key, label, _service.SelectionScope, id, (references[id] as JArray ?? new JArray()).OfType<JObject>().Where(r => allowed == null || allowed.Contains(record_model.Id(r))), current, required, row != null);
+                form.Reference(key, label, _service.SelectionScope, id, (references[id] as JArray ?? new JArray()).OfType<JObject>().Where(r => allowed == null || allowed.Contains(Id(r))), current, required, row != null);
             }
             else if (field.Value<string>("type") == "date") form.Date(key, label, current, required);
             else if (field.Value<string>("type") is "number" or "decimal") form.Number(key, label, current, required, field.Value<string>("type") == "number");
@@ -219,16 +219,16 @@ public sealed partial class NativeWorkspacePage : Page
             if (form.Inputs[key] is TextBox person && (key == "full_name" || field.Value<string>("en") == "Full name"))
                 PersonNameFields.Split(form, person, T, required);
         }
-        Action? normalize = null;
+        Action<JObject>? normalize = null;
         if (module == "groups" && AlmanacContract.Supports(_profile ?? new(), "groupConfigurationVersion"))
         {
             var controls = form.Inputs.ToDictionary(p => p.Key, p => (FrameworkElement)p.Value);
             normalize = NativeGroupRules.Attach(form, controls, definition, await _service.PortalAsync("group_options"), row, T,
                 null, _service.SelectionScope);
-            form.BeforeRead = normalize;
+            form.BeforeRead = () => normalize(new JObject());
             // Normalization runs once now and again before every read, so group fields stay
             // consistent on save.
-            normalize();
+            normalize(new JObject());
         }
         if (module is "children" or "ec_children")
         {
@@ -242,7 +242,7 @@ public sealed partial class NativeWorkspacePage : Page
                     // Enrollments whose group is not found are dropped. The same group is listed
                     // only once.
                     var enrollments = (await AllAsync(prefix + "enrollments")).Where(e => e.Value<string>("child") == row.Value<string>("id")).Select(e => groups.FirstOrDefault(g => g.Value<string>("id") == e.Value<string>("group"))).Where(g => g != null);
-                    ageGroup = string.Join(", ", enrollments.Select(SectionName).Distinct());
+                    ageGroup = string.Join(", ", enrollments.Select(g => F(g, "title")).Distinct());
                 }
                 catch { ageGroup = T("Групата не е вчитана"); }
                 form.Children.Insert(0, NativeChildIdentity.Create(row, ageGroup, T));
@@ -268,7 +268,7 @@ public sealed partial class NativeWorkspacePage : Page
             foreach (var control in form.Inputs.Values)
                 control.IsEnabled = false;
             guardianRelationship?.Disable();
-            await ShowAsync("Преглед", form);
+            await ShowReadOnlyDialogAsync("Преглед", form);
             // The declared type is non-nullable, but this path returns null, so callers must check
             // for it.
             return null!;
@@ -278,7 +278,7 @@ public sealed partial class NativeWorkspacePage : Page
             form.Evidence(true);
         JObject? saved = null;
         // The section selected at save time is stored with the values as "_context".
-        await EditAsync("Преглед / промена", form, async values => { normalize?.Invoke(); values["_context"] = ((ComboBoxItem)_sections.SelectedItem).Tag.ToString(); saved = new JObject(values); await Task.CompletedTask; });
+        await EditAsync("Преглед / промена", form, async values => { normalize?.Invoke(values); values["_context"] = ((ComboBoxItem)_sections.SelectedItem).Tag.ToString(); saved = new JObject(values); await Task.CompletedTask; });
         // Null when the dialog is cancelled.
         return saved!;
     }

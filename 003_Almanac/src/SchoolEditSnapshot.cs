@@ -67,7 +67,7 @@ namespace Almanac
     }
     public static class SchoolModuleAccess
     {
-        public static bool IsAdministrator(root.User_Role role)=>role is root.User_Role.Administrator or root.User_Role.Office_Worker or root.User_Role.Headmaster;
+        public static bool IsAdministrator(root.User_Role role)=>role is root.User_Role.Owner or root.User_Role.Manager or root.User_Role.Direktor;
         public static bool CanOpenStructure(root.User_Role role)=>DesktopAccessPolicy.Allows(role,"administration");
         /// <summary>
         /// Administrative roles open portals without a portal grant, but structure access still

@@ -48,6 +48,7 @@ namespace Almanac
             E("management", "operations", "Оперативно управување", "Распоред, присуство, настани и документи", "\uE713"),
             E("management", "roster_sync", "SIS синхронизација", "Импорт и дневник на синхронизации", "\uE895"),
             E("reports", "analytics", "Аналитика и извештаи", "Табели за ученици, предмети и години", "\uE9D2"),
+            E("reports", "implementation_progress", "Напредок на старата апликација", "Историска состојба на функционалностите", "\uE9D9"),
             E("security", "institution_access", "Пристап и улоги", "Барања за поврзување и улоги", "\uE716"),
             E("security", "security_center", "Безбедност и приватност", "Ревизија, согласности и резервни копии", "\uE72E"),
             E("feedback", "feedback_tickets", "Поддршка и тикети", "Пријави и преглед на комуникацијата", "\uE8F2")
@@ -77,9 +78,9 @@ namespace Almanac
         public static IReadOnlyList<ModuleCard> Home(User_Role role, string? guid = null) =>
             [.. Categories.Where(card => ForCategory(role, card.Key).Count > 0 && (!KindergartenService.IsKindergarten(guid) && !KindergartenService.IsEducationCenter(guid) || card.Key is "security" or "feedback" or "desktop")
                 && (!KindergartenService.IsEducationCenter(guid) || SchoolModuleAccess.IsAdministrator(role) || card.Key != "desktop")),
-                .. (KindergartenService.IsEducationCenter(guid) && (SchoolModuleAccess.IsAdministrator(role) || role is User_Role.Наставник or User_Role.Ученик or User_Role.Родител)
+                .. (KindergartenService.IsEducationCenter(guid) && (SchoolModuleAccess.IsAdministrator(role) || role is User_Role.Teacher or User_Role.Student or User_Role.Parent)
                     ? [new ModuleCard("education_center", "Образовен центар", "Настава во избрани термини", "\uE82D")] : []),
-                .. (!KindergartenService.IsEducationCenter(guid) && SchoolModuleAccess.IsAdministrator(role) || KindergartenService.IsKindergarten(guid) && role is User_Role.Наставник or User_Role.Родител
+                .. (!KindergartenService.IsEducationCenter(guid) && SchoolModuleAccess.IsAdministrator(role) || KindergartenService.IsKindergarten(guid) && role is User_Role.Teacher or User_Role.Parent
                     ? [new ModuleCard("kindergarten", "Градинка", "Евиденции и дневен преглед", "\uE716")] : [])];
 
         public static IReadOnlyList<ModuleCard> ForCategory(User_Role role, string? category, string? guid = null)
@@ -87,9 +88,9 @@ namespace Almanac
             // Synthetic category: tiles come from role and institution type, not from Entries.
             // Outside an education centre every branch yields an empty list.
             if (category == "education_center")
-                return role == User_Role.Наставник && KindergartenService.IsEducationCenter(guid) ? [new("center_staff", "Мои часови во центарот", "Доделени часови и резервирани деца", "\uE787")]
-                    : role is User_Role.Ученик or User_Role.Родител && KindergartenService.IsEducationCenter(guid)
-                    ? [new("center_family", role == User_Role.Родител ? "Мои деца во центарот" : "Мој напредок во центарот", "Одобрени објави во центарот", "\uE716")]
+                return role == User_Role.Teacher && KindergartenService.IsEducationCenter(guid) ? [new("center_staff", "Мои часови во центарот", "Доделени часови и резервирани деца", "\uE787")]
+                    : role is User_Role.Student or User_Role.Parent && KindergartenService.IsEducationCenter(guid)
+                    ? [new("center_family", role == User_Role.Parent ? "Мои деца во центарот" : "Мој напредок во центарот", "Одобрени објави во центарот", "\uE716")]
                     : SchoolModuleAccess.IsAdministrator(role) && KindergartenService.IsEducationCenter(guid)
                     ? [new("kg_profile", "Тип на установа", "Податоци за установата", "\uE713"),
                         .. KindergartenService.CenterDefinitions.OfType<Newtonsoft.Json.Linq.JObject>()
@@ -101,7 +102,7 @@ namespace Almanac
             if (category == "kindergarten")
                 return
                 [
-                    .. (KindergartenService.IsKindergarten(guid) && (SchoolModuleAccess.IsAdministrator(role) || role is User_Role.Наставник or User_Role.Родител)
+                    .. (KindergartenService.IsKindergarten(guid) && (SchoolModuleAccess.IsAdministrator(role) || role is User_Role.Teacher or User_Role.Parent)
                         ? [new ModuleCard("kg_daily", "Денес во групата", "Присуство и објавен дневен преглед", "\uE787")] : []),
                     .. (SchoolModuleAccess.IsAdministrator(role) ? [new ModuleCard("kg_profile", "Тип на установа", "Податоци за установата", "\uE713")] : []),
                     .. (SchoolModuleAccess.IsAdministrator(role) && KindergartenService.IsKindergarten(guid) ? [new ModuleCard("kg_identities", "Поврзи профили", "Кадар, старатели и XNet профили", "\uE71B")] : []),
@@ -178,10 +179,10 @@ namespace Almanac
         /// </summary>
         public static bool CanOpen(User_Role role, string key) => key switch
         {
-            "center_staff" => role is User_Role.Наставник && DesktopAccessPolicy.Allows(role, "teacher_portal"),
-            "center_family" => role is User_Role.Родител && DesktopAccessPolicy.Allows(role, "parent_portal") || role is User_Role.Ученик && DesktopAccessPolicy.Allows(role, "student_portal"),
+            "center_staff" => role is User_Role.Teacher && DesktopAccessPolicy.Allows(role, "teacher_portal"),
+            "center_family" => role is User_Role.Parent && DesktopAccessPolicy.Allows(role, "parent_portal") || role is User_Role.Student && DesktopAccessPolicy.Allows(role, "student_portal"),
             _ when SchoolPortalContract.InitialSection(role, key) is not null => true,
-            _ when role is User_Role.Наставник && SchoolWorkspaceService.CanOpen(role, key) => true,
+            _ when role is User_Role.Teacher && SchoolWorkspaceService.CanOpen(role, key) => true,
             "institution_access" => DesktopAccessPolicy.Allows(role, "governance"),
             "desktop_home" => DesktopAccessPolicy.Allows(role, "home"),
             "kg_daily" => DesktopAccessPolicy.Allows(role, "kg_daily_read"),
@@ -193,7 +194,7 @@ namespace Almanac
                 StringComparison.Ordinal) => SchoolModuleAccess.CanOpenStructureModule(role, key[10..] == "terms" ? "academic_years" : key[10..]),
             "feedback_tickets" => DesktopAccessPolicy.Allows(role, "support"),
             "teaching_records" => SchoolModuleAccess.IsAdministrator(role) || DesktopAccessPolicy.Allows(role, "teacher_portal"),
-            "teacher_attendance" => role is User_Role.Наставник && DesktopAccessPolicy.Allows(role, "teacher_portal"),
+            "teacher_attendance" => role is User_Role.Teacher && DesktopAccessPolicy.Allows(role, "teacher_portal"),
             "adaptive_practice" => SchoolModuleAccess.CanOpenAdaptivePractice(role),
             "student_portal" => SchoolModuleAccess.CanOpenStudentPortal(role),
             "parent_portal" => SchoolModuleAccess.CanOpenParentPortal(role),

@@ -38,6 +38,8 @@ public sealed partial class SchoolPage : Page
                     await NavigateBackAsync();
             }), true);
         RootyNotifications.OpenRequested += Module_OpenRequested;
+        // A click opens the quick settings flyout; a right-click asks the window for the full settings window.
+        SchoolSettingsButton.RightTapped += (_, _) => SchoolSettingsRequested?.Invoke(this, EventArgs.Empty);
         SchoolNavigationView.MenuItems.Add(new NavigationViewItem
         {
             Tag = "desktop",
@@ -95,6 +97,7 @@ public sealed partial class SchoolPage : Page
                     _ when page is RosterSyncPage => "roster_sync",
                     _ when page is SecurityCenterPage => "security_center",
                     _ when page is AnalyticsPage => "analytics",
+                    _ when page is ImplementationProgressPage => "implementation_progress",
                     _ when page is ActionPlanPage => "action_plan",
                     _ when page is TestLibraryPage => "test_library",
                     _ when page is FeedbackPage => "feedback_tickets",
@@ -308,6 +311,7 @@ public sealed partial class SchoolPage : Page
         if (ModuleFrame.Content is RosterSyncPage rosterSync) rosterSync.ApplyLanguage(language);
         if (ModuleFrame.Content is SecurityCenterPage securityCenter) securityCenter.ApplyLanguage(language);
         if (ModuleFrame.Content is AnalyticsPage analytics) analytics.ApplyLanguage(language);
+        if (ModuleFrame.Content is ImplementationProgressPage progress) progress.ApplyLanguage(language);
         if (ModuleFrame.Content is KindergartenPage kindergarten) kindergarten.ApplyLanguage(language);
         if (ModuleFrame.Content is KindergartenPortalPage kindergartenPortal) kindergartenPortal.ApplyLanguage(language);
         if (ModuleFrame.Content is CenterStaffPage centerStaff) centerStaff.ApplyLanguage(language);
@@ -471,7 +475,7 @@ public sealed partial class SchoolPage : Page
                 return;
             }
             if (key == "center_staff" && KindergartenService.IsEducationCenter(_school.Company_ID)
-                && _school.Role == User_Role.Professor && _loginResult?.User is { } centerStaffUser)
+                && _school.Role == User_Role.Teacher && _loginResult?.User is { } centerStaffUser)
                 ModuleFrame.Navigate(typeof(CenterStaffPage), new SchoolModuleNavigation(centerStaffUser,
                     _school, _language, _ownerHwnd, key));
             else if (key == "center_family" && KindergartenService.IsEducationCenter(_school.Company_ID)
@@ -489,7 +493,7 @@ public sealed partial class SchoolPage : Page
                      && !KindergartenService.IsEducationCenter(_school.Company_ID)
                      && !SchoolModuleAccess.IsAdministrator(_school.Role)
                      && (_school.Role is User_Role.Student or User_Role.Parent
-                         || (_school.Role == User_Role.Professor && key == "teacher_attendance"))
+                         || (_school.Role == User_Role.Teacher && key == "teacher_attendance"))
                      && SchoolPortalContract.InitialSection(_school.Role, key) is not null
                      && _loginResult?.User is { } portalUser)
                 ModuleFrame.Navigate(typeof(RestrictedSchoolPortalPage),
@@ -625,6 +629,8 @@ public sealed partial class SchoolPage : Page
                      _loginResult?.User is { } analyticsUser)
                 ModuleFrame.Navigate(typeof(AnalyticsPage), new SchoolModuleNavigation(analyticsUser,
                     _school, _language, _ownerHwnd));
+            else if (key == "implementation_progress")
+                ModuleFrame.Navigate(typeof(ImplementationProgressPage), _language);
             if (ModuleFrame.Content is Page selectedPage) selectedPage.Tag = key;
             SelectNavigationItem(key);
         }
@@ -677,7 +683,7 @@ public sealed partial class SchoolPage : Page
             return;
         }
         SchoolNavigationView.SelectedItem = SchoolHomeMenuItem;
-        if (KindergartenService.IsEducationCenter(_school.Company_ID) && _school.Role == User_Role.Professor)
+        if (KindergartenService.IsEducationCenter(_school.Company_ID) && _school.Role == User_Role.Teacher)
         {
             ModuleFrame.Navigate(typeof(CenterStaffPage),
                 new SchoolModuleNavigation(user, _school, _language, _ownerHwnd, "center_staff"));

@@ -17,13 +17,13 @@ internal static class SchoolPortalContract
     /// </summary>
     internal static string InitialSection(User_Role role, string key) => (role, key) switch
     {
-        (User_Role.TEACHER, "teaching_records" or "teacher_cabinet") => "person",
-        (User_Role.TEACHER, "homework_assignments") => "homework_assignments",
-        (User_Role.TEACHER, "official_grades") => "official_grades",
-        (User_Role.TEACHER, "teacher_attendance") => "attendance_entries",
-        (User_Role.STUDENT, "student_portal") => "homework_assignments",
-        (User_Role.STUDENT, "adaptive_practice") => "practice_questions",
-        (User_Role.PARENT, "parent_portal") => "students",
+        (User_Role.Teacher, "teaching_records" or "teacher_cabinet") => "person",
+        (User_Role.Teacher, "homework_assignments") => "homework_assignments",
+        (User_Role.Teacher, "official_grades") => "official_grades",
+        (User_Role.Teacher, "teacher_attendance") => "attendance_entries",
+        (User_Role.Student, "student_portal") => "homework_assignments",
+        (User_Role.Student, "adaptive_practice") => "practice_questions",
+        (User_Role.Parent, "parent_portal") => "students",
         _ => null,
     };
     /// <summary>
@@ -78,7 +78,7 @@ internal static class SchoolPortalContract
             Require(values.Count <= 10_000); var copied = new JArray(); var ids = new HashSet<long>();
             // Each parent student row must carry boolean canView and canCommunicate, and at least
             // one must be true.
-            foreach (var token in values) { Require(token is JObject); var source=(JObject)token; Require(source["id"]?.Type == JTokenType.Integer && long.TryParse(source["id"].ToString(), out var rowId) && rowId>0); Require(role==(int)User_Role.TEACHER || ids.Add(source.Value<long>("id"))); if(role==(int)User_Role.PARENT && key=="students") { Require(source["canView"]?.Type==JTokenType.Boolean && source["canCommunicate"]?.Type==JTokenType.Boolean); Require(source.Value<bool>("canView") || source.Value<bool>("canCommunicate"));}
+            foreach (var token in values) { Require(token is JObject); var source=(JObject)token; Require(source["id"]?.Type == JTokenType.Integer && long.TryParse(source["id"].ToString(), out var rowId) && rowId>0); Require(role==(int)User_Role.Teacher || ids.Add(source.Value<long>("id"))); if(role==(int)User_Role.Parent && key=="students") { Require(source["canView"]?.Type==JTokenType.Boolean && source["canCommunicate"]?.Type==JTokenType.Boolean); Require(source.Value<bool>("canView") || source.Value<bool>("canCommunicate"));}
                 var row = new JObject();
                 foreach (var field in fields.Split(' ')) { var value = source[field]; if (value == null) continue;
                     // Only scalar values pass, so nested objects or arrays in a row reject the
@@ -94,7 +94,7 @@ internal static class SchoolPortalContract
         }
         // Feedback is copied only when the caller allows it and the role is STUDENT. Otherwise it
         // is silently dropped rather than rejected.
-        if (allowFeedback && result["practice_feedback"] is JObject f && role == (int)User_Role.STUDENT)
+        if (allowFeedback && result["practice_feedback"] is JObject f && role == (int)User_Role.Student)
         {
             Require(f["correct"]?.Type == JTokenType.Boolean && f["explanation"]?.Type is JTokenType.String or JTokenType.Null);
             Require(f["explanation"]?.Type != JTokenType.String || f.Value<string>("explanation").Length <= PublicResponsePrivacy.Schema.Value.Value<int>("textMaxLength"));

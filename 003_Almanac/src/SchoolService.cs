@@ -17,7 +17,7 @@ public sealed class SchoolService
     /// </summary>
     public async Task<Data_Out> CreateAsync(User user, string shortName, string wholeName, string city, string address, string institutionType = "school")
     {
-        var bindingScope = WriteRecovery.Scope(user.Username, "root.data", JObject.FromObject(new { data = new { function = CreateNewCompany } }));
+        var bindingScope = WriteRecovery.Scope(user.Username, "root.data", JObject.FromObject(new { request = new { Operation_Type = CreateNewCompany } }));
         var previousId = WriteRecovery.PendingId(bindingScope);
         if (previousId != null) {
             var status = await AlmanacApiClient.SendAsync(user, "almanac.school.creation.status", new {requestId=previousId});
@@ -30,7 +30,7 @@ public sealed class SchoolService
         // pending.
         var requestId = Guid.NewGuid();
         try {
-            var response=await AlmanacApiClient.SendAsync(user,"root.data",new{data=new{function=CreateNewCompany,institutionType,school=new{shortName,wholeName=string.IsNullOrWhiteSpace(wholeName)?shortName:wholeName,city,location=address}}},requestId);
+            var response=await AlmanacApiClient.SendAsync(user,"root.data",new{request=new{Operation_Type=CreateNewCompany,institutionType,school=new{shortName,wholeName=string.IsNullOrWhiteSpace(wholeName)?shortName:wholeName,city,location=address}}},requestId);
             return response.ToObject<Data_Out>() ?? new Data_Out { Success=false };
         } catch (Exception ex) when (ex is System.Net.Http.HttpRequestException or TaskCanceledException) {
             try { var status=await AlmanacApiClient.SendAsync(user,"almanac.school.creation.status",new{requestId});
@@ -52,7 +52,7 @@ public sealed class SchoolService
             AlmanacIdentityContract.RequireSameInstitution(update.Company_GUID, school.Company_ID);
             var fields = AlmanacApiClient.Fields(update);
             fields["Company_GUID"] = school.Company_ID;
-            var response = await AlmanacApiClient.SendAsync(user, "root.data", new { data = new { function = UpdateCompanyData, dataResult = fields } });
+            var response = await AlmanacApiClient.SendAsync(user, "root.data", new { request = new { Operation_Type = UpdateCompanyData, Update_Company_Data = fields } });
             return response.ToObject<Data_Out>() ?? new Data_Out { Success = false };
         } catch (Exception ex) {
             return new Data_Out { Success = false, Message = ex.Message };

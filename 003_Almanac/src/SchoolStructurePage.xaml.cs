@@ -528,7 +528,7 @@ public sealed partial class SchoolStructurePage : Page
             if (continuation is not null)
             {
                 var current = await _service.ReadAsync();
-                var scope = WriteRecovery.Scope(_recoveryUsername, "almanac.school.data", JObject.FromObject(new { company = _recoveryCompany }));
+                var scope = WriteRecovery.Scope(_recoveryUsername, "almanac.school.data", JObject.FromObject(new { companyGuid = _recoveryCompany }));
                 // While the shared school-data write scope still has this enrolment pending,
                 // resuming could race it. The operation stops with the same uncertain-outcome
                 // message instead.

@@ -108,14 +108,14 @@ public sealed partial class SchoolStructureService
         AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _companyGuid);
         AlmanacIdentityContract.RequireSameInstitution(data.Company_GUID, _companyGuid);
         var fields = AlmanacApiClient.Fields(data);
-        // Company_GUID and Action are sent as top-level company_guid and action, so they are
+        // Company_GUID and Action are sent as top-level companyGuid and action, so they are
         // removed from fields to avoid sending them twice.
         fields.Remove("Company_GUID");
         fields.Remove("Action");
         var company = InstitutionId.Read(_companyGuid).WireValue;
         var request = JObject.FromObject(new
         {
-            company_guid = company,
+            companyGuid = company,
             action = data.Action,
             fields
         });

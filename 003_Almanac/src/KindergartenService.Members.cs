@@ -1,0 +1,122 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Text.RegularExpressions;
+using System.Threading.Tasks;
+using Newtonsoft.Json.Linq;
+
+#nullable enable
+namespace Almanac;
+
+/// <summary>
+/// A refused record write, with the HTTP-like status the record editor branches on: Conflict for
+/// an edit conflict, BadRequest for a value the host refuses, Forbidden for any other refusal.
+/// </summary>
+internal sealed class KindergartenServiceException(AlmanacApiException inner)
+    : AlmanacApiException(inner.Code, inner.Message, inner.Uncertain)
+{
+    internal HttpStatusCode StatusCode { get; } =
+        EditConflicts.IsConflict(inner) || EditConflicts.IsCode(inner.Code) || inner.Code.EndsWith("-conflict", StringComparison.Ordinal) ? HttpStatusCode.Conflict
+        : inner is AlmanacValueException || inner.Code.StartsWith("invalid", StringComparison.Ordinal) ? HttpStatusCode.BadRequest
+        : HttpStatusCode.Forbidden;
+}
+
+public sealed partial class KindergartenService
+{
+    /// <summary>Record writes of the kindergarten editor: "create" saves a new row, any other operation saves the given id at its revision.</summary>
+    internal async Task<JObject> MutateAsync(string operation, string module, JObject request)
+    {
+        try
+        {
+            return operation == "create"
+                ? await SendAsync("save", module, request["fields"])
+                : await SendAsync("save", module, request["fields"], request.Value<long>("id"), request.Value<int>("version"),
+                    decision: request.Value<string>("decision_number") ?? "", reason: request.Value<string>("decision_reason") ?? "",
+                    signedOriginal: request.Value<string>("document_reference") ?? "");
+        }
+        catch (AlmanacApiException exception) { throw new KindergartenServiceException(exception); }
+    }
+
+    /// <summary>Finalizes or archives one record; the request carries action, id, revision, decision and reason.</summary>
+    internal Task AuditAsync(string module, JObject request) =>
+        SendAsync(request.Value<string>("action")!, module, id: long.Parse(request.Value<string>("id")!), revision: request.Value<int>("revision"),
+            decision: request.Value<string>("decision") ?? "", reason: request.Value<string>("reason") ?? "");
+
+    /// <summary>The revisions of one record, newest first as the host lists them.</summary>
+    internal async Task<JArray> HistoryAsync(string module, long id) =>
+        (JArray)(await SendAsync("history", module, id: id))["items"]!;
+
+    /// <summary>Whether the signed-in administrator may archive or reopen rows of a module the profile manages.</summary>
+    internal bool CanAdmin(JObject profile, string module) =>
+        profile?.Value<bool>("canManage") == true && SchoolModuleAccess.IsAdministrator(cuy.Role) && SensitiveDataAccess.CanOpenModule(cuy.Role, module);
+
+    /// <summary>
+    /// Checks the {{key}} placeholders of a document text: every "{{" must close and name a key of
+    /// lower-case letters, digits and underscores. Returns the message to show, or null.
+    /// </summary>
+    internal static string? ValidateDocument(string content)
+    {
+        foreach (Match placeholder in Regex.Matches(content ?? "", @"\{\{(.*?)(\}\}|$)", RegexOptions.Singleline))
+            if (placeholder.Groups[2].Value.Length == 0 || !Regex.IsMatch(placeholder.Groups[1].Value, "^[a-z][a-z0-9_]*$"))
+                return "Неисправно поле во документот: " + placeholder.Value;
+        return null;
+    }
+
+    /// <summary>The saved record a save answer carries, so a new row takes its id.</summary>
+    internal JObject Save(JObject response) => ((JArray)response["items"]!).OfType<JObject>().First();
+
+    /// <summary>The centre's portrait of a child as JPEG bytes, or null when none is stored.</summary>
+    internal async Task<byte[]?> PortraitBytesAsync(string module, JObject row)
+    {
+        if (module != "ec_children") return null;
+        var portrait = await PortalAsync("center_child_portrait_get", new JObject { ["childId"] = row.Value<long>("id"), ["expectedActorUserId"] = cux.ID, ["expectedActorRole"] = (int)cuy.Role });
+        return portrait.Value<string>("jpeg") is { Length: > 0 } jpeg ? Convert.FromBase64String(jpeg) : null;
+    }
+
+    /// <summary>One page of a listing such as "child_document".</summary>
+    internal Task<JObject> ListAsync(string kind, int page) => PortalAsync(kind + "_page", new JObject { ["page"] = page });
+
+    /// <summary>The service of the open institution; centre administration reads and business writes go through it.</summary>
+    internal KindergartenService ActiveService => this;
+    internal Task<JObject> AdministrationAsync(string action, JObject body) => PortalAsync(action, body);
+    internal Task<JObject> BusinessAsync(string action, JObject body) => PortalAsync(action, body);
+    internal Task<JObject> ParentAsync(string action, JObject body) => PortalAsync(action, body);
+    internal Task<JObject> LifecycleAsync(string action, JObject body) => PortalAsync(action, body);
+
+    static List<JObject> Items(JObject data, string key = "items") => (data[key] as JArray)?.OfType<JObject>().ToList() ?? [];
+
+    // Admission form look-ups and writes.
+    internal async Task<List<JObject>> SearchChildrenAsync(string search) =>
+        Items(await PortalAsync("admission_search", new JObject { ["search"] = search.Trim() }));
+    internal Task<JObject> SelectChildAsync(string childId) =>
+        PortalAsync("admission_child", new JObject { ["childId"] = childId });
+    internal Task<JObject> SelectGroupCurriculumAsync(JObject group) =>
+        PortalAsync("admission_group_curriculum", new JObject { ["groupId"] = group["id"]!.DeepClone() });
+    internal Task<JObject> SelectProgramCurriculumAsync(string programId, string start) =>
+        PortalAsync("admission_program_curriculum", new JObject { ["programId"] = programId, ["start"] = start });
+    internal async Task<JObject?> SelectAgeExceptionAsync(string childId, string? birthDate, string? start, string guardianId) =>
+        (await PortalAsync("admission_age_exception", new JObject { ["childId"] = childId, ["birthDate"] = birthDate, ["start"] = start, ["guardianId"] = guardianId }))["exception"] as JObject;
+    internal async Task<int> SelectAgeCloseToleranceMonthsAsync() =>
+        (await PortalAsync("admission_age_tolerance")).Value<int>("months");
+    internal async Task<List<JObject>> SelectAgeExceptionUsersAsync() =>
+        Items(await PortalAsync("admission_age_exception_users"));
+    internal async Task<List<JObject>> SelectActiveRoleAssignmentsAsync(string userId) =>
+        Items(await PortalAsync("admission_role_assignments", new JObject { ["userId"] = userId }));
+    internal async Task<JObject?> SelectChildPortalAccountAsync(string? childId) =>
+        (await PortalAsync("admission_portal_account", new JObject { ["childId"] = childId }))["account"] as JObject;
+    internal async Task<JObject?> CreateContractAsync(JObject fields) => await AdmissionSaveAsync("contract", null, fields, null);
+    internal Task<JObject?> CreateAnnexAsync(JObject fields) => AdmissionSaveAsync("annex", null, fields, null);
+    internal Task<JObject?> UpdateAnnexAsync(string id, JObject fields) => AdmissionSaveAsync("annex", id, fields, null);
+    internal Task<JObject?> CreateApplicationDraftAsync(JObject fields, string? curriculum) => AdmissionSaveAsync("application", null, fields, curriculum);
+    internal Task<JObject?> UpdateApplicationAsync(string id, JObject fields, string? curriculum) => AdmissionSaveAsync("application", id, fields, curriculum);
+    internal Task<JObject?> UpdateApplicationFixedChildAsync(string id, JObject fields, string? curriculum) => AdmissionSaveAsync("application", id, fields, curriculum, true);
+
+    /// <summary>Saves one admission draft; the answer's item is the saved record.</summary>
+    async Task<JObject?> AdmissionSaveAsync(string kind, string? id, JObject fields, string? curriculum, bool fixedChild = false)
+    {
+        var request = new JObject { ["kind"] = kind, ["id"] = id is null ? 0 : long.Parse(id), ["fields"] = fields, ["programCurriculum"] = curriculum };
+        if (fixedChild) request["fixedChild"] = true;
+        return (await PortalAsync("admission_save", request))["item"] as JObject;
+    }
+}

@@ -1,0 +1,191 @@
+using Microsoft.UI.Xaml;
+using Microsoft.UI.Xaml.Controls;
+using Newtonsoft.Json.Linq;
+
+namespace Almanac;
+
+/// <summary>
+/// Members the workspace's files call and no file defines.
+/// </summary>
+public sealed partial class NativeWorkspacePage
+{
+    /// <summary>
+    /// The settings card that LanguagesAsync fills with the group languages, and the language
+    /// editor state its "add" action sets.
+    /// </summary>
+    StackPanel languages;
+    long _languageId;
+    string _languageView;
+
+    /// <summary>
+    /// Sends one period change under the given portal action.
+    /// </summary>
+    Task SaveAsync(JObject data, string action) => _service.PortalAsync(action, data);
+
+    /// <summary>
+    /// Edits a period's name and dates; a new period may name the period it copies. True only
+    /// when the change was saved.
+    /// </summary>
+    Task<bool> PeriodEditAsync(JObject? period, long? copyOf = null)
+    {
+        var form = new NativeForm(_language);
+        form.Text("name", "Назив", period?.Value<string>("name") ?? "", true);
+        form.Date("start_date", "Почеток", period?.Value<string>("start_date") ?? "", true);
+        form.Date("end_date", "Крај", period?.Value<string>("end_date") ?? "", true);
+        return EditAsync(period is null ? "Нов период" : "Датуми на периодот", form, values =>
+        {
+            values["id"] = period?.Value<long>("id") ?? 0;
+            if (copyOf is { } source) values["copyOf"] = source;
+            return SaveAsync(values, "periods-save");
+        });
+    }
+
+    /// <summary>
+    /// True only for a JSON true; a missing value, null or any other type reads as false.
+    /// </summary>
+    static bool Bool(JToken? value) => value?.Type == JTokenType.Boolean && value.Value<bool>();
+
+    static bool B(JObject row, string key) => Bool(row[key]);
+
+    static long Id(JObject row) => row.Value<long>("id");
+
+    /// <summary>
+    /// The other half of the metric row editor: the result view it belongs to and its row.
+    /// </summary>
+    private sealed partial class atl
+    {
+        public MetricResultsScope kwf;
+        public JObject row;
+    }
+
+    /// <summary>
+    /// State of the complaints list: the period filter and the new-complaint action.
+    /// </summary>
+    private sealed class ComplaintsView
+    {
+        public NativeWorkspacePage page;
+        public ComboBox periods;
+
+        internal bool IsSelectedPeriod(ComboBoxItem item) => item.Tag?.ToString() == page._complaintPeriodId.ToString();
+
+        /// <summary>
+        /// A missing or non-numeric tag falls back to 0, all periods; a new period restarts paging.
+        /// </summary>
+        internal async void OnPeriodChanged(object sender, SelectionChangedEventArgs e)
+        {
+            page._complaintPeriodId = long.TryParse((periods.SelectedItem as ComboBoxItem)?.Tag?.ToString(), out var period) ? period : 0;
+            page._page = 0;
+            await page.Run(page.ComplaintsAsync, true);
+        }
+
+        internal Task NewComplaintAsync() => page.ComplaintEditorAsync(null);
+    }
+
+    private sealed class ComplaintRow
+    {
+        public ComplaintsView view;
+        public JObject row;
+
+        internal Task OpenAsync() => view.page.ComplaintEditorAsync(row);
+
+        internal Task HistoryAsync() => view.page.HistoryAsync("complaint_history", row);
+    }
+
+    /// <summary>
+    /// Gives a group the chosen program, or none, in the server curriculum catalogue.
+    /// </summary>
+    Task UpdateGroupAssignment(long groupId, Guid? programId) => CenterCurriculumPreview.UpdateAsync(_navigation, _service, data =>
+    {
+        data.Assignments.RemoveAll(a => a.GroupId == groupId);
+        if (programId is { } id) data.Assignments.Add(new CurriculumAssignment(groupId, id));
+    });
+
+    /// <summary>
+    /// The child dossier's state that its section views and link scopes read: the page, the child
+    /// and its module, the visible sections and the detail area with its loading indicator.
+    /// </summary>
+    private sealed partial class awq
+    {
+        public NativeWorkspacePage llx;
+        public string module;
+        public long childId;
+        public Func<Task>? backToList;
+        public JObject? child;
+        public Dictionary<string, ChildSection> visible;
+        public StackPanel detail;
+        public TextBlock loadingText;
+        public ProgressRing sectionRing;
+        public StackPanel sectionLoading;
+
+        Task lmq(string key) => llx.ShowChildDossierById(module, childId, backToList, key);
+
+        internal Task lmp(string key) => OpenSectionAsync(key);
+    }
+
+    private sealed partial class axf
+    {
+        Task lor() => owner.AdmissionPageAsync(childId, rows);
+    }
+
+    private sealed partial class RecordHistory
+    {
+        /// <summary>
+        /// Appends the next page of a lifecycle record's history. The page moves on only after a
+        /// successful load, so a failed page is asked for again on the next click.
+        /// </summary>
+        public async Task LoadAsync()
+        {
+            Next!.IsEnabled = false;
+            try
+            {
+                var response = await Owner!._lifecycle.HistoryAsync(Kind!, Id, Page);
+                foreach (var item in ((JArray)response["items"]!).OfType<JObject>())
+                    Entries!.Children.Add(Owner.Text(
+                        item["date"]?.ToString() + " · #" + item["actorId"]?.ToString() + " · " + Owner.T(Owner.LifecycleAction(item.Value<string>("action") ?? "")) + "\n"
+                        + item["decision"]?.ToString() + " · " + item["reason"]?.ToString(), 15));
+                if (Page == 0 && Entries!.Children.Count == 0)
+                    Entries.Children.Add(Owner.Text(Owner.T("Нема записи."), 15));
+                Page++;
+                Next.Visibility = response.Value<bool>("hasMore") ? Visibility.Visible : Visibility.Collapsed;
+            }
+            catch (Exception ex)
+            {
+                Error!.Message = PortalErrorLocalization.Message(ex, Owner!._language);
+                Error.IsOpen = true;
+                Error.Severity = InfoBarSeverity.Error;
+            }
+            finally { Next.IsEnabled = true; }
+        }
+    }
+
+    /// <summary>
+    /// Shows what still blocks finishing an educational year, as the server lists it.
+    /// </summary>
+    async Task YearPreflightAsync(long id)
+    {
+        var data = await _service.PortalAsync("year_preflight", new JObject { ["id"] = id });
+        var panel = new StackPanel { Spacing = 10 };
+        foreach (var item in Items(data).OfType<JObject>())
+            panel.Children.Add(Text(T(item.Value<string>("label") ?? "") + ": " + T(item.Value<bool>("ok") ? "Готово" : "Потребна е проверка"), 15));
+        if (panel.Children.Count == 0) panel.Children.Add(Text(T("Нема записи."), 15));
+        await ShowReadOnlyDialogAsync("Листа за завршување", panel);
+    }
+
+    /// <summary>
+    /// Moves a year one step on (open, finish, close) with the decision evidence, then reloads the
+    /// years.
+    /// </summary>
+    async Task NextYearActionAsync(long id, JObject row, string action)
+    {
+        var form = new NativeForm(_language);
+        form.Children.Add(Text(F(row, "name"), 18));
+        form.Evidence(true);
+        if (await EditAsync(action == "year_open" ? "Отвори воспитна година" : action == "year_finish" ? "Започни завршување" : "Заклучи воспитна година", form, async values =>
+        {
+            var request = Request(row);
+            request["requestId"] = values["_requestId"];
+            foreach (var key in new[] { "decision", "reason", "signedOriginal" }) request[key] = values[key] ?? "";
+            await _service.PortalAsync(action, request);
+        })) await YearsAsync();
+    }
+}
