@@ -153,7 +153,7 @@ Partial Public Class ArticlesMain
             ' query "1" also matches group 12.
             filtered = _allArticles.Where(Function(article) ContainsText(article.Code, query) OrElse
                                                             ContainsText(article.Supplier_Code, query) OrElse
-                                                            ContainsText(article.Title, query) OrElse
+                                                            ContainsText(article.Name, query) OrElse
                                                             ContainsText(article.Barcode, query) OrElse
                                                             ContainsValue(article.Group_ID, query)).ToList()
         End If

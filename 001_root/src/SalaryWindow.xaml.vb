@@ -528,7 +528,7 @@ Partial Public Class SalaryWindow
     End If
 
     Return settings.
-      Where(Function(setting) setting IsNot Nothing AndAlso String.Equals(setting.Key, key, StringComparison.OrdinalIgnoreCase)).
+      Where(Function(setting) setting IsNot Nothing AndAlso String.Equals(setting.Key0, key, StringComparison.OrdinalIgnoreCase)).
       OrderByDescending(Function(setting) setting.ID).
       FirstOrDefault()
   End Function

@@ -166,6 +166,7 @@ namespace Almanac
                 case "almanac.backups": return InstitutionBackupService.Validate(request, result, uncertain);
                 case "almanac.privacy-requests": return PrivacyRequestService.Validate(request, result, uncertain);
                 case "almanac.consents": return ConsentService.Validate(request, result, uncertain);
+                case "almanac.portal.workspace": return SchoolWorkspaceService.Validate(request, result, uncertain);
                 case "almanac.kindergarten": break;
                 default: return result;
             }

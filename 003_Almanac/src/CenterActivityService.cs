@@ -60,11 +60,11 @@ internal sealed class CenterActivityService
     {
         if (!_active || _user.ID != _actor || _school.Role != _role ||
             !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) ||
-            _role is not User_Role.园丁 and not User_Role.园长 and not User_Role.管理员 and not User_Role.老师 and not User_Role.家长) throw new DesktopAccessException();
+            _role is not User_Role.Owner and not User_Role.Direktor and not User_Role.Manager and not User_Role.Teacher and not User_Role.Student) throw new DesktopAccessException();
         AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _company);
-        // Relies on enum order: roles at or below 管理员 go through the governance policy, and every
+        // Relies on enum order: roles at or below Manager go through the governance policy, and every
         // other role goes through the portal policy.
-        if (_role <= User_Role.管理员) DesktopAccessPolicy.Require(_role, "governance");
+        if (_role <= User_Role.Manager) DesktopAccessPolicy.Require(_role, "governance");
         else DesktopAccessPolicy.RequirePortal(_role, null);
     }
 
@@ -74,7 +74,7 @@ internal sealed class CenterActivityService
 
     private JObject TeacherRequest()
     {
-        Mode(User_Role.老师);
+        Mode(User_Role.Teacher);
         var d = Request("center_activity_teacher_read");
         d["date"] = _day;
         d["termId"] = _term;
@@ -95,19 +95,19 @@ internal sealed class CenterActivityService
     }
 
     /// <summary>
-    /// A 家长 instance is pinned to the first childId it sees, where zero means not yet pinned. A
-    /// later response for another child throws. A 老师 instance only accepts activities for the day
+    /// A Student instance is pinned to the first childId it sees, where zero means not yet pinned. A
+    /// later response for another child throws. A Teacher instance only accepts activities for the day
     /// and term it was built with.
     /// </summary>
     private void Bound(JObject data)
     {
-        if (_role == User_Role.家长 && data["childId"] is { } child)
+        if (_role == User_Role.Student && data["childId"] is { } child)
         {
             var id = child.Value<long>();
             if (_child != 0 && _child != id) throw new DesktopAccessException();
             _child = id;
         }
-        if (_role == User_Role.老师 && data["activity"] is JObject row &&
+        if (_role == User_Role.Teacher && data["activity"] is JObject row &&
             (row.Value<long>("termId") != _term || row.Value<string>("date") != _day))
             throw new DesktopAccessException();
     }
@@ -134,28 +134,28 @@ internal sealed class CenterActivityService
     }
 
     internal Task<JObject> TeacherAsync(int page) { var d = TeacherRequest(); d["page"] = page; return Read(d); }
-    internal Task<JObject> ChildAsync(int page) { Mode(User_Role.家长); var d = Request("center_activity_child_read"); d["page"] = page; return Read(d); }
-    internal Task<JObject> ReportsAsync(int page) { Mode(User_Role.家长); var d = Request("center_activity_reports_read"); d["page"] = page; return Read(d); }
+    internal Task<JObject> ChildAsync(int page) { Mode(User_Role.Student); var d = Request("center_activity_child_read"); d["page"] = page; return Read(d); }
+    internal Task<JObject> ReportsAsync(int page) { Mode(User_Role.Student); var d = Request("center_activity_reports_read"); d["page"] = page; return Read(d); }
     internal Task<JObject> AdminAsync(int page)
     {
         Require();
-        if (_role > User_Role.管理员) throw new DesktopAccessException();
+        if (_role > User_Role.Manager) throw new DesktopAccessException();
         var d = Request("center_activity_admin_read");
         d["page"] = page;
         return Read(d);
     }
 
     /// <summary>
-    /// Roles at or below 管理员 use the admin action and page through reports. A 老师 pages through
+    /// Roles at or below Manager use the admin action and page through reports. A Teacher pages through
     /// responses. Other roles send no page.
     /// </summary>
     private JObject GetRequest(JObject row, int page)
     {
-        var d = Request(_role <= User_Role.管理员 ? "center_activity_admin_get" : "center_activity_get");
+        var d = Request(_role <= User_Role.Manager ? "center_activity_admin_get" : "center_activity_get");
         d["activityId"] = row["id"]!.DeepClone();
         d["expectedRevision"] = row["revision"]!.DeepClone();
-        if (_role == User_Role.老师) d["responsePage"] = page;
-        else if (_role <= User_Role.管理员) d["reportPage"] = page;
+        if (_role == User_Role.Teacher) d["responsePage"] = page;
+        else if (_role <= User_Role.Manager) d["reportPage"] = page;
         return d;
     }
 
@@ -203,7 +203,7 @@ internal sealed class CenterActivityService
         var activity = (JObject)snapshot["activity"]!;
         // Re-reads the same page that the snapshot showed, so targets and reports compared later
         // come from matching data.
-        var page = _role == User_Role.老师 ? snapshot.Value<int>("responsePage") : _role <= User_Role.管理员 ? snapshot.Value<int>("reportPage") : 0;
+        var page = _role == User_Role.Teacher ? snapshot.Value<int>("responsePage") : _role <= User_Role.Manager ? snapshot.Value<int>("reportPage") : 0;
         var data = await Send(GetRequest(activity, page), epoch);
         Bound(data);
         if (!data.Value<bool>("canWrite")) throw new DesktopAccessException();
@@ -251,7 +251,7 @@ internal sealed class CenterActivityService
 
     internal async Task<JObject> DraftAsync(JObject? row, JObject fields, JArray children)
     {
-        Mode(User_Role.老师);
+        Mode(User_Role.Teacher);
         await _gate.WaitAsync();
         try
         {
@@ -289,7 +289,7 @@ internal sealed class CenterActivityService
 
     internal async Task<JObject> StateAsync(JObject row, string command, string reason)
     {
-        Mode(User_Role.老师);
+        Mode(User_Role.Teacher);
         await _gate.WaitAsync();
         try
         {
@@ -311,7 +311,7 @@ internal sealed class CenterActivityService
 
     internal async Task<JObject> AnswerAsync(JObject row, string? choice, string text)
     {
-        Mode(User_Role.家长);
+        Mode(User_Role.Student);
         await _gate.WaitAsync();
         try
         {
@@ -336,7 +336,7 @@ internal sealed class CenterActivityService
 
     internal async Task<JObject> ReportAsync(JObject row, string kind, string detail)
     {
-        Mode(User_Role.家长);
+        Mode(User_Role.Student);
         await _gate.WaitAsync();
         try
         {
@@ -357,7 +357,7 @@ internal sealed class CenterActivityService
 
     internal async Task<JObject> ReviewAsync(JObject row, long child, string feedback, string internalNote, string decision)
     {
-        Mode(User_Role.老师);
+        Mode(User_Role.Teacher);
         await _gate.WaitAsync();
         try
         {
@@ -389,7 +389,7 @@ internal sealed class CenterActivityService
     internal async Task<JObject> ModerateAsync(JObject row, JObject? report, string reason, string reply)
     {
         Require();
-        if (_role > User_Role.管理员) throw new DesktopAccessException();
+        if (_role > User_Role.Manager) throw new DesktopAccessException();
         await _gate.WaitAsync();
         try
         {

@@ -18,7 +18,7 @@ internal sealed class CenterBulkAttendanceService
     /// and that the role is one of the four allowed managers.
     /// </summary>
     private void Require()
-    {if(!_active||user.ID!=_actor||school.Role!=_role||!string.Equals(user.Username,_username,StringComparison.OrdinalIgnoreCase)||_role is not(root.User_Role.Директор_на_детска_градинка or root.User_Role.Помошник_директор or root.User_Role.Докторка_за_психолошко_работење or root.User_Role.Раководител_на_електронски_дневник))throw new DesktopAccessException();AlmanacIdentityContract.RequireSameInstitution(_company,school.Company_ID);DesktopAccessPolicy.Require(_role,"center_bulk_attendance");}
+    {if(!_active||user.ID!=_actor||school.Role!=_role||!string.Equals(user.Username,_username,StringComparison.OrdinalIgnoreCase)||_role is not(root.User_Role.Owner or root.User_Role.Direktor or root.User_Role.Manager or root.User_Role.Teacher))throw new DesktopAccessException();AlmanacIdentityContract.RequireSameInstitution(_company,school.Company_ID);DesktopAccessPolicy.Require(_role,"center_bulk_attendance");}
     private JObject Request(string action){Require();return new()
     {["companyGuid"]=InstitutionId.Read(_company).WireValue,["action"]=action,
      ["expectedActorUserId"]=_actor,["expectedActorRole"]=(int)_role};}

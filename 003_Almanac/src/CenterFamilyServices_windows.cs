@@ -158,9 +158,9 @@ internal static class CenterFamilyContracts
             Check(result["items"] is JArray items && items.Count <= max); var rows = new JArray(); HashSet<long> sources = [], children = [];
             if (family)
             {
-                // Family readers can never write; the kind must be "family" for IndividualStudent
+                // Family readers can never write; the kind must be "family" for Parent
                 // and "child" otherwise, and the echoed childId must match the request.
-                Check(!result.Value<bool>("canWrite")); Flag(result, "licenseReadOnly"); Check(S(result, "kind", 10) == (request.Value<int>("expectedActorRole") == (int)User_Role.IndividualStudent ? "family" : "child")); Check(N(result, "childId", 0) == N(request, "childId", 0));
+                Check(!result.Value<bool>("canWrite")); Flag(result, "licenseReadOnly"); Check(S(result, "kind", 10) == (request.Value<int>("expectedActorRole") == (int)User_Role.Parent ? "family" : "child")); Check(N(result, "childId", 0) == N(request, "childId", 0));
                 Check(result["children"] is JArray scope && scope.Count <= 10000);
                 var idsOut = new JArray();
                 foreach (JToken child in (JArray)result["children"]) { Check(child is JObject); var h = (JObject)child; Check(children.Add(N(h, "id"))); EntityId.Read(Scope(request), "ec_children", h["id"]); S(h, "name"); idsOut.Add(Keep(h, "id", "name")); }
@@ -176,9 +176,9 @@ internal static class CenterFamilyContracts
                     // Each family row must belong to a listed child and, when a child was
                     // requested, to that child only.
                     Check(children.Contains(N(p, "childId")) && (request.Value<long>("childId") == 0 || request.Value<long>("childId") == p.Value<long>("childId"))); N(p, "publicationRevision", 1, int.MaxValue); Instant(p, "publishedAt"); var row = Keep(p, "sourceId", "sourceRevision", "publicationRevision", "childId", "programId", "programName", "date", "achievements", "publishedAt");
-                    // Only the IndividualStudent role receives the family note; other family
+                    // Only the Parent role receives the family note; other family
                     // readers get rows without it.
-                    if (request.Value<int>("expectedActorRole") == (int)User_Role.IndividualStudent) { S(p, "familyNote", empty: true); row["familyNote"] = p["familyNote"].DeepClone(); }
+                    if (request.Value<int>("expectedActorRole") == (int)User_Role.Parent) { S(p, "familyNote", empty: true); row["familyNote"] = p["familyNote"].DeepClone(); }
                     rows.Add(row);
                 }
                 else
@@ -216,5 +216,5 @@ internal sealed class CenterFamilyService
     /// Re-checked before and after each call: if the connection's role, user id, username or
     /// institution changed since construction, the session is treated as no longer the same actor.
     /// </summary>
-    void Current() { if (_school.Role != _role || _role is not (User_Role.Student or User_Role.IndividualStudent) || _user.ID != _actor || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase)) throw new DesktopAccessException(); DesktopAccessPolicy.RequirePortal(_role, null); AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _company); }
+    void Current() { if (_school.Role != _role || _role is not (User_Role.Student or User_Role.Parent) || _user.ID != _actor || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase)) throw new DesktopAccessException(); DesktopAccessPolicy.RequirePortal(_role, null); AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _company); }
 }

@@ -123,7 +123,7 @@ namespace Almanac
             // null location service.
             _locationsAvailable = locationsAvailable
                 && (n.School.Role == global::root.User_Role.Owner
-                 || n.School.Role == global::root.User_Role.Secretary);
+                 || n.School.Role == global::root.User_Role.Direktor);
 
             // The service stays null whenever _locationsAvailable is false, so any code that uses
             // it must check _locationsAvailable first.
@@ -139,7 +139,7 @@ namespace Almanac
             // of the register list below for every other role.
             _staffFinanceAvailable = staffFinanceAvailable
                 && (n.School.Role == global::root.User_Role.Owner
-                 || n.School.Role == global::root.User_Role.Secretary);
+                 || n.School.Role == global::root.User_Role.Direktor);
 
             _contractClosureAvailable = contractClosureAvailable;
             _packageClosureAvailable = packageClosureAvailable;

@@ -377,6 +377,6 @@ internal sealed partial class CenterFinanceDialog
     /// <summary>
     /// Export needs both a headmaster or director role and the financial export permission.
     /// </summary>
-    private bool ExportAllowed => _navigation.School.Role is global::root.User_Role.Headmaster or global::root.User_Role.Director
+    private bool ExportAllowed => _navigation.School.Role is global::root.User_Role.Owner or global::root.User_Role.Direktor
         && SensitiveDataAccess.Allows(_navigation.School.Role, "financial", SensitiveDataAccess.Operation.Export);
 }

@@ -388,7 +388,7 @@ namespace Almanac
         /// </summary>
         private bool ReportAllowed =>
             _reportsAvailable
-            && _navigation.School.Role is global::root.User_Role.Owner or global::root.User_Role.Administrator
+            && _navigation.School.Role is global::root.User_Role.Owner or global::root.User_Role.Direktor
             && SensitiveDataAccess.Allows(_navigation.School.Role, "financial",
                 SensitiveDataAccess.Operation.Read);
 

@@ -37,7 +37,7 @@ namespace Almanac
         {
             // Any change of user, role or username, or a role other than Director or Assistant,
             // stops the call.
-            if (!_active || _user.ID != _actor || _school.Role != _role || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) || _role is not (global::root.User_Role.Director or global::root.User_Role.Assistant)) throw new DesktopAccessException();
+            if (!_active || _user.ID != _actor || _school.Role != _role || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) || _role is not (global::root.User_Role.Owner or global::root.User_Role.Direktor)) throw new DesktopAccessException();
             AlmanacIdentityContract.RequireSameInstitution(_company, _school.Company_ID);
             DesktopAccessPolicy.Require(_role, "finance"); SensitiveDataAccess.Require(_role, "financial", SensitiveDataAccess.Operation.Read);
         }

@@ -37,7 +37,7 @@ internal sealed class CenterFinanceService
     {
         // The identity captured at construction must still match the live objects; a changed user,
         // role or username turns the service unusable without a new instance.
-        if (!_active || user.ID != _actor || school.Role != _role || !string.Equals(user.Username, _username, StringComparison.OrdinalIgnoreCase) || !(_role == User_Role.Секретар || _role == User_Role.Директор || _role == User_Role.Администратор))
+        if (!_active || user.ID != _actor || school.Role != _role || !string.Equals(user.Username, _username, StringComparison.OrdinalIgnoreCase) || !(_role == User_Role.Manager || _role == User_Role.Direktor || _role == User_Role.Owner))
         {
             throw new DesktopAccessException();
         }
@@ -75,7 +75,7 @@ internal sealed class CenterFinanceService
     internal Task<JObject> ReportAsync(string from, string until, long programId = 0, long periodId = 0)
     {
         Require();
-        if (!(_role == User_Role.Директор || _role == User_Role.Администратор))
+        if (!(_role == User_Role.Direktor || _role == User_Role.Owner))
         {
             throw new DesktopAccessException();
         }
@@ -84,7 +84,7 @@ internal sealed class CenterFinanceService
     internal Task<JObject> ExportAsync(string from, string until)
     {
         Require();
-        if (!(_role == User_Role.Директор || _role == User_Role.Администратор))
+        if (!(_role == User_Role.Direktor || _role == User_Role.Owner))
         {
             throw new DesktopAccessException();
         }

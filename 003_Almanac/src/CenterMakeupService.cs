@@ -48,7 +48,7 @@ namespace Almanac
             // construction makes every later call throw.
             if (!_active || css.ID != _actor || cst.Role != _role ||
                 !string.Equals(css.Username, _username, StringComparison.OrdinalIgnoreCase) ||
-                _role is not (User_Role.Root or User_Role.Admin or User_Role.Teacher))
+                _role is not (User_Role.Owner or User_Role.Direktor or User_Role.Manager))
                 throw new DesktopAccessException();
             AlmanacIdentityContract.RequireSameInstitution(_company, cst.Company_ID);
             DesktopAccessPolicy.Require(_role, "governance");

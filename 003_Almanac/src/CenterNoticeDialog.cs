@@ -29,7 +29,7 @@ internal sealed class CenterNoticeDialog
     internal CenterNoticeDialog(SchoolModuleNavigation n, LanguageX language, XamlRoot root, ElementTheme theme)
     {
         _service = new(n.User, n.School); _language = language;
-        _manager = n.School.Role is global::root.User_Role.Admin or global::root.User_Role.SuperAdmin or global::root.User_Role.Management;
+        _manager = n.School.Role is global::root.User_Role.Owner or global::root.User_Role.Direktor or global::root.User_Role.Manager;
         _scope = WriteRecovery.Scope(n.User.Username, "almanac.kindergarten", new JObject { ["companyGuid"] = n.School.Company_ID, ["action"] = "center_notice_status" });
         _host.Content = new ScrollViewer { Content = _content, MaxHeight = 580 };
         var panel = new StackPanel { Spacing = 10 };

@@ -37,7 +37,7 @@ internal sealed class CenterNoticeService
         AlmanacIdentityContract.RequireSameInstitution(_company, _school.Company_ID);
         // Staff roles are checked against the governance policy, all other roles against the
         // portal policy.
-        if (_role is root.User_Role.Director or root.User_Role.Staff or root.User_Role.Admin) DesktopAccessPolicy.Require(_role, "governance");
+        if (_role is root.User_Role.Direktor or root.User_Role.Manager or root.User_Role.Owner) DesktopAccessPolicy.Require(_role, "governance");
         else DesktopAccessPolicy.RequirePortal(_role, null);
     }
 

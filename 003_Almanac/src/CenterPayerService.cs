@@ -18,7 +18,7 @@ namespace Almanac
             // Identity, role and username are compared against the values captured at
             // construction, so a user or school object changed after creation blocks every call;
             // only Teacher, Admin and Director pass.
-            if(!_active||csx.ID!=_actor||csy.Role!=_role||!string.Equals(csx.Username,_username,StringComparison.OrdinalIgnoreCase)||!(_role==root.User_Role.Teacher||_role==root.User_Role.Admin||_role==root.User_Role.Director))throw new DesktopAccessException();
+            if(!_active||csx.ID!=_actor||csy.Role!=_role||!string.Equals(csx.Username,_username,StringComparison.OrdinalIgnoreCase)||!(_role==root.User_Role.Manager||_role==root.User_Role.Owner||_role==root.User_Role.Direktor))throw new DesktopAccessException();
             AlmanacIdentityContract.RequireSameInstitution(_company,csy.Company_ID);DesktopAccessPolicy.Require(_role,"finance");SensitiveDataAccess.Require(_role,"financial",SensitiveDataAccess.Operation.Read);
         }
         JObject Request(string action){Require();return new JObject{["companyGuid"]=InstitutionId.Read(_company).WireValue,["action"]=action,["expectedActorUserId"]=_actor,["expectedActorRole"]=(int)_role};}

@@ -59,11 +59,11 @@ namespace Almanac;
     _username,
     StringComparison.OrdinalIgnoreCase)||
     _role is not(
-    User_Role.Admin
+    User_Role.Direktor
     or
     User_Role.Owner
     or
-    User_Role.Secretary))throw new
+    User_Role.Manager))throw new
     DesktopAccessException();
     AlmanacIdentityContract.RequireSameInstitution(_company,_school.Company_ID);
     DesktopAccessPolicy.Require(

@@ -50,7 +50,7 @@ sealed class CenterResourceService
             || _user.ID != _actor
             || _school.Role != _role
             || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase)
-            || (_role != root.User_Role.ADMIN && _role != root.User_Role.EMPLOYEE && _role != root.User_Role.SUPERUSER))
+            || (_role != root.User_Role.Owner && _role != root.User_Role.Direktor && _role != root.User_Role.Manager))
         {
             throw new DesktopAccessException();
         };

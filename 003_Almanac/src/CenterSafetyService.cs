@@ -41,16 +41,16 @@ namespace Almanac
             // Fails if the identity or role captured at construction has changed, or if the
             // service was invalidated.
             if (!_active || currentUser.ID != _actor || currentSchool.Role != _role || !string.Equals(currentUser.Username, _username, StringComparison.OrdinalIgnoreCase)) throw new DesktopAccessException(); AlmanacIdentityContract.RequireSameInstitution(currentSchool.Company_ID, _company);
-            // The No_Role portal path only gets staff-read permission and skips the governance and
+            // The Teacher portal path only gets staff-read permission and skips the governance and
             // sensitive-data checks.
-            if (_role == User_Role.No_Role) { DesktopAccessPolicy.RequirePortal(_role); DesktopAccessPolicy.Require(_role, "center_safety_staff_read"); return; }
-            if (_role is not (User_Role.Class_Teacher or User_Role.Group_Leader or User_Role.Kindergarten)) throw new DesktopAccessException(); DesktopAccessPolicy.Require(_role, "governance"); SensitiveDataAccess.Require(_role, "health", SensitiveDataAccess.Operation.Read); SensitiveDataAccess.Require(_role, "guardianship", SensitiveDataAccess.Operation.Read);
+            if (_role == User_Role.Teacher) { DesktopAccessPolicy.RequirePortal(_role); DesktopAccessPolicy.Require(_role, "center_safety_staff_read"); return; }
+            if (_role is not (User_Role.Owner or User_Role.Direktor or User_Role.Manager)) throw new DesktopAccessException(); DesktopAccessPolicy.Require(_role, "governance"); SensitiveDataAccess.Require(_role, "health", SensitiveDataAccess.Operation.Read); SensitiveDataAccess.Require(_role, "guardianship", SensitiveDataAccess.Operation.Read);
         }
         /// <summary>
         /// Restricts access to roles ordered at or below Kindergarten. Write mode also demands
         /// write access to health and guardianship data.
         /// </summary>
-        private void Admin(bool write = false) { Require(); if (_role > User_Role.Kindergarten) throw new DesktopAccessException(); if (write) { SensitiveDataAccess.Require(_role, "health", SensitiveDataAccess.Operation.Write); SensitiveDataAccess.Require(_role, "guardianship", SensitiveDataAccess.Operation.Write); } }
+        private void Admin(bool write = false) { Require(); if (_role > User_Role.Manager) throw new DesktopAccessException(); if (write) { SensitiveDataAccess.Require(_role, "health", SensitiveDataAccess.Operation.Write); SensitiveDataAccess.Require(_role, "guardianship", SensitiveDataAccess.Operation.Write); } }
         private Newtonsoft.Json.Linq.JObject Request(string action)
         {
             Require();
@@ -81,8 +81,8 @@ namespace Almanac
         internal async Task<Newtonsoft.Json.Linq.JObject> ReadAsync(Newtonsoft.Json.Linq.JObject child, int page) { Admin(); await _gate.WaitAsync(); try { _selected = null; var r = await Send(ReadRequest(child, page), Volatile.Read(ref _epoch)); _selected = (Newtonsoft.Json.Linq.JObject)r.DeepClone(); return r; } finally { _gate.Release(); } }
         internal async Task<Newtonsoft.Json.Linq.JObject> StaffAsync(string date, long term, long child, string scope, string purpose)
         {
-            // Only the No_Role portal may call this; every other role is refused.
-            Require(); if (_role != User_Role.No_Role) throw new DesktopAccessException(); var r = Request("center_safety_staff"); r["date"] = date; r["termId"] = term; r["childId"] = child; r["expectedStaffScope"] = scope; r["purpose"] = purpose; return await Send(r, Volatile.Read(ref _epoch));
+            // Only the Teacher portal may call this; every other role is refused.
+            Require(); if (_role != User_Role.Teacher) throw new DesktopAccessException(); var r = Request("center_safety_staff"); r["date"] = date; r["termId"] = term; r["childId"] = child; r["expectedStaffScope"] = scope; r["purpose"] = purpose; return await Send(r, Volatile.Read(ref _epoch));
         }
         internal async Task<Newtonsoft.Json.Linq.JObject> SaveAsync(Newtonsoft.Json.Linq.JObject? row, Newtonsoft.Json.Linq.JObject? fields, string reason, bool archive = false)
         {

@@ -17,7 +17,7 @@ internal sealed class CenterStaffMaterialsService(User user, User_Connection sch
     {
         // Fails if the service was invalidated, the role changed, or the signed-in user no longer
         // matches the one captured at construction.
-        if (!_active || school.Role != User_Role.CenterDirector || user.ID != _actor || !string.Equals(user.Username, _username, StringComparison.OrdinalIgnoreCase)) throw new DesktopAccessException();
+        if (!_active || school.Role != User_Role.Teacher || user.ID != _actor || !string.Equals(user.Username, _username, StringComparison.OrdinalIgnoreCase)) throw new DesktopAccessException();
         DesktopAccessPolicy.RequirePortal(school.Role); AlmanacIdentityContract.RequireSameInstitution(school.Company_ID, _company);
     }
     private JObject Request(string action) => new() { ["companyGuid"] = InstitutionId.Read(_company).WireValue, ["action"] = action, ["date"] = date, ["termId"] = term, ["expectedActorUserId"] = _actor, ["expectedActorRole"] = 23 };

@@ -50,7 +50,7 @@ public sealed partial class CenterStaffPage : Page
         if (_navigation is not { } n || _editorOpen || _busy || !_active || !_bulkAvailable) return;
         // The role is checked again at click time, since it may have changed after the button was
         // enabled. A role change just hides the feature instead of raising an error.
-        if (n.School.Role != root.User_Role.Instructor)
+        if (n.School.Role != root.User_Role.Teacher)
         {
             _bulkAvailable = false;
             _bulkButton.IsEnabled = false;
@@ -276,7 +276,7 @@ public sealed partial class CenterStaffPage : Page
         {
             // Only instructors at an education center with a chosen date may load. Anything else
             // is reported as an access error rather than an empty list.
-            if (n.School.Role != root.User_Role.Instructor
+            if (n.School.Role != root.User_Role.Teacher
                 || !KindergartenService.IsEducationCenter(n.School.Company_ID)
                 || !_date.Date.HasValue) throw new DesktopAccessException();
             var company = InstitutionId.Read(n.School.Company_ID).WireValue;
@@ -285,7 +285,7 @@ public sealed partial class CenterStaffPage : Page
             // Both awaits can finish after the user changed date, user, school or role, or left
             // the page. The epoch and every captured value are rechecked, and a stale result is
             // dropped without touching the UI.
-            if (!_active || epoch != Volatile.Read(ref _epoch) || n.School.Role != root.User_Role.Instructor || n.User.ID != actor || !string.Equals(n.User.Username, username, StringComparison.OrdinalIgnoreCase)
+            if (!_active || epoch != Volatile.Read(ref _epoch) || n.School.Role != root.User_Role.Teacher || n.User.ID != actor || !string.Equals(n.User.Username, username, StringComparison.OrdinalIgnoreCase)
                 || !string.Equals(n.School.Company_ID, company, StringComparison.OrdinalIgnoreCase) || date != AlmanacValues.WireDate(_date.Date)) return;
             // Availability comes from the profile contract. Both flags are reset before each load,
             // so a failed or stale load leaves the buttons disabled.
@@ -295,7 +295,7 @@ public sealed partial class CenterStaffPage : Page
             // The same staleness checks run again after the second await, because the profile
             // check above says nothing about what changed while the term list was being read.
             var data = await _service!.ReadAsync(date);
-            if (!_active || epoch != Volatile.Read(ref _epoch) || n.School.Role != root.User_Role.Instructor || n.User.ID != actor || !string.Equals(n.User.Username, username, StringComparison.OrdinalIgnoreCase)
+            if (!_active || epoch != Volatile.Read(ref _epoch) || n.School.Role != root.User_Role.Teacher || n.User.ID != actor || !string.Equals(n.User.Username, username, StringComparison.OrdinalIgnoreCase)
                 || !string.Equals(n.School.Company_ID, company, StringComparison.OrdinalIgnoreCase) || date != AlmanacValues.WireDate(_date.Date)) return;
             _data = data;
             Render();
@@ -449,7 +449,7 @@ public sealed partial class CenterStaffPage : Page
     private async Task OpenVisits()
     {
         if (_navigation is not { } n || _editorOpen || _busy || !_active || !_visitsAvailable) return;
-        if (n.School.Role != root.User_Role.Instructor)
+        if (n.School.Role != root.User_Role.Teacher)
         {
             _visitsAvailable = false;
             _visitButton.IsEnabled = false;

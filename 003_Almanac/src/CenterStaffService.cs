@@ -28,7 +28,7 @@ internal sealed class CenterStaffService
     /// </summary>
     private void Require()
     {
-        if (_school.Role != User_Role.CenterStaff || _user.ID != _actor
+        if (_school.Role != User_Role.Teacher || _user.ID != _actor
             || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase))
             throw new DesktopAccessException();
         AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _company);

@@ -59,7 +59,7 @@ internal sealed class CenterVisitsDialog
     {
         _language = language;
         _service = new(n.User, n.School);
-        _director = n.School.Role is global::root.User_Role.Director or global::root.User_Role.Deputy;
+        _director = n.School.Role is global::root.User_Role.Owner or global::root.User_Role.Direktor;
         _scope = WriteRecovery.Scope(n.User.Username, "almanac.kindergarten", new JObject
             { ["companyGuid"] = n.School.Company_ID, ["action"] = "center_visit_status" });
         _body.Children.Add(_error);

@@ -570,7 +570,7 @@ public sealed partial class DashboardPage : Page
         }
     }
 
-    private static string BuildDisplayName(User? user)
+    private static string BuildDisplayName(root.User? user)
     {
         if (user == null) return string.Empty;
         // Falls back to the username, or for "google_" accounts to the e-mail, when both name

@@ -20,7 +20,7 @@ internal sealed class GuardianRightsService
             DesktopAccessPolicy.Require(_school.Role, "guardianship_pickup_read");
             if (write) DesktopAccessPolicy.Require(_school.Role, "guardianship_pickup_write");
         }
-        else SensitiveDataAccess.Require(_school.Role, "guardianship", write ? SensitiveDataAccess.Operation.Update : SensitiveDataAccess.Operation.Read);
+        else SensitiveDataAccess.Require(_school.Role, "guardianship", write ? SensitiveDataAccess.Operation.Write : SensitiveDataAccess.Operation.Read);
         DesktopAccessPolicy.Require(_school.Role, pickup ? "kg_daily_write" : "governance");
         AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _company);
         // _role is fixed at construction. If the connection's role has changed since then, every

@@ -10,9 +10,7 @@ using System;
 using System.Linq;
 using System.Threading.Tasks;
 using Windows.Storage.Streams;
-using static Shared;
-using static Shared_Desktop;
-using static Shared_WinUI;
+using root;
 
 namespace Almanac;
 

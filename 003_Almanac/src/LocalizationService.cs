@@ -229,7 +229,7 @@ public static class LocalizationService
         string role = connection.Role switch
         {
             User_Role.Owner => "Сопственик",
-            User_Role.Director => "Директор",
+            User_Role.Direktor => "Директор",
             User_Role.Manager => "Управител",
             User_Role.Teacher => "Наставник",
             User_Role.Student => "Ученик",

@@ -84,6 +84,10 @@ var symbols=new FlowPanel{Spacing=4};foreach(var symbol in new[]{"·","τ","√"
 // History starts with the loaded document. Dirty is measured against _savedDocument, so the editor
 // starts clean. A document with no content still gets one empty paragraph, except in outline mode.
 host.Children.Add(_blocks);_loading=true;foreach(var node in (document["content"]as JArray??[]).OfType<JObject>())AddBlock((JObject)node.DeepClone(),readOnly);if(_readers.Count==0&&!lessonOutline)AddBlock(new(){["type"]="paragraph"},readOnly);if(_lessonElements!=null&&_readers.Count>0)_lessonElements.SelectedIndex=0;_loading=false;var initial=Document;_savedDocument=initial.ToString();_history.Add(initial);UpdateOutlineLabels(initial);}
+/// <summary>
+/// Id of the lesson whose document this is; set once a new lesson has been saved.
+/// </summary>
+internal long LessonId{get;set;}
 internal void MarkSaved(){_savedDocument=Document.ToString();Dirty=false;}
 /// <summary>
 /// A field placeholder is typed as {{key}} into the focused box. The reader turns it back into a

@@ -39,6 +39,11 @@ internal static class NativeDocumentSchema
                 yield return nested;
     }
 
+    /// <summary>
+    /// The first table node of a document in reading order, or null when it has none.
+    /// </summary>
+    internal static JObject? FirstTable(JObject document) => Walk(document).FirstOrDefault(node => node.Value<string>("type") == "table");
+
     internal static JObject Values(JObject row, string? language = null)
     {
         var fields = (JObject)(row["fields"]?.DeepClone() ?? new JObject());

@@ -149,6 +149,21 @@ namespace Almanac
         /// returned JSON, so toggling Visibility changes both validation and output.
         /// </summary>
         internal JObject Values() { BeforeRead?.Invoke(); foreach (var key in _required.Where(k => Inputs[k].Visibility == Visibility.Visible && Value(k) == "")) throw new InvalidOperationException(T("Пополнете ги задолжителните полиња.") + " " + (Inputs[key] is TextBox t ? t.Header : Inputs[key] is ComboBox c ? c.Header : Inputs[key] is CalendarDatePicker d ? d.Header : "")); return new JObject(Inputs.Where(p => p.Value.Visibility == Visibility.Visible).Select(p => new JProperty(p.Key, Value(p.Key)))); }
+        /// <summary>
+        /// True when every visible required field is filled; otherwise the localized message of
+        /// Values is thrown, so the action that asked shows it.
+        /// </summary>
+        internal bool Validate() { Values(); return true; }
+        /// <summary>
+        /// A save request for the row: its id, revision and module with its stored fields updated
+        /// by the form's values. Without a row it describes a new record.
+        /// </summary>
+        internal JObject Apply(JObject? row)
+        {
+            var fields = (JObject)(row?["fields"]?.DeepClone() ?? new JObject());
+            fields.Merge(Values());
+            return new JObject { ["id"] = row?["id"] ?? 0, ["revision"] = row?["revision"] ?? 0, ["module"] = row?["module"], ["requestId"] = fields["_requestId"], ["fields"] = fields };
+        }
         internal void Evidence(bool required = true) { Text("decision", "Број на решение", "", required); Text("reason", "Причина", "", required, true); Text("signedOriginal", "Потпишан оригинал / директорска заверка", "", required); }
         internal void Specs(IEnumerable<JArray> specs, JObject values, JArray? references = null)
         {

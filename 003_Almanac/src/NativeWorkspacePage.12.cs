@@ -212,7 +212,7 @@ public sealed partial class NativeWorkspacePage : Page
 		{
 			// The dirty flag is cleared only after the user agrees to discard, so the template
 			// list does not ask a second time.
-			if (await klk.CanDiscardAsync())
+			if (await klk.ConfirmDiscardAsync())
 			{
 				klk._dirty = false;
 				await klk.Run(klk.TemplatesAsync, true);

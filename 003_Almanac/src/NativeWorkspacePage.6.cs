@@ -26,23 +26,18 @@ public sealed partial class NativeWorkspacePage
         var form = new NativeForm(_language); form.Text("name","Назив",row.Value<string>("name") ?? "",true); form.Choice("language","Јазик на документот",[("mk","Македонски"),("en","English"),("sq","Shqip"),("ro","Română")],row.Value<string>("language")??"mk",true);
         form.Check("active","Активен",row.Value<bool>("active")); _records.Children.Add(form);
         var editor=new NativeDocumentEditor(row["document"] as JObject??NativeDocumentSchema.FromText(""),_language); _records.Children.Add(editor);
-        editor.Changed += (_,_)=>form.SetDirty();
+        editor.Changed += (_,_)=>_dirty=true;
         // Any edit to a text, choice or checkbox input marks the form dirty, matching the editor's
         // Changed event.
-        foreach(var input in form.Inputs.Values){if(input is TextBox text)text.TextChanged+=(_,_)=>form.SetDirty(); if(input is ComboBox combo)combo.SelectionChanged+=(_,_)=>form.SetDirty(); if(input is CheckBox check){check.Checked+=(_,_)=>form.SetDirty();check.Unchecked+=(_,_)=>form.SetDirty();}}
+        foreach(var input in form.Inputs.Values){if(input is TextBox text)text.TextChanged+=(_,_)=>_dirty=true; if(input is ComboBox combo)combo.SelectionChanged+=(_,_)=>_dirty=true; if(input is CheckBox check){check.Checked+=(_,_)=>_dirty=true;check.Unchecked+=(_,_)=>_dirty=true;}}
         var placeholders=new ComboBox{Header=T("Поле во договорот"),MinWidth=280};
         foreach(var key in Items(options,"placeholders").OfType<JObject>())placeholders.Items.Add(new ComboBoxItem{Content=T(key.Value<string>("mk")??key.Value<string>("en")??key.Value<string>("key")??""),Tag=key});
-        form.Children.Add(placeholders); ActionButton(form,"Вметни поле",()=>editor.Insert((placeholders.SelectedItem as ComboBoxItem)?.Tag as JObject)); ActionButton(form,"Дополнително поле",()=>editor.InsertExtra());
+        form.Children.Add(placeholders); var template=new ark{klk=this,row=row,form=form,editor=editor,placeholders=placeholders}; ActionButton(form,"Вметни поле",template.InsertPlaceholder); ActionButton(form,"Дополнително поле",template.AddCustomFieldAsync);
         var commands=new FlowPanel{Spacing=8};_records.Children.Add(commands);
-        // The form fields are validated first, then the document text; nothing is sent unless both
-        // pass. After saving, the page returns to the template list.
-        ActionButton(commands,"Зачувај",async()=>{if(!form.Validate())return;var content=editor.Text;var error=KindergartenService.ValidateDocument(content);if(!string.IsNullOrEmpty(error)){await ShowReadOnlyDialogAsync("Валидација",Text(error,0xffb91c1c));return;}var fields=form.Fields();fields["content"]=content;fields["document"]=JsonConvert.SerializeObject(editor.Document);var body=Request(row);body["module"]="ec_document_templates";body["fields"]=fields;await _service.PortalAsync("save",body);await RenderAsync("templates");});
-        // Each distinct {{key}} placeholder in the template becomes a required text input.
-        // Printing stops while SchoolDocuments still reports unresolved fields. The filled copy is
-        // stored in ec_documents as "calculated" before the print dialog opens, so a cancelled
-        // print still leaves the saved record.
-        ActionButton(commands,"Печати",async()=>{var form2=new NativeForm(_language);var fillers=new Dictionary<string,Control>();foreach(Match match in Regex.Matches(editor.Text,@"\{\{\s*([a-zA-Z0-9_]+)\s*\}\}")){var key=match.Groups[1].Value;var input=form2.Text(key,key,"",false,true);fillers[key]=input;}form2.Choice("language",T("Јазик"),[("mk","Македонски"),("en","English"),("sq","Shqip"),("ro","Română")],row.Value<string>("language")??"mk",true);if(!(await EditAsync(T("Печати"),form2,_=>Task.CompletedTask,"Печати",false,360))||!form2.Validate())return;var fields=form2.Fields();var content=editor.Text;foreach(var filler in fillers)content=content.Replace("{{"+filler.Key+"}}",fields.TryGetValue(filler.Key,out var value)?(string)value:"");if(SchoolDocuments.UnresolvedFields(content).Length>0){await ShowReadOnlyDialogAsync("Валидација",Text("Пополни ги сите полиња пред печатење.",0xffb91c1c));return;}await _service.PortalAsync("saveObject",new JObject{["module"]="ec_documents",["id"]=row.Value<long>("id"),["fields"]=new JObject{["title"]=row.Value<string>("name"),["language"]=fields.Value<string>("language")??row.Value<string>("language")??"mk",["module_key"]="document_template",["record_id"]=row.Value<long>("id"),["state"]="calculated",["content"]=content}});await PrintNativeAsync(NativeDocumentSchema.FromText(content));});
-        ActionButton(commands,"Назад",()=>RenderAsync("templates"));return Task.CompletedTask;
+        // Saving sends the template and marks it clean; printing uses the document as edited.
+        ActionButton(commands,"Зачувај",template.SaveAsync);
+        ActionButton(commands,"Печати",template.PrintAsync);
+        ActionButton(commands,"Назад",template.BackAsync);return Task.CompletedTask;
     }
     private async Task LessonsAsync()
     {
@@ -65,8 +60,9 @@ public sealed partial class NativeWorkspacePage
         ActionButton(commands,"Додај лекција",()=>LessonEditorAsync(new JObject(),data));
         // When navigation is pinned to a subject, Back clears that selection instead of returning
         // to the lessons list.
-        if(_navigation.SubjectId>0){var back=new Button{Content=T("Назад")};back.Click+=(_,_)=>_navigation.Subject(0,_language);commands.Children.Add(back);}
-        else ActionButton(commands,"Назад",()=>RenderAsync("lessons"));
+        var lessonOutline=new LessonOutline{page=this,subjectId=subjectId,data=data};
+        if(_navigation.SubjectId>0){var back=new Button{Content=T("Назад")};back.Click+=lessonOutline.OnBackClick;commands.Children.Add(back);}
+        else ActionButton(commands,"Назад",lessonOutline.BackToLessonsAsync);
         var search = new TextBox{Header=T("Пребарај теми и лекции")};_records.Children.Add(search);
         var outline=new StackPanel{Spacing=12};_records.Children.Add(outline);
         search.TextChanged += (_,_)=>Draw();
@@ -112,6 +108,8 @@ public sealed partial class NativeWorkspacePage
             }
         }
         Draw();
+        // A lesson is kept while the search is empty or its title or content contains the text.
+        bool Filter(JObject topic,JObject lesson){var text=(search.Text??"").Trim();return text.Length==0||Clean(F(lesson,"title")+" "+F(lesson,"content")).Contains(text,StringComparison.CurrentCultureIgnoreCase);}
     }
     private async Task TopicEditAsync(JObject row)
     {
@@ -178,7 +176,7 @@ public sealed partial class NativeWorkspacePage
         // node rather than whatever FromText produces for an empty string.
         if(row.Value<long>("id")==0&&string.IsNullOrEmpty(fields.Value<string>("content"))&&string.IsNullOrEmpty(fields.Value<string>("document_json")))document=new JObject{["type"]="doc",["content"]=new JArray()};
         var editor=new NativeDocumentEditor(document,_language,readOnly,false,null,true,true){ResolveMediaAsync=ResolveLessonMediaAsync};
-        editor.Changed+=(_,_)=>form.SetDirty();editor.MediaRequested+=(_,kind)=>InsertMediaAsync(editor,kind);
+        editor.Changed+=(_,_)=>_dirty=true;editor.MediaRequested+=(_,kind)=>InsertMediaAsync(editor,kind);
         var titleRow=new Grid{ColumnSpacing=12};
         titleRow.ColumnDefinitions.Add(new ColumnDefinition());
         titleRow.ColumnDefinitions.Add(new ColumnDefinition{Width=GridLength.Auto});
@@ -196,7 +194,7 @@ public sealed partial class NativeWorkspacePage
         }
         _records.Children.Add(titleRow);
         _records.Children.Add(editor);
-        foreach(var input in form.Inputs.Values){if(input is TextBox text)text.TextChanged+=(_,_)=>form.SetDirty(); if(input is ComboBox combo)combo.SelectionChanged+=(_,_)=>form.SetDirty();input.IsEnabled=!readOnly;}
+        foreach(var input in form.Inputs.Values){if(input is TextBox text)text.TextChanged+=(_,_)=>_dirty=true; if(input is ComboBox combo)combo.SelectionChanged+=(_,_)=>_dirty=true;input.IsEnabled=!readOnly;}
         // Final lessons are flagged through form.Evidence.
         if(row.Value<string>("state")=="final")form.Evidence(true);
         var materialsHost=new StackPanel{Spacing=10};_records.Children.Add(materialsHost);
@@ -222,7 +220,7 @@ public sealed partial class NativeWorkspacePage
                     new TextBlock{Text=F(material,"kind")+(string.IsNullOrWhiteSpace(F(material,"url"))?"":" · "+F(material,"url")),Opacity=.85,TextWrapping=TextWrapping.Wrap},
                     new FlowPanel{Spacing=8,Children={
                     new Button{Content=T("Уреди материјал")}.Also(b=>b.Click+=(_,_)=>MaterialAsync(row,material,readOnly,()=>DrawMaterialsAsync())),
-                    new Button{Content=T("Избриши материјал")}.Also(b=>b.Click+=async(_,_)=>{if(await ConfirmAsync("Материјали за лекции","Избриши го материјалот?")){await _service.PortalAsync("delete",new JObject{["module"]="ec_materials",["id"]=material.Value<long>("id"),["requestId"]=Guid.NewGuid().ToString()});await DrawMaterialsAsync();}})
+                    new Button{Content=T("Избриши материјал")}.Also(b=>b.Click+=async(_,_)=>{if(await Confirm("Материјали за лекции","Избриши го материјалот?")){await _service.PortalAsync("delete",new JObject{["module"]="ec_materials",["id"]=material.Value<long>("id"),["requestId"]=Guid.NewGuid().ToString()});await DrawMaterialsAsync();}})
                     }}
                 }};
                 box.Children.Add(item);
@@ -234,7 +232,7 @@ public sealed partial class NativeWorkspacePage
         async Task SaveLessonAsync(bool showValidation,Guid? timelineEventId = null)
         {
             if(!form.Validate())return;
-            var content=editor.Text;
+            var content=NativeDocumentEditor.PlainText(editor.Document);
             var error=KindergartenService.ValidateDocument(content);
             if(!string.IsNullOrEmpty(error))
             {
@@ -258,7 +256,7 @@ public sealed partial class NativeWorkspacePage
                 // This runs only while the row is still unsaved, so each record returned by the
                 // first save is moved to its own state (or draft) with the serialized document
                 // attached.
-                if(row.Value<long>("id")==0&&!string.IsNullOrEmpty(editor.Text))
+                if(row.Value<long>("id")==0&&!string.IsNullOrEmpty(NativeDocumentEditor.PlainText(editor.Document)))
                     await _service.PortalAsync("transitionObject",new JObject{["module"]="ec_lessons",["objectId"]=item.Value<long>("id"),["state"]=item.Value<string>("state")??"draft",["requestId"]=Guid.NewGuid().ToString(),["document"]=JsonConvert.SerializeObject(editor.Document)});
             }
             // The local row is replaced by the saved record so later saves update it instead of
@@ -281,21 +279,12 @@ public sealed partial class NativeWorkspacePage
     }
     private async Task InsertMediaAsync(NativeDocumentEditor editor,string kind)
     {
-        FileAttachment attachment=null;string local=null;
+        var choice=new MediaChoice();
         var form=new NativeForm(_language);form.Text("url","Директна HTTPS адреса","");form.Text("alt","Опис","");
-        // A base64 string is about 4/3 the size of its bytes, so 15 MB of file data is at most
-        // 15*1024*1024*4/3 = 20,971,520 characters. An oversized token or a generic binary content
-        // type is rejected in the same way. A successful upload clears the URL field so the
-        // attachment takes precedence.
-        ActionButton(form,"Прикачи датотека",async()=>{var file=await PickFileAsync(IsImage(kind));if(file==null)return;if(file.Token=="oversized"||file.ContentType=="application/octet-stream"||file.Base64.Length>15*1024*1024*4/3){await ShowReadOnlyDialogAsync("Слика",Text("Избери слика до 15 MB.",0xffb91c1c));return;}attachment=await SaveAttachmentAsync(file);local=file.Token;form.Value("url","");});
-        await EditAsync(kind=="lessonImage"?"Вметни слика":"Вметни видео",form,async _=>
-        {
-            // An uploaded attachment always wins over a typed address. A link is accepted only for
-            // images and only when it is an absolute HTTPS URI.
-            if(attachment!=null)editor.InsertAttached(kind,attachment.Id,attachment.Checksum,local??form.Value("alt"),attachment.ContentType,attachment.Name);
-            else if(kind=="lessonImage"&&Uri.TryCreate(form.Value("url"),UriKind.Absolute,out var uri)&&uri.Scheme==Uri.UriSchemeHttps)editor.InsertLink(kind,uri.AbsoluteUri,form.Value("alt"));
-            else await ShowReadOnlyDialogAsync("Слика",Text("Припремете датотека или внесете директна HTTPS адреса.",0xffb91c1c));
-        },"Зачувај",false,360);
+        // An uploaded file wins over a typed address; without one, the address must be absolute
+        // HTTPS.
+        ActionButton(form,"Прикачи датотека",()=>InsertMediaFromPickerAsync(kind,form,choice));
+        await EditAsync(kind=="lessonImage"?"Вметни слика":"Вметни видео",form,values=>AddMedia(values,kind,editor,choice),"Зачувај",false,360);
     }
     private Task<LessonMediaPreview> ResolveLessonMediaAsync(string id) => LessonMediaService.PreviewAsync(_service, id);
     private async Task MaterialAsync(JObject lesson,JObject row=null,bool readOnly=false,Func<Task> onSaved=null)
@@ -308,11 +297,10 @@ public sealed partial class NativeWorkspacePage
         // When the row has no value, kind defaults to "document" and visibility defaults to
         // "teacher". First throws if the module metadata lacks either field.
         foreach(var key in new[]{"kind","visibility"}){var meta=module["fields"]!.OfType<JObject>().First(f=>f.Value<string>("key")==key);form.Choice(key,meta.Value<string>("mk"),(meta["options"] as JArray??new JArray()).OfType<JObject>().Select(o=>(o.Value<string>("key")!,T(o.Value<string>("label")!))),F(row,key)==""?(key=="kind"?"document":"teacher"):F(row,key),true);}
-        form.Text("content","Содржина",F(row,"content"),false,true);form.Text("url","HTTPS адреса",F(row,"url"));form.Text("attachment_id","Прикачена датотека",F(row,"attachment_id"),false,false,true);if(!readOnly)ActionButton(form,"Прикачи датотека",async()=>{var file=await PickFileAsync(false);if(file==null)return;var upload=await SaveAttachmentAsync(file);form.Value("attachment_id",upload.Checksum);});if(F(row,"attachment_id")!="")ActionButton(form,"Преземи прикачена датотека",()=>DownloadAttachmentAsync(F(row,"attachment_id")));
+        form.Text("content","Содржина",F(row,"content"),false,true);form.Text("url","HTTPS адреса",F(row,"url"));form.Text("attachment_id","Прикачена датотека",F(row,"attachment_id"),false,false,true);if(!readOnly)ActionButton(form,"Прикачи датотека",()=>UploadAttachmentAsync(form));if(F(row,"attachment_id")!="")ActionButton(form,"Преземи прикачена датотека",()=>DownloadAttachmentAsync(row));
         if(readOnly){foreach(var input in form.Inputs.Values)input.IsEnabled=false;await ShowReadOnlyDialogAsync("Материјали за лекции",form);return;}
-        // The lesson id is written after Apply so a material is always tied to the lesson it was
-        // opened from.
-        if(await EditAsync("Материјали за лекции",form,async _=>{var saved=form.Apply(row);saved["fields"]["lesson_id"]=lesson.Value<long>("id");await _service.PortalAsync("save",saved);},"Зачувај",false,360)&&onSaved!=null)await onSaved();
+        // The material is always tied to the lesson it was opened from.
+        if(await EditAsync("Материјали за лекции",form,values=>SaveMaterialAsync(row,lesson,values),"Зачувај",false,360)&&onSaved!=null)await onSaved();
     }
     private async Task PrintNativeAsync(JObject document)
     {

@@ -16,6 +16,10 @@ public sealed partial class NativeWorkspacePage
     StackPanel languages;
     long _languageId;
     string _languageView;
+    /// <summary>
+    /// Set while the page is closing; a save made then stays on the editor.
+    /// </summary>
+    bool _closing;
 
     /// <summary>
     /// Sends one period change under the given portal action.
@@ -187,5 +191,54 @@ public sealed partial class NativeWorkspacePage
             foreach (var key in new[] { "decision", "reason", "signedOriginal" }) request[key] = values[key] ?? "";
             await _service.PortalAsync(action, request);
         })) await YearsAsync();
+    }
+
+    /// <summary>
+    /// The template editor's state: the page, the template row, its form and document, the field
+    /// picker and the two cached actions.
+    /// </summary>
+    private sealed partial class ark
+    {
+        public NativeWorkspacePage klk;
+        public JObject row;
+        public NativeForm form;
+        public NativeDocumentEditor editor;
+        public ComboBox placeholders;
+        public Func<JObject, Task> klp;
+        public Func<Task> klq;
+    }
+
+    /// <summary>
+    /// Stored HTML as plain text: tags become spaces.
+    /// </summary>
+    static string Clean(string? html) => System.Text.RegularExpressions.Regex.Replace(html ?? "", "<[^>]+>", " ").Trim();
+
+    static Microsoft.UI.Xaml.Media.Brush Theme(string key) => (Microsoft.UI.Xaml.Media.Brush)Application.Current.Resources[key];
+
+    /// <summary>
+    /// Lessons and topics are written by centre administrators.
+    /// </summary>
+    bool CanWrite() => Center && Admin;
+
+    /// <summary>
+    /// Moves a topic or lesson to another state, then reloads the subject's outline.
+    /// </summary>
+    async Task TransitionRowAsync(string module, JObject row, string state)
+    {
+        await _service.PortalAsync("transitionObject", new JObject { ["module"] = module, ["objectId"] = row.Value<long>("id"), ["state"] = state, ["requestId"] = Guid.NewGuid().ToString() });
+        await SubjectLessonsAsync(_subjectId);
+    }
+}
+
+internal static class NativeWorkspaceExtensions
+{
+    /// <summary>
+    /// Runs the action on the value and returns the value, so a control can be wired inside an
+    /// initializer.
+    /// </summary>
+    internal static T Also<T>(this T value, Action<T> action)
+    {
+        action(value);
+        return value;
     }
 }

@@ -157,10 +157,10 @@ internal static class PendingWritesDialog
                         }
                         finally { service.Invalidate(); }
                     });
-                // Finance locations are gated on the Schooladmin and Headmaster roles directly,
+                // Finance locations are gated on the Owner and Direktor roles directly,
                 // not on DesktopAccessPolicy.
                 var location = entry.Operation == "almanac.kindergarten" && entry.ReplaySafe && entry.Action == "center_finance_location_save"
-                    && school.Role is User_Role.Schooladmin or User_Role.Headmaster
+                    && school.Role is User_Role.Owner or User_Role.Direktor
                     && scope.EndsWith($":{school.Company_ID?.ToLowerInvariant()}:kg:finance_locations", StringComparison.Ordinal);
                 if (location)
                     AddAction(Check, async () =>
@@ -169,11 +169,11 @@ internal static class PendingWritesDialog
                         if ((string)(await service.StatusAsync(entry.RequestId))["status"]! == "completed" && WriteRecovery.PendingId(scope) is null) resolved = true;
                         else { error.Message = KindergartenService.Translate(NoStatus, language); error.Severity = InfoBarSeverity.Warning; error.IsOpen = true; }
                     });
-                // Staff checks need neither ReplaySafe nor a replay permission, only the Employer
+                // Staff checks need neither ReplaySafe nor a replay permission, only the Teacher
                 // role.
                 var personnel = entry.Operation == "almanac.kindergarten"
                     && entry.Action == "center_staff_save"
-                    && school.Role == User_Role.Employer
+                    && school.Role == User_Role.Teacher
                     && scope.EndsWith($":{school.Company_ID?.ToLowerInvariant()}:kg:staff", StringComparison.Ordinal);
                 if (personnel)
                 {

@@ -79,9 +79,9 @@ namespace Almanac
             [.. Categories.Where(card => ForCategory(role, card.Key).Count > 0 && (!KindergartenService.IsKindergarten(guid) && !KindergartenService.IsEducationCenter(guid) || card.Key is "security" or "feedback" or "desktop")
                 && (!KindergartenService.IsEducationCenter(guid) || SchoolModuleAccess.IsAdministrator(role) || card.Key != "desktop")),
                 .. (KindergartenService.IsEducationCenter(guid) && (SchoolModuleAccess.IsAdministrator(role) || role is User_Role.Teacher or User_Role.Student or User_Role.Parent)
-                    ? [new ModuleCard("education_center", "Образовен центар", "Настава во избрани термини", "\uE82D")] : []),
+                    ? [new ModuleCard("education_center", "Образовен центар", "Настава во избрани термини", "\uE82D")] : Array.Empty<ModuleCard>()),
                 .. (!KindergartenService.IsEducationCenter(guid) && SchoolModuleAccess.IsAdministrator(role) || KindergartenService.IsKindergarten(guid) && role is User_Role.Teacher or User_Role.Parent
-                    ? [new ModuleCard("kindergarten", "Градинка", "Евиденции и дневен преглед", "\uE716")] : [])];
+                    ? [new ModuleCard("kindergarten", "Градинка", "Евиденции и дневен преглед", "\uE716")] : Array.Empty<ModuleCard>())];
 
         public static IReadOnlyList<ModuleCard> ForCategory(User_Role role, string? category, string? guid = null)
         {
@@ -103,9 +103,9 @@ namespace Almanac
                 return
                 [
                     .. (KindergartenService.IsKindergarten(guid) && (SchoolModuleAccess.IsAdministrator(role) || role is User_Role.Teacher or User_Role.Parent)
-                        ? [new ModuleCard("kg_daily", "Денес во групата", "Присуство и објавен дневен преглед", "\uE787")] : []),
-                    .. (SchoolModuleAccess.IsAdministrator(role) ? [new ModuleCard("kg_profile", "Тип на установа", "Податоци за установата", "\uE713")] : []),
-                    .. (SchoolModuleAccess.IsAdministrator(role) && KindergartenService.IsKindergarten(guid) ? [new ModuleCard("kg_identities", "Поврзи профили", "Кадар, старатели и XNet профили", "\uE71B")] : []),
+                        ? [new ModuleCard("kg_daily", "Денес во групата", "Присуство и објавен дневен преглед", "\uE787")] : Array.Empty<ModuleCard>()),
+                    .. (SchoolModuleAccess.IsAdministrator(role) ? [new ModuleCard("kg_profile", "Тип на установа", "Податоци за установата", "\uE713")] : Array.Empty<ModuleCard>()),
+                    .. (SchoolModuleAccess.IsAdministrator(role) && KindergartenService.IsKindergarten(guid) ? [new ModuleCard("kg_identities", "Поврзи профили", "Кадар, старатели и XNet профили", "\uE71B")] : Array.Empty<ModuleCard>()),
                     .. (SchoolModuleAccess.IsAdministrator(role) && KindergartenService.IsKindergarten(guid)
                         ? KindergartenService.Definitions.OfType<Newtonsoft.Json.Linq.JObject>().Where(m => SensitiveDataAccess.CanOpenModule(role, m.Value<string>("key")))
                             .Select(m => new ModuleCard("kg_" + m.Value<string>("key"), m.Value<string>("mk")!, "Евиденција за градинка", KindergartenGlyph(m.Value<string>("key")!))) : [])

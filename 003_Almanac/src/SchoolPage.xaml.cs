@@ -521,7 +521,7 @@ public sealed partial class SchoolPage : Page
                     ? new FeedbackNavigation(feedbackUser, _school, _language, "almanac:curriculum-content",
                         "Наставна содржина", "Almanac / Curriculum content", currentCurriculum.CreateFeedbackSnapshot())
                     : new FeedbackNavigation(feedbackUser, _school, _language, "almanac.school",
-                        _school.Short_Name ?? string.Empty, "school/home"));
+                        _school.Short_Name ?? string.Empty, "school/home", null));
             else if (key == "teaching_records" && _school is not null &&
                      SchoolWorkspaceService.CanOpen(_school.Role, key) &&
                      _loginResult?.User is { } teachingUser)

@@ -31,12 +31,12 @@ internal static class DesktopAccessPolicy
     /// </summary>
     private static string Role(User_Role role) => role switch
     {
-        User_Role.Администратор => "owner",
-        User_Role.Директор => "director",
-        User_Role.Управник => "manager",
-        User_Role.Воспитувач => "teacher",
-        User_Role.Ученик => "student",
-        User_Role.Родител => "parent",
+        User_Role.Owner => "owner",
+        User_Role.Direktor => "director",
+        User_Role.Manager => "manager",
+        User_Role.Teacher => "teacher",
+        User_Role.Student => "student",
+        User_Role.Parent => "parent",
         _ => null
     };
     internal static bool Known(User_Role role) => Role(role) != null;
@@ -55,7 +55,7 @@ internal static class DesktopAccessPolicy
     /// <summary>
     /// CanReplay decides whether a stored action may be sent again for this role. Unknown actions
     /// return false. Finance replays also need financial Write, and location saves also need
-    /// Администратор or Директор.
+    /// Owner or Direktor.
     /// </summary>
     internal static bool CanReplay(User_Role role, string action) => action switch
     {
@@ -66,16 +66,16 @@ internal static class DesktopAccessPolicy
         "center_finance_save" => Allows(role, "finance") && SensitiveDataAccess.Allows(role, "financial", SensitiveDataAccess.Operation.Write),
         "center_attendance_save" => Allows(role, "center_bulk_attendance"),
         "center_visit_save" => Allows(role, "center_visits"),
-        "center_finance_location_save" => role is User_Role.Администратор or User_Role.Директор && Allows(role, "finance") && SensitiveDataAccess.Allows(role, "financial", SensitiveDataAccess.Operation.Write),
+        "center_finance_location_save" => role is User_Role.Owner or User_Role.Direktor && Allows(role, "finance") && SensitiveDataAccess.Allows(role, "financial", SensitiveDataAccess.Operation.Write),
         "center_payer_save" => Allows(role, "finance") && SensitiveDataAccess.Allows(role, "financial", SensitiveDataAccess.Operation.Write),
         "center_price_save" => Allows(role, "finance") && SensitiveDataAccess.Allows(role, "financial", SensitiveDataAccess.Operation.Write),
-        "center_session_save" => role == User_Role.Воспитувач && Allows(role, "teacher_portal"),
-        "center_staff_save" => role == User_Role.Воспитувач && Allows(role, "teacher_portal"),
-        "center_activity_save" or "center_activity_review" => role == User_Role.Воспитувач && Allows(role, "teacher_portal"),
-        "center_activity_answer" or "center_activity_report" => role == User_Role.Ученик && Allows(role, "student_portal"),
+        "center_session_save" => role == User_Role.Teacher && Allows(role, "teacher_portal"),
+        "center_staff_save" => role == User_Role.Teacher && Allows(role, "teacher_portal"),
+        "center_activity_save" or "center_activity_review" => role == User_Role.Teacher && Allows(role, "teacher_portal"),
+        "center_activity_answer" or "center_activity_report" => role == User_Role.Student && Allows(role, "student_portal"),
         "center_activity_moderate" => Allows(role, "governance"),
         "center_notice_save" => Allows(role, "governance"),
-        "center_notice_seen" => role is User_Role.Воспитувач or User_Role.Ученик or User_Role.Родител && Allows(role, role == User_Role.Ученик ? "student_portal" : role == User_Role.Родител ? "parent_portal" : "teacher_portal"),
+        "center_notice_seen" => role is User_Role.Teacher or User_Role.Student or User_Role.Parent && Allows(role, role == User_Role.Student ? "student_portal" : role == User_Role.Parent ? "parent_portal" : "teacher_portal"),
         "center_makeup_save" => Allows(role, "governance"),
         "center_schedule_save" => Allows(role, "governance"),
         "center_resource_save" => Allows(role, "governance"),
@@ -92,8 +92,8 @@ internal static class DesktopAccessPolicy
     internal static void RequireDailyResult(User_Role role, JObject result)
     {
         // The explicit role cases are checked before SchoolModuleAccess.IsAdministrator, so
-        // Воспитувач and Родител never reach that call.
-        var sections = role switch { User_Role.Воспитувач => "staff", User_Role.Родител => "guardian", _ => SchoolModuleAccess.IsAdministrator(role) ? "admin" : "" };
+        // Teacher and Parent never reach that call.
+        var sections = role switch { User_Role.Teacher => "staff", User_Role.Parent => "guardian", _ => SchoolModuleAccess.IsAdministrator(role) ? "admin" : "" };
         // The result must match the caller. Staff get "staff", guardians "guardian" and
         // administrators "admin", and canWrite must be a real boolean: true for staff and admin,
         // false for guardian. Any other role gets an empty section and is refused.
@@ -103,11 +103,11 @@ internal static class DesktopAccessPolicy
     {
         // Roles without a portal get the task id "". That id is denied unless the catalog happens
         // to contain a task with an empty id.
-        var task = role == User_Role.Воспитувач ? "teacher_portal" : role == User_Role.Ученик ? "student_portal" : role == User_Role.Родител ? "parent_portal" : "";
+        var task = role == User_Role.Teacher ? "teacher_portal" : role == User_Role.Student ? "student_portal" : role == User_Role.Parent ? "parent_portal" : "";
         Require(role, task);
         // A null action checks only the portal task. Any given action must be on that role's list,
         // and for every other role any action is refused.
-        if (action != null && (role == User_Role.Воспитувач ? action is not ("teacher.homework" or "teacher.attendance" or "teacher.grade") : role == User_Role.Ученик ? action != "student.practice.answer" : role == User_Role.Родител ? action is not ("parent.message" or "parent.excuse") : true)) throw new DesktopAccessException();
+        if (action != null && (role == User_Role.Teacher ? action is not ("teacher.homework" or "teacher.attendance" or "teacher.grade") : role == User_Role.Student ? action != "student.practice.answer" : role == User_Role.Parent ? action is not ("parent.message" or "parent.excuse") : true)) throw new DesktopAccessException();
     }
 
     internal static void RequireKindergarten(User_Role role, JObject data, JObject profile)
@@ -127,16 +127,16 @@ internal static class DesktopAccessPolicy
         if (CenterBulkAttendanceContract.Handles(data))
         {
             CenterBulkAttendanceContract.ValidateInput(data);
-            // Воспитувач is exempt from the canManage profile check here. Every other role needs a
+            // Teacher is exempt from the canManage profile check here. Every other role needs a
             // managing profile.
-            if (data.Value<int>("expectedActorRole") != (int)role || (role != User_Role.Воспитувач && (profile == null || ((bool?)profile["canManage"]) != true))) throw new DesktopAccessException();
+            if (data.Value<int>("expectedActorRole") != (int)role || (role != User_Role.Teacher && (profile == null || ((bool?)profile["canManage"]) != true))) throw new DesktopAccessException();
             Require(role, "center_bulk_attendance");
             return;
         }
         if (CenterVisitContract.Handles(data))
         {
             CenterVisitContract.ValidateInput(data);
-            if (data.Value<int>("expectedActorRole") != (int)role || (role != User_Role.Воспитувач && (profile == null || ((bool?)profile["canManage"]) != true))) throw new DesktopAccessException();
+            if (data.Value<int>("expectedActorRole") != (int)role || (role != User_Role.Teacher && (profile == null || ((bool?)profile["canManage"]) != true))) throw new DesktopAccessException();
             Require(role, "center_visits");
             return;
         }
@@ -170,7 +170,7 @@ internal static class DesktopAccessPolicy
             if (data.Value<int>("expectedActorRole") != (int)role) throw new DesktopAccessException();
             // A teacher needs only the teacher portal task and no profile. Every other role needs
             // governance plus canManage.
-            if (role == User_Role.Воспитувач) { Require(role, "teacher_portal"); return; }
+            if (role == User_Role.Teacher) { Require(role, "teacher_portal"); return; }
             Require(role, "governance");
             if (profile == null || ((bool?)profile["canManage"]) != true) throw new DesktopAccessException();
             return;
@@ -179,7 +179,7 @@ internal static class DesktopAccessPolicy
         {
             CenterNoticeContract.ValidateInput(data);
             if (data.Value<int>("expectedActorRole") != (int)role) throw new DesktopAccessException();
-            if (role is User_Role.Администратор or User_Role.Директор or User_Role.Управник)
+            if (role is User_Role.Owner or User_Role.Direktor or User_Role.Manager)
             { Require(role, "governance"); if (profile == null || ((bool?)profile["canManage"]) != true) throw new DesktopAccessException(); }
             else RequirePortal(role);
             return;
@@ -212,7 +212,7 @@ internal static class DesktopAccessPolicy
             // A teacher gets the safety view only through the portal plus
             // center_safety_staff_read. The health and guardianship checks below apply only to the
             // governance path.
-            if (role == User_Role.Воспитувач)
+            if (role == User_Role.Teacher)
             {
                 RequirePortal(role);
                 Require(role, "center_safety_staff_read");
@@ -236,9 +236,9 @@ internal static class DesktopAccessPolicy
             CenterActivityContract.ValidateInput(data);
             if (data.Value<int>("expectedActorRole") != (int)role) throw new DesktopAccessException();
             // This branch relies on the numeric order of User_Role. Every role whose value is at
-            // or below Управник takes the governance path, and all others go through the portal
+            // or below Manager takes the governance path, and all others go through the portal
             // checks.
-            if ((int)role <= (int)User_Role.Управник) { Require(role, "governance"); if (profile == null || ((bool?)profile["canManage"]) != true) throw new DesktopAccessException(); }
+            if ((int)role <= (int)User_Role.Manager) { Require(role, "governance"); if (profile == null || ((bool?)profile["canManage"]) != true) throw new DesktopAccessException(); }
             else RequirePortal(role);
             return;
         }
@@ -246,9 +246,9 @@ internal static class DesktopAccessPolicy
         {
             if ((string)data["action"] == "center_family_read")
             {
-                // A family read is limited to Ученик and Родител, each through their own portal
+                // A family read is limited to Student and Parent, each through their own portal
                 // task.
-                if ((int)role is not ((int)User_Role.Ученик or (int)User_Role.Родител)) throw new DesktopAccessException();
+                if ((int)role is not ((int)User_Role.Student or (int)User_Role.Parent)) throw new DesktopAccessException();
                 RequirePortal(role);
             }
             else
@@ -259,7 +259,7 @@ internal static class DesktopAccessPolicy
             return;
         }
         var centerAction = (string)data["action"];
-        if (centerAction is "center_staff_workspace" or "center_staff_save" or "center_staff_status" or "center_staff_lessons" or "center_staff_lesson" or "center_staff_material") { if (role != User_Role.Воспитувач) throw new DesktopAccessException(); Require(role, "teacher_portal"); return; }
+        if (centerAction is "center_staff_workspace" or "center_staff_save" or "center_staff_status" or "center_staff_lessons" or "center_staff_lesson" or "center_staff_material") { if (role != User_Role.Teacher) throw new DesktopAccessException(); Require(role, "teacher_portal"); return; }
         // Sensitive-data rules for the generic kindergarten requests run here, before the
         // action-specific branches below. A refusal there stops the request before the consents,
         // profile or admissions handling.
@@ -270,8 +270,8 @@ internal static class DesktopAccessPolicy
         // every role gets the same contract error.
         if ((string)data["module"] == "consents" && action is "save" or "finalize" or "archive") throw new AlmanacContractException("Оваа функција не е достапна со тековните верзии на клиентот и серверот. Потребно е усогласување.", false);
         if (action == "profile") { Require(role, "home"); return; }
-        if (action == "center_staff_read") { if (role != User_Role.Воспитувач) throw new DesktopAccessException(); Require(role, "teacher_portal"); return; }
-        if (action is "center_staff_workspace" or "center_staff_save" or "center_staff_status" or "center_staff_lessons" or "center_staff_lesson" or "center_staff_material") { if (role != User_Role.Воспитувач) throw new DesktopAccessException(); Require(role, "teacher_portal"); return; }
+        if (action == "center_staff_read") { if (role != User_Role.Teacher) throw new DesktopAccessException(); Require(role, "teacher_portal"); return; }
+        if (action is "center_staff_workspace" or "center_staff_save" or "center_staff_status" or "center_staff_lessons" or "center_staff_lesson" or "center_staff_material") { if (role != User_Role.Teacher) throw new DesktopAccessException(); Require(role, "teacher_portal"); return; }
         if (action.StartsWith("center_identity_", StringComparison.Ordinal)) { Require(role, "governance"); if (profile == null || ((bool?)profile["canManage"]) != true) throw new DesktopAccessException(); return; }
         if (action == "portal") { Require(role, "kg_daily_read"); return; }
         if (action == "portal_save") { Require(role, "kg_daily_write"); return; }

@@ -1,0 +1,66 @@
+using Almanac;
+using Microsoft.VisualBasic.FileIO;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace Almanac.Tests;
+
+public class SchoolTests
+{
+    static string Folder()
+    {
+        var folder = Path.Combine(Path.GetTempPath(), "almanac-school-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(folder);
+        return folder;
+    }
+
+    [Fact]
+    public void StudentsExportedToCsvImportBackAndABadRowIsRefused()
+    {
+        var folder = Folder();
+        var path = Path.Combine(folder, "students.csv");
+        SchoolCsvService.Write(path, ["number", "First_Name", "last_name", "address", "class_name"],
+        [
+            ["1", "Ана", "Петрова, \"Мала\"", "Улица 1\nСкопје", "VII-1"],
+            ["2", "Марко", "Илиев", null!, "VII-2"]
+        ]);
+
+        var rows = SchoolCsvService.Read(path);
+        Assert.Equal(2, rows.Count);
+        // Headers come back lowercased; quoted commas, quotes and line breaks survive the round trip.
+        Assert.Equal("Ана", SchoolCsvService.Get(rows[0], "first_name"));
+        Assert.Equal("Петрова, \"Мала\"", SchoolCsvService.Get(rows[0], "last_name"));
+        Assert.Equal("Улица 1\nСкопје", rows[0]["address"].Replace("\r\n", "\n"));
+        Assert.Equal("", SchoolCsvService.Get(rows[1], "address"));
+        Assert.Equal("VII-2", SchoolCsvService.Get(rows[1], "class_name"));
+
+        File.WriteAllText(path, "number,first_name,last_name\n1,Ана,Петрова\n2,\"Марко\"x,Илиев\n");
+        Assert.Throws<MalformedLineException>(() => SchoolCsvService.Read(path));
+    }
+
+    [Fact]
+    public void SchoolCatalogReadsItsShippedCatalogs()
+    {
+        Assert.NotEmpty(SchoolCatalogService.Subjects);
+        Assert.NotEmpty(SchoolCatalogService.Sectors);
+        // Sector "1" owns "1.x" but not "10.x" or "11.x".
+        var first = SchoolCatalogService.QualificationsFor("1");
+        Assert.NotEmpty(first);
+        Assert.All(first, q => Assert.StartsWith("1.", q.Code));
+        Assert.Empty(SchoolCatalogService.QualificationsFor(""));
+
+        // A qualification with its own curriculum for the grade gets exactly those rows and hours.
+        var vocational = SchoolCatalogService.RequiredSubjects("2.1", 10);
+        Assert.NotEmpty(vocational);
+        Assert.All(vocational, s => { Assert.Equal("2.1", s.Qualification); Assert.Equal(10, s.Year); Assert.True(s.Hours > 0); });
+
+        // Without a qualification, grade 7 reads primary grade IV and grade 11 gymnasium grade II.
+        var primary = SchoolCatalogService.RequiredSubjects("", 7).Select(s => s.Code).ToList();
+        Assert.Contains("TO", primary);
+        Assert.DoesNotContain("ER", primary);
+        var gymnasium = SchoolCatalogService.RequiredSubjects("", 11).Select(s => s.Code).ToList();
+        Assert.Contains("FIZ", gymnasium);
+        Assert.DoesNotContain("SOC", gymnasium);
+        Assert.All(SchoolCatalogService.RequiredSubjects("", 11), s => Assert.Equal(0, s.Hours));
+    }
+}

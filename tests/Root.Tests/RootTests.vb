@@ -1,0 +1,193 @@
+Imports System.IO
+Imports System.Xml.Linq
+
+Public Class SalaryCalculatorTests
+
+    ''' <summary>
+    ''' The 2024 rates: average salary 60000 (minimum base 30000), 18.8 / 7.5 / 0.5 / 1.2 % and 10 %
+    ''' tax after an exemption of 10932.
+    ''' </summary>
+    Private Shared Function Settings() As SalarySettings
+        Return New SalarySettings With {
+            .Year = 2024,
+            .ProsecnaMesecnaPlata = 60000D,
+            .LicnoOsloboduvawe = 10932D,
+            .StapkaZaZPIO = 18.8D,
+            .StapkaZaZZO = 7.5D,
+            .StapkaZaZZODopolnitelno = 0.5D,
+            .StapkaZaZOVoSlucajNaNevrabotenost = 1.2D,
+            .StapkaNaPDDP = 10D,
+            .RabSati = 176
+        }
+    End Function
+
+    Private Shared Function Calculate(employee As SalaryEmployeeInput) As SalaryEmployeeResult
+        Return New SalaryCalculator().CalculateEmployee(employee, Settings())
+    End Function
+
+    <Fact>
+    Public Sub GrossSalaryGivesContributionsTaxAndNet()
+        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 50000D})
+
+        Assert.Equal(9400D, result.ZadPIO)
+        Assert.Equal(3750D, result.ZadFZO)
+        Assert.Equal(250D, result.ZadPovredaRab)
+        Assert.Equal(600D, result.ZadVrabotuvanje)
+        Assert.Equal(0D, result.DopPIO)
+        Assert.Equal(14000D, result.ContributionsTotal)
+        Assert.Equal(25068D, result.TaxBase)
+        Assert.Equal(2506.8D, result.PersonalTax)
+        Assert.Equal(33493.2D, result.Net)
+        Assert.Equal(33493.2D, result.EffectiveNet)
+        Assert.Equal(176D, result.WorkingHours)
+        Assert.Equal(22, result.WorkingDays)
+    End Sub
+
+    <Fact>
+    Public Sub GrossBelowMinimumBaseIsChargedOnTheShortfall()
+        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 20000D})
+
+        Assert.Equal(20000D, result.PaidContributionBase)
+        Assert.Equal(10000D, result.AdditionalContributionBase)
+        Assert.Equal(3760D, result.ZadPIO)
+        Assert.Equal(1880D, result.DopPIO)
+        Assert.Equal(750D, result.DopFZO)
+        Assert.Equal(8400D, result.ContributionsTotal)
+        Assert.Equal(66.8D, result.PersonalTax)
+        Assert.Equal(11533.2D, result.Net)
+    End Sub
+
+    <Fact>
+    Public Sub PartTimeHoursScaleTheMinimumBase()
+        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 20000D, .Working_Hours = 88D})
+
+        Assert.Equal(15000D, result.MinimumBase)
+        Assert.Equal(0D, result.AdditionalContributionBase)
+        Assert.Equal(11, result.WorkingDays)
+    End Sub
+
+    <Fact>
+    Public Sub GrossAboveMaximumBaseIsCappedForContributions()
+        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 800000D})
+
+        Assert.Equal(720000D, result.PaidContributionBase)
+        Assert.Equal(135360D, result.ZadPIO)
+        Assert.Equal(800000D, result.Gross)
+    End Sub
+
+    <Fact>
+    Public Sub NegativeTaxBaseIsClampedToZeroTax()
+        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 12000D})
+
+        Assert.Equal(0D, result.TaxBase)
+        Assert.Equal(0D, result.PersonalTax)
+        Assert.Equal(3600D, result.Net)
+    End Sub
+
+    <Fact>
+    Public Sub OverriddenAmountsReplaceTheCalculatedOnes()
+        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 50000D, .OverridePersonalTax = 1000D})
+
+        Assert.Equal(1000D, result.PersonalTax)
+        Assert.Equal(35000D, result.Net)
+    End Sub
+
+    <Fact>
+    Public Sub InvalidSettingsThrowBeforeAnyAmount()
+        Dim invalid = Settings()
+        invalid.ProsecnaMesecnaPlata = 0D
+
+        Assert.Throws(Of InvalidOperationException)(Sub() Call New SalaryCalculator().CalculateEmployee(New SalaryEmployeeInput With {.Gross_Sallary = 50000D}, invalid))
+    End Sub
+
+    <Fact>
+    Public Sub GroupSkipsMissingPeopleAndNumbersTheRest()
+        Dim result = New SalaryCalculator().Calculate({New SalaryEmployeeInput With {.Gross_Sallary = 50000D}, Nothing, New SalaryEmployeeInput With {.Gross_Sallary = 20000D}}, Settings())
+
+        Assert.Equal(2, result.EmployeesCount)
+        Assert.Equal({1, 2}, result.Items.Select(Function(item) item.RedenBroj).ToArray())
+        Assert.Equal(70000D, result.GrossTotal)
+        Assert.Equal(45026.4D, result.NetTotal)
+    End Sub
+
+End Class
+
+Public Class MpinXmlGeneratorTests
+
+    <Fact>
+    Public Sub XmlHoldsBothEmployeesWithTheirDetails()
+        Dim xml = New MpinXmlGenerator().GenerateXml(New MpinXmlGenerator().CreateTestMpinData())
+        Dim document = XDocument.Parse(xml)
+
+        Assert.Equal("MpinCalculation", document.Root.Name.LocalName)
+        Assert.Equal("2", document.Root.Element("BrojVraboteni").Value)
+        Dim employees = document.Root.Elements("MpinCalculationSt").ToList()
+        Assert.Equal(2, employees.Count)
+        Assert.Equal({"0101000000001", "0101000000002"}, employees.Select(Function(item) item.Element("VrabotenEmbg").Value).ToArray())
+        Assert.Equal({"ДГВ-001", "ДГВ-002"}, employees.Select(Function(item) item.Element("MpinCalculationStDetail").Element("BrojDogovor").Value).ToArray())
+        Assert.StartsWith("<?xml version=""1.0"" encoding=""utf-8""?>", xml)
+    End Sub
+
+    <Fact>
+    Public Sub CountThatDoesNotMatchTheEmployeesIsRejected()
+        Dim data = New MpinXmlGenerator().CreateTestMpinData()
+        data.BrojVraboteni = 3
+
+        Dim failure = Assert.Throws(Of Exception)(Function() New MpinXmlGenerator().GenerateXml(data))
+        Assert.Contains("BrojVraboteni", failure.Message)
+    End Sub
+
+    <Fact>
+    Public Sub WebServiceXmlPutsTheUserFirstAndNeedsOne()
+        Dim generator As New MpinXmlGenerator()
+        Dim document = XDocument.Parse(generator.GenerateWebServiceXml(generator.CreateTestMpinData(), "korisnik"))
+
+        Assert.Equal("KorisnickoIme", document.Root.Elements().First().Name.LocalName)
+        Assert.Equal(2, document.Descendants("MpinCalculationSt").Count())
+        Assert.Throws(Of Exception)(Function() generator.GenerateWebServiceXml(generator.CreateTestMpinData(), " "))
+    End Sub
+
+End Class
+
+Public Class EInvoiceQueueStoreTests
+
+    <Fact>
+    Public Sub SavedDraftLoadsBackForItsCompany()
+        Dim companyKey = "test/" & Guid.NewGuid().ToString("N")
+        Dim draft As New EInvoiceDraft With {
+            .CompanyKey = companyKey,
+            .InvoiceNumber = "F-17",
+            .InvoiceType = InvoiceType.CreditNote,
+            .SourceUid = 42
+        }
+        Try
+            Dim filePath = EInvoiceQueueStore.SaveDraft(draft)
+
+            Assert.True(File.Exists(filePath))
+            Assert.Equal(EInvoiceQueueStore.GetCompanyDirectory(companyKey), Path.GetDirectoryName(filePath))
+            Assert.DoesNotContain("/", Path.GetFileName(EInvoiceQueueStore.GetCompanyDirectory(companyKey)))
+            Dim loaded = Assert.Single(EInvoiceQueueStore.LoadDrafts(companyKey))
+            Assert.Equal(draft.QueueId, loaded.QueueId)
+            Assert.Equal("F-17", loaded.InvoiceNumber)
+            Assert.Equal(InvoiceType.CreditNote, loaded.InvoiceType)
+            Assert.Equal(42, loaded.SourceUid)
+        Finally
+            Directory.Delete(EInvoiceQueueStore.GetCompanyDirectory(companyKey), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableFilesAreSkipped()
+        Dim companyKey = Guid.NewGuid().ToString("N")
+        Try
+            EInvoiceQueueStore.SaveDraft(New EInvoiceDraft With {.CompanyKey = companyKey, .InvoiceNumber = "F-1"})
+            File.WriteAllText(Path.Combine(EInvoiceQueueStore.GetCompanyDirectory(companyKey), "broken.json"), "{not json")
+
+            Assert.Equal("F-1", Assert.Single(EInvoiceQueueStore.LoadDrafts(companyKey)).InvoiceNumber)
+            Assert.Empty(EInvoiceQueueStore.LoadDrafts(Guid.NewGuid().ToString("N")))
+        Finally
+            Directory.Delete(EInvoiceQueueStore.GetCompanyDirectory(companyKey), True)
+        End Try
+    End Sub
+
+End Class
