@@ -161,7 +161,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				if(form.Value("template_id")==""){throw new InvalidOperationException("Контракт без шаблон не може да се генерира како текст.");}
 				// Custom contract fields are merged only when the custom form holds a grid tagged
 				// with an Ellipse. A format error there is reported as a check-the-fields message.
-				if(custom is not null&&custom.Children.OfType<Microsoft.UI.Xaml.Controls.Grid>().Any(element=>element.Tag is Microsoft.UI.Xaml.Shapes.Ellipse)){try{data.Merge(custom.Collect());}catch(FormatException){throw new InvalidOperationException("Проверете ги додатните полиња на договорот.");}}
+				if(custom is not null&&custom.Children.OfType<Microsoft.UI.Xaml.Controls.Grid>().Any(element=>element.Tag is Microsoft.UI.Xaml.Shapes.Ellipse)){try{data.Merge(custom.Values());}catch(FormatException){throw new InvalidOperationException("Проверете ги додатните полиња на договорот.");}}
 				result=await _service.CreateContractAsync(data);if(result==null)throw new InvalidOperationException("Договорот не е зачуван. Проверете ги задолжителните полиња и дозволите.");
 			}
 			else if(kind=="annex") {

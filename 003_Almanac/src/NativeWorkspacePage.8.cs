@@ -49,7 +49,7 @@ public sealed partial class NativeWorkspacePage
         // The decision, reason and signedOriginal fields are moved out of the field set to the top
         // level of the request, and _requestId is removed. After this, "fields" holds only year
         // data. Years are reloaded only when the dialog was saved.
-        if (await EditAsync("Воспитна година",form,async fields=>{fields.Remove("_requestId");var request=Request(row);foreach(var key in new[]{"decision","reason","signedOriginal"}){request[key]=fields[key]?.DeepClone()??"";fields.Remove(key);}request["fields"]=fields;var saved=await _service.PortalAsync("year_save",request);_year=F(saved,"name");},"Зачувај",width:360))await Run(YearsAsync,true);
+        if (await EditAsync("Воспитна година",form,async fields=>{fields.Remove("_requestId");var request=Request(row);foreach(var key in new[]{"decision","reason","signedOriginal"}){request[key]=fields[key]?.DeepClone()??"";fields.Remove(key);}request["fields"]=fields;var saved=await _service.PortalAsync("year_save",request);_year=F(saved,"name");},"Зачувај",preferredWidth:360))await Run(YearsAsync,true);
     }
 
     private async Task HistoryAsync(string action,JObject row,string? module=null)
@@ -83,16 +83,16 @@ public sealed partial class NativeWorkspacePage
         ActionButton(form,"Избери лого",async()=>
         {
             var picker=new FileOpenPicker{ViewMode=PickerViewMode.Thumbnail,CommitButtonText=T("Избери")};picker.FileTypeFilter.Add(".png");picker.FileTypeFilter.Add(".jpg");picker.FileTypeFilter.Add(".jpeg");
-            global::WinRT.Interop.InitializeWithWindow.Initialize(picker,global::WinRT.Interop.WindowNative.GetWindowHandle(_navigation.Window));if(await picker.PickSingleFileAsync() is not {} file)return;
+            global::WinRT.Interop.InitializeWithWindow.Initialize(picker,_navigation.OwnerHwnd);if(await picker.PickSingleFileAsync() is not {} file)return;
             using var source=await file.OpenReadAsync();var decoder=await BitmapDecoder.CreateAsync(source);
             // The size limits are checked from the decoder header before any pixels are decoded,
             // so an oversized file is rejected without being loaded into memory. Both sides must
             // be at most 4096, and the product must be at most 16,777,216, which equals 4096 ×
             // 4096.
-            long pixels=(long)decoder.PixelWidth*decoder.PixelHeight;if(decoder.PixelWidth>4096u||decoder.PixelHeight>4096u||pixels>16_777_216L)throw new ValidationException(T("Сликата е премногу голема за безбедна обработка. Користете лого до 4096 x 4096 и 16 MP."));
+            long pixels=(long)decoder.PixelWidth*decoder.PixelHeight;if(decoder.PixelWidth>4096u||decoder.PixelHeight>4096u||pixels>16_777_216L)throw new System.ComponentModel.DataAnnotations.ValidationException(T("Сликата е премногу голема за безбедна обработка. Користете лого до 4096 x 4096 и 16 MP."));
             using var resized=new InMemoryRandomAccessStream();var encoder=await BitmapEncoder.CreateAsync(BitmapEncoder.PngEncoderId,resized);
             // Each side is capped at 220 pixels separately. Smaller images keep their size.
-            encoder.BitmapTransform.ScaledWidth=Math.Min(220u,decoder.PixelWidth);encoder.BitmapTransform.ScaledHeight=Math.Min(220u,decoder.PixelHeight);await encoder.SetSoftwareBitmapAsync(await decoder.GetSoftwareBitmapAsync(BitmapPixelFormat.Bgra8,BitmapAlphaMode.Premultiplied));await encoder.FlushAsync();
+            encoder.BitmapTransform.ScaledWidth=Math.Min(220u,decoder.PixelWidth);encoder.BitmapTransform.ScaledHeight=Math.Min(220u,decoder.PixelHeight);encoder.SetSoftwareBitmap(await decoder.GetSoftwareBitmapAsync(BitmapPixelFormat.Bgra8,BitmapAlphaMode.Premultiplied));await encoder.FlushAsync();
             // The logo is kept in the closure as Base64 and sent only when Save is pressed. Saving
             // without picking a logo sends the value that was loaded, or an empty string.
             var bytes=new byte[resized.Size];using var reader=new DataReader(resized.GetInputStreamAt(0));await reader.LoadAsync((uint)resized.Size);reader.ReadBytes(bytes);logo=Convert.ToBase64String(bytes);
@@ -160,11 +160,11 @@ public sealed partial class NativeWorkspacePage
         form.Choice("targetKind","Тип на поплака",[("general",T("Општа")),("teacher",T("Наставник")),("student",T("Дете"))],row?.Value<string>("targetKind")??"general");
         var people=Items(_listing,"people").OfType<JObject>().ToList();
         var targets=form.Choice("targetId","Лице",[],row?["targetId"]?.ToString()??"");
-        ((ComboBox)form.Inputs["targetKind"]).SelectionChanged+=(_,__)=>form.SetChoice("targetId",people.Where(p=>F(p,"kind")==((ComboBoxItem)((ComboBox)form.Inputs["targetKind"]).SelectedItem).Tag?.ToString()).Select(p=>(((JToken)p["id"]!).ToString(),Display(p))));
-        form.SetChoice("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")).Select(p=>(((JToken)p["id"]!).ToString(),Display(p))));
+        ((ComboBox)form.Inputs["targetKind"]).SelectionChanged+=(_,__)=>form.SetChoices("targetId",people.Where(p=>F(p,"kind")==((ComboBoxItem)((ComboBox)form.Inputs["targetKind"]).SelectedItem).Tag?.ToString()).Select(p=>(((JToken)p["id"]!).ToString(),NativeChildIdentity.Name(p))));
+        form.SetChoices("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")).Select(p=>(((JToken)p["id"]!).ToString(),NativeChildIdentity.Name(p))));
         // A term shorter than 3 characters does not filter, so it lists everyone of the selected
         // kind.
-        form.Text("search","Пребарај лице (најмалку 3 знаци)","");ActionButton(form,"Пребарај",()=>{var term=form.Value("search");form.SetChoice("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")&&(term.Length<3||Display(p).Contains(term,StringComparison.OrdinalIgnoreCase))).Select(p=>(((JToken)p["id"]!).ToString(),Display(p))));return Task.CompletedTask;});
+        form.Text("search","Пребарај лице (најмалку 3 знаци)","");ActionButton(form,"Пребарај",()=>{var term=form.Value("search");form.SetChoices("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")&&(term.Length<3||NativeChildIdentity.Name(p).Contains(term,StringComparison.OrdinalIgnoreCase))).Select(p=>(((JToken)p["id"]!).ToString(),NativeChildIdentity.Name(p))));return Task.CompletedTask;});
         if(row is not null)
         {
             form.Choice("status","Статус",[("new",T("Нова")),("review",T("Во разгледување")),("resolved",T("Решена"))],row.Value<string>("status")??"new");form.Inputs["status"].IsEnabled=Admin;
@@ -184,7 +184,7 @@ public sealed partial class NativeWorkspacePage
             foreach(var key in new[]{"periodId","title","description","targetKind","targetId","status"})request[key]=form.Value(key);
             request["response"]=form.Value("response");
             request["decision"]=f["decision"]??"";request["reason"]=f["reason"]??"";await _service.PortalAsync("complaint_save",request);
-        },"Зачувај",width:360))await Run(ComplaintsAsync,true);
+        },"Зачувај",preferredWidth:360))await Run(ComplaintsAsync,true);
     }
 
     private async Task ChildHistoryListAsync()
@@ -248,7 +248,7 @@ public sealed partial class NativeWorkspacePage
             // Only candidates whose lifecycle is open are offered, and only if their role is known
             // from the lifecycle or policy allows them.
             var candidates=rows.OfType<JObject>().Where(r=>string.Equals(F(r,"lifecycleState"),AlmanacContract.LifecycleOpen,StringComparison.Ordinal)).ToList();
-            form.SetChoice("entity",candidates.Where(r=>r.Value<bool?>("roleKnownByLifecycle")==true||r.Value<bool?>("candidateAllowedByPolicy")==true).Select(r=>(F(r,"entityId"),Display(r))));form.SetChoice("userId",users.Select(r=>(F(r,"id"),Display(r))));
+            form.SetChoices("entity",candidates.Where(r=>r.Value<bool?>("roleKnownByLifecycle")==true||r.Value<bool?>("candidateAllowedByPolicy")==true).Select(r=>(F(r,"entityId"),NativeChildIdentity.Name(r))));form.SetChoices("userId",users.Select(r=>(F(r,"id"),NativeChildIdentity.Name(r))));
         }
         kind.SelectionChanged += (_, __) => BindCandidates();
         BindCandidates();

@@ -186,7 +186,7 @@ public sealed partial class NativeWorkspacePage
             else await service.RenewAsync(row,
                 int.Parse(values.Value<string>("userId")!, CultureInfo.InvariantCulture),
                 values.Value<string>("reason")!);
-        }, "Зачувај", width: 360);
+        }, "Зачувај", preferredWidth: 360);
         // A cancelled dialog leaves the list as it is; only a saved change triggers a reload.
         if (!saved) return;
         await Run(async () =>
@@ -313,7 +313,7 @@ public sealed partial class NativeWorkspacePage
         ((TextBox)form.Inputs["reason"]).MaxLength = 1000;
         if (!await EditAsync(revoke ? "Повлечи објава" : "Одобри објава", form, async values =>
             await service.ChangeAsync(row, values.Value<string>("reason")!,
-                values.Value<string>("audience") ?? row.Value<string>("audience")!, revoke), revoke ? "Повлечи" : "Објави", width: 360)) return;
+                values.Value<string>("audience") ?? row.Value<string>("audience")!, revoke), revoke ? "Повлечи" : "Објави", preferredWidth: 360)) return;
         await Run(async () => { _dirty = false; await CenterPublicationsAsync(); IdentitySaved(); }, true);
     }
     private async Task CenterPublicationHistoryAsync(CenterPublicationService service, JObject row)

@@ -216,6 +216,12 @@ public sealed partial class NativeWorkspacePage
     static Microsoft.UI.Xaml.Media.Brush Theme(string key) => (Microsoft.UI.Xaml.Media.Brush)Application.Current.Resources[key];
 
     /// <summary>
+    /// The history lines' accent text and the rule under each entry.
+    /// </summary>
+    static Microsoft.UI.Xaml.Media.Brush Accent => Theme("AccentTextFillColorPrimaryBrush");
+    static Microsoft.UI.Xaml.Media.Brush Rule => Theme("DividerStrokeColorDefaultBrush");
+
+    /// <summary>
     /// Lessons and topics are written by centre administrators.
     /// </summary>
     bool CanWrite() => Center && Admin;
