@@ -319,7 +319,7 @@ internal sealed class CenterActivityService
             var epoch = Volatile.Read(ref _epoch);
             var fresh = await Fresh(snapshot, epoch);
             Same(snapshot, fresh, "activityScope");
-            // The response revision must not have moved since the snapshot, so a parent cannot
+            // The response revision must not have moved since the snapshot, so a student cannot
             // overwrite an answer they have not seen.
             if (!fresh.Value<bool>("canAnswer") || fresh["response"]!.Value<long>("revision") != snapshot["response"]!.Value<long>("revision"))
                 throw new AlmanacEditConflictException("revision-conflict");

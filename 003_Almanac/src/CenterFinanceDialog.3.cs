@@ -118,7 +118,7 @@ namespace Almanac
             bool reportsAvailable = false,
             bool locationsAvailable = false)
         {
-            // Location tools are offered only to the Owner and Secretary roles, even when the
+            // Location tools are offered only to the Owner and Direktor roles, even when the
             // caller passes locationsAvailable as true; every other role gets false here and a
             // null location service.
             _locationsAvailable = locationsAvailable

@@ -375,7 +375,7 @@ internal sealed partial class CenterFinanceDialog
     }
 
     /// <summary>
-    /// Export needs both a headmaster or director role and the financial export permission.
+    /// Export needs both an Owner or Direktor role and the financial export permission.
     /// </summary>
     private bool ExportAllowed => _navigation.School.Role is global::root.User_Role.Owner or global::root.User_Role.Direktor
         && SensitiveDataAccess.Allows(_navigation.School.Role, "financial", SensitiveDataAccess.Operation.Export);

@@ -383,7 +383,7 @@ namespace Almanac
         }
 
         /// <summary>
-        /// All three must hold: reports are available, the role is Owner or Administrator, and
+        /// All three must hold: reports are available, the role is Owner or Direktor, and
         /// sensitive financial reads are allowed for that role.
         /// </summary>
         private bool ReportAllowed =>

@@ -35,7 +35,7 @@ namespace Almanac
         internal void Invalidate() { _active = false; Interlocked.Increment(ref _epoch); }
         private void Require()
         {
-            // Any change of user, role or username, or a role other than Director or Assistant,
+            // Any change of user, role or username, or a role other than Owner or Direktor,
             // stops the call.
             if (!_active || _user.ID != _actor || _school.Role != _role || !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) || _role is not (global::root.User_Role.Owner or global::root.User_Role.Direktor)) throw new DesktopAccessException();
             AlmanacIdentityContract.RequireSameInstitution(_company, _school.Company_ID);

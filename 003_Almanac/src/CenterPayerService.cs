@@ -17,7 +17,7 @@ namespace Almanac
         private void Require(){
             // Identity, role and username are compared against the values captured at
             // construction, so a user or school object changed after creation blocks every call;
-            // only Teacher, Admin and Director pass.
+            // only Manager, Owner and Direktor pass.
             if(!_active||csx.ID!=_actor||csy.Role!=_role||!string.Equals(csx.Username,_username,StringComparison.OrdinalIgnoreCase)||!(_role==root.User_Role.Manager||_role==root.User_Role.Owner||_role==root.User_Role.Direktor))throw new DesktopAccessException();
             AlmanacIdentityContract.RequireSameInstitution(_company,csy.Company_ID);DesktopAccessPolicy.Require(_role,"finance");SensitiveDataAccess.Require(_role,"financial",SensitiveDataAccess.Operation.Read);
         }

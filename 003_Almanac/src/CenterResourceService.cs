@@ -44,7 +44,7 @@ sealed class CenterResourceService
     private void Require()
     {
         // Every call compares the live user and connection against the snapshot taken at
-        // construction; any drift, or a role outside admin, employee and superuser, ends the
+        // construction; any drift, or a role outside Owner, Direktor and Manager, ends the
         // session.
         if (!_active
             || _user.ID != _actor

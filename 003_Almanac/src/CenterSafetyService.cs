@@ -47,7 +47,7 @@ namespace Almanac
             if (_role is not (User_Role.Owner or User_Role.Direktor or User_Role.Manager)) throw new DesktopAccessException(); DesktopAccessPolicy.Require(_role, "governance"); SensitiveDataAccess.Require(_role, "health", SensitiveDataAccess.Operation.Read); SensitiveDataAccess.Require(_role, "guardianship", SensitiveDataAccess.Operation.Read);
         }
         /// <summary>
-        /// Restricts access to roles ordered at or below Kindergarten. Write mode also demands
+        /// Restricts access to roles ordered at or below Manager. Write mode also demands
         /// write access to health and guardianship data.
         /// </summary>
         private void Admin(bool write = false) { Require(); if (_role > User_Role.Manager) throw new DesktopAccessException(); if (write) { SensitiveDataAccess.Require(_role, "health", SensitiveDataAccess.Operation.Write); SensitiveDataAccess.Require(_role, "guardianship", SensitiveDataAccess.Operation.Write); } }

@@ -23,8 +23,8 @@ internal sealed class CenterScheduleService
     internal void Invalidate() { _active=false; Interlocked.Increment(ref _epoch); }
     /// <summary>
     /// A session is stale when it was invalidated or the user's ID, username (case-insensitive) or
-    /// role no longer match the values captured at construction; only Administrator,
-    /// Socialpedagogue and Teacher roles pass.
+    /// role no longer match the values captured at construction; only Owner,
+    /// Direktor and Manager roles pass.
     /// </summary>
     private void Require(){ bool stale=!_active||_user.ID!=_actor||_school.Role!=_role||!string.Equals(_user.Username,_username,StringComparison.OrdinalIgnoreCase); if(!stale)switch(_role){case User_Role.Owner:case User_Role.Direktor:case User_Role.Manager:break;default:stale=true;break;} if(stale)throw new DesktopAccessException(); AlmanacIdentityContract.RequireSameInstitution(_company,_school.Company_ID); DesktopAccessPolicy.Require(_role,"governance"); }
     private JObject Request(string action){ Require(); return new JObject{["companyGuid"]=InstitutionId.Read(_company).WireValue,["action"]=action,["expectedActorUserId"]=_actor,["expectedActorRole"]=(int)_role}; }

@@ -4,7 +4,7 @@ using System.Security.Cryptography;
 namespace Almanac;
 
 /// <summary>
-/// Read-only access for a center director to one date and term. Each call rechecks the session
+/// Read-only access for a center teacher to one date and term. Each call rechecks the session
 /// before and after the network round trip.
 /// </summary>
 internal sealed class CenterStaffMaterialsService(User user, User_Connection school, string date, long term)

@@ -274,7 +274,7 @@ public sealed partial class CenterStaffPage : Page
         _bulkAvailable = false; _bulkButton.IsEnabled = false;
         try
         {
-            // Only instructors at an education center with a chosen date may load. Anything else
+            // Only teachers at an education center with a chosen date may load. Anything else
             // is reported as an access error rather than an empty list.
             if (n.School.Role != root.User_Role.Teacher
                 || !KindergartenService.IsEducationCenter(n.School.Company_ID)

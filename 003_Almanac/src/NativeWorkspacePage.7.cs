@@ -47,10 +47,10 @@ public sealed partial class NativeWorkspacePage
             finally { dialog.Invalidate(); _centerFinanceDialog = null; _dialogs--; }
         });
         AutomationProperties.SetAutomationId(open, "CenterFinanceOpen");
-        // The locations register is offered only to head teachers and administrators, and only
+        // The locations register is offered only to Direktor and Owner, and only
         // when the profile supports the location capability.
         if ((_navigation.School.Role == User_Role.Direktor
-             || _navigation.School.Role == User_Role.Manager)
+             || _navigation.School.Role == User_Role.Owner)
             && AlmanacContract.Supports(_profile, "centerFinanceLocationVersion"))
         {
             var locations = ActionButton(card, "Финансиски локации", async () =>

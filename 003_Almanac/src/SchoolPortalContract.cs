@@ -74,7 +74,7 @@ internal static class SchoolPortalContract
             }
             Require(result[key] is JArray); var values = (JArray)result[key];
             // Row ids must be positive integers. Duplicate ids are rejected for every role except
-            // TEACHER.
+            // Teacher.
             Require(values.Count <= 10_000); var copied = new JArray(); var ids = new HashSet<long>();
             // Each parent student row must carry boolean canView and canCommunicate, and at least
             // one must be true.
@@ -92,7 +92,7 @@ internal static class SchoolPortalContract
             if (key == "person") Require(values.Count == 1);
             clean[key] = copied;
         }
-        // Feedback is copied only when the caller allows it and the role is STUDENT. Otherwise it
+        // Feedback is copied only when the caller allows it and the role is Student. Otherwise it
         // is silently dropped rather than rejected.
         if (allowFeedback && result["practice_feedback"] is JObject f && role == (int)User_Role.Student)
         {

@@ -122,7 +122,7 @@ namespace Almanac
             if (value == number.InvalidOriginal ||
                 !AlmanacValues.TryInputDecimal(value, out decimal parsed))
             {
-                throw new AlmanacValueException(invalid: false);
+                throw new AlmanacValueException(uncertain: false);
             }
             // Integers are sent as wire numbers; other values go through AlmanacAmount with the
             // stored currency, which may be null.

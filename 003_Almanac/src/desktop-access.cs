@@ -8,6 +8,8 @@ namespace Almanac;
 
 internal static class DesktopAccessPolicy
 {
+    /// <summary>The role of a kindergarten teacher, whose daily saves are re-checked against a fresh portal read.</summary>
+    internal const User_Role KindergartenTeacher = User_Role.Teacher;
     internal const string Denied = "Немате право за оваа задача со избраната улога. Потребно е соодветно серверско овластување.";
     /// <summary>
     /// Lazy reads the file once per process. A failed or rejected load stays cached as the empty,
