@@ -409,8 +409,8 @@ public sealed partial class KindergartenPage
                     await LoadAsync();
                     return;
                 }
-                // A failed group normalization or an unfinished upload keeps the dialog open
-                // without sending anything.
+                // An unfinished upload keeps the dialog open without sending anything; native
+                // group rules normalize the collected fields before they are sent.
                 if (readOnly || lessonUploading())
                     return;
                 var fields = new JObject();

@@ -39,6 +39,46 @@ public class SchoolTests
     }
 
     [Fact]
+    public void OneRosterPackageLoadsTheFourFilesAndDropsInvalidRows()
+    {
+        var folder = Folder();
+        File.WriteAllText(Path.Combine(folder, "users.csv"),
+            "sourcedId,identifier,givenName,familyName,email,role\n" +
+            "u1,100,Ана,Петрова,ana@example.org,student\n" +
+            "u2,200,Марко,Илиев,marko@example.org,teacher\n" +
+            "u3,300,,Без име,,student\n" +
+            "u4,400,Гоце,Гоцев,,administrator\n");
+        File.WriteAllText(Path.Combine(folder, "classes.csv"), "sourcedId,title,classCode,grades\nc1,VII-1,7A,07\n,Без ид,X,08\n");
+        File.WriteAllText(Path.Combine(folder, "enrollments.csv"),
+            "sourcedId,classSourcedId,userSourcedId,role\ne1,c1,u1,student\ne2,c1,u2,teacher\n");
+        File.WriteAllText(Path.Combine(folder, "academicSessions.csv"), "sourcedId,title,startDate,endDate\ns1,2025/2026,2025-09-01,2026-06-10\n");
+
+        var package = OneRosterPackage.Load(folder);
+
+        Assert.Empty(package.Errors);
+        Assert.Equal(["u1", "u2"], package.Users.Select(u => u.SourceId));
+        Assert.True(package.Users[1].IsTeacher);
+        Assert.Equal("c1", Assert.Single(package.Classes).SourceId);
+        Assert.Equal("e1", Assert.Single(package.Enrollments).SourceId);
+        var session = Assert.Single(package.AcademicSessions);
+        Assert.Equal(new DateTime(2025, 9, 1), session.StartDate);
+        Assert.Equal(new DateTime(2026, 6, 10), session.EndDate);
+    }
+
+    [Fact]
+    public void OneRosterPackageReportsMissingFilesAndDuplicateIds()
+    {
+        var folder = Folder();
+        File.WriteAllText(Path.Combine(folder, "users.csv"), "sourcedId,givenName,familyName,role\nu1,Ана,Петрова,student\n");
+        Assert.Equal(["Missing required file: classes.csv", "Missing required file: enrollments.csv"], OneRosterPackage.Load(folder).Errors);
+
+        File.WriteAllText(Path.Combine(folder, "users.csv"), "sourcedId,givenName,familyName,role\nu1,Ана,Петрова,student\nU1,Марко,Илиев,teacher\n");
+        File.WriteAllText(Path.Combine(folder, "classes.csv"), "sourcedId,title\nc1,VII-1\n");
+        File.WriteAllText(Path.Combine(folder, "enrollments.csv"), "sourcedId,classSourcedId,userSourcedId,role\n");
+        Assert.Equal(["Duplicate sourcedId in users.csv: u1"], OneRosterPackage.Load(folder).Errors);
+    }
+
+    [Fact]
     public void SchoolCatalogReadsItsShippedCatalogs()
     {
         Assert.NotEmpty(SchoolCatalogService.Subjects);
