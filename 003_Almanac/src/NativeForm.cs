@@ -126,6 +126,11 @@ namespace Almanac
             combo.SelectedItem = selected ?? combo.Items[0];
             return combo;
         }
+        /// <summary>
+        /// Selects a choice by its position; 0 is the "—" placeholder that SetChoices puts first.
+        /// </summary>
+        internal void Select(string key, int index) => ((ComboBox)Inputs[key]).SelectedIndex = index;
+        internal int SelectedIndex(string key) => ((ComboBox)Inputs[key]).SelectedIndex;
         private void Add(string key, Control control, bool required)
         { AutomationProperties.SetAutomationId(control, "NativeField-" + key); Inputs.Add(key, control); Children.Add(control); if (required) _required.Add(key); }
         /// <summary>

@@ -125,7 +125,7 @@ public sealed partial class NativeWorkspacePage : Page
 		internal Task PrintHistoryAsync()
 		{
 			// The delegate is created once and cached, so repeated clicks reuse the same instance.
-			return page.Run(printHistoryAction ?? (printHistoryAction = knq), false);
+			return page.Run(printHistoryAction ?? (printHistoryAction = HistoryAsync), false);
 		}
 
 		internal Task HistoryAsync()

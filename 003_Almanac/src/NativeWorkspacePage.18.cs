@@ -22,12 +22,12 @@ namespace Almanac
 
             internal async global::System.Threading.Tasks.Task ReloadAsync()
             {
-                await lhu().ConfigureAwait(true);
+                await LoadReservationsAsync().ConfigureAwait(true);
                 // After the awaited reload the page may already be disposed, so the view is
                 // rebuilt only while it is still alive.
                 if (!lgz._disposed)
                 {
-                    lhx();
+                    _ = lhe!();
                 }
             }
 
@@ -35,7 +35,7 @@ namespace Almanac
             {
                 if (!lgz._busy)
                 {
-                    lhx();
+                    _ = lhe!();
                 }
             }
 
@@ -43,7 +43,7 @@ namespace Almanac
             {
                 if (!lgz._busy)
                 {
-                    lhx();
+                    _ = lhe!();
                 }
             }
 
@@ -85,7 +85,7 @@ namespace Almanac
                 // stale reservations.
                 resourceBindings.Clear();
                 result.Children.Clear();
-                lht(true);
+                SetBusy(true);
                 try
                 {
                     if (!resourceSupported)
@@ -147,7 +147,7 @@ namespace Almanac
                 {
                     // lht(false) runs on every exit path, including the disposed return and the
                     // contract exception, to pair with lht(true) above.
-                    lht(false);
+                    SetBusy(false);
                 }
             }
         }
@@ -233,10 +233,10 @@ namespace Almanac
                 // Only the calendar date part of the picked value is kept; the time and offset are
                 // dropped.
                 scope.lgz._calendarDate = global::System.DateOnly.FromDateTime(value.DateTime);
-                await scope.lhu().ConfigureAwait(true);
+                await scope.LoadReservationsAsync().ConfigureAwait(true);
                 if (!scope.lgz._disposed)
                 {
-                    scope.lhx();
+                    _ = scope.lhe!();
                 }
             }
         }
@@ -295,7 +295,7 @@ namespace Almanac
             {
                 // Each action delegate is created on first use and reused afterwards, and it is
                 // always run through page.Run.
-                return page.Run(firstAction ?? (firstAction = ljr), true);
+                return page.Run(firstAction ?? (firstAction = () => page.SearchCenterIdentitiesAsync(search)), true);
             }
 
             internal void RefreshRecordChoices()
@@ -367,12 +367,12 @@ namespace Almanac
 
             internal global::System.Threading.Tasks.Task RunThirdActionAsync()
             {
-                return page.Run(thirdAction ?? (thirdAction = ljy), true);
+                return page.Run(thirdAction ?? (thirdAction = () => page.ChangeCenterIdentityPageAsync(-1)), true);
             }
 
             internal global::System.Threading.Tasks.Task RunFourthActionAsync()
             {
-                return page.Run(fourthAction ?? (fourthAction = lka), true);
+                return page.Run(fourthAction ?? (fourthAction = () => page.ChangeCenterIdentityPageAsync(1)), true);
             }
         }
     }

@@ -28,16 +28,18 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 		// Applications skip guardian, address and original fields, skip program_id without a
 		// legacy subject, and skip child and contact fields when the child is fixed. The schedule
 		// field is replaced by the picker.
-		foreach(var spec in fields){var field=spec[0]?.ToString();if(kind=="application"&&(field is "guardian_id" or "address" or "application_original"||field=="program_id"&&!hasLegacySubject||fixedChild!=null&&field is "child_id" or "first_name" or "birth_date" or "last_name" or "guardian_name" or "phone" or "email"))continue;if(kind=="application"&&field=="schedule"){schedule=new AdmissionSchedulePicker(values.Value<string>("schedule")??"",T);form.Children.Add(schedule);continue;}form.Specs(new(spec),values,periodChoices);if(field is "guardian_name" or "representative"){var nameBox=form.Inputs[field]as TextBox;if(nameBox!=null)PersonNameFields.Split(form,nameBox,T,field=="guardian_name");}}
+		foreach(var spec in fields){var field=spec[0]?.ToString();if(kind=="application"&&(field is "guardian_id" or "address" or "application_original"||field=="program_id"&&!hasLegacySubject||fixedChild!=null&&field is "child_id" or "first_name" or "birth_date" or "last_name" or "guardian_name" or "phone" or "email"))continue;if(kind=="application"&&field=="schedule"){schedule=new AdmissionSchedulePicker(values.Value<string>("schedule")??"",T);form.Children.Add(schedule);continue;}form.Specs(new[]{spec},values,periodChoices);if(field is "guardian_name" or "representative"){var nameBox=form.Inputs[field]as TextBox;if(nameBox!=null)PersonNameFields.Split(form,nameBox,T,field=="guardian_name");}}
 		var guardianId=values.Value<string>("guardian_id")??"";var guardianChildId=values.Value<string>("child_id")??"";
+		// The editor's state object holds the layout, schedule and template helpers the form shares.
+		var editor=new AdmissionEditor{page=this,values=values,form=form,guardianId=guardianId,guardianChildId=guardianChildId,choices=choices,schedule=schedule,hasLegacySubject=hasLegacySubject,kind=kind,fixedChild=fixedChild,row=row,parent=parent};
 		if(kind=="application"){
-			var legacyData=hasLegacySubject?form.Grid(form.Inputs["year"],form.Inputs["group_id"],form.Inputs["program_id"]):form.Grid(form.Inputs["year"],form.Inputs["group_id"]);
+			var legacyData=hasLegacySubject?editor.Columns(form.Inputs["year"],form.Inputs["group_id"],form.Inputs["program_id"]):editor.Columns(form.Inputs["year"],form.Inputs["group_id"]);
 			if(hasLegacySubject)((ComboBox)form.Inputs["program_id"]).Header=T("Предмет");
-			form.Grid(form.Inputs["start_date"],form.Inputs["end_date"]);
+			editor.Columns(form.Inputs["start_date"],form.Inputs["end_date"]);
 			// The curriculum line is placed under the year and group row only when there is no
 			// legacy subject.
 			var curriculum=Text("",14);curriculum.Visibility=Visibility.Collapsed;if(!hasLegacySubject)form.Children.Insert(form.Children.IndexOf(legacyData)+1,curriculum);
-			if(schedule!=null)form.Grid(form.Inputs["service"],schedule);form.Grid(form.Inputs["language"],form.Inputs["notes"]);
+			if(schedule!=null)editor.Columns(form.Inputs["service"],schedule);editor.Columns(form.Inputs["language"],form.Inputs["notes"]);
 			var birthDate=form.Inputs.GetValueOrDefault("birth_date")as CalendarDatePicker;
 			var fixedBirth=AlmanacValues.PickerDate(values.Value<string>("birth_date"));
 			var ageStatus=Text("",14);ageStatus.Visibility=Visibility.Collapsed;
@@ -56,9 +58,9 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				// guardianId unchanged.
 				var search=new TextBox{Header=T("Пребарај постојно дете (најмалку 3 знаци)"),MaxLength=100};form.Children.Insert(0,search);var results=new StackPanel{Spacing=6};form.Children.Insert(1,results);ActionButton(form,"Пребарај",async()=>{var data=await _service.SearchChildrenAsync(search.Text);results.Children.Clear();foreach(var child in data)results.Children.Add(Button("open",NativeChildIdentity.Name(child),async()=>{var details=await _service.SelectChildAsync(child["id"]!.ToString());if(details["item"] is JObject item){values["child_id"]=child["id"]!.ToString();values["first_name"]=F(item,"first_name");values["last_name"]=F(item,"last_name");values["birth_date"]=F(item,"birth_date");guardianChildId=values.Value<string>("child_id")??"";}}));});
 			}
-			var groupAges=await APIAsync();var startDate=(CalendarDatePicker)form.Inputs["start_date"];
+			var groupAges=await editor.SaAgeRanges();var startDate=(CalendarDatePicker)form.Inputs["start_date"];
 			var year=(ComboBox)form.Inputs["year"];var groupBox=(ComboBox)form.Inputs["group_id"];
-			schedule?.Connect(form,XamlRoot,ActualTheme,AvailabilityAsync);
+			schedule?.Connect(form,XamlRoot,ActualTheme,editor.SaSS);
 			var warningBrush=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.DarkOrange);var matchBrush=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.LimeGreen);
 			var refreshing=false;
 			year.SelectionChanged+=async(_,_)=>await RefreshDataAsync();
@@ -67,13 +69,13 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 			startDate.DateChanged+=async(_,_)=>await RefreshDataAsync();
 			// A new record starts today. The exception check is started separately here because
 			// the refresh below may be skipped while another is running.
-			if(row==null){startDate.Date=AlmanacValues.TodayForPicker;_=RefreshAgeExceptionAsync();}
+			if(row==null){startDate.Date=AlmanacValues.TodayForPicker;_=RefreshAgeAndGroupAsync();}
 			_=RefreshDataAsync();
 			// Events that fire while a refresh is already running are dropped, not queued, so a
 			// later change in that window gets no refresh of its own. The flag keeps the
 			// curriculum, age and exception checks from overlapping when several pickers change at
 			// once.
-			async Task RefreshDataAsync(){if(refreshing)return;refreshing=true;try{await RefreshCurriculumAsync();await RefreshAgeAndGroupAsync();await RefreshAgeExceptionAsync();}finally{refreshing=false;}}
+			async Task RefreshDataAsync(){if(refreshing)return;refreshing=true;try{await RefreshCurriculumAsync();await RefreshAgeAndGroupAsync();}finally{refreshing=false;}}
 			async Task RefreshCurriculumAsync(){
 				if(!hasLegacySubject){
 					var group=Items(_listing,"groups").OfType<JObject>().SingleOrDefault(row=>F(row,"id")==values.Value<string>("group_id"));
@@ -85,7 +87,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 					curriculum.Visibility=Visibility.Visible;
 					return;
 				}
-				string? program=form.Value("program_id");string? start=AlmanacValues.DateText(startDate.Date);
+				string? program=form.Value("program_id");string? start=startDate.Date is{} picked?AlmanacValues.WireDate(picked):null;
 				// The legacy curriculum needs both a programme and a start date, otherwise it is
 				// hidden.
 				if(program==null||start is null){curriculum.Visibility=Visibility.Collapsed;return;}
@@ -97,9 +99,9 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				try{
 					var groupId=groupBox.SelectedItem is ComboBoxItem selected?selected.Tag?.ToString():values.Value<string>("group_id");
 					(int MinimumMonths,int MaximumMonths) ages=default;var groupSelected=groupId!=null&&groupAges.TryGetValue(groupId,out ages);
-					if(birthDate?.Date is{} picked)values["birth_date"]=AlmanacValues.ISODate(picked.Date);
+					if(birthDate?.Date is{} picked)values["birth_date"]=AlmanacValues.WireDate(picked);
 					var birth=AlmanacValues.PickerDate(values.Value<string>("birth_date"));
-					var exception=await _service.SelectAgeExceptionAsync(guardianChildId,birth?.ToString("O",System.Globalization.CultureInfo.InvariantCulture),AlmanacValues.DateText(startDate.Date),guardianId);
+					var exception=await _service.SelectAgeExceptionAsync(guardianChildId,birth?.ToString("O",System.Globalization.CultureInfo.InvariantCulture),AlmanacValues.WireDate(startDate.Date),guardianId);
 					var match=AlmanacValues.AgeMatch(birth,AlmanacValues.DateOnlyFromDate(startDate.Date),ages.MinimumMonths,ages.MaximumMonths,await _service.SelectAgeCloseToleranceMonthsAsync());
 					var years=AlmanacValues.AgeYears(birth,AlmanacValues.DateTimeFromDate(startDate.Date));
 					var months=AlmanacValues.AgeMonths(birth,AlmanacValues.DateTimeFromDate(startDate.Date));
@@ -115,7 +117,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 					// The approver list is built only when the age is close, no exception exists
 					// yet and no reason has been typed. Each label joins the display name with the
 					// director scope and role titles, always in Macedonian, skipping empty parts.
-					if(close&&exception==null&&string.IsNullOrWhiteSpace(form.Value("age_exception"))){var approvers=new List<(string Id,string Label)>();foreach(var user in await _service.SelectAgeExceptionUsersAsync()){var id=user["id"]!.ToString();var parts=new List<string?>{F(user,"display_name")};var assignments=await _service.SelectActiveRoleAssignmentsAsync(id);foreach(var a in assignments){if(a.Value<string>("role_code")=="director"){if(F(a,"directing_type")=="kindergarten")parts.Add(T("дневна градинка"));else if(F(a,"directing_type")=="preschool_center")parts.Add(F(a,"preschool_center_name"));}parts.Add(PrivilegeService.LocalizedTitle(a,LanguageX.Makedonski));}approvers.Add((id,string.Join(" · ",parts.Where(part=>!string.IsNullOrEmpty(part)))));}form.Combo("age_exception_approver_user_id","Одобрил отстапка",approvers);}
+					if(close&&exception==null&&string.IsNullOrWhiteSpace(form.Value("age_exception"))){var approvers=new List<(string Id,string Label)>();foreach(var user in await _service.SelectAgeExceptionUsersAsync()){var id=user["id"]!.ToString();var parts=new List<string?>{F(user,"display_name")};var assignments=await _service.SelectActiveRoleAssignmentsAsync(id);foreach(var a in assignments){if(a.Value<string>("role_code")=="director"){if(F(a,"directing_type")=="kindergarten")parts.Add(T("дневна градинка"));else if(F(a,"directing_type")=="preschool_center")parts.Add(F(a,"preschool_center_name"));}parts.Add(PrivilegeService.LocalizedTitle(a,LanguageX.Makedonski));}approvers.Add((id,string.Join(" · ",parts.Where(part=>!string.IsNullOrEmpty(part)))));}form.Choice("age_exception_approver_user_id","Одобрил отстапка",approvers);}
 					if(ageFits&&groupBox!=null){groupBox.Background=matchBrush;groupBox.Foreground=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.Black);}
 					else if(groupSelected){groupBox.Background=warningBrush;groupBox.Foreground=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.Black);}
 					(int Minimum,int Maximum)? programLimitAges=form.Inputs.GetValueOrDefault("program_id") is ComboBox{SelectedItem:ComboBoxItem{Tag:JArray ageRow}}&&int.TryParse((ageRow[2]?.ToString()??"0").Replace(".","",StringComparison.Ordinal).Replace(",",".",StringComparison.Ordinal),System.Globalization.NumberStyles.Float,System.Globalization.CultureInfo.InvariantCulture,out var programMinimum)
@@ -140,7 +142,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 		// A template snapshot that fails to parse is ignored. A valid one is offered only when no
 		// listed template carries contract_fields. Contract fields load at once when a template is
 		// already set.
-		if(kind=="contract"){var templates=Items(_listing,"templates").OfType<JObject>().ToList();JObject? snapshot=null;try{snapshot=JObject.Parse(values.Value<string>("template_snapshot")??"null");}catch{}if(snapshot!=null&&!templates.Any(t=>t["contract_fields"]!=null))templates.Add(snapshot);var template=form.Choice("template_id","Шаблон на договор",templates.Select(t=>(t["id"]!.ToString(),t.Value<string>("name")+" · v"+t["revision"])),values.Value<string>("template_id")??"",true);custom=new NativeForm(_language,null);form.Children.Add(custom);template.SelectionChanged+=async(_,_)=>await ContractAsync();if(form.Value("template_id")!="")await ContractAsync();
+		if(kind=="contract"){var templates=Items(_listing,"templates").OfType<JObject>().ToList();JObject? snapshot=null;try{snapshot=JObject.Parse(values.Value<string>("template_snapshot")??"null");}catch{}if(snapshot!=null&&!templates.Any(t=>t["contract_fields"]!=null))templates.Add(snapshot);var template=form.Choice("template_id","Шаблон на договор",templates.Select(t=>(t["id"]!.ToString(),t.Value<string>("name")+" · v"+t["revision"])),values.Value<string>("template_id")??"",true);custom=new NativeForm(_language,null);editor.custom=custom;form.Children.Add(custom);template.SelectionChanged+=async(_,_)=>await editor.DocumentSaveAsync();if(form.Value("template_id")!="")await editor.DocumentSaveAsync();
 		}
 		// Typing in terms clears its Tag unless the change came from generation. Terms stay
 		// read-only unless the annex type tag is "custom".
@@ -173,7 +175,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				// plus 12 months, or today when the effective date does not parse, and is capped
 				// at today. An effective date 14 months back gives a date 2 months back. One 6
 				// months back gives today.
-				data["scheduled_adaptation_date"]??=AlmanacValues.ISODate((DateOnly.TryParse(data.Value<string>("effective_date"),out var annexStart)?annexStart:AlmanacValues.Today).AddMonths(12) is var adaptationDate&&adaptationDate<AlmanacValues.Today?adaptationDate:AlmanacValues.Today);
+				data["scheduled_adaptation_date"]??=AlmanacValues.WireDate((DateOnly.TryParse(data.Value<string>("effective_date"),out var annexStart)?annexStart:AlmanacValues.Today).AddMonths(12) is var adaptationDate&&adaptationDate<AlmanacValues.Today?adaptationDate:AlmanacValues.Today);
 				result=row==null?await _service.CreateAnnexAsync(data):await _service.UpdateAnnexAsync(row["id"]!.ToString(),data);
 			}else{
 				// Notes are sent under the "comment" key.
@@ -186,7 +188,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 			}
 		} ,"Зачувај нацрт",fixedChild!=null,kind=="application"?620:360)) {
 			// Without onSaved, the saved record is reopened by the form's child id.
-			await Run(onSaved??(()=>OpenAsync(form.Value("child_id")!,kind,parent)),true);
+			await Run(onSaved??editor.Reload,true);
 		}
 	}
 	async Task<Newtonsoft.Json.Linq.JObject?> SelectDossierAdmissionContactAsync(string? childId) {

@@ -19,6 +19,7 @@ public sealed partial class NativeWorkspacePage
     {
         if (!SensitiveDataAccess.CanOpenModule(_navigation.School.Role, module))
             throw new DesktopAccessException();
+        _dossierGeneration++;
         // Looks first among the module's active records. The archived set is read only for the
         // child currently in navigation, so other archived children still raise an access error.
         var child = (await AllAsync(module)).SingleOrDefault(item => item.Value<long>("id") == childId);
@@ -36,10 +37,10 @@ public sealed partial class NativeWorkspacePage
             {
                 new ChildSection("ec_guardians", module, "child_id", "Родители / старатели", "\uE716"),
                 new ChildSection("ec_enrollments", module, "child_id", "Запишувања", "\uE8A5"),
-                new ChildSection("ec_groups", "ec_enrollments", "group_id", "Групи", "\uE902", nested: true),
-                new ChildSection("ec_programs", "ec_enrollments", "program_id", "Програми", "\uE8F1", nested: true),
+                new ChildSection("ec_groups", "ec_enrollments", "group_id", "Групи", "\uE902", Shared: true),
+                new ChildSection("ec_programs", "ec_enrollments", "program_id", "Програми", "\uE8F1", Shared: true),
                 new ChildSection("ec_bookings", "ec_enrollments", "enrollment_id", "Избрани термини за деца", "\uE787"),
-                new ChildSection("ec_terms", "ec_bookings", "term_id", "Термини / часови", "\uE787", nested: true),
+                new ChildSection("ec_terms", "ec_bookings", "term_id", "Термини / часови", "\uE787", Shared: true),
                 new ChildSection("ec_attendance", "ec_bookings", "booking_id", "Присуство по термин", "\uE9D5"),
                 new ChildSection("ec_progress", "ec_enrollments", "enrollment_id", "Напредок по предмет", "\uE9D2")
             }
@@ -47,7 +48,7 @@ public sealed partial class NativeWorkspacePage
             {
                 new ChildSection("guardians", module, "child_id", "Родители / старатели", "\uE716"),
                 new ChildSection("enrollments", module, "child_id", "Запишувања", "\uE8A5"),
-                new ChildSection("groups", "enrollments", "group_id", "Групи", "\uE902", nested: true),
+                new ChildSection("groups", "enrollments", "group_id", "Групи", "\uE902", Shared: true),
                 new ChildSection("attendance", module, "child_id", "Присуство и дневен престој", "\uE9D5"),
                 new ChildSection("portfolios", module, "child_id", "Досие — развојно портфолио", "\uE8F1"),
                 new ChildSection("development_assessments", module, "child_id", "Процена на развојните достигања", "\uE9D2"),
@@ -67,7 +68,7 @@ public sealed partial class NativeWorkspacePage
         _records.Children.Clear(); _tools.Children.Clear();
         // Without a list callback, "Назад" re-renders the page instead of returning to a list.
         if (backToList is not null) ActionButton(_tools, "Назад", backToList);
-        else { var back = new Button { Content = T("Назад") }; back.Click += async (_, _) => await RenderAsync(); _tools.Children.Add(back); }
+        else { var back = new Button { Content = T("Назад") }; back.Click += async (_, _) => await (ChildDossierBackRequested?.Invoke() ?? Task.CompletedTask); _tools.Children.Add(back); }
         var split = new Grid { ColumnSpacing = 18 };
         split.ColumnDefinitions.Add(new() { Width = new(226) });
         split.ColumnDefinitions.Add(new() { Width = new(1, GridUnitType.Star) });
@@ -94,7 +95,7 @@ public sealed partial class NativeWorkspacePage
         {
             try
             {
-                identityHost.Content = Identity(child, module, childId, serverPortraits ? "large" : null);
+                ShowChildIdentity(identityHost, child, childId, portraits, module, serverPortraits, null!, null!);
                 if (!serverPortraits)
                 {
                     _ = portraits.EnsureAsync(child, childId, ChildPortraitSize.Large).ContinueWith(result =>
@@ -103,7 +104,7 @@ public sealed partial class NativeWorkspacePage
                         // that the page is still alive and still shows this child, then marshals
                         // the update back through DispatcherQueue.
                         if (result.IsCompletedSuccessfully && result.Result.Changed && _pageGeneration > 0 && _navigation.ChildId == childId)
-                            DispatcherQueue.TryEnqueue(() => identityHost.Content = Identity(child!, module, childId));
+                            DispatcherQueue.TryEnqueue(() => ShowChildIdentity(identityHost, child!, childId, portraits, module, serverPortraits, null!, null!));
                     }, TaskScheduler.Default);
                 }
             }
@@ -112,7 +113,7 @@ public sealed partial class NativeWorkspacePage
         refreshPortrait();
         _records.Children.Add(split);
         void add(string key, string title, string glyph) => menu.Items.Add(new ListViewItem
-        { Content = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8, Children = { FontIcon(glyph, 16), Text(title, 13) } }, Tag = key });
+        { Content = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8, Children = { HomeGlyph(glyph), Text(title, 13) } }, Tag = key });
         add("overview", "Преглед", "\uE80F");
         foreach (var section in visible.Values) add(section.Module, section.Title, section.Glyph);
         if (module == "ec_children" && _profile.Value<bool>("canPrepareAdmissions") && AlmanacContract.Supports(_profile, "centerAdmissionVersion"))
@@ -159,7 +160,7 @@ public sealed partial class NativeWorkspacePage
                     ChildSection? section = mode == "overview" || mode == "documents" || mode == "history" ? null : visible[mode];
                     var sectionModule = mode == "overview" || mode == "documents" || mode == "history" ? module : section!.Module;
                     var sectionParent = mode == "overview" || mode == "documents" || mode == "history" ? "" : section!.Parent;
-                    var sectionColumn = mode == "overview" || mode == "documents" || mode == "history" ? "child_id" : section!.Column;
+                    var sectionColumn = mode == "overview" || mode == "documents" || mode == "history" ? "child_id" : section!.Reference;
                     var definition = definitions.TryGetValue(sectionModule, out var value) ? value : null;
                     if (definition is null) throw new DesktopAccessException();
                     
@@ -252,8 +253,8 @@ public sealed partial class NativeWorkspacePage
                     catch (ObjectDisposedException) { }
                 }
             }
-            catch (DesktopAccessException ex) { ShowMessage(ex.Message); }
-            catch (Exception ex) { ShowError(ex); }
+            catch (DesktopAccessException ex) { Error(ex); }
+            catch (Exception ex) { Error(ex); }
         }
     }
 

@@ -33,11 +33,11 @@ public sealed partial class NativeWorkspacePage
                 ? _service!.LifecycleAsync("admission_applications", new() { ["child"] = childId, ["page"] = page + 1 })
                 : _service!.ParentAsync("admission_applications", new()
                 {
-                    ["profile"] = long.Parse(_navigation!.School.Profile),
+                    ["profile"] = _navigation!.School.Internal_ID,
                     ["child"] = childId,
                     ["page"] = page + 1
                 }));
-            foreach (var row in ((JArray)data["items"]!).OfType<JObject>()) cards.Children.Add(Card(F(row, "organization"), Lookup("applicationStatus", row.Value<string>("status")) + " · " + entityFactory.ApplicationGroup(F(row, "targetGroup")) + '\n' + Plain(row.Value<string>("status"))));
+            foreach (var row in ((JArray)data["items"]!).OfType<JObject>()) cards.Children.Add(Card(F(row, "organization"), AdmissionState(row.Value<string>("status") ?? "") + " · " + F(row, "targetGroup") + '\n' + Clean(row.Value<string>("status"))));
             if (((JArray)data["items"]!).Count == 0) cards.Children.Add(Text(T("Нема барања."), 15));
             // Paging changes the captured page counter and reloads in place; the page is
             // zero-based here and sent one-based.
@@ -82,12 +82,12 @@ public sealed partial class NativeWorkspacePage
             ActionButton(item, "Повлечи согласност", async () =>
             {
                 var form = new NativeForm(_language, null);
-                form.Date("withdrawnOn", "Датум на повлекување", App.Now("yyyy-MM-dd"), true, false);
+                form.Date("withdrawnOn", "Датум на повлекување", AlmanacValues.WireDate(AlmanacValues.Today), true, false);
                 form.Text("withdrawalBasis", "Основ и документ", "", true, true, false);
                 (form.Inputs["withdrawalBasis"] as TextBox)!.MaxLength = 2000;
                 form.Text("withdrawalReference", "Референца / SHA-256 до документот", "", false, false, false);
                 if (await EditAsync("Повлечи согласност", form,
-                    async values => await _consents!.WithdrawAsync(row, values),
+                    async values => await _consents!.ChangeAsync("withdraw", row, values),
                     "Зачувај", false))
                 { _consentPage = 0; await ConsentsAsync(); }
             });
@@ -146,24 +146,26 @@ public sealed partial class NativeWorkspacePage
             // disabled on the first page.
             previous.IsEnabled = optionPage > 0;
             next.IsEnabled = data.Value<bool>("hasMore");
-            string Choice(string name) => Plain(T(name)).Replace("_", " ", StringComparison.Ordinal);
+            string Choice(string name) => Clean(T(name)).Replace("_", " ", StringComparison.Ordinal);
             var groups = string.Join(", ", ((JArray)data["groups"]!).OfType<JObject>().Select(entry =>
                 $"{entry.Value<string>("label") ?? string.Empty} ({string.Join(", ", ((JArray)entry["names"]!).Select(name => Choice((string)name!)).ToArray())})"));
-            form.Choice("pair", groups is { Length: > 0 } ? groups : "Дете и потписник",
+            // The pair picker exists from the start; each page of options relabels and refills it.
+            ((ComboBox)form.Inputs["pair"]).Header = T(groups is { Length: > 0 } ? groups : "Дете и потписник") + " *";
+            form.SetChoices("pair",
                 options.OfType<JObject>().Select(entry => new ValueTuple<string, string>(
                     $"{entry["relation"]}:{entry["source"]}:{entry["tie"]}:{entry["child"]}:{entry["guardian"]}",
                     entry.Value<string>("organization") + " · " +
                     Choice("child_guardian_" + entry.Value<string>("role") + '_' + entry.Value<string>("source")) + " · " +
                     Choice(entry.Value<string>("durableTie")!) + " · " +
                     F(entry, "childName") + " (#" + entry["child"] + ") · " +
-                    F(entry, "guardianName") + " (#" + entry["guardian"] + ")")).ToArray(), true);
+                    F(entry, "guardianName") + " (#" + entry["guardian"] + ")")).ToArray());
             return options;
         }
         async Task LoadOptions()
         {
             // A failed lookup is reported in the status bar and leaves the earlier choices in
             // place instead of aborting the form.
-            try { choices = await Options(); } catch (Exception error) { Feedback.Publish(_status, error); }
+            try { choices = await Options(); } catch (Exception error) { Error(error); }
         }
         ActionButton(form, "Пребарај", async () =>
         {
@@ -197,7 +199,7 @@ public sealed partial class NativeWorkspacePage
         form.Text("originalReference", "Референца на оригиналот", "", true, false, false);
         (form.Inputs["originalReference"] as TextBox)!.MaxLength = 1000;
         form.Text("originalSha256", "SHA-256 на оригиналот", "", true, false, true);
-        ActionButton(form, "Избери оригинал за отпечаток", async () => await Inputs.FillSha256(form));
+        ActionButton(form, "Избери оригинал за отпечаток", async () => await new axm { lqf = this, form = form }.PickOriginalAsync());
         form.Children.Add(Text(T("Датотеката не се прикачува. Внесете архивска референца до зачуваниот потпишан оригинал."), 15));
         form.Check("originalConfirmed", "Го проверив потпишаниот оригинал и потписникот", false);
         // Options are loaded once before the dialog opens so the pair choice is filled on first
@@ -208,7 +210,7 @@ public sealed partial class NativeWorkspacePage
             // The pair value is built as relation:source:tie:child:guardian, so exactly five parts
             // are required; only the relation id and the tie are sent, the rest only make the
             // option unique.
-            var selected = Plain(RequiredValue(values, "pair")).Split(':');
+            var selected = Clean(RequiredValue(values, "pair")).Split(':');
             // A value with another part count, including text containing extra colons, is rejected
             // before any request.
             if (selected.Length != 5) throw new FormatException("Парот е невалиден.");
@@ -252,7 +254,7 @@ public sealed partial class NativeWorkspacePage
                 page++;
                 await Load();
             }
-            catch (Exception exception) { Feedback.Publish(error, exception); more.IsEnabled = true; }
+            catch (Exception exception) { Error(error, exception); more.IsEnabled = true; }
         };
         // Each page is appended below the earlier ones rather than replacing them.
         async Task Load()
@@ -260,14 +262,14 @@ public sealed partial class NativeWorkspacePage
             var data = await (Center ? _service!.ActiveService.AdministrationAsync("child_guardian_consent_history", new()
             { ["consent"] = row["id"]!, ["page"] = page + 1 })
                 : _service!.ParentAsync("child_guardian_consent_history", new()
-                { ["profile"] = long.Parse(_navigation!.School.Profile), ["consent"] = row["id"]!, ["page"] = page + 1 }));
+                { ["profile"] = _navigation!.School.Internal_ID, ["consent"] = row["id"]!, ["page"] = page + 1 }));
             // The raw response is normalised by EvidenceHistory before its items are read.
             data = EvidenceHistory.Page(data, "consents");
             foreach (var item in ((JArray)data["items"]!).OfType<JObject>())
             {
                 var panel = new StackPanel { Spacing = 4 };
                 panel.Children.Add(Text($"#{item["revision"]}"));
-                entries.Children.Add(Card($"#{item["revision"]}", panel));
+                entries.Children.Add(new Border { Style = (Style)Application.Current.Resources["AlmanacCardStyle"], Padding = new Thickness(18), Child = panel });
                 ConsentDetails(panel, item);
             }
             if (((JArray)data["items"]!).Count == 0) entries.Children.Add(Text(T("Нема историски записи.")));
@@ -319,7 +321,7 @@ public sealed partial class NativeWorkspacePage
             // curriculum entries are concatenated in order, so duplicates across versions are
             // kept.
             foreach (var version in (subject.Value<object>("admissions") as IEnumerable<object?>
-                    ?? Array.Empty<object?>()).Cast<JObject>().Where(AdmissionReady))
+                    ?? Array.Empty<object?>()).Cast<JObject>().Where(ActiveCurriculumRecord))
             {
                 var curriculum = version.Value<object>("curriculum") as IEnumerable<object?> ?? Array.Empty<object?>();
                 ready = ready.Concat(curriculum.Cast<JObject>().Select(lesson => new SubjectCurriculumLesson
@@ -351,7 +353,7 @@ public sealed partial class NativeWorkspacePage
                             // Selects the last row rather than the edited one; with several
                             // programs this moves the selection away from the row just updated.
                             list.SelectedIndex = list.Items.Count - 1;
-                            Feedback.Success(_status);
+                            IdentitySaved();
                             return Task.CompletedTask;
                         }));
             if (program != null) _ = CenterCurriculumEditor.ShowProgramAsync(
@@ -367,7 +369,7 @@ public sealed partial class NativeWorkspacePage
             }, null, () =>
             {
                 _consents?.Invalidate();
-                Feedback.Publish(_status, new InvalidOperationException(
+                Error(new InvalidOperationException(
                     T("Наставната програма е заклучена.")));
                 return SubjectCurriculumAsync();
             });
@@ -408,8 +410,8 @@ public sealed partial class NativeWorkspacePage
             if (local.Subjects.Count > 0 || local.Programs.Count > 0)
             ActionButton(sourcePanel, "Пренеси локални наставни програми", async () =>
             {
-                var subjects = await _service.AllAsync("ec_subjects");
-                var existing = await _service.AllAsync("ec_curriculum_programs");
+                var subjects = await AllAsync("ec_subjects");
+                var existing = await AllAsync("ec_curriculum_programs");
                 var proposed = local.Subjects.Select(p => new JObject
                 {
                     ["action"] = "create_program",
@@ -429,7 +431,7 @@ public sealed partial class NativeWorkspacePage
                     };
                 })).ToArray();
                 await CenterCurriculumEditor.MigrateLocalAsync(_service, subjects, proposed);
-                Feedback.Success(_status);
+                IdentitySaved();
                 await CurriculumPreviewAsync();
             });
         }

@@ -50,13 +50,13 @@ namespace Almanac
             /// carries the chosen option when one is given.
             /// </summary>
             internal JObject[] Filter(JObject term) => bookings.Where(x =>
-                (Get<long>(F("ec_enrollments", x, "enrollment_id"), "child_id") == term.Value<long>("child_id") || Get<long>(x, "teacher_id") == term.Value<long>("teacher_id") || F("ec_classrooms", x, "room_id") == term.Value<string>("room_id")) &&
-                TermMatches(F("xe_school_terms", x, "term_id"), term.Value<string>("scope"), term.Value<string>("date")) && (AlmanacApi.F(x, "status")=="active" || term.Value<bool>("all")) && AlmanacApi.F(x, "status")!="cancelled" && (string.IsNullOrWhiteSpace(term.Value<string>("option")) || AlmanacApi.F(x, "kindergarten_option")==term.Value<string>("option"))).ToArray();
+                (ChildId(x) == term.Value<long>("child_id") || x.Value<long>("teacher_id") == term.Value<long>("teacher_id") || lgz.F(x, "room_id") == term.Value<string>("room_id")) &&
+                TermMatches(lgz.F(x, "term_id"), term.Value<string>("scope"), term.Value<string>("date")) && (lgz.F(x, "status")=="active" || term.Value<bool>("all")) && lgz.F(x, "status")!="cancelled" && (string.IsNullOrWhiteSpace(term.Value<string>("option")) || lgz.F(x, "kindergarten_option")==term.Value<string>("option"))).ToArray();
             /// <summary>
             /// Parsing uses the invariant culture, so the id reads the same whatever the page
             /// language; a missing or non-numeric child id throws.
             /// </summary>
-            internal long ChildId(JObject booking) => long.Parse(lgz.F(Linked("ec_enrollments", booking, "enrollment_id"), "child_id"), System.Globalization.CultureInfo.InvariantCulture);
+            internal long ChildId(JObject booking) => long.Parse(lgz.F(lhi("ec_enrollments", booking, "enrollment_id"), "child_id"), System.Globalization.CultureInfo.InvariantCulture);
         }
     }
 }

@@ -31,13 +31,13 @@ public sealed partial class NativeWorkspacePage
         _records.Children.Add(search);
         ActionButton(_records, "Пребарај", async () =>
         {
-            NavigateChecked(() =>
+            if (!await NavigateChecked(() =>
             {
                 // A new search restarts at the first page, since the old page index may lie past
                 // the end of the narrower result.
                 _centerIdentitySearch = search.Text.Trim();
                 _centerIdentityPage = 0;
-            });
+            })) return;
             await CenterIdentitiesAsync();
         });
         // Either list may be capped by the server, so the user choices below can be incomplete
@@ -54,16 +54,20 @@ public sealed partial class NativeWorkspacePage
         form.Reference("userId", "Одобрен XNet профил", _service.SelectionScope, "xnet_users", [], "");
         form.Text("reason", "Причина", "");
         ((TextBox)form.Inputs["reason"]).MaxLength = 1000;
-        // Preselects the first approved profile whose role matches the chosen kind; the user list
-        // has a leading empty entry, hence index + 1, and 0 leaves nothing selected when no
-        // profile fits.
+        // The form's state object adds the record picker and narrows the profiles to the kind's
+        // role; it runs before the default profile is chosen.
+        var identity = new awd { page = this, search = search, form = form, data = data, service = service };
+        kind.SelectionChanged += identity.OnKindChanged;
+        identity.RefreshRecordChoices();
+        // Preselects the first approved profile whose role matches the chosen kind, by its id;
+        // index 0, the leading empty entry, leaves nothing selected when no profile fits.
         void SelectDefaultUser()
         {
-            var selectedKind = CenterIdentityContract.SingleKind(((ComboBoxItem)kind.SelectedItem).Tag?.ToString()!);
+            var selectedKind = form.Value("kind");
             var expected = CenterIdentityContract.Role(selectedKind);
             var users = Items(data, "users");
             for (var index = 0; index < users.Count; index += 1)
-                if (users[index].Value<int>("role") == expected) { form.Select("userId", index + 1); return; }
+                if (users[index].Value<int>("role") == expected) { form.Set("userId", users[index]["id"]!.ToString()); return; }
             form.Select("userId", 0);
         }
         kind.SelectionChanged += (_, _) => SelectDefaultUser();
@@ -71,19 +75,19 @@ public sealed partial class NativeWorkspacePage
         ((TextBox)form.Inputs["reason"]).TextChanged += (_, _) => _dirty = true;
         var link = ActionButton(form, "Поврзи", async () =>
         {
-            var selectedKind = CenterIdentityContract.SingleKind(((ComboBoxItem)kind.SelectedItem).Tag?.ToString()!);
+            var selectedKind = form.Value("kind");
             // Undoes the offset of the leading empty entry; -1 means no profile was picked and the
             // link is refused.
             var userIndex = form.SelectedIndex("userId") - 1;
             if (userIndex < 0) throw new AlmanacValueException(false);
-            var selectedUserId = Items(data, "users")[userIndex].Value<int>("id");
-            var reason = form.Text("reason");
+            var selectedUserId = int.Parse(form.Value("userId"), CultureInfo.InvariantCulture);
+            var reason = form.Value("reason");
             // Inputs are frozen before the request so the values read above cannot change while
             // the link is saved.
             FreezeCenterIdentityForm(form);
             await Run(async () =>
             {
-                await service.LinkAsync(selectedKind, selectedUserId, reason);
+                await service.LinkAsync(selectedKind, long.Parse(form.Value("recordId"), CultureInfo.InvariantCulture), selectedUserId, reason);
                 // Cleared before reloading so the rebuild is not blocked or prompted by the edit
                 // that has just been saved.
                 _dirty = false;

@@ -25,10 +25,7 @@ public sealed partial class NativeWorkspacePage
             // Filtering matches the text anywhere in the row's whole JSON, so hidden fields and
             // key names also match. An empty filter shows every row.
             var filter = search.Text.Trim().ToLowerInvariant(); var visible = filter.Length == 0 ? rows : [.. rows.Where(row => row.ToString().Contains(filter, StringComparison.OrdinalIgnoreCase))];
-            cards.Children.Clear();
-            foreach (var row in visible) cards.Children.Add(ChildCard(module, row,
-                () => OpenChildDossierAsync(module, row.Value<long>("id"), backToList),
-                serverPortraits ? _service!.PortraitBytesAsync(module, row) : portraits.BytesAsync(module, row.Value<long>("id")), CategoryGlyph(module)));
+            RenderChildCards(search, cards, visible, portraits, module, serverPortraits, backToList);
         }
         search.TextChanged += (_, _) => Render();
         Render();

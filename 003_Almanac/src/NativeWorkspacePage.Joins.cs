@@ -236,6 +236,161 @@ public sealed partial class NativeWorkspacePage
     }
 }
 
+public sealed partial class NativeWorkspacePage
+{
+    /// <summary>
+    /// Shows a failure on a status bar of its own, such as a dialog's, as Error does on the page's.
+    /// </summary>
+    void Error(InfoBar bar, Exception error)
+    {
+        bar.Message = T(error.Message);
+        bar.Severity = InfoBarSeverity.Error; bar.IsOpen = true;
+    }
+
+    /// <summary>
+    /// A form value that must be present: an empty or missing one is refused before any request.
+    /// </summary>
+    string RequiredValue(JObject values, string key) => values.Value<string>(key) is { Length: > 0 } value
+        ? value : throw new InvalidOperationException(T("Пополнете ги задолжителните полиња."));
+
+    /// <summary>
+    /// An optional form value; a missing one, or one equal to the empty marker, is sent as null.
+    /// </summary>
+    static string? NullableValue(JObject values, string key, string empty) => values.Value<string>(key) is { } value && value != empty ? value : null;
+
+    /// <summary>
+    /// Evidence histories list each change as an event with its record under "record"; a page
+    /// reads as those records, each carrying its event's revision, action, actor and time.
+    /// </summary>
+    private static class EvidenceHistory
+    {
+        internal static JObject Page(JObject data, string kind)
+        {
+            // Every evidence kind (consents, guardian rights, privacy requests) pages the same way.
+            if (data["items"] is not JArray items) throw new AlmanacContractException();
+            var page = (JObject)data.DeepClone();
+            page["items"] = new JArray(items.OfType<JObject>().Select(item =>
+            {
+                if (item["record"] is not JObject record) return (JObject)item.DeepClone();
+                var flat = (JObject)record.DeepClone();
+                foreach (var key in new[] { "revision", "action", "actorId", "at" })
+                    if (item[key] is { } value) flat[key] = value.DeepClone();
+                return flat;
+            }));
+            return page;
+        }
+    }
+
+    private sealed partial class avt
+    {
+        /// <summary>
+        /// True when a reservation of the location or room holds the term: the room itself, or a
+        /// room at that location.
+        /// </summary>
+        internal bool ResourceBound(string resourceId, JObject term) => resourceBindings!.Any(binding =>
+            binding.Value<long>("termId") == term.Value<long>("id")
+            && (binding["roomId"]?.ToString() == resourceId || binding["snapshot"]?["locationId"]?.ToString() == resourceId));
+
+        /// <summary>
+        /// A booking's term is in view when it exists and its date falls on the given day, or in
+        /// that day's week for the "week" scope.
+        /// </summary>
+        bool TermMatches(string termId, string? scope, string? date) =>
+            byId!["ec_terms"].GetValueOrDefault(termId) is { } term
+            && AlmanacValues.TryWireDate(lgz.F(term, "date"), out var day) && AlmanacValues.TryWireDate(date, out var selected)
+            && CenterCalendarRules.InView(day, selected, scope == "week");
+    }
+
+    /// <summary>
+    /// Applies a change that leaves the current view once its unsaved input may be dropped; false
+    /// when the user keeps the input.
+    /// </summary>
+    async Task<bool> NavigateChecked(Action change)
+    {
+        if (!await ConfirmDiscardAsync()) return false;
+        _dirty = false;
+        change();
+        return true;
+    }
+
+    /// <summary>
+    /// The history entry of a centre link names the change the service recorded.
+    /// </summary>
+    string CenterIdentityActionLabel(string? action) => T(action switch
+    {
+        "center_identity_link" => "Поврзи",
+        "center_identity_unlink" => "Повлечи поврзување",
+        _ => action ?? ""
+    });
+
+    string CenterPublicationActionLabel(string? action) => T(action switch
+    {
+        "center_publication_publish" or "publish" => "Одобри објава",
+        "center_publication_revoke" or "revoke" => "Повлечи објава",
+        _ => action ?? ""
+    });
+
+    private static class CenterPublicationContract
+    {
+        /// <summary>
+        /// The progress record's revision that a publication observed; 0 means none was.
+        /// </summary>
+        internal static string ObservationLabel(string revision) => revision == "0" ? "—" : "v" + revision;
+    }
+
+    /// <summary>
+    /// A plain action button for a result list; the key names it for automation and the style,
+    /// when given, marks the recommended choice.
+    /// </summary>
+    Button Button(string key, string text, Action click, Style? style = null)
+    {
+        var button = new Button { Content = text, HorizontalAlignment = HorizontalAlignment.Stretch, HorizontalContentAlignment = HorizontalAlignment.Left };
+        if (key.Length > 0) Microsoft.UI.Xaml.Automation.AutomationProperties.SetAutomationId(button, key);
+        if (style is not null) button.Style = style;
+        button.Click += (_, _) => click();
+        return button;
+    }
+
+    private static class Styles
+    {
+        internal static Style Recommended => (Style)Application.Current.Resources["AccentButtonStyle"];
+    }
+
+    /// <summary>
+    /// Shows a dialog the caller built, counted as the page's one open dialog.
+    /// </summary>
+    async Task<ContentDialogResult> PresentEditDialogAsync(ContentDialog dialog)
+    {
+        _dialogs++;
+        try
+        {
+            dialog.RequestedTheme = ActualTheme;
+            return await dialog.ShowAsync();
+        }
+        finally { _dialogs--; }
+    }
+
+    /// <summary>
+    /// Counts child dossier renders, so a section that finishes loading after a newer render or
+    /// after the page closed (generation 0) is dropped.
+    /// </summary>
+    int _dossierGeneration;
+    int _pageGeneration => _disposed ? 0 : _dossierGeneration;
+
+    /// <summary>
+    /// The new-consent form's state: the page, the form, the last page of pair choices, its page
+    /// number and the loader that fetches it.
+    /// </summary>
+    private sealed partial class axm
+    {
+        public NativeWorkspacePage lqf;
+        public NativeForm form;
+        public JArray choices = [];
+        public int optionPage;
+        public Func<Task> lqi;
+    }
+}
+
 internal static class NativeWorkspaceExtensions
 {
     /// <summary>

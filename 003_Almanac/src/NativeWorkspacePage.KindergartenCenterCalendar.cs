@@ -99,7 +99,7 @@ public sealed partial class NativeWorkspacePage
         void link(string key,string title,string detail,string? section,int? count=null){
             var card=Card(T(title),T(detail));if(count is int value)card.Children.Add(Text(T(value>0?"Има записи":"Нема записи")+": "+value,15));}
         link("profile","Податоци за центарот","Проверете ги називот, адресата и контактите на установата.","settings");
-        var periodCard=Card(T("Периоди"),T("Изберете активен период со точни датуми."));periodCard.Children.Add(Text(T(periods>0?"Има записи":"Нема записи")+": "+periods,15));AutomationProperties.SetAutomationId(ActionButton(periodCard,"Управувај со периоди",ManagePeriodsAsync),"CenterSetupPeriods");
+        var periodCard=Card(T("Периоди"),T("Изберете активен период со точни датуми."));periodCard.Children.Add(Text(T(periods>0?"Има записи":"Нема записи")+": "+periods,15));AutomationProperties.SetAutomationId(ActionButton(periodCard,"Управувај со периоди",()=>CenterPeriodsAsync()),"CenterSetupPeriods");
         foreach(var x in new[]{("ec_staff","Наставници"),("ec_subjects","Предмети"),("ec_groups","Групи по период"),("ec_programs","Програми по група и предмет"),("ec_children","Деца"),("ec_guardians","Родители / старатели"),("ec_enrollments","Запишувања"),("ec_terms","Термини / часови"),("ec_bookings","Избрани термини за деца")})
             link(x.Item1,x.Item2,"Отворете ја евиденцијата и проверете ги записите и нивните врски.","kg_"+x.Item1,records(x.Item1));
         link("access","Пристап и улоги","Проверете кој има одобрено право за работа во центарот.","access");
@@ -117,7 +117,7 @@ public sealed partial class NativeWorkspacePage
         foreach(var m in new[]{"ec_terms","ec_programs","ec_groups","ec_staff","ec_children","ec_bookings","ec_enrollments","ec_attendance"})t[m]=await AllAsync(m);
         // Each table is indexed by id, so a duplicate or missing id in any loaded module throws
         // here and the whole calendar fails to load.
-        if(_disposed)return;var byId=t.ToDictionary(pair=>pair.Key,pair=>pair.Value.ToDictionary(r=>r["id"]!.ToString()!));
+        if(_disposed)return;var byId=t.ToDictionary(pair=>pair.Key,pair=>pair.Value.ToDictionary(r=>r["id"]!.ToString()!));var scope=new avt{lgz=this,byId=byId,tables=t};
         var visibleTerms=t["ec_terms"].Where(r=>r.Value<string>("state")!="archived").ToArray();
         // Every visible term must carry a valid date, valid start and end times with the end
         // strictly after the start, and resolvable program, group and teacher references,
@@ -125,14 +125,14 @@ public sealed partial class NativeWorkspacePage
         foreach(var term in visibleTerms)
             if(!AlmanacValues.TryWireDate(F(term,"date"),out _)||!AlmanacValues.TryWireTime(F(term,"start_time"),out var termStart)||!AlmanacValues.TryWireTime(F(term,"end_time"),out var termEnd)||termEnd<=termStart)
                 throw new AlmanacValueException(false);
-            else{var program=Ref("ec_programs",term,"program_id");Ref("ec_groups",program,"group_id");Ref("ec_staff",term,"teacher_id");}
+            else{var program=scope.lhi("ec_programs",term,"program_id");scope.lhi("ec_groups",program,"group_id");scope.lhi("ec_staff",term,"teacher_id");}
         var bookings=t["ec_bookings"].Where(r=>r.Value<string>("state")!="archived").ToArray();
         // Bookings are checked the same way: their term, enrollment and child references must
         // resolve.
         foreach(var booking in bookings){
-            Ref("ec_terms",booking,"term_id");
-            var enrollment=Ref("ec_enrollments",booking,"enrollment_id");
-            Ref("ec_children",enrollment,"child_id");
+            scope.lhi("ec_terms",booking,"term_id");
+            var enrollment=scope.lhi("ec_enrollments",booking,"enrollment_id");
+            scope.lhi("ec_children",enrollment,"child_id");
         }
         var resourceSupported=AlmanacContract.Supports(_profile!,"centerResourceVersion");
         // The previous resource service is invalidated before a new one replaces it, so a stale
@@ -146,21 +146,23 @@ public sealed partial class NativeWorkspacePage
         // after that.
         if(_disposed)return;
         _records.Children.Clear();Card(T("Календар на центарот"),T("Слободните места бараат потврдена просторија и важат за вчитаниот преглед. Конечната проверка се прави при зачувување."));
-        var controls=new FlowPanel{Spacing=10};_records.Children.Add(controls);void icon(string title,string glyph,Func<Task> action){var b=Button(T(title),glyph,action);controls.Children.Add(b);}
-        icon("Назад","\uE72B",BackAsync);icon("Освежи","\uE72C",()=>LoadSectionAsync(_sections.SelectedItem is ComboBoxItem selected?(string?)selected.Tag??"kg_ec_calendar":"kg_ec_calendar"));
+        var controls=new FlowPanel{Spacing=10};_records.Children.Add(controls);scope.controls=controls;void icon(string title,string glyph,Func<Task> action)=>scope.lhj(title,glyph,action);
+        icon("Назад","\uE72B",scope.GoBackAsync);icon("Освежи","\uE72C",()=>LoadSectionAsync(_sections.SelectedItem is ComboBoxItem selected?(string?)selected.Tag??"kg_ec_calendar":"kg_ec_calendar"));
         var date=new CalendarDatePicker{Date=AlmanacValues.ForPicker(_calendarDate),MinDate=AlmanacValues.ForPicker(new DateOnly(1900,1,8)),MaxDate=AlmanacValues.ForPicker(new DateOnly(2100,12,24)),Language=AlmanacValues.LanguageTag(_language)};AutomationProperties.SetName(date,T("Датум"));AutomationProperties.SetAutomationId(date,"CenterCalendarDate");controls.Children.Add(date);
         var week=new CheckBox{Content=T("Неделен преглед"),IsChecked=_calendarWeek};AutomationProperties.SetAutomationId(week,"CenterCalendarWeek");controls.Children.Add(week);
         var cancelled=new CheckBox{Content=T("Прикажи откажани часови"),IsChecked=_calendarCancelled};AutomationProperties.SetAutomationId(cancelled,"CenterCalendarCancelled");controls.Children.Add(cancelled);
-        var period=Filter("Период","Сите периоди","CenterCalendarPeriod",Items(_profile!,"periods").OfType<JObject>().Select(p=>(p.Value<string>("name")!,p.Value<string>("name")!)),_year);
-        var group=Filter("Група","Сите групи","CenterCalendarGroup",t["ec_groups"].Select(r=>(r["id"]!.ToString()!,Oo(r,"ec_programs")+" · "+F(Ref("ec_programs",r,"subject_id"),"title"))),_calendarGroup);
-        var teacher=Filter("Наставник","Сите наставници","CenterCalendarTeacher",t["ec_staff"].Select(r=>(r["id"]!.ToString()!,F(r,"full_name"))),_calendarTeacher);
-        var child=Filter("Дете","Сите деца","CenterCalendarChild",t["ec_children"].Select(r=>(r["id"]!.ToString()!,F(r,"title"))),_calendarChild);
-        var room=Filter("Текстуална просторија","Сите текстуални простории","CenterCalendarRoom",visibleTerms.Select(r=>F(r,"room")).Where(r=>r!="").Distinct().Select(r=>(r,r)),_calendarRoom);
-        var location=Filter("Локација","Сите локации","CenterCalendarLocation",resourceAssets.Where(a=>a.Value<string>("kind")=="location").Select(a=>(a["id"]!.ToString()!,(string)a["fields"]!["name"]!)),_calendarLocation);
-        var typedRoom=Filter("Резервирана просторија","Сите резервирани простории","CenterCalendarTypedRoom",resourceAssets.Where(a=>a.Value<string>("kind")=="room").Select(a=>(a["id"]!.ToString()!,ResourceLabel(a))),_calendarTypedRoom);
+        var period=scope.Combo("Период","Сите периоди","CenterCalendarPeriod",Items(_profile!,"periods").OfType<JObject>().Select(p=>(p.Value<string>("name")!,p.Value<string>("name")!)),_year);
+        var group=scope.Combo("Група","Сите групи","CenterCalendarGroup",t["ec_groups"].Select(scope.Classroom),_calendarGroup);
+        var teacher=scope.Combo("Наставник","Сите наставници","CenterCalendarTeacher",t["ec_staff"].Select(scope.Teacher),_calendarTeacher);
+        var child=scope.Combo("Дете","Сите деца","CenterCalendarChild",t["ec_children"].Select(scope.Child),_calendarChild);
+        var room=scope.Combo("Текстуална просторија","Сите текстуални простории","CenterCalendarRoom",visibleTerms.Select(scope.RoomName).Where(r=>r!="").Distinct().Select(r=>(r,r)),_calendarRoom);
+        var location=scope.Combo("Локација","Сите локации","CenterCalendarLocation",resourceAssets.Where(a=>a.Value<string>("kind")=="location").Select(a=>(a["id"]!.ToString()!,(string)a["fields"]!["name"]!)),_calendarLocation);
+        var typedRoom=scope.Combo("Резервирана просторија","Сите резервирани простории","CenterCalendarTypedRoom",resourceAssets.Where(a=>a.Value<string>("kind")=="room").Select(scope.TypedClassroom),_calendarTypedRoom);
         location.IsEnabled=typedRoom.IsEnabled=resourceSupported;
         var actions=new FlowPanel{Spacing=10};_records.Children.Add(actions);var result=new StackPanel{Spacing=12};AutomationProperties.SetAutomationId(result,"CenterCalendarResults");_records.Children.Add(result);
         var loadedAt=AlmanacValues.BusinessNow;var suppressDate=false;
+        // The calendar's state object holds what its reload, filter and busy handlers share.
+        scope.resourceAssets=resourceAssets;scope.resourceSupported=resourceSupported;scope.resourceService=resourceService;scope.resourceBindings=resourceBindings;scope.result=result;scope.actions=actions;scope.week=week;scope.cancelled=cancelled;scope.date=date;scope.location=location;scope.typedRoom=typedRoom;scope.period=period;scope.group=group;scope.teacher=teacher;scope.child=child;scope.room=room;scope.bookings=bookings;scope.visibleTerms=visibleTerms;scope.lhe=refresh;
         AutomationProperties.SetAutomationId(ActionButton(actions,"Претходна",()=>shift(-1)),"CenterCalendarPrevious");AutomationProperties.SetAutomationId(ActionButton(actions,"Денес",today),"CenterCalendarToday");AutomationProperties.SetAutomationId(ActionButton(actions,"Следна",()=>shift(1)),"CenterCalendarNext");
         ActionButton(actions,"Уреди термини",()=>OpenCenterTargetAsync("kg_ec_terms"));
         if(AlmanacContract.Supports(_profile!,"centerNoticeVersion"))AutomationProperties.SetAutomationId(ActionButton(actions,"Известувања за часови",OpenCenterNoticesAsync),"CenterCalendarNotices");
@@ -171,14 +173,14 @@ public sealed partial class NativeWorkspacePage
         async Task today(){_calendarDate=DateOnly.FromDateTime(DateTime.Today);date.Date=AlmanacValues.ForPicker(_calendarDate);await Task.CompletedTask;}
         async Task refresh()
         {
-            _calendarDate=AlmanacValues.ForService(date.Date!.Value.DateTime);_calendarWeek=week.IsChecked==true;_calendarCancelled=cancelled.IsChecked==true;_calendarGroup=(group.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTeacher=(teacher.SelectedItem as ComboBoxItem)?.Tag as string;_calendarChild=(child.SelectedItem as ComboBoxItem)?.Tag as string;_calendarRoom=(room.SelectedItem as ComboBoxItem)?.Tag as string;_calendarLocation=(location.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTypedRoom=(typedRoom.SelectedItem as ComboBoxItem)?.Tag as string;
+            _calendarDate=DateOnly.FromDateTime(date.Date!.Value.DateTime);_calendarWeek=week.IsChecked==true;_calendarCancelled=cancelled.IsChecked==true;_calendarGroup=(group.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTeacher=(teacher.SelectedItem as ComboBoxItem)?.Tag as string;_calendarChild=(child.SelectedItem as ComboBoxItem)?.Tag as string;_calendarRoom=(room.SelectedItem as ComboBoxItem)?.Tag as string;_calendarLocation=(location.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTypedRoom=(typedRoom.SelectedItem as ComboBoxItem)?.Tag as string;
             // The picker value is read before MinDate and MaxDate change, because changing the
             // bounds can move the picker's date.
             var boundaryDate=date.Date!.Value.DateTime;
             // Archived terms were already dropped; cancelled terms stay only when the cancelled
             // box is ticked, and a null filter means no restriction on that field.
             var rows=visibleTerms.Where(r=>_calendarCancelled||F(r,"state")!="cancelled")
-                .Where(r=>(_calendarGroup==null||Oo(r,"ec_programs")==_calendarGroup)&&(_calendarTeacher==null||F(r,"teacher_id")==_calendarTeacher)&&(_calendarRoom==null||F(r,"room")==_calendarRoom)&&(_calendarChild==null||t["ec_bookings"].Any(b=>!b.Value<bool>("archived")&&Oo(Ref("ec_enrollments",b,"enrollment_id"),"ec_children")==_calendarChild&&Oo(b,"ec_terms")==F(r,"id")))&&(_calendarLocation==null||ResourceBound(_calendarLocation,"ec_terms",Oo(r,"ec_terms")))&&(_calendarTypedRoom==null||ResourceBound(_calendarTypedRoom,"ec_terms",Oo(r,"ec_terms"))))
+                .Where(r=>(_calendarGroup==null||F(scope.lhi("ec_programs",r,"program_id"),"group_id")==_calendarGroup)&&(_calendarTeacher==null||F(r,"teacher_id")==_calendarTeacher)&&(_calendarRoom==null||F(r,"room")==_calendarRoom)&&(_calendarChild==null||t["ec_bookings"].Any(b=>!b.Value<bool>("archived")&&scope.ChildId(b).ToString()==_calendarChild&&new TermReservationFilter{term=r,scope=scope}.Matches(b)))&&(_calendarLocation==null||scope.ResourceBound(_calendarLocation,r))&&(_calendarTypedRoom==null||scope.ResourceBound(_calendarTypedRoom,r)))
                 .OrderBy(r=>F(r,"date")).ThenBy(r=>F(r,"start_time")).ToArray();
             // The handler is detached while the picker bounds and date are rewritten, so these
             // assignments cannot re-enter refresh; it is reattached only after the date is
@@ -194,7 +196,7 @@ public sealed partial class NativeWorkspacePage
             {
                 Terms=rows.Select(rowToIndependentTerm).ToArray(),AllBookings=bookings.Select(rowToIndependentBooking).ToArray(),
                 Assets=resourceAssets.Select(rowToIndependentAsset).ToArray(),Bindings=resourceBindings.Select(rowToIndependentBinding).ToArray(),SourceRows=visibleTerms,
-                ItemSelected=(termId,_)=>CenterTermDetailsAsync((JObject)byId["ec_terms"][termId],Ref("ec_programs",byId["ec_terms"][termId],"program_id"),bookings.Where(b=>Oo(b,"ec_terms")==termId).ToArray(),t,Ref)
+                ItemSelected=(termId,_)=>CenterTermDetailsAsync((JObject)byId["ec_terms"][termId],scope.lhi("ec_programs",byId["ec_terms"][termId],"program_id"),bookings.Where(b=>F(b,"term_id")==termId).ToArray(),t,scope.lhi)
             });
         }
         // Every filter, the week and cancelled boxes and the date picker rebuild the view through
@@ -204,7 +206,7 @@ public sealed partial class NativeWorkspacePage
         // The suppressDate flag skips exactly one date event and is then cleared, so a
         // programmatic date set that raises DateChanged does not start a second refresh.
         async void DateChanged(CalendarDatePicker sender,CalendarDatePickerDateChangedEventArgs args){if(!suppressDate)_=Run(refresh);suppressDate=false;await Task.CompletedTask;}
-        await ReloadCalendarResourcesAsync();if(!_disposed)_=Run(refresh);
+        await scope.LoadReservationsAsync();if(!_disposed)_=Run(refresh);
     }
 
     private async Task CenterTermDetailsAsync(JObject term,JObject program,JObject[] reservations,Dictionary<string,List<JObject>> tables,Func<string,JObject,string,JObject> reference)
