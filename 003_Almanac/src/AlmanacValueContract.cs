@@ -68,7 +68,7 @@ internal static class AlmanacValueContract
    internal static string DisplayField(string key, string value, LanguageX language, string? type = null) => (type == "date" || Dates.Contains(Key(key))) && AlmanacValues.TryCalendarDate(value, out var d) ? AlmanacValues.DisplayDate(d, language) : (type is "number" or "decimal" || Decimals.Contains(Key(key))) && AlmanacValues.TryWireDecimal(value, out var number) ? AlmanacValues.DisplayAmount(number, null, language) : value;
 }
 
-internal static class AlmanacValues
+internal static partial class AlmanacValues
 {
    internal const string AdmissionCurrency = "MKD";
    /// <summary>

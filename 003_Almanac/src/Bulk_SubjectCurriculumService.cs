@@ -4,4 +4,4 @@ namespace Almanac;
 /// </summary>
 internal sealed record CurriculumLesson(long Id,string Title);
 internal sealed record SubjectCurriculum(Guid Id,Guid Series,int Version,string Title,
-    long SubjectId,string Subject,CurriculumLesson[] Lessons);
+    long SubjectId,string Subject,CurriculumLesson[] Lessons,string? Description=null);

@@ -27,6 +27,14 @@ internal sealed class CenterChildPortraitService
     {if(module=="ec_children"&&enabled)
      {var v=await ReadAsync(childId);if(v.Revision>0)return v.Image??"";}
      return await ChildPortraitStore.ReadAsync(nav,module,childId);}
+    /// <summary>
+    /// Looks in the background for the portrait this profile keeps of a child whose server keeps
+    /// none; Changed is true when it differs from the portrait saved with the record, so the view
+    /// that asked, of the given size, is drawn again.
+    /// </summary>
+    internal async Task<(bool Changed,string? Image)> EnsureAsync(JObject child,long childId,ChildPortraitSize size)
+    {var image=await ChildPortraitStore.ReadAsync(nav,KindergartenService.IsEducationCenter(nav.School.Company_ID)?"ec_children":"children",childId);
+     return (image is {Length:>0}&&image!=NativeChildIdentity.SavedPortrait(child),image);}
     private async Task<Portrait> SendAsync(string action,long childId,JObject request)
     { request["childId"]=childId;request["expectedActorUserId"]=nav.User.ID;
       request["expectedActorRole"]=(int)nav.School.Role;
@@ -40,3 +48,7 @@ internal sealed class CenterChildPortraitService
       var image=r.Value<string>("jpeg");
       return new(r.Value<int>("revision"),image==null?null:Prefix+image);}
 }
+/// <summary>
+/// The view a portrait is shown in; the child dossier shows it large.
+/// </summary>
+internal enum ChildPortraitSize{Large}

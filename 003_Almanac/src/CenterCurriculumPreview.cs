@@ -11,7 +11,9 @@ internal sealed record GroupCurriculum(
     string Title,
     Guid[] Subjects,
     long[] SubjectIds = null,
-    bool Published = false);
+    bool Published = false,
+    string? Description = null,
+    string? Status = null);
 internal sealed record CurriculumAssignment(long GroupId, Guid ProgramId);
 
 internal sealed class CenterCurriculumPreview
@@ -100,4 +102,8 @@ internal sealed class CenterCurriculumPreview
     public List<SubjectCurriculum> Subjects { get; init; } = new();
     public List<GroupCurriculum> Programs { get; init; } = new();
     public List<CurriculumAssignment> Assignments { get; init; } = new();
+    /// <summary>
+    /// The program the curriculum screens select first; null when none is marked.
+    /// </summary>
+    public Guid? Default { get; init; }
 }

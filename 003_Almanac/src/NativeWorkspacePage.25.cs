@@ -130,6 +130,20 @@ public sealed partial class NativeWorkspacePage
             if (menu.SelectedItem is ListViewItem item) await detailSection((string)item.Tag);
         }
         menu.SelectionChanged += changeSection;
+        // The section tables read the child's records through the links of this dossier's
+        // sections.
+        Task EnsureSectionPaths()
+        {
+            _dossierPaths = new awq { llx = this, module = module, childId = childId, backToList = backToList, child = child, visible = visible, detail = detail, loadingText = loadingText, sectionRing = sectionRing, sectionLoading = sectionLoading };
+            return Task.CompletedTask;
+        }
+        // A record opens in its editor, or read-only when it is archived or calculated and
+        // outside administration; a save redraws the dossier on the same section.
+        async Task open(string recordModule, JObject row)
+        {
+            if (!Admin || row.Value<string>("state") is "archived" or "calculated") { await ShowReadOnlyDialogAsync("Досие на детето", ChildRecordFields(row, definitions[recordModule])); return; }
+            if (await EditRecordAsync(recordModule, row) is not null) await ShowChildDossierById(module, childId, backToList, menu.SelectedItem is ListViewItem current ? (string)current.Tag : selected);
+        }
         // Refresh rebuilds the whole dossier and keeps whichever section is currently selected.
         ActionButton(_tools, "Освежи", () => ShowChildDossierById(module, childId, backToList, menu.SelectedItem is ListViewItem current ? (string)current.Tag : selected));
         await detailSection((string)initial.Tag);

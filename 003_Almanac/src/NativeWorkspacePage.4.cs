@@ -366,7 +366,7 @@ public sealed partial class NativeWorkspacePage
                 list.SelectedIndex = -1;
                 list.SelectedIndex = list.Items.Count - 1;
                 await SubjectCurriculumAsync();
-            }, null, () =>
+            }, lessonPanel, () =>
             {
                 _consents?.Invalidate();
                 Error(new InvalidOperationException(
@@ -420,7 +420,7 @@ public sealed partial class NativeWorkspacePage
                 {
                     // A local program whose series matches exactly one server record updates it
                     // with that record's version; otherwise a new program is created.
-                    var targets = existing.Where(record => record.Value<long>("id") == p.Series).ToList();
+                    var targets = existing.Where(record => record.Value<string>("id") == p.Series.ToString()).ToList();
                     return new JObject
                     {
                         ["action"] = targets.Count == 1 ? "update_program" : "create_program",
@@ -454,13 +454,13 @@ public sealed partial class NativeWorkspacePage
             var selectedProgram = programs[selected];
             var lessonsList = new ListView();
             foreach (var title in CurriculumSubjects(data, programs[selected])
-                .Select(id => data.Subjects.SingleOrDefault(p => p.Id == id))
+                .Select(id => data.Subjects.FirstOrDefault(p => p.SubjectId == id))
                 .Choose(p => p?.Title).OrderBy(title => title, StringComparer.CurrentCulture))
                 lessonsList.Items.Add(CurriculumRow(title, null, null));
             subjectsPanel.Children.Clear();
             subjectsPanel.Children.Add(lessonsList);
-            // Programs with series -1 only allow review instead of an update from lessons.
-            ActionButton(subjectsPanel, selectedProgram.Series != -1
+            // Programs without a series only allow review instead of an update from lessons.
+            ActionButton(subjectsPanel, selectedProgram.Series != Guid.Empty
                 ? "Ажурирај наставни програми од лекции" : "Прегледај наставни програми",
                 () => CenterCurriculumEditor.SyncFromPublishedLessonsAsync(XamlRoot, _language!, _service!, subjects,
                     _ => Run(CurriculumPreviewAsync, false)));
@@ -474,7 +474,7 @@ public sealed partial class NativeWorkspacePage
                     () => CenterCurriculumEditor.AttachProgramAsync(XamlRoot, _language!, _service!, subjects,
                         data.Subjects.ToArray().AsReadOnly(), selectedProgram,
                         _ => Run(CurriculumPreviewAsync, false)));
-                if (selectedProgram.Series != -1)
+                if (selectedProgram.Series != Guid.Empty)
                     ActionButton(programActions, "Обнови од објавки за лекции",
                         () => CenterCurriculumEditor.ImportLessonsAsync(XamlRoot, _language!, _service!,
                             CurriculumSubjects(data, selectedProgram), selectedProgram,

@@ -103,7 +103,7 @@ namespace Almanac
             // Subjects already in the program are left out, so the same subject cannot be added
             // twice through this form.
             form.Choice("subject", "Предмет", subjects.Where(row => !existing.Contains(row.Value<long>("id")))
-                .Select(row => (row.Value<string>("Title")!, row.Value<long>("id").ToString())));
+                .Select(row => (row.Value<long>("id").ToString(), F(row, "title"))));
             if (!await EditAsync("Додај предмет", form, async fields =>
             {
                 var subjectId = ((JToken)fields).Value<long>("subject");
@@ -123,7 +123,7 @@ namespace Almanac
                     // version 1.
                     var previous = version.Subjects.Where(plan => fresh.Subjects.Contains(plan.Id)
                         && plan.SubjectId == subjectId).OrderByDescending(plan => plan.Version).FirstOrDefault();
-                    var title = ((JToken)subjects.Single(row => row.Value<long>("id") == subjectId)).Value<string>("Title")!;
+                    var title = F(subjects.Single(row => row.Value<long>("id") == subjectId), "title");
                     var plan = new SubjectCurriculum(Guid.NewGuid(), previous?.Series ?? Guid.NewGuid(),
                         (previous?.Version ?? 0) + 1, title,
                         subjectId, title, lessons);

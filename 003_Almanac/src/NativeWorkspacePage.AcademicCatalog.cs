@@ -18,11 +18,11 @@ namespace Almanac
                 var box = new ComboBox { MinWidth = 200 };
                 AutomationProperties.SetName(box, lgz.T(label));
                 AutomationProperties.SetAutomationId(box, id);
-                box.Items.Add(new ComboBoxItem { Content = lgz.T(allLabel), Tag = "" });
+                box.Items.Add(new ComboBoxItem { Content = lgz.T(allLabel), Tag = null });
                 // Values are sorted case-insensitively in the page language's culture; the "all"
                 // entry stays first because it is added before sorting.
                 foreach (var v in values.OrderBy(v => v.Label, StringComparer.Create(AlmanacValues.Culture(lgz._language), true))) box.Items.Add(new ComboBoxItem { Content = v.Label, Tag = v.Tag });
-                // Falls back to the first item, the "all" entry with an empty tag, when no value
+                // Falls back to the first item, the "all" entry without a tag, when no value
                 // carries the selected tag, so the box always has a selection.
                 box.SelectedItem = box.Items.OfType<ComboBoxItem>().FirstOrDefault(i => (string)i.Tag == selected) ?? box.Items[0];
                 controls.Children.Add(box);

@@ -402,4 +402,10 @@ internal static class NativeWorkspaceExtensions
         action(value);
         return value;
     }
+
+    /// <summary>
+    /// The values the selector gives, leaving out the nulls.
+    /// </summary>
+    internal static IEnumerable<TResult> Choose<T, TResult>(this IEnumerable<T> source, Func<T, TResult?> selector) where TResult : class =>
+        source.Select(selector).OfType<TResult>();
 }

@@ -151,7 +151,7 @@ public sealed partial class NativeWorkspacePage : Page
 
     async Task<JObject> EditRecordAsync(string module, JObject? row = null, JObject? defaults = null, string? fixedReference = null, IReadOnlyDictionary<string, HashSet<long>>? referenceScope = null)
     {
-        var definition = Items(_profile, "modules").OfType<JObject>().First(m => m.Value<string>("code") == module);
+        var definition = Items(_profile, "modules").OfType<JObject>().First(m => m.Value<string>("key") == module);
         var form = new NativeForm(_language, _service.SelectionScope);
         var fields = row?["fields"] as JObject ?? defaults ?? new JObject();
         var specs = (definition["fields"] as JArray ?? new JArray()).OfType<JObject>().ToArray();

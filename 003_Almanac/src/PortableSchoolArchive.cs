@@ -89,7 +89,9 @@ internal static class PortableSchoolArchive
     {
         try
         {
-            return JObject.Parse(Encoding.UTF8.GetString(package)) is { } header && header.Value<string>("format") == Format
+            // Dates stay text: the header's exact createdAtUtc is part of the encryption.
+            using var reader = new JsonTextReader(new StringReader(Encoding.UTF8.GetString(package))) { DateParseHandling = DateParseHandling.None };
+            return JToken.ReadFrom(reader) is JObject header && header.Value<string>("format") == Format
                 && header["version"]?.Type == JTokenType.Integer && header.Value<int>("version") == 1
                 && header["companyGuid"]?.Type == JTokenType.String && header["createdAtUtc"]?.Type == JTokenType.String ? header : null;
         }
