@@ -79,6 +79,72 @@ public class SchoolTests
     }
 
     [Fact]
+    public void SchoolDataRequestsNeedTheirInstitutionUnderCompanyGuid()
+    {
+        var school = Guid.NewGuid().ToString("D");
+        var request = new JObject
+        {
+            ["companyGuid"] = school,
+            ["action"] = "save_student",
+            ["fields"] = new JObject { ["Student_ID"] = 12, ["First_Name"] = "Ана" }
+        };
+        AlmanacIdentityContract.ValidateRequest("almanac.school.data", request);
+
+        var unnamed = (JObject)request.DeepClone();
+        unnamed.Remove("companyGuid");
+        unnamed["company_id"] = school;
+        Assert.Throws<AlmanacIdentityException>(() => AlmanacIdentityContract.ValidateRequest("almanac.school.data", unnamed));
+
+        var otherSchool = (JObject)request.DeepClone();
+        otherSchool["fields"]!["Company_GUID"] = Guid.NewGuid().ToString("D");
+        Assert.Throws<AlmanacIdentityException>(() => AlmanacIdentityContract.ValidateRequest("almanac.school.data", otherSchool));
+    }
+
+    [Fact]
+    public void TeacherWorkspaceRepliesKeepOnlyCatalogColumnsOfTheAskedSchool()
+    {
+        var school = Guid.NewGuid().ToString("D");
+        var request = new JObject { ["companyGuid"] = school, ["screen"] = "homework_assignments" };
+        JObject Reply(string company) => new()
+        {
+            ["workspaceVersion"] = 1, ["role"] = 23, ["screen"] = "homework_assignments", ["company_guid"] = company,
+            ["workspaceHash"] = new string('a', 64),
+            ["classes"] = new JArray(new JObject { ["id"] = 1, ["name"] = "VII-1", ["internal_note"] = "x" }),
+            ["subjects"] = new JArray(), ["staff"] = new JArray(), ["class_subjects"] = new JArray(),
+            ["students"] = new JArray(new JObject { ["id"] = 5, ["first_name"] = "Ана", ["class_id"] = 1 }),
+            ["audit_log"] = new JArray(new JObject { ["id"] = 9 })
+        };
+
+        var safe = SchoolWorkspaceService.Validate(request, Reply(school), false);
+        Assert.Equal("VII-1", safe["classes"]![0]!.Value<string>("name"));
+        Assert.Null(safe["classes"]![0]!["internal_note"]);
+        Assert.Equal("Ана", safe["students"]![0]!.Value<string>("first_name"));
+        Assert.Null(safe["audit_log"]);
+
+        Assert.Throws<AlmanacContractException>(() => SchoolWorkspaceService.Validate(request, Reply(Guid.NewGuid().ToString("D")), false));
+        var withoutStaff = Reply(school);
+        withoutStaff.Remove("staff");
+        Assert.Throws<AlmanacContractException>(() => SchoolWorkspaceService.Validate(request, withoutStaff, false));
+    }
+
+    [Fact]
+    public void PartialSchoolArchiveOpensOnlyForItsSchoolAndPassword()
+    {
+        var school = new root.User_Connection { Company_ID = Guid.NewGuid().ToString("D") };
+        var data = new root.Almanac_Structure_Data_Out { Company_GUID = school.Company_ID };
+        data.Students.Add(new root.Almanac_Student { ID = 5, First_Name = "Ана", Last_Name = "Петрова" });
+        var package = PortableSchoolArchive.Create(data, school, "recovery password 16+");
+
+        Assert.True(PortableSchoolArchive.IsPortable(package));
+        var summary = PortableSchoolArchive.Verify(package, school, "recovery password 16+");
+        Assert.Equal("Ана", Assert.Single(summary.Data.Students).First_Name);
+        Assert.Throws<InvalidDataException>(() => PortableSchoolArchive.Verify(package, school, "another password 16+"));
+        var other = new root.User_Connection { Company_ID = Guid.NewGuid().ToString("D") };
+        Assert.Throws<AlmanacIdentityException>(() => PortableSchoolArchive.Verify(package, other, "recovery password 16+"));
+        Assert.False(PortableSchoolArchive.IsPortable([1, 2, 3]));
+    }
+
+    [Fact]
     public void SchoolCatalogReadsItsShippedCatalogs()
     {
         Assert.NotEmpty(SchoolCatalogService.Subjects);
