@@ -17,6 +17,8 @@ namespace Almanac
                 case "almanac.privacy-requests": return PrivacyRequestService.Validate(request, result, uncertain);
                 case "almanac.consents": return ConsentService.Validate(request, result, uncertain);
                 case "almanac.portal.workspace": return SchoolWorkspaceService.Validate(request, result, uncertain);
+                case "almanac.portal": return SchoolPortalContract.Project(result, uncertain);
+                case "almanac.portal.save": return SchoolPortalContract.Project(result, uncertain, true);
                 case "almanac.kindergarten": break;
                 default: return result;
             }

@@ -56,6 +56,7 @@ namespace Almanac
             Func<Task> beforeSend = null)
         {
             JObject payload = data as JObject ?? JObject.FromObject(data ?? new { });
+            AlmanacIdentityContract.ValidateRequest(operation, payload, userId);
             Guid id = messageId ?? Guid.NewGuid();
             Task<JObject> Journal(JObject request) => SendCoreAsync(
                 username, password, WriteRecovery.Operation, request, null, googleToken, authSession, false, userId);
@@ -128,6 +129,7 @@ namespace Almanac
                     throw DiagnosticPrivacy.RemoteFailure(answer["error"]!.Value<string>("code"), false);
                 result = AlmanacContract.Result(answer, write);
                 SecurityAuditService.RequireReceipt(operation, payload, result, id, write);
+                AlmanacIdentityContract.ValidateResult(operation, payload, result, write);
                 result = Validate(operation, payload, result, write);
                 DesktopRelease.Observe(false, payload, answer, result);
             }

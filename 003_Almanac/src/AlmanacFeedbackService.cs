@@ -218,7 +218,7 @@ namespace Almanac
             {
                 envelope["Feedback_Message"] = AlmanacApiClient.Fields(request.Feedback_Message);
             }
-            JObject raw = await AlmanacApiClient.SendAsync(_user, "root.data", new { root_data = envelope }, null);
+            JObject raw = await AlmanacApiClient.SendAsync(_user, "root.data", new { request = envelope }, null);
             root.Data_Out response = raw.ToObject<root.Data_Out>();
             // A null response or one without Success == true throws the same generic failure as a
             // failed create.

@@ -67,7 +67,7 @@ public sealed partial class NativeWorkspacePage {
     // against a stale selection.
     if(!users.Any(match.Matches)) throw new AlmanacValueException(false);
     form.IsHitTestVisible=false;try {
-    await AlmanacApiClient.SendAsync(navigation.User,"almanac.identity.link",new{navigation.School.Company_ID,userId=long.Parse(values.Value<string>("userId")),kind=form.Value("kind"),entity=long.Parse(form.Value("entity"))});
+    await AlmanacApiClient.SendAsync(navigation.User,"almanac.identity.link",new{companyGuid=navigation.School.Company_ID,userId=long.Parse(values.Value<string>("userId")),entityKind=form.Value("kind"),entityId=long.Parse(form.Value("entity"))});
     // On any failure the record list is cleared before the exception is rethrown.
     await page.IdentitiesAsync();} catch { page._records.Children.Clear(); throw; }
 },true);

@@ -230,7 +230,7 @@ public sealed partial class NativeWorkspacePage
         _records.Children.Clear();
         if(!Admin)throw new DesktopAccessException();
         var nav=_navigation;SensitiveDataAccess.RequireSchool(nav.School.Role,"read");
-        var data=await AlmanacApiClient.SendAsync(nav.User,"almanac.school.data",new{CompanyId=nav.School.Company_ID,Purpose="read"},null,true);
+        var data=await AlmanacApiClient.SendAsync(nav.User,"almanac.school.data",new{companyGuid=nav.School.Company_ID,action="read"},null,true);
         // Access is checked again after each await, because the role may have changed during the
         // request.
         SensitiveDataAccess.RequireSchool(nav.School.Role,"read");

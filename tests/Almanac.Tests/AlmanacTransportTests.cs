@@ -51,15 +51,17 @@ public class AlmanacTransportTests
         ["sentAtUtc"] = DateTimeOffset.UtcNow.ToString("O")
     }.Let(reply => reply.Merge(body));
 
+    static readonly JObject School = new() { ["guid"] = "6f9619ff-8b86-d011-b42d-00cf4fc964ff" };
+
     [Fact]
     public async Task SendBuildsTheCommandEnvelopeAndReturnsTheCompletedData()
     {
         var id = Guid.NewGuid();
         var (request, result) = await ExchangeAsync(
             () => AlmanacApiClient.SendAsync("ana", "secret", "almanac.schools", new { page = 2 }, id),
-            sent => Reply(sent, new JObject { ["status"] = "completed", ["data"] = new JObject { ["items"] = new JArray(1, 2) } }));
+            sent => Reply(sent, new JObject { ["status"] = "completed", ["data"] = new JObject { ["items"] = new JArray(School) } }));
 
-        Assert.Equal(new JArray(1, 2), (await result)["items"]);
+        Assert.Equal(new JArray(School), (await result)["items"]);
         Assert.Equal(1, request.Value<int>("schemaVersion"));
         Assert.Equal(id.ToString("D"), request.Value<string>("messageId"));
         Assert.Equal("almanac.schools", request.Value<string>("operation"));
