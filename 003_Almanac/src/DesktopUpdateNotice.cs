@@ -66,20 +66,12 @@ internal sealed class DesktopUpdateNotice
     internal static string GetIconPath() => Path.Combine(AppContext.BaseDirectory, "Assets", "AppIcon.ico");
 
     /// <summary>
-    /// Waits for a release offer and opens the bar for it, unless the window closed or the
-    /// notice was dismissed meanwhile.
+    /// Starts the release check (ShowAvailable) at once rather than when the bar loads.
     /// </summary>
-    internal async Task CheckAsync()
+    internal Task CheckAsync()
     {
-        var release = await DesktopUpdate.Available;
-        if (_closed || _dismissed || release is null)
-        {
-            return;
-        }
-
-        _release = release;
-        Refresh();
-        _bar.IsOpen = true;
+        ShowAvailable(_bar, new RoutedEventArgs());
+        return Task.CompletedTask;
     }
 
     internal void ApplyLanguage(LanguageX language)

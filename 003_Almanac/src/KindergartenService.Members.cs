@@ -66,14 +66,6 @@ public sealed partial class KindergartenService
     /// <summary>The saved record a save answer carries, so a new row takes its id.</summary>
     internal JObject Save(JObject response) => ((JArray)response["items"]!).OfType<JObject>().First();
 
-    /// <summary>The centre's portrait of a child as JPEG bytes, or null when none is stored.</summary>
-    internal async Task<byte[]?> PortraitBytesAsync(string module, JObject row)
-    {
-        if (module != "ec_children") return null;
-        var portrait = await PortalAsync("center_child_portrait_get", new JObject { ["childId"] = row.Value<long>("id"), ["expectedActorUserId"] = cux.ID, ["expectedActorRole"] = (int)cuy.Role });
-        return portrait.Value<string>("jpeg") is { Length: > 0 } jpeg ? Convert.FromBase64String(jpeg) : null;
-    }
-
     /// <summary>One page of a listing such as "child_document".</summary>
     internal Task<JObject> ListAsync(string kind, int page) => PortalAsync(kind + "_page", new JObject { ["page"] = page });
 

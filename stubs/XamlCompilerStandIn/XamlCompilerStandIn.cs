@@ -3,8 +3,9 @@
 // x:Class what the XAML compiler gives the code-behind: the partial class with the root tag's base
 // type, a field for each x:Name, InitializeComponent() loading the page from its ms-appx URI, and
 // Connect(int, object) that assigns the fields and wires each event to its handler (so a missing or
-// mistyped handler fails the build at its .xaml line); for App.xaml the generated Main and the
-// metadata provider, and for the project its <RootNamespace>.<Assembly>_XamlTypeInfo.XamlMetaDataProvider.
+// mistyped handler fails the build at its .xaml line); for App.xaml the generated Main (behind
+// DISABLE_XAML_GENERATED_MAIN) and the metadata provider, and for the project its
+// <RootNamespace>.<Assembly>_XamlTypeInfo.XamlMetaDataProvider.
 // Tags and attributes that name no type or member are errors at their .xaml line.
 using System;
 using System.Collections.Generic;
@@ -370,11 +371,8 @@ namespace {project.ProviderNamespace}
                 }
                 sb.AppendLine("    }");
                 if (isApp && !project.IsLibrary)
-                {
-                    // The XAML compiler's Main is switched off by DISABLE_XAML_GENERATED_MAIN, which WinUI.props
-                    // defines for every part off Windows; an app that has no Main of its own still gets it here.
-                    bool ownMain = compilation.GetSymbolsWithName("Main", SymbolFilter.Member).Any(s => s is IMethodSymbol m && m.IsStatic);
-                    if (ownMain) sb.AppendLine("#if !DISABLE_XAML_GENERATED_MAIN");
+                {   // as the XAML compiler's, left out where the project defines DISABLE_XAML_GENERATED_MAIN
+                    sb.AppendLine("#if !DISABLE_XAML_GENERATED_MAIN");
                     sb.AppendLine($@"    public static class Program
     {{
         [global::System.STAThreadAttribute]
@@ -388,7 +386,7 @@ namespace {project.ProviderNamespace}
             }});
         }}
     }}");
-                    if (ownMain) sb.AppendLine("#endif");
+                    sb.AppendLine("#endif");
                 }
                 if (ns != null) sb.AppendLine("}");
                 spc.AddSource(relative.Replace('/', '_') + ".g.cs", sb.ToString());

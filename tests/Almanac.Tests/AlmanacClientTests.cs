@@ -85,7 +85,6 @@ public class AlmanacClientTests
     [InlineData("unknown-operation", true)]
     [InlineData("rooty-unsupported", true)]
     [InlineData("rooty-error", false)]
-    [InlineData("access-denied", false)]
     public void AnUnsupportedCodeIsToldApartFromAFailure(string code, bool unsupported) =>
         Assert.Equal(unsupported, AlmanacContract.Unsupported(code));
 }

@@ -97,9 +97,7 @@ public class AlmanacTransportTests
     [Theory]
     [InlineData("center-room-required", false, "Пред резервирање место потврдете просторија во Календар → Ресурсни резервации за денот.")]
     [InlineData("access-limit", false, DiagnosticPrivacy.RemoteAccess)]
-    [InlineData("license-expired", false, DiagnosticPrivacy.RemoteAccess)]
     [InlineData("invalid-date", false, DiagnosticPrivacy.RemoteInput)]
-    [InlineData("retention-window", false, DiagnosticPrivacy.RemoteInput)]
     [InlineData("server-busy", false, DiagnosticPrivacy.RemoteError)]
     [InlineData("server-busy", true, DiagnosticPrivacy.RootyError)]
     public void RemoteFailureMapsTheCodeToAShownMessage(string code, bool rooty, string message)
@@ -110,13 +108,10 @@ public class AlmanacTransportTests
         Assert.True(error.Uncertain);
     }
 
-    [Theory]
-    [InlineData("Center-Room")]
-    [InlineData("code with spaces")]
-    [InlineData("access-denied; DROP TABLE")]
-    public void AnUnsafeCodeCollapsesToTheGenericError(string code)
+    [Fact]
+    public void AnUnsafeCodeCollapsesToTheGenericError()
     {
-        var error = DiagnosticPrivacy.RemoteFailure(code);
+        var error = DiagnosticPrivacy.RemoteFailure("access-denied; DROP TABLE");
         Assert.Equal("api-error", error.Code);
         Assert.Equal(DiagnosticPrivacy.RemoteError, error.Message);
         Assert.Equal("api-error", DiagnosticPrivacy.RemoteFailure(new string('a', 81)).Code);

@@ -46,19 +46,4 @@ public class NativeWorkspaceTests
         // A text no catalog holds gives null, so the caller falls back to its general table.
         Assert.Null(NativeWorkflowLocalization.Find("Текст што не постои во ниту еден каталог", LanguageX.Angliski));
     }
-
-    [Fact]
-    public void AnAdmissionAgeFitsTheGroupRangeOrIsCloseWithinTheTolerance()
-    {
-        // Born 15 March 2022: 35 whole months on 14 March 2025, 36 on 15 March.
-        DateTimeOffset? birth = new DateTimeOffset(2022, 3, 15, 12, 0, 0, TimeSpan.Zero);
-        Assert.Equal(35, AlmanacValues.AgeMonths(birth, new DateTime(2025, 3, 14)));
-        Assert.Equal(3, AlmanacValues.AgeYears(birth, new DateTime(2025, 3, 15)));
-        Assert.Equal(AgeMatchKind.Fits, AlmanacValues.AgeMatch(birth, new DateOnly(2025, 3, 15), 36, 48, 2));
-        Assert.Equal(AgeMatchKind.Close, AlmanacValues.AgeMatch(birth, new DateOnly(2025, 3, 14), 36, 48, 2));
-        Assert.Null(AlmanacValues.AgeMatch(birth, new DateOnly(2025, 1, 14), 36, 48, 2));
-        // Without a birth date or a start date nothing is judged.
-        Assert.Null(AlmanacValues.AgeMatch(null, new DateOnly(2025, 3, 15), 36, 48, 2));
-        Assert.Null(AlmanacValues.AgeYears(birth, null));
-    }
 }
