@@ -39,10 +39,10 @@ public class NativeWorkspaceTests
     {
         Assert.Equal("Refresh", NativeWorkflowLocalization.Find("Освежи", LanguageX.Angliski));
         Assert.Equal("Rifresko", NativeWorkflowLocalization.Find("Освежи", LanguageX.Albanski));
-        Assert.Equal("Consents", NativeWorkflowLocalization.Find("Согласности", LanguageX.Angliski));
-        Assert.Equal("Consimțăminte", NativeWorkflowLocalization.Find("Согласности", LanguageX.Romanski));
+        Assert.Equal("Draft", NativeWorkflowLocalization.Find("Нацрт", LanguageX.Angliski));
+        Assert.Equal("Ciornă", NativeWorkflowLocalization.Find("Нацрт", LanguageX.Romanski));
         // Macedonian is the source language, so its text comes back unchanged.
-        Assert.Equal("Согласности", NativeWorkflowLocalization.Find("Согласности", LanguageX.Makedonski));
+        Assert.Equal("Нацрт", NativeWorkflowLocalization.Find("Нацрт", LanguageX.Makedonski));
         // A text no catalog holds gives null, so the caller falls back to its general table.
         Assert.Null(NativeWorkflowLocalization.Find("Текст што не постои во ниту еден каталог", LanguageX.Angliski));
     }
