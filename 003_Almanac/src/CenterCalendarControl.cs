@@ -15,10 +15,10 @@ namespace Almanac;
 /// </summary>
 internal sealed class CenterCalendarControl : StackPanel
 {
-    internal sealed record Term(string Id, DateOnly Date, string Start, string End, string Title, string Room, string Status);
+    internal sealed record Term(string Id, DateOnly Date, string Start, string End, string Title, string Room, string Status, int? GroupCapacity);
     internal sealed record Booking(string TermId, long EnrollmentId, string Status, bool Cancelled);
     internal sealed record Asset(string Id, string Name);
-    internal sealed record Binding(string TermId, string? RoomId, string? LocationId, string State);
+    internal sealed record Binding(string TermId, string? RoomId, string? LocationId, string State, JObject Row);
 
     readonly DateOnly _date;
     readonly bool _week;
@@ -62,7 +62,12 @@ internal sealed class CenterCalendarControl : StackPanel
                 panel.Children.Add(Text($"{term.Start} – {term.End} · {term.Title}", 18));
                 panel.Children.Add(Text($"{T("Текст во терминот")}: {(term.Room == "" ? "—" : term.Room)} · {T(term.Status switch { "scheduled" => "Закажан", "completed" => "Одржан", "cancelled" => "Откажан", _ => "Непознат статус" })}", 15));
                 var reserved = CenterCalendarRules.ReservedSeats(AllBookings.Where(booking => booking.TermId == term.Id).Select(booking => (booking.EnrollmentId, booking.Status, booking.Cancelled)));
-                panel.Children.Add(Text($"{T("Пријавени деца")}: {reserved}", 15));
+                // Free places need the group's capacity and the capacity unit of the one confirmed
+                // room reservation; without either they show as "—".
+                var confirmed = source is null ? null : CenterCalendarRules.ConfirmedResource(source, Bindings.Select(binding => binding.Row));
+                var roomCapacity = int.TryParse((confirmed?["snapshot"]?["assets"]?.OfType<JObject>().Single(asset => asset["class"]?.ToString() == "ec_capacity_unit"))?["fields"]?["capacity"]?.ToString(), out var held) && held > 0 ? held : (int?)null;
+                var free = CenterCalendarRules.FreeSeats(CenterCalendarRules.EffectiveCapacity(term.GroupCapacity, roomCapacity, confirmed != null), reserved, term.Status);
+                panel.Children.Add(Text($"{T("Пријавени деца")}: {reserved} · {T("Слободни места")}: {(free is null ? "—" : free.ToString())}", 15));
                 foreach (var binding in Bindings.Where(binding => binding.TermId == term.Id && binding.State == "reserved"))
                     panel.Children.Add(Text($"{T("Локација")}: {Name(binding.LocationId)} · {T("Резервирана просторија")}: {Name(binding.RoomId)}", 15));
                 var actions = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
@@ -95,7 +100,20 @@ public sealed partial class NativeWorkspacePage
     /// The calendar's rows as the calendar control reads them, apart from the page's records.
     /// </summary>
     CenterCalendarControl.Term rowToIndependentTerm(JObject row) =>
-        new(row["id"]!.ToString(), DateOnly.ParseExact(F(row, "date"), "yyyy-MM-dd", CultureInfo.InvariantCulture), F(row, "start_time"), F(row, "end_time"), F(row, "title"), F(row, "room"), F(row, "status"));
+        new(row["id"]!.ToString(), DateOnly.ParseExact(F(row, "date"), "yyyy-MM-dd", CultureInfo.InvariantCulture), F(row, "start_time"), F(row, "end_time"), F(row, "title"), F(row, "room"), F(row, "status"), GroupCapacity(row));
+
+    /// <summary>
+    /// The capacity of the term's group (term → program → group) in the loaded calendar tables; a
+    /// missing, unparsable or non-positive capacity is unknown.
+    /// </summary>
+    int? GroupCapacity(JObject term)
+    {
+        JObject? Find(string module, JObject? source, string key) => source is null ? null : _calendarTables?[module].FirstOrDefault(row => row["id"]?.ToString() == F(source, key));
+        return int.TryParse(F(Find("ec_groups", Find("ec_programs", term, "program_id"), "group_id"), "capacity"), out var capacity) && capacity > 0 ? capacity : null;
+    }
+
+    /// <summary>The tables CenterCalendarAsync loaded, which the calendar rows look up.</summary>
+    Dictionary<string, List<JObject>>? _calendarTables;
 
     CenterCalendarControl.Booking rowToIndependentBooking(JObject row) =>
         new(F(row, "term_id"), long.TryParse(F(row, "enrollment_id"), out var enrollment) ? enrollment : 0, F(row, "status"), row.Value<string>("state") == "cancelled");
@@ -103,5 +121,5 @@ public sealed partial class NativeWorkspacePage
     CenterCalendarControl.Asset rowToIndependentAsset(JObject row) => new(row["id"]!.ToString(), row["fields"]?.Value<string>("name") ?? "");
 
     CenterCalendarControl.Binding rowToIndependentBinding(JObject row) =>
-        new(row["termId"]?.ToString() ?? "", row["roomId"]?.ToString(), row["snapshot"]?["locationId"]?.ToString(), row.Value<string>("state") ?? "");
+        new(row["termId"]?.ToString() ?? "", row["roomId"]?.ToString(), row["snapshot"]?["locationId"]?.ToString(), row.Value<string>("state") ?? "", row);
 }

@@ -10,13 +10,54 @@ namespace Almanac;
 
 internal static partial class CenterFinanceContract
 {
-    internal static readonly string[] Reads;
-    internal static readonly string[] Entities;
-    private static readonly HashSet<string> SafeKeys;
-    private static readonly string[] ExportColumns;
-    private static readonly string[] LocationFieldKeys;
-    internal static readonly string[] ReportMeasures;
-    private static readonly string[] ReportColumns;
+    internal static readonly string[] Reads = { "center_finance_options", "center_finance_page", "center_finance_get", "center_finance_history",
+        "center_finance_preview", "center_finance_status", "center_finance_report", "center_finance_export" };
+    internal static readonly string[] Entities = { "charge", "payment", "refund", "invoice", "tax_profile", "concession", "billing_policy", "package",
+        "usage", "bank_statement", "credit_note", "refund_correction", "package_closure", "contract_closure", "staff_rate", "staff_accrual", "staff_payout" };
+    private static readonly HashSet<string> SafeKeys = new(StringComparer.Ordinal)
+    {
+        "absentBillable", "absentConsumes", "accountHash", "accrualIds", "accruals", "active", "address",
+        "agreedAmount", "allocated", "allocation", "allocationId", "allocations", "allowDateDifference",
+        "allowReferenceDifference", "amount", "annexes", "announcedBillable", "announcedConsumes", "approvedAtUtc",
+        "approvedBy", "archived", "attendanceStatus", "available", "balance", "bankAccount", "bankLineCount",
+        "bankRow", "basisReference", "basisSha256", "billableUnits", "billingKey", "billingPolicyId", "bookingId",
+        "bookingRevision", "calculation", "category", "charge", "chargeAllocations", "chargeBalance", "chargeId",
+        "chargeIds", "chargeNumber", "chargeRevision", "charges", "childId", "childName", "childRevision",
+        "child_id", "city", "closureId", "code", "command", "concession", "concessionId", "consumedUnits",
+        "contract", "contractId", "contractUsed", "correctionId", "createdAtUtc", "createdBy",
+        "creditInvoiceRevision", "creditMinor", "creditNoteId", "credited", "date", "debitMinor", "description",
+        "details", "direction", "discount", "dueDate", "email", "endDate", "endTime", "end_date", "enrollment",
+        "enrollmentId", "entity", "eventId", "expectedChargeRevision", "expectedContractRevision",
+        "expectedInvoiceRevision", "expectedLocationRevision", "expectedPackageRevision", "expectedRecordRevision",
+        "expectedRefundRevision", "fields", "fileSha256", "forfeitRemaining", "free", "frequency", "from",
+        "fundsPaid", "fundsReceived", "gross", "grossBase", "hash", "holderName", "id", "initialUnits", "input",
+        "installments", "invoice", "invoiceId", "issuedAtUtc", "issuedOn", "issuerAddress", "issuerName", "item",
+        "kind", "lineId", "lines", "makeup", "makeupEventId", "makeupMode", "match", "matchId", "matchedCreditMinor",
+        "matchedDebitMinor", "matchedLineCount", "matches", "method", "minutes", "mode", "model", "name", "net",
+        "noFundsMoved", "number", "originalUsage", "outstanding", "outstandingNetMinor", "package",
+        "packageClosures", "packageId", "packageUnits", "parentId", "parentRevision", "parts", "payable", "payer",
+        "payerId", "payerName", "payload", "payment", "paymentBalance", "paymentId", "paymentNumber",
+        "paymentRevision", "period", "periodEnd", "periodId", "periodName", "periodStart", "phone", "policy",
+        "presentBillable", "presentConsumes", "price", "priceBasis", "priceId", "program", "programId",
+        "programName", "program_id", "purchase", "purchaseChargeId", "quantity", "rateBps", "reason", "record",
+        "recordId", "recordKind", "recordNumber", "recordRevision", "recoverable", "recovered", "reference",
+        "referenceHash", "referenceScheme", "refund", "refundCorrectionRevision", "refundId", "refunded",
+        "registration", "remainingUnits", "reportHash", "reportRevision", "returnedPaymentId", "returnedRefund",
+        "reversedBy", "revision", "rows", "serviceFrom", "serviceUntil", "source", "sourceBookingId",
+        "sourceEventId", "staff", "staffAccrualIds", "staffId", "staffRate", "staffRateId", "startDate", "startTime",
+        "start_date", "state", "statementKey", "statementReference", "status", "supersedesId", "tax", "taxNumber",
+        "taxProfile", "taxProfileId", "term", "termId", "terms", "title", "total", "transactionId", "transaction_id",
+        "unit", "unitCapacity", "unitGross", "units", "until", "usageIds", "usages", "usedUnits", "validFrom",
+        "validUntil", "year"
+    };
+    private static readonly string[] ExportColumns = { "event_id", "record_id", "revision", "entity", "state", "number", "command", "actor_id", "actor_role",
+        "created_at_utc", "amount_mkd", "payer_id", "reason", "snapshot_sha256" };
+    private static readonly string[] LocationFieldKeys = { "recordId", "locationId", "expectedRecordRevision", "expectedLocationRevision", "basisReference", "basisSha256" };
+    internal static readonly string[] ReportMeasures = { "chargedGross", "chargeAllocated", "chargeCredited", "chargeOutstanding", "invoicedGross", "invoicedNet", "invoicedTax",
+        "creditedGross", "creditedNet", "creditedTax", "receivedGross", "receiptAllocated", "receiptAvailable", "refundPaid",
+        "staffAccrued", "staffPayable", "staffPaid" };
+    private static readonly string[] ReportColumns = new[] { "recordId", "revision", "part", "entity", "state", "number", "date", "programId", "programName",
+        "periodId", "periodName", "locationId", "locationBasis" }.Concat(ReportMeasures).Append("sourceSha256").ToArray();
 
     private static string BankAccount(string s)
     {

@@ -66,49 +66,10 @@ public sealed partial class KindergartenService
     /// <summary>The saved record a save answer carries, so a new row takes its id.</summary>
     internal JObject Save(JObject response) => ((JArray)response["items"]!).OfType<JObject>().First();
 
-    /// <summary>One page of a listing such as "child_document".</summary>
-    internal Task<JObject> ListAsync(string kind, int page) => PortalAsync(kind + "_page", new JObject { ["page"] = page });
-
     /// <summary>The service of the open institution; centre administration reads and business writes go through it.</summary>
     internal KindergartenService ActiveService => this;
     internal Task<JObject> AdministrationAsync(string action, JObject body) => PortalAsync(action, body);
     internal Task<JObject> BusinessAsync(string action, JObject body) => PortalAsync(action, body);
     internal Task<JObject> ParentAsync(string action, JObject body) => PortalAsync(action, body);
     internal Task<JObject> LifecycleAsync(string action, JObject body) => PortalAsync(action, body);
-
-    static List<JObject> Items(JObject data, string key = "items") => (data[key] as JArray)?.OfType<JObject>().ToList() ?? [];
-
-    // Admission form look-ups and writes.
-    internal async Task<List<JObject>> SearchChildrenAsync(string search) =>
-        Items(await PortalAsync("admission_search", new JObject { ["search"] = search.Trim() }));
-    internal Task<JObject> SelectChildAsync(string childId) =>
-        PortalAsync("admission_child", new JObject { ["childId"] = childId });
-    internal Task<JObject> SelectGroupCurriculumAsync(JObject group) =>
-        PortalAsync("admission_group_curriculum", new JObject { ["groupId"] = group["id"]!.DeepClone() });
-    internal Task<JObject> SelectProgramCurriculumAsync(string programId, string start) =>
-        PortalAsync("admission_program_curriculum", new JObject { ["programId"] = programId, ["start"] = start });
-    internal async Task<JObject?> SelectAgeExceptionAsync(string childId, string? birthDate, string? start, string guardianId) =>
-        (await PortalAsync("admission_age_exception", new JObject { ["childId"] = childId, ["birthDate"] = birthDate, ["start"] = start, ["guardianId"] = guardianId }))["exception"] as JObject;
-    internal async Task<int> SelectAgeCloseToleranceMonthsAsync() =>
-        (await PortalAsync("admission_age_tolerance")).Value<int>("months");
-    internal async Task<List<JObject>> SelectAgeExceptionUsersAsync() =>
-        Items(await PortalAsync("admission_age_exception_users"));
-    internal async Task<List<JObject>> SelectActiveRoleAssignmentsAsync(string userId) =>
-        Items(await PortalAsync("admission_role_assignments", new JObject { ["userId"] = userId }));
-    internal async Task<JObject?> SelectChildPortalAccountAsync(string? childId) =>
-        (await PortalAsync("admission_portal_account", new JObject { ["childId"] = childId }))["account"] as JObject;
-    internal async Task<JObject?> CreateContractAsync(JObject fields) => await AdmissionSaveAsync("contract", null, fields, null);
-    internal Task<JObject?> CreateAnnexAsync(JObject fields) => AdmissionSaveAsync("annex", null, fields, null);
-    internal Task<JObject?> UpdateAnnexAsync(string id, JObject fields) => AdmissionSaveAsync("annex", id, fields, null);
-    internal Task<JObject?> CreateApplicationDraftAsync(JObject fields, string? curriculum) => AdmissionSaveAsync("application", null, fields, curriculum);
-    internal Task<JObject?> UpdateApplicationAsync(string id, JObject fields, string? curriculum) => AdmissionSaveAsync("application", id, fields, curriculum);
-    internal Task<JObject?> UpdateApplicationFixedChildAsync(string id, JObject fields, string? curriculum) => AdmissionSaveAsync("application", id, fields, curriculum, true);
-
-    /// <summary>Saves one admission draft; the answer's item is the saved record.</summary>
-    async Task<JObject?> AdmissionSaveAsync(string kind, string? id, JObject fields, string? curriculum, bool fixedChild = false)
-    {
-        var request = new JObject { ["kind"] = kind, ["id"] = id is null ? 0 : long.Parse(id), ["fields"] = fields, ["programCurriculum"] = curriculum };
-        if (fixedChild) request["fixedChild"] = true;
-        return (await PortalAsync("admission_save", request))["item"] as JObject;
-    }
 }

@@ -111,11 +111,10 @@ public sealed partial class NativeWorkspacePage : Page
         Panel panel = Card(T("Прашај го Rooty"), T("Твојот помошник за образовниот центар.")); StackPanel log = new() { Spacing = 12 }; panel.Children.Add(log); var chat = new ChatbotScope { log = log, page = this }; chat.ShowRootyMessages();
         panel.Children.Add(Text(T(status.Value<bool>("configured") ? "Подготвен" : "Подготвен за податоците на центарот. Слободниот AI разговор чека OpenAI клуч."), 15));
         TextBox input = new() { Header = T("Твоето прашање"), AcceptsReturn = true, TextWrapping = TextWrapping.Wrap, MaxLength = 4000, MinHeight = 100 };
-        panel.Children.Add(input);
+        panel.Children.Add(input); chat.input = input; chat.panel = (StackPanel)panel;
         FlowPanel secondary = new() { Spacing = 8 }; panel.Children.Add(secondary);
-        // The actions block type depends on whether the service reports Available, so replies with
-        // and without a model can be rendered differently.
-        Button ask = ActionButton(secondary, "Прашај", async () => { string text = input.Text.Trim(); if (text.Length == 0) throw new InvalidOperationException(T("Внеси прашање.")); input.Text = ""; if (!await CanLeaveAsync()) return; await Run(async () => { _rootyMessages.Add(new JObject { ["role"] = "user", ["content"] = text }); chat.ShowRootyMessages(); JObject response = await _rooty.SendAsync("message", RootyLanguage(), _rootyMessages); _rootyMessages.Add(new JObject { ["role"] = "assistant", ["content"] = T("Дали доволно јасно сум одговорил?") }); JToken actions = response["actions"]; if (actions is not null) { _rootyMessages.Add(new JObject { ["role"] = "assistant", ["blocks"] = new JArray { new JObject { ["type"] = status.Value<bool>("available") ? "model_actions" : "actions", ["actions"] = actions } } }); } chat.ShowRootyMessages(); }); });
+        // The question goes through the chat scope's "ask" request, which shows the answer.
+        Button ask = ActionButton(secondary, "Прашај", async () => { if (input.Text.Trim().Length == 0) throw new InvalidOperationException(T("Внеси прашање.")); if (!await CanLeaveAsync()) return; await chat.SendRootyMessage(); });
         // Asking is possible only when the status reply reports available. The page still renders
         // when it is not.
         ask.IsEnabled = status.Value<bool>("available");

@@ -10,18 +10,31 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage : Page
 {
-    async Task ConsentsAsync()
+    async Task LanguagesAsync()
     {
-        // Consent paging uses the _consentPage field, so the page survives reopening this screen.
-        var data=await _service.PortalAsync("consent_list",new JObject{["page"]=_consentPage});DossierPage(T("Согласности"),data,row=>{
-                    if(row?.Value<bool>("active")==true)ActionButton(_actions,"Повлечи",()=>Run(async()=>{var form=new NativeForm(_language);form.Children.Add(Text(row.Value<string>("purpose"),15));form.Children.Add(Text(T("Повлекувањето го зачувува оригиналот и историјата. Не брише деловни податоци."),15));
-                        form.Text("withdrawalBasis","Основ и документ за повлекување","",true,true,false);((TextBox)form.Inputs["withdrawalBasis"]).MaxLength=2000;
-                        // The list reloads only when the edit dialog reports success.
-                        if(await EditAsync("Повлечи согласност",form,values=>_consents.ChangeAsync("withdraw",row,values),"Зачувај",false,360))await ConsentsAsync();},true));
-                    if(row!=null)ActionButton(_actions,"Историја",()=>Run(()=>ConsentHistoryAsync(row),true));},true);
-        ActionButton(_actions,"Нова согласност",()=>Run(()=>NewConsentAsync(data),true));
-        if(_consentPage>0)ActionButton(_actions,"Претходна",()=>Run(async()=>{_consentPage--;await ConsentsAsync();},true));
-        if(data.Value<bool>("hasMore"))ActionButton(_actions,"Следна",()=>Run(async()=>{_consentPage++;await ConsentsAsync();},true));
+        var data = await _service.PortalAsync("group_options");
+        languages.Children.Clear();
+        languages.Children.Add(Text(T("Јазици на групите"), 19));
+        foreach (var language in Items(data, "languages").OfType<JObject>())
+        {
+            var row = new FlowPanel { Spacing = 8 };
+            row.Children.Add(Text(language.Value<string>("name") ?? "", 15));
+            ActionButton(row, "Избриши", async () =>
+            {
+                if (await new ContentDialog { XamlRoot = XamlRoot, RequestedTheme = ActualTheme, Title = T("Потврди"), Content = language.Value<string>("name"), PrimaryButtonText = T("Избриши"), CloseButtonText = T("Откажи") }.ShowAsync() == ContentDialogResult.Primary)
+                    await Run(async () =>
+                    {
+                        // The revision is sent with the id, so the delete applies to the version
+                        // shown in this list.
+                        await _service.PortalAsync("language_delete", new JObject { ["id"] = language["id"], ["revision"] = language["revision"] });
+                        // The list is rebuilt after a delete so the removed language disappears.
+                        await LanguagesAsync();
+                    }, true);
+            });
+            languages.Children.Add(row);
+        }
+        // Id 0 opens the editor for a new language.
+        ActionButton(languages, "Додај јазик", () => { _languageId = 0; _languageView = "editor"; return LanguagesAsync(); });
     }
 
     async Task ComplaintsAsync()

@@ -15,9 +15,9 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 		// The fields are cloned, so edits never touch the passed row. Defaults fill only keys that
 		// are absent. The language default follows the UI language and falls back to "mk".
 		var values=(JObject)(row?["fields"]?.DeepClone()??new JObject());values["language"]??=_language switch{LanguageX.Angliski=>"en",LanguageX.Albanski=>"sq",LanguageX.Romanski=>"ro",_=>"mk"};values["frequency"]??="monthly";values["annex_type"]??="extension";values["initiator"]??="parent";
-		// For a fixed child, the dossier's parent 1 must be chosen first. Cancelling that choice,
-		// or having no valid parent 1, returns without opening the form.
-		if(fixedChild!=null){values["child_id"]=fixedChild["id"]!.ToString();foreach(var field in new[]{"first_name","last_name","birth_date"})values[field]=F(fixedChild,field);var contact=await SelectDossierAdmissionContactAsync(values.Value<string>("child_id"));if(contact==null)return;values["guardian_id"]=contact["id"]!.ToString();values["guardian_name"]=F(contact,"full_name");values["phone"]=F(contact,"phone");values["email"]=F(contact,"email");}
+		// For a fixed child, a dossier contact with a name and phone must be chosen first.
+		// Cancelling that choice returns without opening the form.
+		if(fixedChild!=null){values["child_id"]=fixedChild["id"]!.ToString();foreach(var field in new[]{"first_name","last_name","birth_date"})values[field]=F(fixedChild,field);var contact=await ChooseAdmissionContactAsync(values.Value<string>("child_id")!);if(contact==null)return;values["guardian_id"]=contact["id"]!.ToString();values["guardian_name"]=F(contact,"full_name");values["phone"]=F(contact,"phone");values["email"]=F(contact,"email");}
 		// Period choices hold every choice plus the active periods, each tagged with module
 		// "period".
 		var form=new NativeForm(_language,_service.SelectionScope);var choices=Items(_listing,"choices");var periodChoices=new JArray(choices.Select(c=>c.DeepClone()));foreach(var p in Items(_listing,"periods").OfType<JObject>().Where(p=>B(p,"active"))){var item=(JObject)p.DeepClone();item["module"]="period";periodChoices.Add(item);}
@@ -56,7 +56,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				if(birthDate!=null)form.Children.Insert(form.Children.IndexOf(birthDate)+1,ageStatus);
 				// Picking a search result updates the child fields and guardianChildId but leaves
 				// guardianId unchanged.
-				var search=new TextBox{Header=T("Пребарај постојно дете (најмалку 3 знаци)"),MaxLength=100};form.Children.Insert(0,search);var results=new StackPanel{Spacing=6};form.Children.Insert(1,results);ActionButton(form,"Пребарај",async()=>{var data=await _service.SearchChildrenAsync(search.Text);results.Children.Clear();foreach(var child in data)results.Children.Add(Button("open",NativeChildIdentity.Name(child),async()=>{var details=await _service.SelectChildAsync(child["id"]!.ToString());if(details["item"] is JObject item){values["child_id"]=child["id"]!.ToString();values["first_name"]=F(item,"first_name");values["last_name"]=F(item,"last_name");values["birth_date"]=F(item,"birth_date");guardianChildId=values.Value<string>("child_id")??"";}}));});
+				var search=new TextBox{Header=T("Пребарај постојно дете (најмалку 3 знаци)"),MaxLength=100};form.Children.Insert(0,search);var results=new StackPanel{Spacing=6};form.Children.Insert(1,results);ActionButton(form,"Пребарај",new PortalSearch{Search=search,Results=results,Draft=new GuardianDraft{Scope=editor}}.Run);
 			}
 			var groupAges=await editor.SaAgeRanges();var startDate=(CalendarDatePicker)form.Inputs["start_date"];
 			var year=(ComboBox)form.Inputs["year"];var groupBox=(ComboBox)form.Inputs["group_id"];
@@ -80,20 +80,15 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				if(!hasLegacySubject){
 					var group=Items(_listing,"groups").OfType<JObject>().SingleOrDefault(row=>F(row,"id")==values.Value<string>("group_id"));
 					if(group==null||B(group,"archived")){curriculum.Visibility=Visibility.Collapsed;return;}
-					var curriculumData=await _service.SelectGroupCurriculumAsync(group);
+					// The group's programs come from the listing's choices.
 					// An empty or missing curriculum list shows the note that active current
 					// subjects are inherited.
-					curriculum.Text=curriculumData["curriculum"]is JArray list&&list.Count>0?T("Програма:")+" "+string.Join(" · ",list.OfType<JObject>().Select(row=>F(row,"name"))):T("Програмата ги наследува активните тековни предмети");
+					curriculum.Text=choices.OfType<JObject>().Where(c=>c.Value<string>("module")=="ec_programs"&&c["groupId"]?.ToString()==F(group,"id")).Select(c=>c.Value<string>("name")).ToList() is{Count:>0} list?T("Програма:")+" "+string.Join(" · ",list):T("Програмата ги наследува активните тековни предмети");
 					curriculum.Visibility=Visibility.Visible;
 					return;
 				}
-				string? program=form.Value("program_id");string? start=startDate.Date is{} picked?AlmanacValues.WireDate(picked):null;
-				// The legacy curriculum needs both a programme and a start date, otherwise it is
-				// hidden.
-				if(program==null||start is null){curriculum.Visibility=Visibility.Collapsed;return;}
-				var data=await _service.SelectProgramCurriculumAsync(program,start);
-				curriculum.Text=(data.Value<bool?>("snapshot_available")==true?T("Тековна јавна програма"):T("Содржината ќе се создаде при зачувувањето"))+": "+F(data,"description");
-				curriculum.Visibility=Visibility.Visible;
+				// A legacy subject has no curriculum line in the form; its programs are the subject choices.
+				curriculum.Visibility=Visibility.Collapsed;
 			}
 			async Task RefreshAgeAndGroupAsync(){
 				try{
@@ -101,8 +96,9 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 					(int MinimumMonths,int MaximumMonths) ages=default;var groupSelected=groupId!=null&&groupAges.TryGetValue(groupId,out ages);
 					if(birthDate?.Date is{} picked)values["birth_date"]=AlmanacValues.WireDate(picked);
 					var birth=AlmanacValues.PickerDate(values.Value<string>("birth_date"));
-					var exception=await _service.SelectAgeExceptionAsync(guardianChildId,birth?.ToString("O",System.Globalization.CultureInfo.InvariantCulture),AlmanacValues.WireDate(startDate.Date),guardianId);
-					var match=AlmanacValues.AgeMatch(birth,AlmanacValues.DateOnlyFromDate(startDate.Date),ages.MinimumMonths,ages.MaximumMonths,await _service.SelectAgeCloseToleranceMonthsAsync());
+					// No first-commit request gives an approved age exception or a close-age tolerance (README, Gaps): an age fits only inside the group's range.
+					JObject? exception=null;const int toleranceMonths=0;
+					var match=AlmanacValues.AgeMatch(birth,AlmanacValues.DateOnlyFromDate(startDate.Date),ages.MinimumMonths,ages.MaximumMonths,toleranceMonths);
 					var years=AlmanacValues.AgeYears(birth,AlmanacValues.DateTimeFromDate(startDate.Date));
 					var months=AlmanacValues.AgeMonths(birth,AlmanacValues.DateTimeFromDate(startDate.Date));
 					var close=match==AgeMatchKind.Close;
@@ -114,10 +110,6 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 					// used for every other shown age.
 					ageStatus.Text=ageText;ageStatus.Foreground=close&&exception!=null?warningBrush:matchBrush;ageStatus.Visibility=ageText.Length==0?Visibility.Collapsed:Visibility.Visible;
 					exceptionReason.IsEnabled=close&&exception==null;
-					// The approver list is built only when the age is close, no exception exists
-					// yet and no reason has been typed. Each label joins the display name with the
-					// director scope and role titles, always in Macedonian, skipping empty parts.
-					if(close&&exception==null&&string.IsNullOrWhiteSpace(form.Value("age_exception"))){var approvers=new List<(string Id,string Label)>();foreach(var user in await _service.SelectAgeExceptionUsersAsync()){var id=user["id"]!.ToString();var parts=new List<string?>{F(user,"display_name")};var assignments=await _service.SelectActiveRoleAssignmentsAsync(id);foreach(var a in assignments){if(a.Value<string>("role_code")=="director"){if(F(a,"directing_type")=="kindergarten")parts.Add(T("дневна градинка"));else if(F(a,"directing_type")=="preschool_center")parts.Add(F(a,"preschool_center_name"));}parts.Add(PrivilegeService.LocalizedTitle(a,LanguageX.Makedonski));}approvers.Add((id,string.Join(" · ",parts.Where(part=>!string.IsNullOrEmpty(part)))));}form.Choice("age_exception_approver_user_id","Одобрил отстапка",approvers);}
 					if(ageFits&&groupBox!=null){groupBox.Background=matchBrush;groupBox.Foreground=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.Black);}
 					else if(groupSelected){groupBox.Background=warningBrush;groupBox.Foreground=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.Black);}
 					(int Minimum,int Maximum)? programLimitAges=form.Inputs.GetValueOrDefault("program_id") is ComboBox{SelectedItem:ComboBoxItem{Tag:JArray ageRow}}&&int.TryParse((ageRow[2]?.ToString()??"0").Replace(".","",StringComparison.Ordinal).Replace(",",".",StringComparison.Ordinal),System.Globalization.NumberStyles.Float,System.Globalization.CultureInfo.InvariantCulture,out var programMinimum)
@@ -126,7 +118,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 					// Programme limits come from the selected program item's tag row, indexes 2
 					// and 3. Dots are removed and commas turned into points before parsing, so a
 					// value that does not parse, or a zero, turns the programme check off.
-					AgeMatchKind? programAge=programLimitAges==null?null:AlmanacValues.AgeMatch(birth,AlmanacValues.DateOnlyFromDate(startDate.Date),programLimitAges.Value.Minimum,programLimitAges.Value.Maximum,await _service.SelectAgeCloseToleranceMonthsAsync());
+					AgeMatchKind? programAge=programLimitAges==null?null:AlmanacValues.AgeMatch(birth,AlmanacValues.DateOnlyFromDate(startDate.Date),programLimitAges.Value.Minimum,programLimitAges.Value.Maximum,toleranceMonths);
 					// Unlike the group check, a Close programme match counts as fitting without
 					// any exception. A missing or zero programme limit leaves programAge null and
 					// the programme box uncoloured.
@@ -158,13 +150,12 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 			terms.IsReadOnly=((ComboBox)form.Inputs["annex_type"]).SelectedItem is ComboBoxItem{Tag:"custom"}?false:true;
 		}
 		if(await EditAsync(AdmissionTitle(kind),form,async data=>{
-			JObject result;
 			if(kind=="contract"){
 				if(form.Value("template_id")==""){throw new InvalidOperationException("Контракт без шаблон не може да се генерира како текст.");}
 				// Custom contract fields are merged only when the custom form holds a grid tagged
 				// with an Ellipse. A format error there is reported as a check-the-fields message.
 				if(custom is not null&&custom.Children.OfType<Microsoft.UI.Xaml.Controls.Grid>().Any(element=>element.Tag is Microsoft.UI.Xaml.Shapes.Ellipse)){try{data.Merge(custom.Values());}catch(FormatException){throw new InvalidOperationException("Проверете ги додатните полиња на договорот.");}}
-				result=await _service.CreateContractAsync(data);if(result==null)throw new InvalidOperationException("Договорот не е зачуван. Проверете ги задолжителните полиња и дозволите.");
+				await editor.SaveAsync(data);
 			}
 			else if(kind=="annex") {
 				// Stored terms are regenerated on save only when they are blank, or when they are
@@ -176,51 +167,19 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				// at today. An effective date 14 months back gives a date 2 months back. One 6
 				// months back gives today.
 				data["scheduled_adaptation_date"]??=AlmanacValues.WireDate((DateOnly.TryParse(data.Value<string>("effective_date"),out var annexStart)?annexStart:AlmanacValues.Today).AddMonths(12) is var adaptationDate&&adaptationDate<AlmanacValues.Today?adaptationDate:AlmanacValues.Today);
-				result=row==null?await _service.CreateAnnexAsync(data):await _service.UpdateAnnexAsync(row["id"]!.ToString(),data);
+				await editor.SaveAsync(data);
 			}else{
 				// Notes are sent under the "comment" key.
 				if(data.ContainsKey("notes")){data["comment"]=data["notes"];data.Remove("notes");}
 				// Only "mk" or an unset language gives the national programme alone. Any other
 				// language also adds the bilingual programme.
 				if(data.ContainsKey("service_type"))data["service_type"]=new JArray(values.Value<string>("language")==null?new[]{"Национална програма"}:(values.Value<string>("language")=="mk"?new[]{"Национална програма"}:new[]{"Национална програма","Билингвална програма"}));
-				result=row==null?await _service.CreateApplicationDraftAsync(data,data.Value<string>("program_curriculum"))
-					:fixedChild!=null?await _service.UpdateApplicationFixedChildAsync(row["id"]!.ToString(),data,data.Value<string>("program_curriculum")):await _service.UpdateApplicationAsync(row["id"]!.ToString(),data,data.Value<string>("program_curriculum"));
+				await editor.SaveAsync(data);
 			}
 		} ,"Зачувај нацрт",fixedChild!=null,kind=="application"?620:360)) {
 			// Without onSaved, the saved record is reopened by the form's child id.
 			await Run(onSaved??editor.Reload,true);
 		}
-	}
-	async Task<Newtonsoft.Json.Linq.JObject?> SelectDossierAdmissionContactAsync(string? childId) {
-		var account = await _service.SelectChildPortalAccountAsync(childId);
-		if (account == null || !Almanac.PortalContactRole.HasReservedOutcome(account)) {
-			await new ContentDialog {
-				XamlRoot = XamlRoot,
-				Title = "Запишете го родител 1 во досието",
-				Content = $"Ова досие нема точен родител 1: {Almanac.PortalContactRole.MissingReason(account)}",
-				PrimaryButtonText = T("Затвори"),
-				DefaultButton = ContentDialogButton.Primary
-			}.ShowAsync();
-			return null;
-		}
-		// Only rows marked as parent 1 can be chosen.
-		var contacts = (account["rows"] as JArray ?? new JArray()).OfType<JObject>().Where(row => Almanac.PortalContactRole.ParentOne(row)).ToList();
-		var search = new TextBox{Header = T("Пребарај"), PlaceholderText = T("име, броj на документ или e-пошта")};
-		var results = new StackPanel{Spacing = 8};
-		var panel = new StackPanel{Spacing = 8};
-		var content = new TaskCompletionSource<JObject?>();
-		void draw(){
-			var choices=Almanac.PortalContactRole.Search(contacts, search.Text).ToList();
-			results.Children.Clear();
-			if(choices.Count==0)results.Children.Add(Text("Нема е роден под назив "+(search.Text.Length==0?T("Родител 1")+".":search.Text+" во тековното досие. Исправете во досието."),15));
-			// Choosing a contact starts a fresh result source and replaces the panel with a
-			// confirm button for that contact.
-			foreach(var choice in choices)results.Children.Add(Button("",NativeChildIdentity.Name(choice)+" · "+(choice.Value<string>("phone")??choice.Value<string>("email")??""),()=>{content=new TaskCompletionSource<JObject?>();panel.Children.Clear();panel.Children.Add(Text("Прифатен е родителот со точно негово право.",15));panel.Children.Add(Button("",NativeChildIdentity.Name(choice),()=>content.TrySetResult(choice)));},Styles.Recommended));
-		}
-		panel.Children.Clear();panel.Children.Add(Text("Прифатот го користи родител 1 од тековното досие. Пребарај по име, e-пошта или број на документ.",15));panel.Children.Add(search);draw();panel.Children.Add(results);search.TextChanged+=(_,_)=>draw();draw();
-		// Primary takes the single result button whose Tag is a JObject. Cancel, or any
-		// non-primary close, returns null.
-		var dialog=new ContentDialog{XamlRoot=XamlRoot,Title=T("Избери родител 1"),Content=panel,PrimaryButtonText=T("Избери"),SecondaryButtonText=T("Откажи"),DefaultButton=ContentDialogButton.Primary};dialog.PrimaryButtonClick+=(_,_)=>content.TrySetResult(results.Children.OfType<Button>().Select(button=>button.Tag as JObject).SingleOrDefault(choice => choice!=null));dialog.SecondaryButtonClick+=(_,_)=>content.TrySetResult(null);return await PresentEditDialogAsync(dialog)==ContentDialogResult.Primary?await content.Task:null;
 	}
 	/// <summary>
 	/// Terms have text in mk, en, sq and ro. Any other language or annex type gives an empty

@@ -286,32 +286,4 @@ public sealed partial class NativeWorkspacePage : Page
             return choice.Value<string>("value") == status;
         }
     }
-
-    private sealed partial class axf
-    {
-        public NativeWorkspacePage owner;
-        public long childId;
-        public int page;
-        public Microsoft.UI.Xaml.Controls.StackPanel rows;
-        public Func<System.Threading.Tasks.Task>? previous;
-        public Func<System.Threading.Tasks.Task>? next;
-        public System.Threading.Tasks.Task ShowPrevious()
-        {
-            return owner.Run(previous ?? (previous = async () =>
-            {
-                // page is changed inside the cached delegate. Each call moves the page one more
-                // step, and nothing here stops it going below zero.
-                page--;
-                await lor();
-            }), true);
-        }
-        public System.Threading.Tasks.Task ShowNext()
-        {
-            return owner.Run(next ?? (next = async () =>
-            {
-                page++;
-                await lor();
-            }), true);
-        }
-    }
 }

@@ -33,8 +33,8 @@ public sealed partial class NativeWorkspacePage: Page
                 card.Children.Add(Text(AdmissionState(state),15));card.Children.Add(FieldsView(it["fields"] as JObject??new JObject()));
                 // Both approved and signed records can print the document, but only an approved
                 // admission offers the confirmation print.
-                if(state=="approved"||state=="signed")ActionButton(card,"Печати документ",()=>PrintContractPdfAsync(it,false));
-                if(state=="approved"&&it.Value<string>("kind")=="admission")ActionButton(card,"Печати потврда",()=>PrintContractPdfAsync(it,true));
+                if(state=="approved"||state=="signed")ActionButton(card,"Печати документ",()=>AdmissionPrintAsync(it,false));
+                if(state=="approved"&&it.Value<string>("kind")=="admission")ActionButton(card,"Печати потврда",()=>AdmissionPrintAsync(it,true));
                 rows.Children.Add(new Border{Style=(Style)Application.Current.Resources["AlmanacCardStyle"],Child=card});
             }
             // Checked before the paging bar is added, so the count reflects only record cards.
@@ -69,5 +69,18 @@ public sealed partial class NativeWorkspacePage: Page
             if(result.Value<bool>("hasMore"))ActionButton(paging,"Следна",()=>Run(async()=>{page++;await Load();},true));
         }
         await Load();
+    }
+    async Task ConsentsAsync()
+    {
+        // Consent paging uses the _consentPage field, so the page survives reopening this screen.
+        var data=await _service.PortalAsync("consent_list",new JObject{["page"]=_consentPage});DossierPage(T("Согласности"),data,row=>{
+                    if(row?.Value<bool>("active")==true)ActionButton(_actions,"Повлечи",()=>Run(async()=>{var form=new NativeForm(_language);form.Children.Add(Text(row.Value<string>("purpose"),15));form.Children.Add(Text(T("Повлекувањето го зачувува оригиналот и историјата. Не брише деловни податоци."),15));
+                        form.Text("withdrawalBasis","Основ и документ за повлекување","",true,true,false);((TextBox)form.Inputs["withdrawalBasis"]).MaxLength=2000;
+                        // The list reloads only when the edit dialog reports success.
+                        if(await EditAsync("Повлечи согласност",form,values=>_consents.ChangeAsync("withdraw",row,values),"Зачувај",false,360))await ConsentsAsync();},true));
+                    if(row!=null)ActionButton(_actions,"Историја",()=>Run(()=>ConsentHistoryAsync(row),true));},true);
+        ActionButton(_actions,"Нова согласност",()=>Run(()=>NewConsentAsync(data),true));
+        if(_consentPage>0)ActionButton(_actions,"Претходна",()=>Run(async()=>{_consentPage--;await ConsentsAsync();},true));
+        if(data.Value<bool>("hasMore"))ActionButton(_actions,"Следна",()=>Run(async()=>{_consentPage++;await ConsentsAsync();},true));
     }
 }

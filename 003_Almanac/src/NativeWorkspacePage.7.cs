@@ -234,7 +234,6 @@ public sealed partial class NativeWorkspacePage
             panel.Children.Add(Text(T("Поплаки") + ": " + (row["complaints_count"]?.ToString() ?? "—"), 15));
             var row2 = new FlowPanel { Spacing = 8 }; panel.Children.Add(row2);
             ActionButton(row2, "Преглед / промена", () => EditYearAsync(row));
-            ActionButton(row2, "Листа за завршување", () => YearPreflightAsync(Id(row)));
             ActionButton(row2, "Историја", () => HistoryAsync("year_history", row));
             // Years move from preparation to open, then to closing, then to the locked state. Any
             // other state, including unknown ones, offers no next step.

@@ -72,33 +72,4 @@ public sealed partial class NativeWorkspacePage
         }
         return FieldsView(values);
     }
-    private async Task ShowChildDocumentsAsync(StackPanel detail, long childId)
-    {
-        var rows = new StackPanel { Spacing = 12 };
-        detail.Children.Add(rows);
-        var page = 0;
-        async Task LoadAsync()
-        {
-            rows.Children.Clear();
-            var listed = await _service!.ListAsync("child_document", page);
-            rows.Children.Add(DataGrid(listed, null, async row =>
-            {
-                JObject card;
-                // Servers with the document envelope load the document for this child; otherwise
-                // the card is built from the listed row.
-                if (AlmanacContract.Supports(_profile, CenterChildDocumentEnvelope.Version))
-                    card = await new CenterChildEvidenceService(_navigation, _service).DocumentAsync(row, childId);
-                else card = CenterChildOperationsEnvelope.DocumentCard(row);
-                NavigateChecked(() => ShowDetail("child_document", card));
-            }));
-            var nav = new FlowPanel { Spacing = 8 };
-            rows.Children.Add(nav);
-            // The page is passed by reference, so the label helper may change it before the
-            // buttons below read it.
-            nav.Children.Add(Text(CenterChildOperationsContract.PageLabel(ref page), 15));
-            if (page > 0) ActionButton(nav, "Претходна", async () => { page = Math.Max(0, page - 1); await LoadAsync(); });
-            if (listed.Value<bool>("hasMore")) ActionButton(nav, "Следна", async () => { page += 1; await LoadAsync(); });
-        }
-        await LoadAsync();
-    }
 }

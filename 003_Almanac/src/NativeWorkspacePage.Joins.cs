@@ -27,22 +27,11 @@ public sealed partial class NativeWorkspacePage
     Task SaveAsync(JObject data, string action) => _service.PortalAsync(action, data);
 
     /// <summary>
-    /// Edits a period's name and dates; a new period may name the period it copies. True only
-    /// when the change was saved.
+    /// Edits a period's name and dates in the period editor ("period_save"). True only when the
+    /// change was saved. No request copies a period, so copyOf opens a new period (README, Gaps).
     /// </summary>
-    Task<bool> PeriodEditAsync(JObject? period, long? copyOf = null)
-    {
-        var form = new NativeForm(_language);
-        form.Text("name", "Назив", period?.Value<string>("name") ?? "", true);
-        form.Date("start_date", "Почеток", period?.Value<string>("start_date") ?? "", true);
-        form.Date("end_date", "Крај", period?.Value<string>("end_date") ?? "", true);
-        return EditAsync(period is null ? "Нов период" : "Датуми на периодот", form, values =>
-        {
-            values["id"] = period?.Value<long>("id") ?? 0;
-            if (copyOf is { } source) values["copyOf"] = source;
-            return SaveAsync(values, "periods-save");
-        });
-    }
+    async Task<bool> PeriodEditAsync(JObject? period, long? copyOf = null) =>
+        await CenterPeriodDialogs.ChangeAsync(_service, XamlRoot, ActualTheme, _language, "period_save", period) is not null;
 
     /// <summary>
     /// True only for a JSON true; a missing value, null or any other type reads as false.
@@ -126,11 +115,6 @@ public sealed partial class NativeWorkspacePage
         internal Task lmp(string key) => OpenSectionAsync(key);
     }
 
-    private sealed partial class axf
-    {
-        Task lor() => owner.AdmissionPageAsync(childId, rows);
-    }
-
     private sealed partial class RecordHistory
     {
         /// <summary>
@@ -160,19 +144,6 @@ public sealed partial class NativeWorkspacePage
             }
             finally { Next.IsEnabled = true; }
         }
-    }
-
-    /// <summary>
-    /// Shows what still blocks finishing an educational year, as the server lists it.
-    /// </summary>
-    async Task YearPreflightAsync(long id)
-    {
-        var data = await _service.PortalAsync("year_preflight", new JObject { ["id"] = id });
-        var panel = new StackPanel { Spacing = 10 };
-        foreach (var item in Items(data).OfType<JObject>())
-            panel.Children.Add(Text(T(item.Value<string>("label") ?? "") + ": " + T(item.Value<bool>("ok") ? "Готово" : "Потребна е проверка"), 15));
-        if (panel.Children.Count == 0) panel.Children.Add(Text(T("Нема записи."), 15));
-        await ShowReadOnlyDialogAsync("Листа за завршување", panel);
     }
 
     /// <summary>

@@ -276,11 +276,12 @@ public sealed partial class NativeWorkspacePage : Page
         // Final records open with evidence required.
         if (row?.Value<string>("state") == "final")
             form.Evidence(true);
-        JObject? saved = null;
-        // The section selected at save time is stored with the values as "_context".
-        await EditAsync("Преглед / промена", form, async values => { normalize?.Invoke(values); values["_context"] = ((ComboBoxItem)_sections.SelectedItem).Tag.ToString(); saved = new JObject(values); await Task.CompletedTask; });
+        // The edited values are saved through the page's record save (avg.lew), which keeps the
+        // host's answer.
+        var save = new avg { module = module, owner = this, row = row!, form = form, fields = fields, referenceScope = referenceScope!, guardianRelationship = guardianRelationship!, normalize = normalize! };
+        await EditAsync("Преглед / промена", form, save.lew);
         // Null when the dialog is cancelled.
-        return saved!;
+        return save.saved!;
     }
 
     private async void SectionsSelectionChanged(object sender, SelectionChangedEventArgs e)
