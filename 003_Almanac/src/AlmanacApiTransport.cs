@@ -14,26 +14,13 @@ namespace Almanac
     {
         internal const string AppId = "almanac";
         internal const string EndpointVariable = "ALMANAC_COMMANDS_ENDPOINT";
-        internal const string SettingsFile = "almanac.settings.json";
 
         /// <summary>
-        /// The command host. ALMANAC_COMMANDS_ENDPOINT, or "endpoint" in almanac.settings.json beside
-        /// the program, points it at another host; otherwise DefaultEndpoint is used.
+        /// The command host. ALMANAC_COMMANDS_ENDPOINT points it at another host; otherwise
+        /// DefaultEndpoint is used.
         /// </summary>
         internal static string Endpoint =>
-            Environment.GetEnvironmentVariable(EndpointVariable) is { Length: > 0 } variable ? variable :
-            SettingsEndpoint.Value ?? DefaultEndpoint;
-
-        static readonly Lazy<string> SettingsEndpoint = new(() =>
-        {
-            try
-            {
-                var path = Path.Combine(AppContext.BaseDirectory, SettingsFile);
-                return File.Exists(path) && JObject.Parse(File.ReadAllText(path))["endpoint"] is JValue { Type: JTokenType.String } value &&
-                    value.Value<string>() is { Length: > 0 } endpoint ? endpoint : null;
-            }
-            catch (Exception ex) when (ex is IOException or JsonException or UnauthorizedAccessException) { return null; }
-        });
+            Environment.GetEnvironmentVariable(EndpointVariable) is { Length: > 0 } variable ? variable : DefaultEndpoint;
 
         /// <summary>
         /// Sends one command envelope and returns the checked data of a completed answer.

@@ -470,8 +470,7 @@ public sealed partial class DashboardPage : Page
             // other status closes the dialog without a request.
             if (await picker.ShowAsync() != ContentDialogResult.Primary || dialog.SelectedItem is not SchoolSearchResult item || item.Status != "available") return;
 
-            await AlmanacApiClient.SendAsync(_loginResult.User, "almanac.school.connection.request",
-                new { schoolGuid = item.Guid });
+            await AlmanacApiClient.SendAsync(_loginResult.User, "almanac.school.connection.request", ConnectionRequest(item.Guid));
             var requestSent = new ContentDialog
             {
                 XamlRoot = XamlRoot,
@@ -493,6 +492,9 @@ public sealed partial class DashboardPage : Page
             await error.ShowAsync();
         }
     }
+
+    /// <summary>The connection request for one institution, named by its GUID as every institution request names it.</summary>
+    internal static object ConnectionRequest(string companyGuid) => new { companyGuid };
 
     private async Task LoadProfileImageAsync(string? rawValue)
     {

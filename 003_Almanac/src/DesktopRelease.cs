@@ -98,10 +98,13 @@ internal static class DesktopUpdate
     /// <summary>Completes once an answer offers a newer release.</summary>
     internal static Task<Release?> Available => Offered.Task;
 
-    /// <summary>An offer that is not newer than this app, not https or without a 64-digit hash is ignored.</summary>
+    /// <summary>
+    /// An offer that is not newer than this app, not four-part (the installer's silent update
+    /// takes only that), not https or without a 64-digit hash is ignored.
+    /// </summary>
     internal static void Offer(JObject offer)
     {
-        if (Version.TryParse(offer.Value<string>("version"), out var version) &&
+        if (Version.TryParse(offer.Value<string>("version"), out var version) && version.Revision >= 0 &&
             Version.TryParse(DesktopRelease.AppVersion, out var current) && version > current &&
             Uri.TryCreate(offer.Value<string>("installer"), UriKind.Absolute, out var installer) && installer.Scheme == Uri.UriSchemeHttps &&
             offer.Value<string>("sha256") is { Length: 64 } sha256 && sha256.All(Uri.IsHexDigit))

@@ -92,6 +92,7 @@ internal sealed class DesktopUpdateNotice
         }
 
         Refresh();
+        _bar.IsOpen = true;
         _label.Visibility = Visibility.Visible;
         // The label sits in the title bar, so its input region must follow every layout change.
         _label.LayoutUpdated += UpdateLabelInputRegion;
@@ -258,16 +259,18 @@ internal sealed class DesktopUpdateNotice
             EventResetMode.AutoReset,
             $"Local\\Almanac.Update.{caller.Id}.{nonce:N}");
         cancellationToken.ThrowIfCancellationRequested();
-        // Invariant formatting keeps the process start ticks and version culture-independent.
-        var arguments = FormattableString.Invariant(
-            $"--silent-update {caller.Id} {caller.StartTime.ToUniversalTime().Ticks} {nonce:N} {version} --restart");
-        OpenInstallerFromExplorer(path, arguments);
+        OpenInstallerFromExplorer(path, SilentUpdateArguments(caller, nonce, version));
         // True only if the ready event is signalled first within 60 seconds; cancellation or
         // timeout yields false.
         return await Task.Run(() => WaitHandle.WaitAny(
             [ready, cancellationToken.WaitHandle],
             TimeSpan.FromSeconds(60)) == 0) && !cancellationToken.IsCancellationRequested;
     }
+
+    // Invariant formatting keeps the process start ticks and version culture-independent.
+    internal static string SilentUpdateArguments(System.Diagnostics.Process caller, Guid nonce, Version version) =>
+        FormattableString.Invariant(
+            $"--silent-update {caller.Id} {caller.StartTime.ToUniversalTime().Ticks} {nonce:N} {version} --restart");
 
     private static void OpenInstallerFromExplorer(string path, string arguments)
     {

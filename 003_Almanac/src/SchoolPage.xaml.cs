@@ -38,8 +38,6 @@ public sealed partial class SchoolPage : Page
                     await NavigateBackAsync();
             }), true);
         RootyNotifications.OpenRequested += Module_OpenRequested;
-        // A click opens the quick settings flyout; a right-click asks the window for the full settings window.
-        SchoolSettingsButton.RightTapped += (_, _) => SchoolSettingsRequested?.Invoke(this, EventArgs.Empty);
         SchoolNavigationView.MenuItems.Add(new NavigationViewItem
         {
             Tag = "desktop",
