@@ -160,7 +160,7 @@ Public Class User_Connection
             ' The forced-local string, when present, replaces everything below. With UseGlobal it
             ' is looked up under "00_x", while the catalog built here is "xnet_00_x". Keep both
             ' names in step if either changes.
-            Dim serverAddress = "203.0.113.10"
+            Dim serverAddress = If(Environment.GetEnvironmentVariable("ROOT_DB_SERVER"), "203.0.113.10")
             Dim dbCatalog = Database
             If UseGlobal Then dbCatalog = "xnet_00_x"
             ' In VB a Nothing string equals "", so a missing username or password also falls back

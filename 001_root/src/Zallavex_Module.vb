@@ -66,7 +66,7 @@ Public Module Zallavex_Module
         Return builder.ConnectionString
     End Function
 
-    Private cns As Object = "server= '203.0.113.10';user id='<db-user>';database='00';password='<db-password>';Convert Zero Datetime=True"
+    Private cns As Object = "server= '" & If(Environment.GetEnvironmentVariable("ROOT_DB_SERVER"), "203.0.113.10") & "';user id='<db-user>';database='00';password='<db-password>';Convert Zero Datetime=True"
     ''' <summary>
     ''' The route is decided in this order. An online request to a loopback address throws. A local
     ''' address, or any address while the forced local route is on, uses the protected local

@@ -1,0 +1,93 @@
+Imports MySql.Data.MySqlClient
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' The rows the database tests share on the MariaDB that stubs/database/mariadb.sh starts, which
+''' ROOT_DB_SERVER points 001 at: a user with one connection to company_1, and three settings rows.
+''' </summary>
+Public Class RootDatabaseFixture
+    Public Const Username As String = "db_tester"
+    Public Const Password As String = "db-tester-password"
+    Public ReadOnly Server As String = Environment.GetEnvironmentVariable("ROOT_DB_SERVER")
+
+    Public Sub New()
+        If String.IsNullOrWhiteSpace(Server) Then
+            Throw New InvalidOperationException("ROOT_DB_SERVER is not set: start the database with 'bash stubs/database/mariadb.sh start' and set ROOT_DB_SERVER=127.0.0.1 (see README).")
+        End If
+        Using connection As New MySqlConnection($"server={Server};user id=<db-user>;password=<db-password>")
+            connection.Open()
+            Using command As New MySqlCommand(
+                "DELETE FROM `00_x`.user_connection WHERE company_id = @company; DELETE FROM `00_x`.companies WHERE company_id = @company; " &
+                "DELETE FROM `00_x`.users WHERE `user` = @user; DELETE FROM company_1.my_settings WHERE section = @section; " &
+                "INSERT INTO `00_x`.users (`user`, passw, name) VALUES (@user, SHA2(@password, 256), @user); " &
+                "INSERT INTO `00_x`.companies (company_id, short_name, `database`) VALUES (@company, @company, 'company_1'); " &
+                "INSERT INTO `00_x`.user_connection (user_id, company_id, role) VALUES ((SELECT id FROM `00_x`.users WHERE `user` = @user), @company, @role); " &
+                "INSERT INTO company_1.my_settings (section, key0, value) VALUES (@section, 'a', '1'), (@section, 'b', '2'), (@section, 'c', '3');", connection)
+                command.Parameters.AddWithValue("@company", "db-test-company")
+                command.Parameters.AddWithValue("@user", Username)
+                command.Parameters.AddWithValue("@password", Password)
+                command.Parameters.AddWithValue("@section", "db-test")
+                command.Parameters.AddWithValue("@role", CInt(User_Role.Owner))
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+End Class
+
+<CollectionDefinition("Root database")>
+Public Class RootDatabaseCollection
+    Implements ICollectionFixture(Of RootDatabaseFixture)
+End Class
+
+<Collection("Root database")>
+Public Class RootDatabaseTests
+    Private ReadOnly Fixture As RootDatabaseFixture
+
+    Public Sub New(fixture As RootDatabaseFixture)
+        Me.Fixture = fixture
+    End Sub
+
+    Private Shared Function SignIn() As User_Connection
+        Dim login = Zallavex_Module.Login(RootDatabaseFixture.Username, RootDatabaseFixture.Password)
+        Assert.True(login.Success, login.Message)
+        Return login.User.Connections.Single()
+    End Function
+
+    <Fact>
+    Public Sub LoginAcceptsTheRightPasswordOnly()
+        Dim connection = SignIn()
+        Assert.Equal("company_1", connection.Database)
+        Assert.Equal(RootDatabaseFixture.Username, connection.User.Username)
+
+        Dim wrong = Zallavex_Module.Login(RootDatabaseFixture.Username, "wrong password")
+        Assert.False(wrong.Success)
+        Assert.Null(wrong.User)
+    End Sub
+
+    <Fact>
+    Public Sub GetRecordsAppliesFilterOrderAndLimit()
+        Dim rows = JArray.Parse(SignIn().Get_Records("my_settings", "section = 'db-test'", "key0 desc", "2"))
+        Assert.Equal({"c", "b"}, rows.Select(Function(row) CStr(row("key0"))))
+    End Sub
+
+    <Fact>
+    Public Sub BankAccountAddedIsReadBack()
+        Dim accounts As New Bank_Accounts(New Company(Nothing, SignIn()))
+        Dim result = accounts.Register_New_Result("Test bank", "300000000000017", "added by a test")
+        Assert.True(result.Success, result.Message)
+
+        accounts.Reload(True)
+        Assert.Equal("300000000000017", accounts.List.Single(Function(account) account.ID = result.Last_Insert_ID).Account)
+    End Sub
+
+    <Fact>
+    Public Sub CompanyDirectSqlWritesAndReadsHotels()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim hotels As New Hotels(New Company With {.Parent_Connection = connection})
+        Dim name = $"Hotel {Guid.NewGuid():N}"
+
+        hotels.RegisterItem(name, "Street 1", "1", "Ohrid")
+
+        Assert.Equal("Ohrid", hotels.List.Single(Function(hotel) hotel.Name = name).City)
+    End Sub
+End Class
