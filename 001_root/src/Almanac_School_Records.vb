@@ -67,15 +67,5 @@ Public Class Almanac_Document
     Public Property Archived As Boolean
 End Class
 
-''' <summary>
-''' One curriculum node sent for import. Parent_Code names the node it goes under, since an imported
-''' node has no ID yet.
-''' </summary>
 Public Class Almanac_Curriculum_Import_Item
-    Public Property Node_Type As String
-    Public Property Code As String
-    Public Property Parent_Code As String
-    Public Property Title As String
-    Public Property Description As String
-    Public Property Sequence_No As Integer
 End Class

@@ -30,19 +30,12 @@ Public Class Update_User_Data
 End Class
 
 Public Class Work_Order_Data_In
-    Public Property Database As String
 End Class
 
 Public Class Ai_Chat_Data_In
-    Public Property Session_Guid As String
-    Public Property Module_Name As String
-    Public Property Company_ID As String
-    Public Property Text As String
 End Class
 
 Public Class Ai_Rules_Data_In
-    Public Property Program_Key As String
-    Public Property Module_Name As String
 End Class
 
 Public Class Country_City_Data_In
@@ -59,20 +52,12 @@ Public Class Coffee_Monitor_Data_In
 End Class
 
 Public Class Remote_Support_Device_In
-    Public Property DeviceId As String
 End Class
 
 Public Class Remote_Support_Request_In
-    Public Property RequestId As String
-    Public Property DeviceId As String
-    Public Property RequestType As String
-    Public Property Status As String
-    Public Property ImageBase64 As String
-    Public Property ErrorMessage As String
 End Class
 
 Public Class Hadisen_Data_In
-    Public Property Database As String
 End Class
 
 Public Class Client_Subject_Data_In

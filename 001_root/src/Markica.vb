@@ -2,7 +2,7 @@
 ''' Plain record for one markica; setters store values without checks, so any value, including zero
 ''' or Nothing for the strings, is kept as given.
 ''' </summary>
-Public Class Markica
+Partial Public Class Markica
     Private _Prim_Number As Integer
     Private _Amount As Decimal
     Private _Date As DateTime

@@ -34,10 +34,9 @@ Public Class Markici
     End Sub
 End Class
 
-Public Class Markica
+Partial Public Class Markica
     Property ID As Integer
     Property Name As String
-    Property Amount As Decimal
     Property User_ID As Integer
     Property Systime As Date
 End Class

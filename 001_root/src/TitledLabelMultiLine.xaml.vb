@@ -233,7 +233,7 @@ Public Class TitledLabelMultiLine
         Dim titleText As New TextBlock With {
             .Margin = New Thickness(16, 0, 10, 0),
             .VerticalAlignment = VerticalAlignment.Center,
-            .Foreground = TryCast(Resources("LabelBrush"), Brush),
+            .Foreground = TryCast(TryFindResource("LabelBrush"), Brush),
             .FontSize = 14,
             .FontWeight = FontWeights.SemiBold,
             .Text = line.Title,
@@ -245,7 +245,7 @@ Public Class TitledLabelMultiLine
         Dim valueSurface As New TextBlock With {
             .Margin = New Thickness(10, 0, 14, 0),
             .VerticalAlignment = VerticalAlignment.Center,
-            .Foreground = TryCast(Resources("TextBrush"), Brush),
+            .Foreground = TryCast(TryFindResource("TextBrush"), Brush),
             .FontSize = 14,
             .Text = line.Text,
             .TextAlignment = ContentAlignment,

@@ -50,9 +50,9 @@ Public Class Warrants
                 ' This loops over every line read so far, so earlier lines are linked again for
                 ' each items table.
                 For Each Stavka In Stavki
-                    ' Accountant source means the parent accountant's plan is used. If no entry
-                    ' has the number, Find returns the default value.
-                    If XX.Konten_Plan_Source = Konten_Plan_Source.Accountant Then
+                    ' Company source means the parent accountant's plan is used. If no entry has
+                    ' the number, Find returns the default value.
+                    If XX.Konten_Plan_Source = Konten_Plan_Source.Company Then
                         Stavka.Konto = XX.ParentAccountent.Accountant_Plan.List.Find(Function(x) x.Number = Stavka.Account_X)
                     Else
                         Stavka.Konto = XX.Accountant_Plan.List.Find(Function(x) x.Number = Stavka.Account_X)

@@ -99,10 +99,7 @@ Public Class Emploeyee_Result
     Public Property Neto_Iznos
     Public Property Efektivno_Neto_Iznos
     Public Property Salary_Days As Integer?
-    ''' <summary>
-    ''' Employees go into the MPIN XML unless the data marks them otherwise.
-    ''' </summary>
-    Public Property FromCSV As Boolean = True
+    Public Property FromCSV As Boolean
     Public ReadOnly Property DisplayName As String
         Get
             ' A Nothing part concatenates as empty, which leaves a stray space.

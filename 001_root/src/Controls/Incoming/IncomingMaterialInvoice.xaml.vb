@@ -1100,11 +1100,12 @@ Namespace Controls.Incoming
         End Function
 
         ''' <summary>
-        ''' With no connection or user, the language ID defaults to 1. Any ID not listed, including
-        ''' 1, maps to English.
+        ''' With no connection or user, the language ID defaults to 1 (Makedonski). Any ID not listed
+        ''' maps to English.
         ''' </summary>
         Private Function ResolveLanguage() As LanguageX
             Select Case If(_connection?.User?.Language_ID, 1)
+                Case 1 : Return LanguageX.Makedonski
                 Case 2 : Return LanguageX.Albanski
                 Case 3 : Return LanguageX.Turski
                 Case 4 : Return LanguageX.Angliski
