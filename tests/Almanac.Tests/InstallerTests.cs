@@ -1,6 +1,7 @@
 using System.Diagnostics;
 using System.IO.Compression;
 using System.Reflection;
+using System.Reflection.Emit;
 using AlmanacInstaller;
 using Xunit;
 
@@ -11,24 +12,37 @@ public class InstallerTests
     private static readonly Version InstallerVersion = Version.Parse(typeof(Installation).Assembly
         .GetCustomAttribute<AssemblyFileVersionAttribute>()!.Version);
 
-    /// <summary>The line 003's DesktopUpdateNotice.StartInstallerAsync hands the installer.</summary>
+    /// <summary>The line 003's DesktopUpdateNotice hands the installer, built by its own code.</summary>
     private static string[] UpdateLine(Version version)
     {
         using var caller = Process.GetCurrentProcess();
-        var nonce = Guid.NewGuid();
-        return FormattableString.Invariant(
-            $"--silent-update {caller.Id} {caller.StartTime.ToUniversalTime().Ticks} {nonce:N} {version} --restart").Split(' ');
+        return DesktopUpdateNotice.SilentUpdateArguments(caller, Guid.NewGuid(), version).Split(' ');
     }
 
     [Fact]
     public void SilentUpdateAcceptsTheLineAlmanacBuildsAndStopsAtTheCallerCheck()
     {
-        // The test host is not the installed Almanac.exe, so the run gets past the argument and
-        // version checks and fails only when it checks who called it.
-        Assert.Equal(1, SilentUpdate.Run(UpdateLine(InstallerVersion)));
-        var log = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
-            "Almanac", "Updates", "silent-update-error.log");
-        Assert.EndsWith($" validate 0x{new InvalidOperationException().HResult:X8}", File.ReadAllText(log));
+        var home = Path.GetDirectoryName(Installation.ProgramDirectory)!;
+        Assert.False(Directory.Exists(home), "a real installation is in the way: " + home);
+        try
+        {
+            // An older Almanac is installed, so the upgrade check would pass: the run fails only
+            // because the test host is not that Almanac.exe.
+            Directory.CreateDirectory(Installation.ProgramDirectory);
+            File.WriteAllText(Path.Combine(Installation.ProgramDirectory, ".almanac-installation"), "ROOT.Almanac");
+            var older = new PersistedAssemblyBuilder(new AssemblyName("Almanac"), typeof(object).Assembly);
+            older.SetCustomAttribute(new CustomAttributeBuilder(typeof(AssemblyFileVersionAttribute).GetConstructor([typeof(string)])!, ["0.9.0.0"]));
+            older.DefineDynamicModule("Almanac");
+            older.Save(Installation.ProgramExe);
+            Assert.Equal(1, SilentUpdate.Run(UpdateLine(InstallerVersion)));
+            var log = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
+                "Almanac", "Updates", "silent-update-error.log");
+            Assert.EndsWith($" validate 0x{new InvalidOperationException().HResult:X8}", File.ReadAllText(log));
+        }
+        finally
+        {
+            Directory.Delete(home, true);
+        }
     }
 
     [Theory]
