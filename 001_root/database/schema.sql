@@ -34,6 +34,12 @@ CREATE TABLE `xnet_00_x`.user_connection (id INT AUTO_INCREMENT PRIMARY KEY, use
 CREATE TABLE `main_base`.users (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(100), surname VARCHAR(100),
   pid VARCHAR(20), phone VARCHAR(50));
 CREATE TABLE `main_base`.user_connection LIKE `00_x`.user_connection;
+-- the payroll columns SalaryWindow edits
+ALTER TABLE `main_base`.user_connection ADD (zadolzitelno_pio DECIMAL(18,2), dopolnitelno_pio DECIMAL(18,2),
+  zadolzitelno_fzo DECIMAL(18,2), dopolnitelno_fzo DECIMAL(18,2), zadolzitelno_povreda DECIMAL(18,2),
+  dopolnitelno_povreda DECIMAL(18,2), zadolzitelno_vrabotuvanje DECIMAL(18,2), dopolnitelno_vrabotuvanje DECIMAL(18,2),
+  zadolzitelno_beneficiran DECIMAL(18,2), dopolnitelno_beneficiran DECIMAL(18,2), personalen_danok DECIMAL(18,2),
+  neto_iznos DECIMAL(18,2), efektivno_neto_iznos DECIMAL(18,2));
 CREATE TABLE `01_tranet`.countries (id INT AUTO_INCREMENT PRIMARY KEY);
 
 -- company_1: one company's database (Company, its data classes, POS, transport, hotels, accounting)
@@ -43,12 +49,14 @@ CREATE TABLE articles (id INT AUTO_INCREMENT PRIMARY KEY, code VARCHAR(50), supp
   name VARCHAR(200), barcode VARCHAR(50), unit VARCHAR(20), price_in DECIMAL(18,4), price_out DECIMAL(18,4),
   tax_in DECIMAL(9,2), tax_out DECIMAL(9,2), peaces_in_packet DECIMAL(18,4), dimension_w DECIMAL(18,4),
   dimension_x DECIMAL(18,4), dimension_y DECIMAL(18,4), dimension_z DECIMAL(18,4), group_id INT,
-  is_home_made TINYINT, is_service TINYINT, is_repro TINYINT DEFAULT 0, producer_company VARCHAR(200),
+  is_home_made TINYINT, is_service TINYINT, is_repro TINYINT DEFAULT 0, is_kitchen TINYINT, is_decimal_quantity TINYINT,
+  is_public TINYINT, supplier_id INT, producer_company VARCHAR(200),
   producer_address VARCHAR(200), producer_country VARCHAR(100), importer_company VARCHAR(200),
   importer_address VARCHAR(200), composition TEXT, min_quantity DECIMAL(18,4), out_hits INT DEFAULT 0);
 CREATE TABLE article_variations (id INT AUTO_INCREMENT PRIMARY KEY, article_id INT);
 CREATE TABLE articles_groups (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200));
-CREATE TABLE articles_packets (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), price DECIMAL(18,4));
+CREATE TABLE articles_packets (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), price DECIMAL(18,4),
+  normal_price DECIMAL(18,4));
 CREATE TABLE articles_packet_items (id INT AUTO_INCREMENT PRIMARY KEY, packetID INT, article_id INT,
   quantity DECIMAL(18,4));
 CREATE TABLE article_lot_settings (id INT AUTO_INCREMENT PRIMARY KEY, article_id INT UNIQUE, lot_enabled TINYINT);
@@ -81,7 +89,10 @@ CREATE TABLE account_x_plan (id INT AUTO_INCREMENT PRIMARY KEY, type INT, number
   name VARCHAR(300), description TEXT);
 CREATE TABLE accountent_x_plan (id INT AUTO_INCREMENT PRIMARY KEY, plan INT, number VARCHAR(20), sub_type INT,
   name VARCHAR(300), description TEXT);
-CREATE TABLE accountant_schemas (id INT AUTO_INCREMENT PRIMARY KEY);
+CREATE TABLE accountant_schemas (id INT AUTO_INCREMENT PRIMARY KEY, in_01 TEXT, in_02 TEXT, in_03 TEXT, in_04 TEXT,
+  in_05 TEXT, in_06 TEXT, in_07 TEXT, in_08 TEXT, in_09 TEXT, in_10 TEXT, out_01 TEXT, out_02 TEXT, out_03 TEXT,
+  out_04 TEXT, out_05 TEXT, out_06 TEXT, out_07 TEXT, out_08 TEXT, out_09 TEXT, out_10 TEXT);
+CREATE TABLE connections (id INT AUTO_INCREMENT PRIMARY KEY, title VARCHAR(200));
 CREATE TABLE warrants (id INT AUTO_INCREMENT PRIMARY KEY, uid INT, number INT, warrant_date DATE);
 CREATE TABLE warrant_items (id INT AUTO_INCREMENT PRIMARY KEY, uid INT, number INT, warrant_number INT,
   warrant_date DATE, group_number INT, sub_group_number VARCHAR(20), sub_account_type INT, Sub_Account_ID INT,
@@ -100,7 +111,7 @@ CREATE TABLE `tables` (id INT AUTO_INCREMENT PRIMARY KEY, number INT, area_ID IN
   location_y INT, dimension_x INT, dimension_y INT, color_r INT, color_g INT, color_b INT, note TEXT,
   status VARCHAR(50));
 CREATE TABLE table_areas (id INT AUTO_INCREMENT PRIMARY KEY);
-CREATE TABLE on_tables (id INT AUTO_INCREMENT PRIMARY KEY);
+CREATE TABLE on_tables (id INT AUTO_INCREMENT PRIMARY KEY, table_number INT, waiter_id INT);
 CREATE TABLE after_print_table (id INT AUTO_INCREMENT PRIMARY KEY);
 CREATE TABLE financial_expense_groups (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), sub_type INT);
 -- both column sets the code writes: SyneNo.VnesiPriliv's and the English one
@@ -122,9 +133,10 @@ CREATE TABLE users (id INT AUTO_INCREMENT PRIMARY KEY, type VARCHAR(20), name VA
   email VARCHAR(100), `user` VARCHAR(100), passw TEXT);
 CREATE TABLE buses (id INT AUTO_INCREMENT PRIMARY KEY, transporter_id INT, brand_id INT, model_id INT,
   plate_number VARCHAR(20), seats INT, door_position INT, door_need_rows INT);
-CREATE TABLE bus_schemes (id INT AUTO_INCREMENT PRIMARY KEY, owner_id INT);
+CREATE TABLE bus_schemes (id INT AUTO_INCREMENT PRIMARY KEY, owner_id INT, name VARCHAR(200), seats TEXT);
 CREATE TABLE relations (id INT AUTO_INCREMENT PRIMARY KEY);
-CREATE TABLE stations (id INT AUTO_INCREMENT PRIMARY KEY, ordinal_number INT);
+CREATE TABLE stations (id INT AUTO_INCREMENT PRIMARY KEY, ordinal_number INT, is_start_point TINYINT,
+  is_end_point TINYINT, is_mc TINYINT);
 CREATE TABLE all_stations (id INT AUTO_INCREMENT PRIMARY KEY);
 CREATE TABLE prices (id VARCHAR(50) PRIMARY KEY, transporter INT, price DECIMAL(18,2));
 CREATE TABLE residents (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(100), surname VARCHAR(100),

@@ -2,10 +2,10 @@
 // A console program that listens (HttpListener) on the loopback URL given on its command line and
 // answers each command envelope AlmanacApiClient posts: schemaVersion 1, the messageId and operation
 // echoed, sentAtUtc, and status "completed" with data or "failed" with error.code. Users and their
-// schools come from AlmanacCommandHost.users.json beside it (or the file named second); what requests
-// change is kept in memory. It serves sign-in and the dashboard: user.me, user.update, almanac.schools,
+// schools come from AlmanacCommandHost.users.json beside it; what requests change is kept in
+// memory. It serves sign-in and the dashboard: user.me, user.update, almanac.schools,
 // almanac.school.search, almanac.school.connection.request, the write-recovery journal and the support
-// tickets sent through root.data (310, 311, 312, 313, 315). Any other operation fails with
+// tickets sent through root.data (310, 311, 312, 313). Any other operation fails with
 // "unknown-operation". Start: dotnet run --project stubs/AlmanacCommandHost -- http://127.0.0.1:5080/api/commands/
 using System.Net;
 using System.Text;
@@ -19,12 +19,12 @@ public static class Program
 {
     public static void Main(string[] args)
     {
-        if (args.Length is < 1 or > 2)
+        if (args.Length != 1)
         {
-            Console.Error.WriteLine("usage: AlmanacCommandHost <http://127.0.0.1:PORT/api/commands/> [users file]");
+            Console.Error.WriteLine("usage: AlmanacCommandHost <http://127.0.0.1:PORT/api/commands/>");
             Environment.Exit(2);
         }
-        using var listener = CommandHost.Start(args[0], args.Length > 1 ? args[1] : Path.Combine(AppContext.BaseDirectory, CommandHost.UsersFile));
+        using var listener = CommandHost.Start(args[0], Path.Combine(AppContext.BaseDirectory, CommandHost.UsersFile));
         Console.WriteLine("Almanac command host on " + listener.Prefixes.First());
         Thread.Sleep(Timeout.Infinite);
     }
@@ -157,7 +157,7 @@ public sealed class CommandHost
                 return new JsonObject
                 {
                     ["items"] = new JsonArray(_schools.OfType<JsonObject>()
-                        .Where(school => (Text(school, "type") ?? "school") == type &&
+                        .Where(school => (Text(school, "institutionType") ?? "school") == type &&
                             new[] { "shortName", "wholeName", "city" }.Any(key => Text(school, key)?.Contains(search, StringComparison.OrdinalIgnoreCase) == true))
                         .Select(school => (JsonNode)new JsonObject
                         {
@@ -210,7 +210,7 @@ public sealed class CommandHost
 
     /// <summary>
     /// The user's write-recovery journal (server scope to entry, as WriteRecovery sends them). A scope
-    /// holds one request: the same request and content again is a replay, anything else a conflict.
+    /// holds one request; another reserve on it is a conflict.
     /// An anchor completes only for a write this host did; finish and abandon release a held lease.
     /// </summary>
     JsonObject Journal(int userId, JsonObject data)
@@ -232,15 +232,9 @@ public sealed class CommandHost
                 var entry = data["entry"] as JsonObject;
                 if (scope == "" || Text(entry, "RequestId") is null || Text(entry, "Hash") is null || Text(entry, "Lease") is null)
                     throw new Refusal("write-recovery-invalid");
-                if (held is not null)
-                {
-                    if (Text(held, "RequestId") != Text(entry, "RequestId") || Text(held, "Hash") != Text(entry, "Hash"))
-                        throw new Refusal("write-recovery-conflict");
-                    held["Lease"] = Text(entry, "Lease");
-                }
-                else journal[scope] = entry!.DeepClone();
-                answer["reserved"] = journal[scope]!.DeepClone();
-                answer["replay"] = held is not null;
+                if (held is not null) throw new Refusal("write-recovery-conflict");
+                journal[scope] = entry!.DeepClone();
+                answer["reserved"] = entry.DeepClone();
                 break;
             case "complete" or "confirm":
                 var completed = Holds() && _done.Contains(Text(data, "requestId")!);
@@ -258,7 +252,7 @@ public sealed class CommandHost
         return answer;
     }
 
-    /// <summary>Support tickets (root.data): create 310, list 311, get 312, reply 313, mark read 315; a user sees their own.</summary>
+    /// <summary>Support tickets (root.data): create 310, list 311, get 312, reply 313; a user sees their own.</summary>
     JsonObject Tickets(JsonObject user, int userId, JsonObject request, string requestId)
     {
         var answer = new JsonObject { ["Success"] = true };
@@ -291,13 +285,10 @@ public sealed class CommandHost
                 break;
             case 311:
                 var filter = request["Feedback_Filter"] as JsonObject;
-                var search = Text(filter, "Search");
                 answer["tickets"] = new JsonArray(_tickets
                     .Where(ticket => Number(ticket, "user_id") == userId &&
                         (Text(filter, "CompanyGuid") is not { } company || Text(ticket, "company_guid") == company || SameGuid(Text(ticket, "company_guid"), company)) &&
-                        (Text(filter, "ContextKey") is not { } context || Text(ticket, "context_key") == context) &&
-                        (Text(filter, "Status") is not { } state || Text(ticket, "status") == state) &&
-                        (string.IsNullOrWhiteSpace(search) || Text(ticket, "title")!.Contains(search, StringComparison.OrdinalIgnoreCase)))
+                        (Text(filter, "ContextKey") is not { } context || Text(ticket, "context_key") == context))
                     .OrderByDescending(ticket => Text(ticket, "updated_at")).ThenByDescending(ticket => Number(ticket, "id"))
                     .Take((int)Math.Clamp(Number(filter, "Limit") ?? 100, 1, 100))
                     .Select(ticket => ticket.DeepClone()).ToArray());
@@ -313,17 +304,6 @@ public sealed class CommandHost
                 if (string.IsNullOrWhiteSpace(Text(reply, "Description"))) throw new Refusal("feedback-message-required");
                 answer["ticket"] = replied.DeepClone();
                 answer["messages"] = new JsonArray(Message(user, replied, Text(reply, "Description")!).DeepClone());
-                break;
-            case 315:
-                var read = Own(Number(input, "TicketId"));
-                var ids = (input!["MessageIds"] as JsonArray ?? []).Select(id => id?.GetValue<long>()).ToHashSet();
-                var receipts = new JsonArray();
-                foreach (var message in _messages[Number(read, "id")!.Value].Where(message => ids.Contains(Number(message, "id")) && Text(message, "author_type") == "admin"))
-                {
-                    message["read_at"] ??= Now;
-                    receipts.Add(new JsonObject { ["id"] = Number(message, "id"), ["read_at"] = Text(message, "read_at") });
-                }
-                answer["messages"] = receipts;
                 break;
             default:
                 throw new Refusal("unknown-operation");

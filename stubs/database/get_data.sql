@@ -4,10 +4,12 @@
 -- and in the company database), which User_Connection.Get_Single_JSON calls.
 -- get_data does Login (1 and 201), ReadData (2), Insert (5), Update (6) and Delete (7); any other
 -- operation answers Success false naming it. Filter, Order and Limit are SQL text, as 001 sends them.
--- `00_x`.companies is the stand-in's own list of companies that Login joins to user_connection.
+-- `00_x`.companies is the stand-in's own list of companies that Login joins to user_connection; each
+-- connection's Server_Address is this machine's host name (@@hostname), not a loopback address,
+-- which 001 would send to its local (DPAPI) route.
 
 CREATE TABLE `00_x`.companies (id INT AUTO_INCREMENT PRIMARY KEY, company_id VARCHAR(64) UNIQUE,
-  short_name VARCHAR(200), `database` VARCHAR(64), server_address VARCHAR(100));
+  short_name VARCHAR(200), `database` VARCHAR(64));
 
 DELIMITER $$
 
@@ -15,6 +17,7 @@ DELIMITER $$
 CREATE PROCEDURE `00`.read_table_json(IN db TEXT, IN tbl TEXT, IN filter TEXT, IN ord TEXT, IN lim TEXT, OUT rows_json LONGTEXT)
 BEGIN
   DECLARE cols TEXT;
+  SET SESSION group_concat_max_len = 1073741824;
   SELECT GROUP_CONCAT(QUOTE(column_name), ', `', REPLACE(column_name, '`', '``'), '`' ORDER BY ordinal_position)
     INTO cols FROM information_schema.columns WHERE table_schema = db AND table_name = tbl;
   IF cols IS NULL THEN
@@ -53,7 +56,6 @@ main: BEGIN
   DECLARE i INT DEFAULT 0;
   DECLARE db, tbl, filter, ord, lim, target TEXT;
   DECLARE rows_json, tables_data LONGTEXT;
-  SET SESSION group_concat_max_len = 1073741824;
   SELECT id INTO signed_in FROM `00_x`.users
     WHERE `user` = JSON_VALUE(data_in, '$.Username') AND passw = SHA2(JSON_VALUE(data_in, '$.Password'), 256) LIMIT 1;
   IF signed_in IS NULL THEN
@@ -68,7 +70,7 @@ main: BEGIN
         'Connections', JSON_EXTRACT(COALESCE((
           SELECT JSON_ARRAYAGG(JSON_OBJECT('ID', uc.id, 'User_ID', uc.user_id, 'Company_ID', uc.company_id,
             'Role', uc.role, 'warehouse_id', uc.warehouse_id, 'User_OK', uc.user_ok, 'Company_OK', uc.company_ok,
-            'Short_Name', c.short_name, 'Database', c.`database`, 'Server_Address', c.server_address))
+            'Short_Name', c.short_name, 'Database', c.`database`, 'Server_Address', @@hostname))
           FROM `00_x`.user_connection uc JOIN `00_x`.companies c ON c.company_id = uc.company_id
           WHERE uc.user_id = u.id AND COALESCE(uc.user_ok, 1) = 1 AND COALESCE(uc.company_ok, 1) = 1), '[]'), '$'))
       FROM `00_x`.users u WHERE u.id = signed_in), '$'));

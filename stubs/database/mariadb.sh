@@ -23,8 +23,12 @@ start)
   mariadb-install-db --no-defaults "${user_opt[@]}" --datadir="$run/data" --lower-case-table-names=1 \
     --skip-test-db --auth-root-authentication-method=socket >"$run/install.log" 2>&1 \
     || { cat "$run/install.log"; exit 1; }
+  # Login names this machine by its host name (get_data.sql): listen where that name leads too
+  # when it is another loopback address, such as Debian's 127.0.1.1.
+  bind=127.0.0.1; named="$(getent hosts "$(hostname)" | awk '{print $1; exit}')"
+  case "$named" in 127.0.0.1|"") ;; 127.*) bind="$bind,$named" ;; esac
   mariadbd --no-defaults "${user_opt[@]}" --datadir="$run/data" --socket="$run/mysql.sock" \
-    --bind-address=127.0.0.1 --port=3306 --lower-case-table-names=1 --skip-log-bin \
+    --bind-address="$bind" --port=3306 --lower-case-table-names=1 --skip-log-bin \
     --log-error="$run/error.log" --pid-file="$run/mariadbd.pid" >>"$run/error.log" 2>&1 &
   echo $! >"$run/pid"
   for _ in $(seq 60); do

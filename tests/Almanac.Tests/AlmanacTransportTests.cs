@@ -11,6 +11,7 @@ namespace Almanac.Tests;
 /// The command transport against a listener on 127.0.0.1 that answers as the host would, and the
 /// checks the transport and the access rules rest on.
 /// </summary>
+[Collection(CommandsEndpointCollection.Name)]
 public class AlmanacTransportTests
 {
     /// <summary>Answers one command with the envelope the host sends, after handing the request to the test.</summary>

@@ -1,3 +1,8 @@
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Runtime.CompilerServices;
+using System.Text;
 using Almanac;
 using Newtonsoft.Json.Linq;
 using root;
@@ -5,7 +10,11 @@ using Xunit;
 
 namespace Almanac.Tests;
 
-/// <summary>The access check every kindergarten and centre request passes before it is sent.</summary>
+/// <summary>
+/// The access check every kindergarten and centre request passes before it is sent; the admission
+/// save points ALMANAC_COMMANDS_ENDPOINT at a listener, so the class runs with the endpoint tests.
+/// </summary>
+[Collection(CommandsEndpointCollection.Name)]
 public class KindergartenAccessTests
 {
     static readonly JObject Managing = new() { ["canManage"] = true, ["canPrepareAdmissions"] = true };
@@ -34,17 +43,70 @@ public class KindergartenAccessTests
     }
 
     [Fact]
-    public void TheAdmissionSaveAsTheEditorSendsItPassesForAPreparingRole()
+    public async Task TheEditorsApplicationSaveSendsAdmissionSaveWithItsParentEnrollmentAndRequestId()
     {
-        // The request AdmissionEditor.SaveAsync sends: the record's id, revision and request id,
-        // the kind, parent and enrolment, and the form's fields.
-        var request = new JObject
+        // A director of an education centre whose profile lets it prepare admissions, as the
+        // workspace holds it after opening the institution.
+        var service = new KindergartenService(new User { ID = 7, Username = "kindergarten-admissions", Password = "secret" },
+            new User_Connection { Company_ID = "3f2504e0-4f89-11d3-9a0c-0305e82c3301", Role = User_Role.Direktor });
+        Set(service, "_contractProfile", JObject.Parse("""{"institutionType":"education_center","revision":1,"canManage":true,"canPrepareAdmissions":true,"educationCenterVersion":1,"centerAdmissionVersion":1,"modules":[]}"""));
+        Set(service, "_profileReadAt", System.Diagnostics.Stopwatch.GetTimestamp());
+        var page = (NativeWorkspacePage)RuntimeHelpers.GetUninitializedObject(typeof(NativeWorkspacePage));
+        Set(page, "_service", service);
+        // The application editor of a new record under an enrolment, with the guardian the search applied.
+        var editorType = typeof(NativeWorkspacePage).GetNestedType("AdmissionEditor", BindingFlags.NonPublic)!;
+        var editor = Activator.CreateInstance(editorType)!;
+        foreach (var (name, value) in new (string, object?)[] { ("page", page), ("kind", "application"), ("values", new JObject()), ("choices", new JArray()),
+            ("guardianId", "31"), ("guardianChildId", "5"), ("parent", new JObject { ["id"] = 12, ["enrollmentId"] = 40 }) })
+            editorType.GetField(name)!.SetValue(editor, value);
+        var fields = new JObject { ["child_id"] = "5", ["first_name"] = "Ана", ["end_date"] = "2026-06-30", ["service"] = "Образовни услуги", ["_requestId"] = "0f8fad5b-d9cb-469f-a165-70867728950e" };
+
+        // A host that keeps the write-recovery journal and refuses the admission after reading it.
+        var probe = new TcpListener(IPAddress.Loopback, 0);
+        probe.Start();
+        var url = $"http://127.0.0.1:{((IPEndPoint)probe.LocalEndpoint).Port}/api/commands/";
+        probe.Stop();
+        using var host = new HttpListener();
+        host.Prefixes.Add(url);
+        host.Start();
+        var endpoint = Environment.GetEnvironmentVariable(AlmanacApiClient.EndpointVariable);
+        Environment.SetEnvironmentVariable(AlmanacApiClient.EndpointVariable, url);
+        JObject? sent = null;
+        try
         {
-            ["id"] = 0, ["revision"] = 0, ["requestId"] = "0f8fad5b-d9cb-469f-a165-70867728950e", ["kind"] = "application",
-            ["parentId"] = 0, ["enrollmentId"] = 0, ["fields"] = new JObject { ["first_name"] = "Ана", ["year"] = "2025/2026" },
-            ["action"] = "admission_save",
-        };
-        DesktopAccessPolicy.RequireKindergarten(User_Role.Direktor, request, Managing);
-        Assert.Throws<DesktopAccessException>(() => DesktopAccessPolicy.RequireKindergarten(User_Role.Direktor, request, new JObject { ["canManage"] = true }));
+            var save = (Task)editorType.GetMethod("SaveAsync", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(editor, [fields])!;
+            while (!save.IsCompleted)
+            {
+                var next = host.GetContextAsync();
+                if (await Task.WhenAny(next, save, Task.Delay(10000)) != next) break;
+                var context = await next;
+                using var reader = new StreamReader(context.Request.InputStream);
+                var request = JObject.Parse(await reader.ReadToEndAsync());
+                var data = (JObject)request["data"]!;
+                var answer = new JObject { ["schemaVersion"] = 1, ["messageId"] = request["messageId"], ["operation"] = request["operation"], ["sentAtUtc"] = DateTimeOffset.UtcNow.ToString("O") };
+                if (request.Value<string>("operation") == "almanac.kindergarten") { sent = data; answer["status"] = "failed"; answer["error"] = new JObject { ["code"] = "access-denied" }; }
+                else { answer["status"] = "completed"; answer["data"] = new JObject { ["recoveryVersion"] = 1, ["entries"] = new JObject(), ["reserved"] = data["entry"], ["replay"] = false }; }
+                var body = Encoding.UTF8.GetBytes(answer.ToString());
+                await context.Response.OutputStream.WriteAsync(body);
+                context.Response.Close();
+            }
+            Assert.Equal("access-denied", (await Assert.ThrowsAsync<AlmanacApiException>(() => save)).Code);
+        }
+        finally
+        {
+            Environment.SetEnvironmentVariable(AlmanacApiClient.EndpointVariable, endpoint);
+        }
+
+        Assert.NotNull(sent);
+        Assert.Equal("admission_save", sent.Value<string>("action"));
+        Assert.Equal("application", sent.Value<string>("kind"));
+        Assert.Equal(12, sent.Value<long>("parentId"));
+        Assert.Equal(40, sent.Value<long>("enrollmentId"));
+        Assert.Equal("0f8fad5b-d9cb-469f-a165-70867728950e", sent.Value<string>("requestId"));
+        Assert.Equal("31", sent["fields"]!.Value<string>("guardian_id"));
+        Assert.Null(sent["fields"]!["_requestId"]);
     }
+
+    static void Set(object target, string field, object value) =>
+        target.GetType().GetField(field, BindingFlags.NonPublic | BindingFlags.Instance)!.SetValue(target, value);
 }

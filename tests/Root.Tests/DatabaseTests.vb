@@ -3,7 +3,7 @@ Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' The rows the database tests share on the MariaDB that stubs/database/mariadb.sh starts, which
-''' ROOT_DB_SERVER points 001 at: a user with one connection to company_1, and three settings rows.
+''' ROOT_DB_SERVER points 001 at: a user with one connection to company_1, and four settings rows.
 ''' </summary>
 Public Class RootDatabaseFixture
     Public Const Username As String = "db_tester"
@@ -22,7 +22,7 @@ Public Class RootDatabaseFixture
                 "INSERT INTO `00_x`.users (`user`, passw, name) VALUES (@user, SHA2(@password, 256), @user); " &
                 "INSERT INTO `00_x`.companies (company_id, short_name, `database`) VALUES (@company, @company, 'company_1'); " &
                 "INSERT INTO `00_x`.user_connection (user_id, company_id, role) VALUES ((SELECT id FROM `00_x`.users WHERE `user` = @user), @company, @role); " &
-                "INSERT INTO company_1.my_settings (section, key0, value) VALUES (@section, 'a', '1'), (@section, 'b', '2'), (@section, 'c', '3');", connection)
+                "INSERT INTO company_1.my_settings (section, key0, value) VALUES (@section, 'a', '1'), (@section, 'b', '2'), (@section, 'c', '3'), (@section, 'd', '4');", connection)
                 command.Parameters.AddWithValue("@company", "db-test-company")
                 command.Parameters.AddWithValue("@user", Username)
                 command.Parameters.AddWithValue("@password", Password)
@@ -66,7 +66,7 @@ Public Class RootDatabaseTests
 
     <Fact>
     Public Sub GetRecordsAppliesFilterOrderAndLimit()
-        Dim rows = JArray.Parse(SignIn().Get_Records("my_settings", "section = 'db-test'", "key0 desc", "2"))
+        Dim rows = JArray.Parse(SignIn().Get_Records("my_settings", "section = 'db-test' and key0 <> 'd'", "key0 desc", "2"))
         Assert.Equal({"c", "b"}, rows.Select(Function(row) CStr(row("key0"))))
     End Sub
 
