@@ -26,6 +26,8 @@ start)
   # Login names this machine by its host name (get_data.sql): listen where that name leads too
   # when it is another loopback address, such as Debian's 127.0.1.1.
   bind=127.0.0.1; named="$(getent hosts "$(hostname)" | awk '{print $1; exit}')"
+  # A host name that leads nowhere is given this machine's loopback address.
+  [ -n "$named" ] || echo "127.0.0.1 $(hostname)" | $sudo tee -a /etc/hosts >/dev/null
   case "$named" in 127.0.0.1|"") ;; 127.*) bind="$bind,$named" ;; esac
   mariadbd --no-defaults "${user_opt[@]}" --datadir="$run/data" --socket="$run/mysql.sock" \
     --bind-address="$bind" --port=3306 --lower-case-table-names=1 --skip-log-bin \
