@@ -102,7 +102,7 @@ CREATE TABLE warrant_groups (id INT AUTO_INCREMENT PRIMARY KEY);
 CREATE TABLE warrant_sub_groups (id INT AUTO_INCREMENT PRIMARY KEY);
 CREATE TABLE log_documents (id INT AUTO_INCREMENT PRIMARY KEY, document_id INT, document_uid INT,
   document_number INT, source_table VARCHAR(100), user_id INT, operation VARCHAR(100), old_value TEXT,
-  new_value TEXT, value TEXT, pc_name VARCHAR(100), systime DATETIME DEFAULT CURRENT_TIMESTAMP);
+  new_value TEXT, value TEXT, pc_name VARCHAR(100));
 CREATE TABLE markici (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), amount DECIMAL(18,2), user_id INT,
   systime DATETIME DEFAULT CURRENT_TIMESTAMP);
 CREATE TABLE waiters (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(100), surname VARCHAR(100),

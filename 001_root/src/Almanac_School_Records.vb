@@ -6,10 +6,6 @@ Public Class Almanac_Subject
     Public Property ID As Integer
     Public Property Code As String
     Public Property Title As String
-
-    Public Overrides Function ToString() As String
-        Return Title
-    End Function
 End Class
 
 Public Class Almanac_Student
@@ -51,7 +47,6 @@ Public Class Almanac_Staff
 End Class
 
 Public Class Almanac_Event
-    Public Property ID As Integer
     Public Property Title As String
     Public Property Event_Date As String
     Public Property Start_Time As String

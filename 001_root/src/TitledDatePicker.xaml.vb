@@ -12,7 +12,7 @@ Public Class TitledDatePicker
 
     Public Shared ReadOnly TitleProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(Title), GetType(String),
-                                    GetType(TitledDatePicker), New PropertyMetadata("Датум"))
+                                    GetType(TitledDatePicker), New PropertyMetadata(String.Empty))
 
     ''' <summary>
     ''' Outer bindings write the user's choice back without needing Mode=TwoWay. Nothing means no

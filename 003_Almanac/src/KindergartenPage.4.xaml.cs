@@ -447,9 +447,9 @@ public sealed partial class KindergartenPage
                                 ["id"] = (long)row["id"],
                                 ["version"] = (long)row["revision"],
                                 ["fields"] = fields,
-                                ["decision_number"] = decision.Text.Trim() is { Length: > 0 } number ? number : null,
-                                ["decision_reason"] = reason.Text.Trim() is { Length: > 0 } because ? because : null,
-                                ["document_reference"] = original.Text.Trim() is { Length: > 0 } signed ? signed : null
+                                ["decision_number"] = ValueControls.NullableText(decision),
+                                ["decision_reason"] = ValueControls.NullableText(reason),
+                                ["document_reference"] = ValueControls.NullableText(original)
                             });
                     _status.Message = T("Податокот е зачуван.");
                     _status.IsOpen = true;

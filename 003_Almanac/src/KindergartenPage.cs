@@ -335,8 +335,7 @@ public sealed partial class KindergartenPage : Page
             _tools.Children.Add(Button("Извези годишен документ", () => _ = ExportDocumentAsync()));
             _tools.Children.Add(Button("Печати годишен документ", () => _ = PrintAsync(true)));
         }
-        // Previous only moves back through rows already bound, while Next may fetch more rows from
-        // the server.
+        // Previous and Next only move through the rows already loaded.
         _previous = ToolbarButton("Претходна", "\uE76B", () => { _page--; BindRecords(); });
         _next = ToolbarButton("Следна", "\uE76C", NextPage);
         // NaN lets the page summary size itself outside the compact toolbar.

@@ -145,8 +145,8 @@ namespace Almanac
                 }
                 finally
                 {
-                    // lht(false) runs on every exit path, including the disposed return and the
-                    // contract exception, to pair with lht(true) above.
+                    // SetBusy(false) runs on every exit path, including the disposed return and the
+                    // contract exception, to pair with SetBusy(true) above.
                     SetBusy(false);
                 }
             }

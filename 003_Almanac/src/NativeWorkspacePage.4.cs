@@ -317,7 +317,7 @@ public sealed partial class NativeWorkspacePage
             // in one test, leaving program null.
             var program = (uint)selected < (uint)programs.Length ? programs[selected] : null;
             var ready = Array.Empty<SubjectCurriculumLesson>();
-            // Only admission versions that pass AdmissionReady contribute lessons; their
+            // Only admission versions that pass ActiveCurriculumRecord contribute lessons; their
             // curriculum entries are concatenated in order, so duplicates across versions are
             // kept.
             foreach (var version in (subject.Value<object>("admissions") as IEnumerable<object?>

@@ -310,35 +310,14 @@ public sealed partial class NativeWorkspacePage
     }
 
     /// <summary>
-    /// A plain action button for a result list; the key names it for automation and the style,
-    /// when given, marks the recommended choice.
+    /// A plain action button for a result list; the key names it for automation.
     /// </summary>
-    Button Button(string key, string text, Action click, Style? style = null)
+    Button Button(string key, string text, Action click)
     {
         var button = new Button { Content = text, HorizontalAlignment = HorizontalAlignment.Stretch, HorizontalContentAlignment = HorizontalAlignment.Left };
         if (key.Length > 0) Microsoft.UI.Xaml.Automation.AutomationProperties.SetAutomationId(button, key);
-        if (style is not null) button.Style = style;
         button.Click += (_, _) => click();
         return button;
-    }
-
-    private static class Styles
-    {
-        internal static Style Recommended => (Style)Application.Current.Resources["AccentButtonStyle"];
-    }
-
-    /// <summary>
-    /// Shows a dialog the caller built, counted as the page's one open dialog.
-    /// </summary>
-    async Task<ContentDialogResult> PresentEditDialogAsync(ContentDialog dialog)
-    {
-        _dialogs++;
-        try
-        {
-            dialog.RequestedTheme = ActualTheme;
-            return await dialog.ShowAsync();
-        }
-        finally { _dialogs--; }
     }
 
     /// <summary>

@@ -107,6 +107,11 @@ namespace Almanac
             };
         }
 
+        /// <summary>
+        /// A box's trimmed text, or null when it is empty.
+        /// </summary>
+        internal static string? NullableText(TextBox text) => text.Text.Trim() is { Length: > 0 } value ? value : null;
+
         static string TextValue(TextBox text)
         {
             string value = text.Text.Trim();
@@ -552,7 +557,7 @@ namespace Almanac
             string operation,
             object data,
             Guid? messageId = null,
-            bool reconcileRead = true,
+            bool mutation = true,
             Func<Guid, Newtonsoft.Json.Linq.JObject, System.Threading.Tasks.Task>
                 beforeAcknowledge = null,
             Func<System.Threading.Tasks.Task> beforeSend = null)
@@ -565,7 +570,7 @@ namespace Almanac
                 messageId,
                 user.Username == GoogleUsername ? GoogleToken : null,
                 user.Username == GoogleUsername ? GoogleSession : null,
-                reconcileRead,
+                mutation,
                 user.ID,
                 beforeAcknowledge,
                 beforeSend);

@@ -43,7 +43,7 @@ public sealed class CommandHost
     readonly JsonArray _schools;
     readonly Dictionary<int, JsonObject> _journals = [];
     readonly HashSet<string> _done = [];
-    readonly List<(int UserId, string Guid, string At)> _requests = [];
+    readonly List<(int UserId, string Guid)> _requests = [];
     readonly List<JsonObject> _tickets = [];
     readonly Dictionary<long, List<JsonObject>> _messages = [];
     long _lastMessage;
@@ -152,7 +152,6 @@ public sealed class CommandHost
                 };
             case "almanac.school.search":
                 var search = Text(data, "searchText")?.Trim() ?? "";
-                if (search.Length < 2) throw new Refusal("search-text-required");
                 var type = Text(data, "type") ?? "school";
                 return new JsonObject
                 {
@@ -163,7 +162,6 @@ public sealed class CommandHost
                         {
                             ["guid"] = Text(school, "guid"),
                             ["shortName"] = Text(school, "shortName"),
-                            ["wholeName"] = Text(school, "wholeName"),
                             ["city"] = Text(school, "city"),
                             ["connectionStatus"] = Status(user, Text(school, "guid"))
                         }).ToArray())
@@ -173,10 +171,9 @@ public sealed class CommandHost
                 if (School(guid) is null) throw new Refusal("school-not-found");
                 var status = Status(user, guid);
                 if (status != "available") throw new Refusal(status == "connected" ? "connection-exists" : "connection-already-requested");
-                var at = Now;
-                _requests.Add((userId, guid!, at));
+                _requests.Add((userId, guid!));
                 _done.Add(requestId);
-                return new JsonObject { ["companyGuid"] = guid, ["status"] = "requested", ["requestedAtUtc"] = at };
+                return new JsonObject { ["companyGuid"] = guid, ["status"] = "requested" };
             case "almanac.write-recovery":
                 return Journal(userId, data);
             case "root.data":
@@ -265,12 +262,11 @@ public sealed class CommandHost
                 var scope = Text(input, "CompanyGuid");
                 if (scope != $"user:{userId}" && !user["schools"]!.AsArray().Any(link => SameGuid(Text(link, "guid"), scope)))
                     throw new Refusal("feedback-access-denied");
-                if (string.IsNullOrWhiteSpace(Text(input, "Title"))) throw new Refusal("feedback-title-required");
                 var created = Now;
                 var ticket = new JsonObject
                 {
                     ["id"] = (long)_tickets.Count + 1, ["user_id"] = (long)userId, ["title"] = Text(input, "Title")!.Trim(),
-                    ["status"] = "open", ["category"] = Text(input, "Category"), ["priority"] = Text(input, "Priority"),
+                    ["status"] = "open", ["priority"] = Text(input, "Priority"),
                     ["created_at"] = created, ["updated_at"] = created, ["company_guid"] = scope,
                     ["company_name"] = Text(input, "CompanyName"), ["context_key"] = Text(input, "ContextKey"),
                     ["context_title"] = Text(input, "ContextTitle"), ["context_route"] = Text(input, "ContextRoute"),
@@ -300,10 +296,7 @@ public sealed class CommandHost
                 break;
             case 313:
                 var reply = request["Feedback_Message"] as JsonObject;
-                var replied = Own(Number(reply, "TicketId"));
-                if (string.IsNullOrWhiteSpace(Text(reply, "Description"))) throw new Refusal("feedback-message-required");
-                answer["ticket"] = replied.DeepClone();
-                answer["messages"] = new JsonArray(Message(user, replied, Text(reply, "Description")!).DeepClone());
+                Message(user, Own(Number(reply, "TicketId")), Text(reply, "Description") ?? "");
                 break;
             default:
                 throw new Refusal("unknown-operation");
@@ -312,7 +305,7 @@ public sealed class CommandHost
         return answer;
     }
 
-    JsonObject Message(JsonObject user, JsonObject ticket, string body)
+    void Message(JsonObject user, JsonObject ticket, string body)
     {
         var message = new JsonObject
         {
@@ -323,6 +316,5 @@ public sealed class CommandHost
         _messages[Number(ticket, "id")!.Value].Add(message);
         ticket["last_message"] = body;
         ticket["updated_at"] = Text(message, "created_at");
-        return message;
     }
 }

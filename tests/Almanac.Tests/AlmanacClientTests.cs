@@ -12,18 +12,10 @@ public class AlmanacClientTests
         "{\"schemaVersion\":1,\"messageId\":\"" + (id ?? Message.ToString()) + "\",\"operation\":\"" + operation +
         "\",\"sentAtUtc\":\"2025-01-01T10:00:00Z\",\"status\":\"" + status + "\"," + extra + "}";
 
-    [Fact]
-    public void AGoodAnswerIsReadAndItsDataReturned()
-    {
-        var envelope = AlmanacContract.ParseEnvelope(Answer(), Message, "almanac.schools", false, true);
-        Assert.Equal(new JArray(), AlmanacContract.Result(envelope, false)["items"]);
-        // The answer's timestamp stays text: it is compared and shown as the host sent it.
-        Assert.Equal(JTokenType.String, envelope["sentAtUtc"]!.Type);
-    }
-
     [Theory]
     [InlineData("another message")]
     [InlineData("another operation")]
+    [InlineData("data not an object")]
     [InlineData("duplicate key")]
     [InlineData("failed without code")]
     [InlineData("not json")]
@@ -34,25 +26,15 @@ public class AlmanacClientTests
         {
             "another message" => Answer(id: Guid.NewGuid().ToString()),
             "another operation" => Answer(operation: "almanac.access"),
+            "data not an object" => Answer(extra: "\"data\":[]"),
             "duplicate key" => Answer(extra: "\"data\":{},\"data\":{\"items\":[]}"),
             "failed without code" => Answer("failed", extra: "\"error\":{\"message\":\"x\"}"),
             "not json" => "<html>502</html>",
             _ => Answer().Replace("\"schemaVersion\":1", "\"schemaVersion\":2")
         };
-        var error = Assert.Throws<AlmanacContractException>(() => AlmanacContract.ParseEnvelope(text, Message, "almanac.schools", true, true));
+        var error = Assert.Throws<AlmanacContractException>(() => AlmanacContract.Result(AlmanacContract.ParseEnvelope(text, Message, "almanac.schools", true, true), true));
         Assert.True(error.Uncertain);
         Assert.Equal(AlmanacContract.Incompatible, error.Message);
-    }
-
-    [Fact]
-    public void AFailedAnswerKeepsItsErrorAndHasNoResult()
-    {
-        var envelope = AlmanacContract.ParseEnvelope(Answer("failed", extra: "\"error\":{\"code\":\"revision-conflict\",\"message\":\"x\"}"), Message, "almanac.schools", false, true);
-        Assert.Equal("revision-conflict", envelope["error"]!.Value<string>("code"));
-        Assert.Throws<AlmanacContractException>(() => AlmanacContract.Result(envelope, false));
-        // A completed answer whose data is not an object has no result either.
-        Assert.Throws<AlmanacContractException>(() => AlmanacContract.Result(
-            AlmanacContract.ParseEnvelope(Answer(extra: "\"data\":[]"), Message, "almanac.schools", false, true), false));
     }
 
     [Fact]

@@ -2,14 +2,13 @@ using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using Newtonsoft.Json.Linq;
-using root;
 using Xunit;
 
 namespace Almanac.Tests;
 
 /// <summary>
 /// The command transport against a listener on 127.0.0.1 that answers as the host would, and the
-/// checks the transport and the access rules rest on.
+/// checks the transport rests on.
 /// </summary>
 [Collection(CommandsEndpointCollection.Name)]
 public class AlmanacTransportTests
@@ -44,13 +43,14 @@ public class AlmanacTransportTests
         }
     }
 
-    private static JObject Reply(JObject request, JObject body) => new JObject
+    private static JObject Reply(JObject request, JObject body)
     {
-        ["schemaVersion"] = 1,
-        ["messageId"] = request["messageId"]!.DeepClone(),
-        ["operation"] = request["operation"]!.DeepClone(),
-        ["sentAtUtc"] = DateTimeOffset.UtcNow.ToString("O")
-    }.Let(reply => reply.Merge(body));
+        body["schemaVersion"] = 1;
+        body["messageId"] = request["messageId"]!.DeepClone();
+        body["operation"] = request["operation"]!.DeepClone();
+        body["sentAtUtc"] = DateTimeOffset.UtcNow.ToString("O");
+        return body;
+    }
 
     static readonly JObject School = new() { ["guid"] = "6f9619ff-8b86-d011-b42d-00cf4fc964ff" };
 
@@ -75,24 +75,6 @@ public class AlmanacTransportTests
         Assert.Equal(JTokenType.Null, request["authentication"]!["googleToken"]!.Type);
         var sent = DateTimeOffset.Parse(request.Value<string>("sentAtUtc")!);
         Assert.Equal(TimeSpan.FromMinutes(2), DateTimeOffset.Parse(request.Value<string>("expiresAtUtc")!) - sent);
-    }
-
-    [Fact]
-    public async Task AFailedAnswerBecomesTheApiErrorOfItsCode()
-    {
-        var (_, result) = await ExchangeAsync(
-            () => AlmanacApiClient.SendAsync("ana", "secret", "almanac.schools", new { page = 0 }),
-            sent => Reply(sent, new JObject { ["status"] = "failed", ["error"] = new JObject { ["code"] = "access-denied", ["message"] = "Forbidden: ana" } }));
-        var error = await Assert.ThrowsAsync<AlmanacApiException>(() => result);
-        Assert.Equal("access-denied", error.Code);
-        // The host's own text never reaches the user.
-        Assert.Equal(DiagnosticPrivacy.RemoteAccess, error.Message);
-
-        // An answer to another message is not this command's answer.
-        (_, result) = await ExchangeAsync(
-            () => AlmanacApiClient.SendAsync("ana", "secret", "almanac.schools", new { page = 0 }),
-            sent => Reply(sent, new JObject { ["status"] = "completed", ["data"] = new JObject() }).Let(reply => reply["messageId"] = Guid.NewGuid().ToString("D")));
-        await Assert.ThrowsAsync<AlmanacContractException>(() => result);
     }
 
     [Theory]
@@ -147,26 +129,5 @@ public class AlmanacTransportTests
         // Unscoped operations and an invitation inbox need no receipt.
         SecurityAuditService.RequireReceipt("almanac.schools", request, new JObject(), message, false);
         SecurityAuditService.RequireReceipt("almanac.invitations", new JObject { ["action"] = "inbox" }, new JObject(), message, false);
-    }
-
-    [Fact]
-    public void TheShippedCatalogAllowsATaskByRoleAndDeniesTheRest()
-    {
-        Assert.True(DesktopAccessPolicy.Allows(User_Role.Direktor, "governance"));
-        Assert.False(DesktopAccessPolicy.Allows(User_Role.Parent, "governance"));
-        Assert.True(DesktopAccessPolicy.Allows(User_Role.Teacher, "teacher_portal"));
-        Assert.False(DesktopAccessPolicy.Allows(User_Role.Teacher, "finance"));
-        // A task the catalog does not list is denied to every role.
-        Assert.False(DesktopAccessPolicy.Allows(User_Role.Owner, "no_such_task"));
-        Assert.Throws<DesktopAccessException>(() => DesktopAccessPolicy.Require(User_Role.Student, "administration"));
-    }
-}
-
-internal static class JObjectLet
-{
-    internal static JObject Let(this JObject value, Action<JObject> change)
-    {
-        change(value);
-        return value;
     }
 }

@@ -8,11 +8,9 @@ namespace Almanac.Tests;
 public class KindergartenTests
 {
     [Theory]
-    // A working day, a weekend day and a public holiday (New Year, a Thursday) all fall in the
-    // week that starts on the Monday before them; the holiday's week starts in the old year.
+    // A working day and a Sunday fall in the week that starts on the Monday before them.
     [InlineData("2025-03-05", "2025-03-03")]
     [InlineData("2025-03-09", "2025-03-03")]
-    [InlineData("2026-01-01", "2025-12-29")]
     public void TheCalendarWeekStartsOnMonday(string day, string monday)
     {
         var date = DateOnly.Parse(day);

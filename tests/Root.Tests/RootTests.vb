@@ -44,9 +44,9 @@ Public Class SalaryCalculatorTests
     End Sub
 
     <Fact>
-    Public Sub GrossBelowMinimumBaseIsChargedOnTheShortfall()
+    Public Sub ContributionBaseIsHeldBetweenTheMinimumScaledByHoursAndTheMaximum()
+        ' Below the minimum the shortfall is charged as well.
         Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 20000D})
-
         Assert.Equal(20000D, result.PaidContributionBase)
         Assert.Equal(10000D, result.AdditionalContributionBase)
         Assert.Equal(3760D, result.ZadPIO)
@@ -55,21 +55,15 @@ Public Class SalaryCalculatorTests
         Assert.Equal(8400D, result.ContributionsTotal)
         Assert.Equal(66.8D, result.PersonalTax)
         Assert.Equal(11533.2D, result.Net)
-    End Sub
 
-    <Fact>
-    Public Sub PartTimeHoursScaleTheMinimumBase()
-        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 20000D, .Working_Hours = 88D})
-
+        ' Half the hours halve the minimum.
+        result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 20000D, .Working_Hours = 88D})
         Assert.Equal(15000D, result.MinimumBase)
         Assert.Equal(0D, result.AdditionalContributionBase)
         Assert.Equal(11, result.WorkingDays)
-    End Sub
 
-    <Fact>
-    Public Sub GrossAboveMaximumBaseIsCappedForContributions()
-        Dim result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 800000D})
-
+        ' Above the maximum only the maximum is charged.
+        result = Calculate(New SalaryEmployeeInput With {.Gross_Sallary = 800000D})
         Assert.Equal(720000D, result.PaidContributionBase)
         Assert.Equal(135360D, result.ZadPIO)
         Assert.Equal(800000D, result.Gross)
