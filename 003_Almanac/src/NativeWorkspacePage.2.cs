@@ -96,7 +96,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 					(int MinimumMonths,int MaximumMonths) ages=default;var groupSelected=groupId!=null&&groupAges.TryGetValue(groupId,out ages);
 					if(birthDate?.Date is{} picked)values["birth_date"]=AlmanacValues.WireDate(picked);
 					var birth=AlmanacValues.PickerDate(values.Value<string>("birth_date"));
-					// No first-commit request gives an approved age exception or a close-age tolerance (README, Gaps): an age fits only inside the group's range.
+					// No approved age exception is read and the close-age tolerance is 0, so an age fits only inside the group's range.
 					JObject? exception=null;const int toleranceMonths=0;
 					var match=AlmanacValues.AgeMatch(birth,AlmanacValues.DateOnlyFromDate(startDate.Date),ages.MinimumMonths,ages.MaximumMonths,toleranceMonths);
 					var years=AlmanacValues.AgeYears(birth,AlmanacValues.DateTimeFromDate(startDate.Date));

@@ -234,11 +234,20 @@ public sealed partial class NativeWorkspacePage
             panel.Children.Add(Text(T("Поплаки") + ": " + (row["complaints_count"]?.ToString() ?? "—"), 15));
             var row2 = new FlowPanel { Spacing = 8 }; panel.Children.Add(row2);
             ActionButton(row2, "Преглед / промена", () => EditYearAsync(row));
+            ActionButton(row2, "Листа за завршување", () => YearPreflightAsync(Id(row)));
             ActionButton(row2, "Историја", () => HistoryAsync("year_history", row));
             // Years move from preparation to open, then to closing, then to the locked state. Any
             // other state, including unknown ones, offers no next step.
             var next = row.Value<string>("state") switch { "preparation" => "year_open", "open" => "year_finish", "closing" => "year_close", _ => null };
             if (next != null) ActionButton(row2, next == "year_open" ? "Отвори воспитна година" : next == "year_finish" ? "Започни завршување" : "Заклучи воспитна година", () => NextYearActionAsync(Id(row), row, next));
         }
+    }
+
+    private async Task YearPreflightAsync(long id)
+    {
+        var data = await _service.PortalAsync("year_check", new JObject { ["id"] = id });
+        var stack = new StackPanel { Spacing = 8 };
+        foreach (var item in Items(data)) stack.Children.Add(item is JObject fields ? FieldsView(fields) : Text(item.ToString()));
+        await ShowReadOnlyDialogAsync("Листа за завршување", stack);
     }
 }

@@ -28,7 +28,7 @@ public sealed partial class NativeWorkspacePage
 
     /// <summary>
     /// Edits a period's name and dates in the period editor ("period_save"). True only when the
-    /// change was saved. No request copies a period, so copyOf opens a new period (README, Gaps).
+    /// change was saved. copyOf is not sent, so a copy opens the editor on a new, empty period.
     /// </summary>
     async Task<bool> PeriodEditAsync(JObject? period, long? copyOf = null) =>
         await CenterPeriodDialogs.ChangeAsync(_service, XamlRoot, ActualTheme, _language, "period_save", period) is not null;

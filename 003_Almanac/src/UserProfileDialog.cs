@@ -10,15 +10,17 @@ using TranslateX;
 namespace Almanac;
 
 /// <summary>
-/// The signed-in user's profile: contact fields, profile language and photo, saved through
-/// user.update and user.profile-picture.update and applied with AlmanacApiClient.ApplySavedProfile;
-/// or sign-out. Returns true when the user signed out.
+/// The signed-in user's profile: contact fields, profile language and photo, read with user.me
+/// before the boxes are filled, saved through user.update and user.profile-picture.update, each
+/// answer applied with AlmanacApiClient.ApplySavedProfile; or sign-out. Returns true when the user
+/// signed out.
 /// </summary>
 internal static class UserProfileDialog
 {
     internal static async Task<bool> ShowAsync(User user, XamlRoot root, ElementTheme theme, LanguageX language, nint owner, Action<LanguageX> applyLanguage)
     {
         string T(string text) => KindergartenService.Translate(text, language);
+        AlmanacApiClient.ApplySavedProfile(user, await AlmanacApiClient.SendAsync(user, "user.me", new { }));
         TextBox Box(string header, string? value, int max) => new() { Header = header, Text = value ?? string.Empty, MaxLength = max };
         var name = Box(T("Име"), user.Name, 80);
         var surname = Box(T("Презиме"), user.Surname, 80);
