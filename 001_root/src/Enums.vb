@@ -156,7 +156,11 @@ End Enum
 ''' <summary>0 takes the parent accountant's plan, as Warrant_Items reads it.</summary>
 Public Enum Konten_Plan_Source
     Accountant = 0
-    Company = 1
+End Enum
+
+''' <summary>The name Warrants compares Konten_Plan_Source with; Company is 0, the parent accountant's plan.</summary>
+Public Enum Konten_Plan_Source_Enum
+    Company = 0
 End Enum
 
 ''' <summary>The gender codes BusTicket stores: 1 none, 2 male, 3 female, 4 child.</summary>

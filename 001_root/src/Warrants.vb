@@ -52,7 +52,7 @@ Public Class Warrants
                 For Each Stavka In Stavki
                     ' Company source means the parent accountant's plan is used. If no entry has
                     ' the number, Find returns the default value.
-                    If XX.Konten_Plan_Source = Konten_Plan_Source.Company Then
+                    If XX.Konten_Plan_Source = Konten_Plan_Source_Enum.Company Then
                         Stavka.Konto = XX.ParentAccountent.Accountant_Plan.List.Find(Function(x) x.Number = Stavka.Account_X)
                     Else
                         Stavka.Konto = XX.Accountant_Plan.List.Find(Function(x) x.Number = Stavka.Account_X)

@@ -30,7 +30,7 @@ start)
   [ -n "$named" ] || echo "127.0.0.1 $(hostname)" | $sudo tee -a /etc/hosts >/dev/null
   case "$named" in 127.0.0.1|"") ;; 127.*) bind="$bind,$named" ;; esac
   mariadbd --no-defaults "${user_opt[@]}" --datadir="$run/data" --socket="$run/mysql.sock" \
-    --bind-address="$bind" --port=3306 --lower-case-table-names=1 --skip-log-bin \
+    --bind-address="$bind" --port=3306 --lower-case-table-names=1 --skip-log-bin --character-set-server=utf8mb4 \
     --log-error="$run/error.log" --pid-file="$run/mariadbd.pid" >>"$run/error.log" 2>&1 &
   echo $! >"$run/pid"
   for _ in $(seq 60); do

@@ -73,21 +73,22 @@ Public Class RootDatabaseTests
     <Fact>
     Public Sub BankAccountAddedIsReadBack()
         Dim accounts As New Bank_Accounts(New Company(Nothing, SignIn()))
-        Dim result = accounts.Register_New_Result("Test bank", "300000000000017", "added by a test")
+        Dim result = accounts.Register_New_Result("Стопанска банка", "300000000000017", "додадена од тест")
         Assert.True(result.Success, result.Message)
 
         accounts.Reload(True)
-        Assert.Equal("300000000000017", accounts.List.Single(Function(account) account.ID = result.Last_Insert_ID).Account)
+        Dim added = accounts.List.Single(Function(account) account.ID = result.Last_Insert_ID)
+        Assert.Equal({"300000000000017", "Стопанска банка", "додадена од тест"}, {added.Account, added.Bank, added.Note})
     End Sub
 
     <Fact>
     Public Sub CompanyDirectSqlWritesAndReadsHotels()
         Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
         Dim hotels As New Hotels(New Company With {.Parent_Connection = connection})
-        Dim name = $"Hotel {Guid.NewGuid():N}"
+        Dim name = $"Хотел {Guid.NewGuid():N}"
 
-        hotels.RegisterItem(name, "Street 1", "1", "Ohrid")
+        hotels.RegisterItem(name, "Улица 1", "1", "Охрид")
 
-        Assert.Equal("Ohrid", hotels.List.Single(Function(hotel) hotel.Name = name).City)
+        Assert.Equal("Охрид", hotels.List.Single(Function(hotel) hotel.Name = name).City)
     End Sub
 End Class
