@@ -1,7 +1,7 @@
 ' The enums the project's classes name. Values that travel as numbers (to the data service, the
 ' database or 003) keep the numbers their callers send, compare or store.
 ' Operation_Type 2 to 40 (ReadData to Operator_Action_Log_List) and User_Role 4 to 22, 26 and 27
-' have no number in the first commit: they are numbered here in order and may differ from the service's.
+' have no number where the code names them: they are numbered here in order and may differ from the service's.
 
 ''' <summary>
 ''' The request kind sent in Data_In. Login sends 1 (201 for a teacher) as a plain number; 003
