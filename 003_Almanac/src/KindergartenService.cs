@@ -48,7 +48,7 @@ static readonly Dictionary<string,string> Types=new(StringComparer.OrdinalIgnore
 public async Task<JObject> PortalAsync(string action,JObject? extra=null){var data=(extra?.DeepClone() as JObject)??new JObject();AlmanacIdentityContract.ValidateInstitutionHint(data,CompanyGuid);data["companyGuid"]=CompanyGuid;data["action"]=action;try{return await ExecuteAsync(data);}finally{if(action=="portal_save"&&extra!=null&&data["expectedPortalScope"]is JToken scope)extra["expectedPortalScope"]=scope.DeepClone();}}
 internal Task<ClientAuditAction> BeginAuditAsync(string module,string kind)=>ClientAuditAction.BeginAsync(cux,CompanyGuid,cuy.Role,module,kind);
 internal void RequireExport(string module){_=CompanyGuid;DesktopAccessPolicy.Require(cuy.Role,"administration");SensitiveDataAccess.RequireModule(cuy.Role,module,SensitiveDataAccess.Operation.Export);}
-internal async Task<List<JObject>> ReadAllAsync(string module,string year="",string state="") => await AlmanacListing.ReadAllAsync(page=>SendAsync("read",module,page:page,year:year,state:state));
+internal async Task<List<JObject>> ReadAllAsync(string module,string year="",string state="",string parentKey="") => await AlmanacListing.ReadAllAsync(page=>SendAsync("read",module,parentKey.Length==0?null:new JObject{["parentKey"]=parentKey},page:page,year:year,state:state));
 /// <summary>
 /// Any response that carries institutionType updates the shared table. A null value is stored as
 /// "school".

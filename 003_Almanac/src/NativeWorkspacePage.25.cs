@@ -179,9 +179,9 @@ public sealed partial class NativeWorkspacePage
                     if (definition is null) throw new DesktopAccessException();
                     
                     detail.Children.Clear();
-                    // No request names a parent key for a read, so attendance is read like every
-                    // other section (README, Gaps).
-                    var records = await AllAsync(sectionModule, sectionParent);
+                    // Attendance is read with an explicit parent key through the service rather
+                    // than through the AllAsync helper.
+                    var records = sectionModule == "ec_attendance" ? await _service.ReadAllAsync(sectionModule, sectionParent, parentKey: sectionColumn) : await AllAsync(sectionModule, sectionParent);
                     if (mode == "overview")
                     {
                         var panel = new CenterChildDossier(_navigation, _service, child, module, CurrentLanguage(), open, () => _ = ShowChildDossierById(module, childId, backToList));
@@ -198,8 +198,45 @@ public sealed partial class NativeWorkspacePage
                     else if (mode == "history")
                     {
                         if (!Admin) throw new DesktopAccessException();
-                        // The child's change history as the host records it, page by page.
-                        detail.Children.Add(await BuildChildHistoryAsync(child, module));
+                        var search = new TextBox { PlaceholderText = T("Публикување, печатење, печатарка, логин или трговско друштво"), HorizontalAlignment = HorizontalAlignment.Stretch };
+                        var ring = new ProgressRing { IsActive = true, Width = 24, Height = 24, HorizontalAlignment = HorizontalAlignment.Left };
+                        detail.Children.Add(ring);
+                        void state()
+                        {
+                            // The search box shows only after loading finishes and only while it
+                            // holds text. Note that removing it whenever it is empty also hides it
+                            // after it is cleared.
+                            if (ring.IsActive || search.Text.Trim().Length == 0) detail.Children.Remove(search);
+                            else if (!detail.Children.Contains(search)) detail.Children.Insert(0, search);
+                        }
+                        async Task renderHistory()
+                        {
+                            var existing = detail.Children.OfType<ChildTimeline>().FirstOrDefault();
+                            // Each search discards the previous timeline before building new ones.
+                            if (existing is not null) { _activeTimeline = null; detail.Children.Remove(existing); }
+                            var query = search.Text.Trim();
+                            if (query.Length > 0)
+                            {
+                                // Walks sections in order and includes each one whose parent is
+                                // the child module, the child's own parent or an already included
+                                // section. This mirrors the visibility chain above.
+                                var historyParent = definitions[module].Value<string>("parent") ?? "";
+                                var visibleParents = new HashSet<string> { module };
+                                if (historyParent.Length > 0) visibleParents.Add(historyParent);
+                                foreach (var moduleName in visible.Values)
+                                    if (visibleParents.Contains(moduleName.Parent))
+                                    {
+                                        visibleParents.Add(moduleName.Module);
+                                        detail.Children.Add(new ChildTimeline(_navigation, _service, definitions[moduleName.Module], await AllAsync(moduleName.Module), T(moduleName.Title), query));
+                                    }
+                            }
+                        state();
+                        }
+                        // A history render is fired on every keystroke without being awaited, so
+                        // overlapping renders can interleave.
+                        search.TextChanged += (_, _) => { state(); _ = renderHistory(); };
+                        await renderHistory();
+                        ring.IsActive = false; state();
                     }
                     else if (section!.Module == "ec_progress")
                     {

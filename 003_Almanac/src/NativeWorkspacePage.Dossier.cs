@@ -17,6 +17,8 @@ public sealed partial class NativeWorkspacePage
     /// </summary>
     awq? _dossierPaths;
 
+    ChildTimeline? _activeTimeline;
+
     LanguageX CurrentLanguage() => _language;
 
     /// <summary>
@@ -108,8 +110,8 @@ public sealed partial class NativeWorkspacePage
         public NativeWorkspacePage page;
 
         /// <summary>
-        /// A new application while the child is still active. No request lists a child's
-        /// documents, so the list is left out (README, Gaps).
+        /// A new application while the child is still active; the panel lists none of the child's
+        /// documents.
         /// </summary>
         internal UIElement CreatePrepareDocumentsPanel(SchoolModuleNavigation navigation, KindergartenService service, LanguageX language, long childId, JObject child, StackPanel detail, Action refresh)
         {
@@ -158,6 +160,28 @@ internal sealed class CenterChildDossier(SchoolModuleNavigation navigation, Kind
         var edit = new Button { Content = T("Преглед / промена") };
         edit.Click += async (_, _) => await open(module, child);
         Children.Add(edit);
+    }
+}
+
+/// <summary>
+/// One section's part of a child's history search: each record with the fields that hold the
+/// searched text.
+/// </summary>
+internal sealed class ChildTimeline : StackPanel
+{
+    internal ChildTimeline(SchoolModuleNavigation navigation, KindergartenService service, JObject definition, List<JObject> rows, string title, string query)
+    {
+        Spacing = 6;
+        Children.Add(new TextBlock { Text = title, FontSize = 18 });
+        foreach (var row in rows)
+        {
+            var hits = (definition["fields"] as JArray ?? []).OfType<JObject>()
+                .Select(field => (Label: field.Value<string>("mk") ?? field.Value<string>("key") ?? "", Value: row["fields"]?.Value<string>(field.Value<string>("key") ?? "") ?? ""))
+                .Where(field => field.Value.Contains(query, StringComparison.CurrentCultureIgnoreCase)).ToArray();
+            if (hits.Length > 0) Children.Add(new TextBlock { Text = string.Join(" · ", hits.Select(hit => KindergartenService.Translate(hit.Label, navigation.Language) + ": " + hit.Value)), TextWrapping = TextWrapping.Wrap });
+        }
+        // A section without a match shows nothing.
+        if (Children.Count == 1) Visibility = Visibility.Collapsed;
     }
 }
 
