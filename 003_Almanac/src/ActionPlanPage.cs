@@ -16,6 +16,7 @@ namespace Almanac
         private List<Priority> _priorities = [];
         private List<PlanAction> _actions = [];
         private string _riskBand = "low";
+        private Almanac_Student? _planStudent;
 
         public ActionPlanPage() => InitializeComponent();
 
@@ -108,6 +109,7 @@ namespace Almanac
                 // subject is optional and is sent as null when none is picked.
                 var result = await _service.SaveAsync(new Almanac_Structure_Data_In { Action = "read_action_plan", Student_ID = student.ID, Subject_ID = subject?.ID });
                 ApplyPlanSource(result);
+                _planStudent = student;
                 ShowStatus(T("Акцискиот план е генериран."), false);
             }
             catch (Exception exception)
@@ -178,8 +180,9 @@ namespace Almanac
             if (_service is null || _busy)
                 return;
             // Save needs a generated plan. Both lists start empty and are filled only by
-            // generation, and the priority list never stays empty after a generation.
-            if (student is null || _priorities.Count == 0 || _actions.Count == 0)
+            // generation, and the priority list never stays empty after a generation. The plan
+            // must have been generated for the student that is selected now.
+            if (student is null || student.ID != _planStudent?.ID || _priorities.Count == 0 || _actions.Count == 0)
             {
                 ShowStatus(T("Прво генерирај акциски план."), true);
                 return;
