@@ -15,6 +15,8 @@ public sealed partial class AdaptivePracticePage : Page
     private SchoolWorkspaceService? _service;
     private Almanac_Structure_Data_Out? _data;
     private Almanac_Curriculum_Question? _question;
+    private Almanac_Student? _questionStudent;
+    private Almanac_Curriculum_Node? _questionSkill;
     private long? _questionStartedAt;
     private LanguageX _language;
     private bool _busy;
@@ -230,6 +232,8 @@ public sealed partial class AdaptivePracticePage : Page
                 Curriculum_Node_ID = skill.ID
             });
             ApplyPracticeResult(result);
+            _questionStudent = student;
+            _questionSkill = skill;
             FeedbackText.Text = T("Одговори на прашањето за да добиеш повратна информација.");
             ShowStatus(T("Практиката е подготвена."), false);
         }
@@ -315,6 +319,8 @@ public sealed partial class AdaptivePracticePage : Page
                 Note = GoalNoteBox.Text
             });
             ApplyPracticeResult(result);
+            _questionStudent = student;
+            _questionSkill = skill;
             BindRecommendations();
             ShowStatus(T("Целта е зачувана."), false);
         }
@@ -334,8 +340,8 @@ public sealed partial class AdaptivePracticePage : Page
 
     private async Task SaveAttemptAsync(bool correct)
     {
-        var student = Selected<Almanac_Student>(StudentBox);
-        var skill = Selected<Almanac_Curriculum_Node>(SkillBox);
+        var student = _questionStudent;
+        var skill = _questionSkill;
         if (_service is null || _busy) return;
         if (student is null || skill is null || _question is null || _question.ID <= 0) { ShowStatus(T("Прво вчитај прашање."), true); return; }
         // The question and response are captured before the await because ApplyPracticeResult
