@@ -43,7 +43,7 @@ internal static class AlmanacValueContract
          if (value.Type == JTokenType.Null || value.Type == JTokenType.String && value.Value<string>() == "") continue;
          // Underscores are dropped before lookup so start_date and startDate match the same entry.
          var key = Key(property.Name);
-         var text = value.ToString();
+         var text = value is JValue scalar ? scalar.ToString(CultureInfo.InvariantCulture) : value.ToString();
          if (Dates.Contains(key) && (value.Type != JTokenType.String || !AlmanacValues.TryWireDate(text, out _))) throw new AlmanacValueException();
          if (Times.Contains(key) && (value.Type != JTokenType.String || !AlmanacValues.TryWireTime(text, out _))) throw new AlmanacValueException();
          // Decimal fields accept a number token as well as a string, since the check runs on the
