@@ -368,7 +368,7 @@ namespace Almanac
                 document.PrintPage += (_, args) =>
                 {
                     var graphics = args.Graphics ?? throw new InvalidOperationException("Printer graphics surface is unavailable.");
-                    graphics.PageUnit = System.Drawing.GraphicsUnit.Point;
+                    graphics.PageUnit = System.Drawing.GraphicsUnit.Display;
                     graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit;
                     using var font = new System.Drawing.Font("Segoe UI", 10);
                     using var header = new System.Drawing.Font("Segoe UI", 15, System.Drawing.FontStyle.Bold);
@@ -384,14 +384,14 @@ namespace Almanac
                         // the first page.
                         var itemFont = index == 0 ? header : font;
                         // Height is measured at the margin width, so wrapped lines take several
-                        // rows; the extra 6 points is the gap between lines.
+                        // rows; the extra 6 hundredths of an inch is the gap between lines.
                         var height = graphics.MeasureString(line, itemFont, args.MarginBounds.Width).Height + 6;
                         // A line that would cross the bottom margin is left for the next page
                         // rather than clipped; the loop breaks without advancing the index.
                         if (y + height > args.MarginBounds.Bottom) break;
                         graphics.DrawString(line, itemFont, brush, new System.Drawing.RectangleF(args.MarginBounds.Left, y, args.MarginBounds.Width, height));
                         // Rounding up keeps y an integer without letting the next line overlap
-                        // this one, e.g. a height of 17.2 points advances y by 18.
+                        // this one, e.g. a height of 17.2 units advances y by 18.
                         y += (int)Math.Ceiling(height);
                         index++;
                     }
