@@ -259,7 +259,7 @@ internal sealed class CenterActivitiesDialog
                 // The list and the detail are reloaded before editing so the editor's roster and
                 // targets match the server. Their fetch errors surface through Run before any
                 // field is built.
-                Button("Промени нацрт", "ActivityEdit", async () => { var list = await _service.TeacherAsync(_page); await _service.GetAsync(activity, page); Editor(activity, list, data); }, true);
+                Button("Промени нацрт", "ActivityEdit", async () => { var list = await _service.TeacherAsync(_page); var fresh = await _service.GetAsync(activity, page); Editor((JObject)fresh["activity"]!, list, fresh); }, true);
                 Button("Објави", "ActivityPublish", () => Decision(activity, "publish"), true);
             }
             if (state == "published") Button("Затвори активност", "ActivityClose", () => Decision(activity, "close"), true);
