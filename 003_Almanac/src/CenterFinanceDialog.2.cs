@@ -42,6 +42,7 @@ internal sealed partial class CenterFinanceDialog
 		// The dialog may have closed while the request was pending, so nothing is added to its
 		// controls after the await.
 		if (_closed) return;
+		foreach (Button old in _chargesHost.Children.OfType<Button>().ToList()) _chargesHost.Children.Remove(old);
 		// On the first page, clear the plain "#id" lines from RenderChargeUsages and the earlier
 		// checkboxes. Later pages append below them.
 		if (before == 0) _chargesHost.Children.Clear();
@@ -64,7 +65,7 @@ internal sealed partial class CenterFinanceDialog
 		if (result.Value<bool>("hasMore"))
 		{
 			Button next = new();
-			// Each further page adds its own "Next" button, and earlier buttons stay in place.
+			// Each further page adds its own "Next" button; the earlier one is removed once the next page has loaded.
 			Wire(next, "Следна", "FinanceNextUsages", () => LoadChargeUsages(result.Value<long>("nextBeforeId")));
 			_chargesHost.Children.Add(next);
 		}
