@@ -302,7 +302,7 @@ internal sealed partial class CenterFinanceDialog
         if (page.Value<bool>("hasMore"))
         {
             var more = new Button();
-            Wire(more, "Следна", "FinanceNextCharges", () => LoadInvoiceCharges(page.Value<long>("nextBeforeId")));
+            Wire(more, "Следна", "FinanceNextCharges", async () => { await LoadInvoiceCharges(page.Value<long>("nextBeforeId")); _chargesHost.Children.Remove(more); });
             _chargesHost.Children.Add(more);
         }
     }
