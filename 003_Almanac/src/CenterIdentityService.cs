@@ -138,10 +138,10 @@ internal sealed class CenterIdentityService
             r["reason"] = reason.Trim();
             r["expectedRevision"] = link?.Value<int>("revision") ?? 0;
             // Renew and unlink take the record revision from the link row; a new link takes it
-            // from the person row.
-            r["expectedRecordRevision"] = selected != null
+            // from the person row, or from the link row when the person is not listed.
+            r["expectedRecordRevision"] = selected != null || person == null
                 ? link!.Value<int>("recordRevision")
-                : person!.Value<int>("revision");
+                : person.Value<int>("revision");
             r["expectedCenterIdentityVersion"] = 1;
             r["requestId"] = Guid.NewGuid().ToString("D");
             // Clears the cached options before sending, so a later change needs a fresh read
