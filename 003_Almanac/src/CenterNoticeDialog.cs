@@ -95,7 +95,7 @@ internal sealed class CenterNoticeDialog
         if (_closed || _busy) return;
         _busy = true; _host.IsEnabled = false; _error.IsOpen = false;
         try { await work(); }
-        catch (Exception ex) { Reset(); DiagnosticPrivacy.Record(DiagnosticPrivacy.Event.EditorFailure, ex); _error.Message = PortalErrorLocalization.Message(ex, _language); _error.Severity = InfoBarSeverity.Error; _error.IsOpen = true; Button(_content, "Освежи", "NoticeReload", () => Home(0)); Recovery(); }
+        catch (Exception ex) { var keep = _dirty && WriteRecovery.PendingId(_scope) is null; if (!keep) Reset(); DiagnosticPrivacy.Record(DiagnosticPrivacy.Event.EditorFailure, ex); _error.Message = PortalErrorLocalization.Message(ex, _language); _error.Severity = InfoBarSeverity.Error; _error.IsOpen = true; if (!keep) { Button(_content, "Освежи", "NoticeReload", () => Home(0)); Recovery(); } }
         finally { _busy = false; _host.IsEnabled = true; Enable(); }
     }
     private void Recovery()
