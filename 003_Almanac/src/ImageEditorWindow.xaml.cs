@@ -450,6 +450,8 @@ public sealed partial class ImageEditorWindow : Window
         using var output = new InMemoryRandomAccessStream();
         var properties = new BitmapPropertySet { { "ImageQuality", new BitmapTypedValue(quality, PropertyType.Single) } };
         var encoder = await BitmapEncoder.CreateAsync(BitmapEncoder.JpegEncoderId, output, properties);
+        // JPEG has no alpha, so premultiplied pixels are composited onto white before encoding.
+        for (var i = 0; i + 3 < pixels.Length; i += 4) { var gap = (byte)(255 - pixels[i + 3]); pixels[i] += gap; pixels[i + 1] += gap; pixels[i + 2] += gap; pixels[i + 3] = 255; }
         encoder.SetPixelData(BitmapPixelFormat.Bgra8, BitmapAlphaMode.Premultiplied, sourceWidth, sourceHeight, dpiX, dpiY, pixels);
         encoder.BitmapTransform.ScaledWidth = outputWidth;
         encoder.BitmapTransform.ScaledHeight = outputHeight;
