@@ -41,9 +41,9 @@ public static class KindergartenDocumentPrint
                 if (long.TryParse(childId, out long id) && byId.TryGetValue(id, out JObject? child)) {
                     Section(child, ids["children"], "Досие · Податоци за детето");
                 }
-                // Linked dossier records are matched by the child_id text, so a portfolio with no
-                // child_id also matches other records lacking it.
-                foreach (JObject linked in rows.Where(r => (r["fields"]?["child_id"]?.ToString() == childId) && r.Value<string>("module") is "guardians" or "health" or "development_assessments" or "enrollments")) {
+                // Linked dossier records are matched by the child_id text; a portfolio with no
+                // child_id has no linked records.
+                foreach (JObject linked in rows.Where(r => !string.IsNullOrEmpty(childId) && (r["fields"]?["child_id"]?.ToString() == childId) && r.Value<string>("module") is "guardians" or "health" or "development_assessments" or "enrollments")) {
                     JObject def = ids[linked.Value<string>("module")];
                     Section(linked, def, "Досие · " + def.Value<string>("mk"));
                     if (linked.Value<string>("module") == "development_assessments") {
