@@ -170,10 +170,11 @@ namespace Almanac
             int editorUsableHeight = bounds.Height - 4;
             void NewPage()
             {
-                // A page break on an empty page is ignored, so consecutive breaks or a break at
-                // the very top never yield blank pages.
+                // A page break on an empty page only returns to its top, so consecutive breaks or
+                // a break at the very top never yield blank pages.
                 if (pages[^1].Count == 0)
                 {
+                    y = bounds.Top;
                     return;
                 }
 
