@@ -33,13 +33,13 @@ public sealed partial class KindergartenService
  /// The cached profile takes precedence over the static type table. Any type other than
  /// "education_center", including none at all, is treated as a kindergarten.
  /// </summary>
- internal IdentityScope SelectionScope => IdentityScope.For(CompanyGuid, (_contractProfile?.Value<string>("institutionType") ?? Types.GetValueOrDefault(TypeKey(CompanyGuid))) == "education_center" ? "education_center" : "kindergarten");
+ internal IdentityScope SelectionScope => IdentityScope.For(CompanyGuid, (_contractProfile?.Value<string>("institutionType") ?? TypeOf(CompanyGuid)) == "education_center" ? "education_center" : "kindergarten");
 /// <summary>
 /// Guids are normalized to "D" form so that braced or upper-case variants share one entry. Strings
 /// that are not guids are used as they stand. The table is static and shared by every service
 /// instance.
 /// </summary>
-static readonly Dictionary<string,string> Types=new(StringComparer.OrdinalIgnoreCase); static string TypeKey(string guid)=>Guid.TryParse(guid,out var g)?g.ToString("D"):guid; public static bool IsKindergarten(string guid)=>guid!=null&&Types.GetValueOrDefault(TypeKey(guid))=="kindergarten"; public static bool IsEducationCenter(string guid)=>guid!=null&&Types.GetValueOrDefault(TypeKey(guid))=="education_center"; public static JArray DefinitionsFor(string guid)=>IsEducationCenter(guid)?CenterDefinitions:Definitions;
+static readonly Dictionary<string,string> Types=new(StringComparer.OrdinalIgnoreCase); static string TypeKey(string guid)=>Guid.TryParse(guid,out var g)?g.ToString("D"):guid; private static string? TypeOf(string guid){lock(Types)return Types.GetValueOrDefault(TypeKey(guid));} public static bool IsKindergarten(string guid)=>guid!=null&&TypeOf(guid)=="kindergarten"; public static bool IsEducationCenter(string guid)=>guid!=null&&TypeOf(guid)=="education_center"; public static JArray DefinitionsFor(string guid)=>IsEducationCenter(guid)?CenterDefinitions:Definitions;
 /// <summary>
 /// The caller's extra is cloned, so the request can be amended without touching it. After a
 /// "portal_save", any expectedPortalScope placed into the request is copied back into extra even
@@ -53,7 +53,7 @@ internal async Task<List<JObject>> ReadAllAsync(string module,string year="",str
 /// Any response that carries institutionType updates the shared table. A null value is stored as
 /// "school".
 /// </summary>
-public async Task<JObject> SendAsync(string action,string? module=null,object? fields=null,long id=0,int revision=0,string year="",int page=0,string decision="",string reason="",string? institutionType=null,string state="",string signedOriginal=""){var result=await ExecuteAsync(JObject.FromObject(new{companyGuid=CompanyGuid,action,module,fields,id,revision,year,page,decision,reason,institutionType,state,signedOriginal}));if(result["institutionType"]!=null&&cuy.Company_ID is {} guid)Types[TypeKey(guid)]=result.Value<string>("institutionType")??"school";return result;}
+public async Task<JObject> SendAsync(string action,string? module=null,object? fields=null,long id=0,int revision=0,string year="",int page=0,string decision="",string reason="",string? institutionType=null,string state="",string signedOriginal=""){var result=await ExecuteAsync(JObject.FromObject(new{companyGuid=CompanyGuid,action,module,fields,id,revision,year,page,decision,reason,institutionType,state,signedOriginal}));if(result["institutionType"]!=null&&cuy.Company_ID is {} guid)lock(Types)Types[TypeKey(guid)]=result.Value<string>("institutionType")??"school";return result;}
  private async Task<JObject> ExecuteAsync(JObject data)
  {
   var action = data.Value<string>("action");
