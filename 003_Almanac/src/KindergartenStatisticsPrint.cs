@@ -91,7 +91,7 @@ public static class KindergartenStatisticsPrint
                 {
                     // A cell holds the records whose axis values all match this column. A record
                     // with an unlisted value appears in no cell but still counts in the row total.
-                    JObject[] cell = row.Where(r => axes.Select((key, i) => (key, i)).All(pair => r["fields"]?[pair.key]?.ToString() == column[pair.i])).ToArray();
+                    JObject[] cell = row.Where(r => axes.Select((key, i) => (key, i)).All(pair => (r["fields"]?[pair.key]?.ToString() ?? "") == column[pair.i])).ToArray();
                     // A dash is shown when no record matches or any matching record leaves the
                     // metric blank, so a gap is never shown as 0. Values are parsed with the
                     // invariant culture and printed with no decimals. For example, "3" and "4"
