@@ -232,8 +232,8 @@ public sealed partial class NativeWorkspacePage {
 		}
 		list.SelectionChanged += async (_, _) => await SelectAsync();
 		// Toggling the filter rebuilds the page from the server and clears the selection.
-		archived.Checked += async (_, _) => await CenterPeriodsAsync(null, true);
-		archived.Unchecked += async (_, _) => await CenterPeriodsAsync(null, false);
+		archived.Checked += async (_, _) => { try { await CenterPeriodsAsync(null, true); } catch (Exception error) { Error(error); } };
+		archived.Unchecked += async (_, _) => { try { await CenterPeriodsAsync(null, false); } catch (Exception error) { Error(error); } };
 		Invalidate();
 		// Loads the detail pane for the period restored by Invalidate. It returns at once when
 		// nothing was selected.
@@ -390,11 +390,11 @@ public sealed partial class NativeWorkspacePage {
 			if (subject.Items.Count > 0) subject.SelectedIndex = 0;
 		}
 		// Changing the kind or searching again restarts at the first page.
-		subjectKind.SelectionChanged += async (_, _) => { page = 0; await LoadAsync(); };
+		subjectKind.SelectionChanged += async (_, _) => { try { page = 0; await LoadAsync(); } catch (Exception error) { Error(error); } };
 		ActionButton(form, "Пребарај", async () => { page = 0; await LoadAsync(); });
 		// Previous stops at page 0. Next has no upper limit and can load an empty page.
-		previous.Click += async (_, _) => { if (page > 0) { page--; await LoadAsync(); } };
-		next.Click += async (_, _) => { page++; await LoadAsync(); };
+		previous.Click += async (_, _) => { try { if (page > 0) { page--; await LoadAsync(); } } catch (Exception error) { Error(error); } };
+		next.Click += async (_, _) => { try { page++; await LoadAsync(); } catch (Exception error) { Error(error); } };
 		var pager = new FlowPanel { Spacing = 8 };
 		pager.Children.Add(previous);
 		pager.Children.Add(next);
