@@ -178,7 +178,7 @@ namespace Almanac
                 var label = spec[1]!.ToString();
                 // Spec layout used here: 0 key, 1 label, 5 type (text when absent), 6 required
                 // flag.
-                var type = spec[5]?.ToString() ?? "text";
+                var type = (spec.Count > 5 ? spec[5]?.ToString() : null) ?? "text";
                 // Index 6 counts only when it is a JSON boolean; a missing entry or any other
                 // token type leaves the field optional.
                 var required = spec.Count > 6 && spec[6]?.Type == JTokenType.Boolean && spec[6]!.Value<bool>();
