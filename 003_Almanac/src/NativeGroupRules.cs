@@ -56,7 +56,7 @@ internal static class NativeGroupRules
                 var eligible = rows.OfType<JObject>().Where(r => key == "language" || r.Value<string>("role") == key).ToList();
                 // Read before SetCombo replaces the picker, because the replacement loses the old
                 // selection's display text.
-                var current = controls.GetValueOrDefault(key) is ComboBox combo && combo.SelectedItem is ComboBoxItem item
+                var current = controls.GetValueOrDefault(key) is ComboBox combo && combo.SelectedItem is ComboBoxItem item && (item.Tag as string) != ""
                     ? item.Content?.ToString() ?? "" : ComboValue(key);
                 var selected = initial ? row?["fields"]?.Value<string>($"{key}_id") : ComboValue(key);
                 // A record with no id but a visible picker value is marked "__legacy__", so a name
