@@ -259,14 +259,15 @@ public sealed partial class NativeWorkspacePage
     {
         public bool Generating;
         public bool Edited;
+        private string? Generated;
         public TextBox? Terms;
         public AdmissionEditor? Scope;
 
         public void TermsEdited(object sender, TextChangedEventArgs e)
         {
-            // Text written by Regenerate sets Generating first, so only typing by the user counts
-            // as an edit.
-            if (!Generating)
+            // Text written by Regenerate sets Generating first and is remembered, so only typing
+            // by the user counts as an edit.
+            if (!Generating && Terms!.Text != Generated)
                 Edited = true;
         }
 
@@ -281,6 +282,7 @@ public sealed partial class NativeWorkspacePage
             try
             {
                 Terms!.Text = AnnexTerms(Scope.form);
+                Generated = Terms.Text;
             }
             finally
             {
