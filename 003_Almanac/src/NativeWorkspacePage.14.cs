@@ -93,10 +93,15 @@ public sealed partial class NativeWorkspacePage : Page
         form.AddText("title", T("Наслов"), row?.Value<string>("title") ?? "");
         form.AddText("description", T("Опис"), row?.Value<string>("description") ?? "");
 
+        var lastKind = form.Value("targetKind");
+
         void RefreshTargets()
         {
             var kind = form.Value("targetKind");
             var selected = form.Value("targetId");
+            if (kind != lastKind)
+                selected = "";
+            lastKind = kind;
             // On first show of an existing complaint the stored target is kept, but only while the
             // kind is unchanged; after a kind switch no old id is carried over.
             if (selected == "" && row?.Value<string>("targetKind") == kind)
