@@ -24,7 +24,7 @@ public sealed partial class NativeWorkspacePage : Page
         // The header takes its name from the guardian-aware display name; when that comes back
         // empty the generic label is shown instead.
         var displayName = await EarlyChildhoodGuardians.GuardianDisplayName(child, F, AllAsync);
-        Text(displayName.Length == 0 ? T("Дете") : displayName, 30);
+        detail.Children.Add(Text(displayName.Length == 0 ? T("Дете") : displayName, 30));
         var identity = NativeChildIdentity.Compact(child, F);
         if (identity.Length > 0) {
             var content = new TextBlock {
@@ -244,11 +244,12 @@ public sealed partial class NativeWorkspacePage : Page
             }
         }
 
+        var headerCount = detail.Children.Count;
         var nav = new ListView { Width = 220, SelectionMode = ListViewSelectionMode.Single, ItemsSource = childModules.Select(key => visible[key].Title).ToList() };
         var layout = new Grid(); layout.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(240) }); layout.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) }); Grid.SetColumn(nav, 0); layout.Children.Add(nav); Grid.SetColumn(detail, 1); layout.Children.Add(detail); contentHost.Child = layout;
-        // Every selection clears the pane and adds a back button before drawing the section; a
+        // Every selection clears the pane below the header and adds a back button before drawing the section; a
         // cleared selection (index -1) leaves the pane untouched. Setting SelectedIndex to 0 after
         // the handler is attached opens the first section straight away.
-        nav.SelectionChanged += async (_, _) => { var index = nav.SelectedIndex; if (index < 0) return; detail.Children.Clear(); detail.Children.Add(new Grid { RowDefinitions = { new RowDefinition { Height = GridLength.Auto }, new RowDefinition { Height = new GridLength(1, GridUnitType.Star) } }, RowSpacing = 16 }); var back = new Button { Content = "←", MinWidth = 56, HorizontalAlignment = HorizontalAlignment.Left }; ToolTipService.SetToolTip(back, T("Врати се на почетна содржина")); back.Click += async (_, _) => await OpenActiveChildFromDocument(childId); detail.Children.Add(back); await ShowSection(childModules[index]); }; nav.SelectedIndex = 0;
+        nav.SelectionChanged += async (_, _) => { var index = nav.SelectedIndex; if (index < 0) return; while (detail.Children.Count > headerCount) detail.Children.RemoveAt(detail.Children.Count - 1); detail.Children.Add(new Grid { RowDefinitions = { new RowDefinition { Height = GridLength.Auto }, new RowDefinition { Height = new GridLength(1, GridUnitType.Star) } }, RowSpacing = 16 }); var back = new Button { Content = "←", MinWidth = 56, HorizontalAlignment = HorizontalAlignment.Left }; ToolTipService.SetToolTip(back, T("Врати се на почетна содржина")); back.Click += async (_, _) => await OpenActiveChildFromDocument(childId); detail.Children.Add(back); await ShowSection(childModules[index]); }; nav.SelectedIndex = 0;
     }
 }
