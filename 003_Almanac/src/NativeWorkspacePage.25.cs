@@ -123,6 +123,7 @@ public sealed partial class NativeWorkspacePage
         // "history". A stale "selected" falls back to index 0.
         var initial = menu.Items.OfType<ListViewItem>().FirstOrDefault(item => (string)item.Tag == selected) ?? (ListViewItem)menu.Items[0];
         menu.SelectedItem = initial;
+        var sectionLoads = 0;
         // Async void because it is an event handler. detailSection catches its own exceptions, so
         // nothing escapes here.
         async void changeSection(object s, SelectionChangedEventArgs e)
@@ -154,10 +155,12 @@ public sealed partial class NativeWorkspacePage
                 // The page generation is captured so that panels finishing after navigation away
                 // are dropped rather than added.
                 int generation = _pageGeneration;
+                int load = ++sectionLoads;
+                bool current() => generation == _pageGeneration && load == sectionLoads;
                 var loading = true;
                 void loadingTick(object? _, object? __)
                 {
-                    if (!loading) return;
+                    if (!loading || !current()) return;
                     try { detail.Children.Clear(); sectionLoading.Visibility = Visibility.Visible; } catch (ObjectDisposedException) { }
                 }
                 // The timer re-clears the detail and shows the spinner every 120 ms until loading
@@ -182,11 +185,12 @@ public sealed partial class NativeWorkspacePage
                     // Attendance is read with an explicit parent key through the service rather
                     // than through the AllAsync helper.
                     var records = sectionModule == "ec_attendance" ? await _service.ReadAllAsync(sectionModule, sectionParent, parentKey: sectionColumn) : await AllAsync(sectionModule, sectionParent);
+                    if (!current()) return;
                     if (mode == "overview")
                     {
                         var panel = new CenterChildDossier(_navigation, _service, child, module, CurrentLanguage(), open, () => _ = ShowChildDossierById(module, childId, backToList));
                         await panel.LoadAsync();
-                        if (generation != _pageGeneration) return;
+                        if (!current()) return;
                         detail.Children.Add(panel);
                     }
                     else if (mode == "documents")
@@ -203,17 +207,14 @@ public sealed partial class NativeWorkspacePage
                         detail.Children.Add(ring);
                         void state()
                         {
-                            // The search box shows only after loading finishes and only while it
-                            // holds text. Note that removing it whenever it is empty also hides it
-                            // after it is cleared.
-                            if (ring.IsActive || search.Text.Trim().Length == 0) detail.Children.Remove(search);
+                            // The search box shows only after loading finishes.
+                            if (ring.IsActive) detail.Children.Remove(search);
                             else if (!detail.Children.Contains(search)) detail.Children.Insert(0, search);
                         }
                         async Task renderHistory()
                         {
-                            var existing = detail.Children.OfType<ChildTimeline>().FirstOrDefault();
-                            // Each search discards the previous timeline before building new ones.
-                            if (existing is not null) { _activeTimeline = null; detail.Children.Remove(existing); }
+                            // Each search discards the previous timelines before building new ones.
+                            foreach (var existing in detail.Children.OfType<ChildTimeline>().ToList()) { _activeTimeline = null; detail.Children.Remove(existing); }
                             var query = search.Text.Trim();
                             if (query.Length > 0)
                             {
@@ -227,7 +228,9 @@ public sealed partial class NativeWorkspacePage
                                     if (visibleParents.Contains(moduleName.Parent))
                                     {
                                         visibleParents.Add(moduleName.Module);
-                                        detail.Children.Add(new ChildTimeline(_navigation, _service, definitions[moduleName.Module], await AllAsync(moduleName.Module), T(moduleName.Title), query));
+                                        var rows = await AllAsync(moduleName.Module);
+                                        if (!current()) return;
+                                        detail.Children.Add(new ChildTimeline(_navigation, _service, definitions[moduleName.Module], rows, T(moduleName.Title), query));
                                     }
                             }
                         state();
@@ -236,11 +239,14 @@ public sealed partial class NativeWorkspacePage
                         // overlapping renders can interleave.
                         search.TextChanged += (_, _) => { state(); _ = renderHistory(); };
                         await renderHistory();
+                        if (!current()) return;
                         ring.IsActive = false; state();
                     }
                     else if (section!.Module == "ec_progress")
                     {
-                        detail.Children.Add(await CenterInscriptionWorkspace.CreateProgressPanel(_navigation, _service, CurrentLanguage(), child));
+                        var panel = await CenterInscriptionWorkspace.CreateProgressPanel(_navigation, _service, CurrentLanguage(), child);
+                        if (!current()) return;
+                        detail.Children.Add(panel);
                     }
                     else
                     {
@@ -249,14 +255,16 @@ public sealed partial class NativeWorkspacePage
                         // hang under guardians, enrollments or bookings.
                         DossierParentLink? parentLink = module == "ec_children" && (parents == "ec_guardians" || parents == "ec_enrollments" || parents == "ec_bookings")
                             ? new(parents!, "child_id", child["id"]!.Value<long>(), "", T("Назад на детето"), () => _ = ShowChildDossierById(module, childId, backToList), false) : null;
-                        detail.Children.Add(await ModuleTable(_navigation, _service, sectionModule, sectionParent, definition, records, open, async module =>
+                        var table = await ModuleTable(_navigation, _service, sectionModule, sectionParent, definition, records, open, async module =>
                         {
                             // Keeps the route selection only when jumping to the level module. HR
                             // and Admin routes redirect to their fixed landing modules.
                             RouteSelection = module == _navigation.LevelModule ? _navigation.NodeId : RouteSelection;
                             SelectModule(RouteRoot switch { "HR" => "hr_employees", "Admin" => "turnstile_devices", _ => module });
                             await RenderAsync();
-                        }, () => _ = ShowChildDossierById(module, childId, backToList), parentLink, sectionColumn));
+                        }, () => _ = ShowChildDossierById(module, childId, backToList), parentLink, sectionColumn);
+                        if (!current()) return;
+                        detail.Children.Add(table);
                     }
                 }
                 finally
