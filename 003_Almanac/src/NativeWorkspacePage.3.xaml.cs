@@ -145,10 +145,10 @@ public sealed partial class NativeWorkspacePage {
             return enrollments.Any(e=>e==null)?null:ChildrenOf(enrollments.Select(e=>e).ToList());
         }
         /// <summary>
-        /// &amp;&amp; binds tighter than ||, so a row matches either on same student, same term and
-        /// both company ids null, or on equal company and school ids alone.
+        /// A row matches on same student and same term, and either both company ids null or
+        /// equal company and school ids.
         /// </summary>
-        internal JObject EnrollmentFor(JObject b) => sources["enrollments"].FirstOrDefault(e=>page.F(e,"student_id")!=""&&page.F(e,"student_id")==page.F(b,"student_id")&&page.F(e,"term_id")==page.F(b,"term_id")&&!((long?)e["company_id"]).HasValue&&!((long?)b["company_id"]).HasValue||((long?)e["company_id"])==((long?)b["company_id"])&&((long?)e["school_id"])==((long?)b["school_id"]));
+        internal JObject EnrollmentFor(JObject b) => sources["enrollments"].FirstOrDefault(e=>page.F(e,"student_id")!=""&&page.F(e,"student_id")==page.F(b,"student_id")&&page.F(e,"term_id")==page.F(b,"term_id")&&(!((long?)e["company_id"]).HasValue&&!((long?)b["company_id"]).HasValue||((long?)e["company_id"])==((long?)b["company_id"])&&((long?)e["school_id"])==((long?)b["school_id"])));
         internal List<JObject> ChildrenWithStatus(string status) {
             List<JObject> entries=Filter("attendance",s=> page.F(s,"date").StartsWith(today)&&page.F(s,"status")==status);
             // Outside center mode attendance entries give the children directly; in center mode

@@ -1,3 +1,5 @@
+using System.Reflection;
+using System.Runtime.CompilerServices;
 using Almanac;
 using Newtonsoft.Json.Linq;
 using TranslateX;
@@ -45,5 +47,18 @@ public class NativeWorkspaceTests
         Assert.Equal("Нацрт", NativeWorkflowLocalization.Find("Нацрт", LanguageX.Makedonski));
         // A text no catalog holds gives null, so the caller falls back to its general table.
         Assert.Null(NativeWorkflowLocalization.Find("Текст што не постои во ниту еден каталог", LanguageX.Angliski));
+    }
+
+    [Fact]
+    public void TodaysBookingFindsTheEnrollmentOfItsOwnStudent()
+    {
+        // The home dashboard's lookup reads only the page's field helper, so the page is not constructed.
+        var type = typeof(NativeWorkspacePage).GetNestedType("HomeDashboard", BindingFlags.NonPublic)!;
+        var home = Activator.CreateInstance(type, true)!;
+        type.GetField("page")!.SetValue(home, RuntimeHelpers.GetUninitializedObject(typeof(NativeWorkspacePage)));
+        static JObject Row(string student, string child) => new() { ["fields"] = new JObject { ["student_id"] = student, ["term_id"] = "5", ["child_id"] = child } };
+        type.GetField("sources")!.SetValue(home, new Dictionary<string, List<JObject>> { ["enrollments"] = [Row("1", "10"), Row("2", "20")] });
+        var enrollment = (JObject)type.GetMethod("EnrollmentFor", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(home, [Row("2", "")])!;
+        Assert.Equal("20", enrollment["fields"]!.Value<string>("child_id"));
     }
 }
