@@ -128,6 +128,14 @@ namespace Almanac
                         (previous?.Version ?? 0) + 1, title,
                         subjectId, title, lessons);
                     version.Subjects.Add(plan); _curriculumSubjectId = plan.SubjectId;
+                    var updated = fresh with { SubjectIds = [.. CurriculumSubjects(version, fresh), subjectId], Subjects = [.. fresh.Subjects, plan.Id] };
+                    if (fresh.Published || version.Assignments.Any(a => a.ProgramId == fresh.Id))
+                    {
+                        updated = updated with { Id = Guid.NewGuid(), Version = version.Programs.Where(p => p.Series == fresh.Series).Max(p => p.Version) + 1, Published = false };
+                        version.Programs.Add(updated);
+                    }
+                    else version.Programs[version.Programs.FindIndex(p => p.Id == fresh.Id)] = updated;
+                    _curriculumProgramId = updated.Id;
                 });
             }, "Зачувај")) return;
             await Run(CurriculumPreviewAsync, false);
