@@ -215,7 +215,7 @@ public sealed partial class NativeWorkspacePage : Page
             chooser.SelectedItem = chooser.Items.OfType<ComboBoxItem>().FirstOrDefault(item => Equals(item.Tag, _dossierChild));
             // Clearing the selection is ignored. A new choice reloads this view, which rebuilds
             // the chooser, so the handler on the old chooser is used only once.
-            chooser.SelectionChanged += async (_, _) => { if (!(chooser.SelectedItem is ComboBoxItem selected)) return; _dossierChild = selected.Tag is long child ? child : 0; await AdmissionsAsync(kind); };
+            chooser.SelectionChanged += async (_, _) => { if (_busy || _disposed || _dialogs > 0) return; if (!(chooser.SelectedItem is ComboBoxItem selected)) return; _dossierChild = selected.Tag is long child ? child : 0; try { await AdmissionsAsync(kind); } catch (Exception ex) { Error(ex); } };
             _records.Children.Add(chooser);
         }
         foreach (var row in Items(_listing, "items").OfType<JObject>())
