@@ -65,7 +65,7 @@ internal sealed class CenterCalendarControl : StackPanel
                 // Free places need the group's capacity and the capacity unit of the one confirmed
                 // room reservation; without either they show as "—".
                 var confirmed = source is null ? null : CenterCalendarRules.ConfirmedResource(source, Bindings.Select(binding => binding.Row));
-                var roomCapacity = int.TryParse((confirmed?["snapshot"]?["assets"]?.OfType<JObject>().Single(asset => asset["class"]?.ToString() == "ec_capacity_unit"))?["fields"]?["capacity"]?.ToString(), out var held) && held > 0 ? held : (int?)null;
+                var roomCapacity = int.TryParse((confirmed?["snapshot"]?["assets"]?.OfType<JObject>().SingleOrDefault(asset => asset["class"]?.ToString() == "ec_capacity_unit"))?["fields"]?["capacity"]?.ToString(), out var held) && held > 0 ? held : (int?)null;
                 var free = CenterCalendarRules.FreeSeats(CenterCalendarRules.EffectiveCapacity(term.GroupCapacity, roomCapacity, confirmed != null), reserved, term.Status);
                 panel.Children.Add(Text($"{T("Пријавени деца")}: {reserved} · {T("Слободни места")}: {(free is null ? "—" : free.ToString())}", 15));
                 foreach (var binding in Bindings.Where(binding => binding.TermId == term.Id && binding.State == "reserved"))

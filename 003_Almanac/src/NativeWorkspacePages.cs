@@ -101,10 +101,10 @@ public sealed partial class NativeWorkspacePage : Page
                     // (null), not as zero places.
                     var sessionCapacity = int.TryParse(F(termGroup, "capacity"), out var sessionCapacityValue) && sessionCapacityValue > 0 ? sessionCapacityValue : (int?)null;
                     // The resource capacity comes from the single asset of class ec_capacity_unit
-                    // in the confirmed reservation snapshot. Single throws if there are zero or
-                    // several such assets. A missing, unparsable or non-positive value counts as
-                    // no capacity.
-                    var resourceCapacity = int.TryParse((approvedResource?["snapshot"]?["assets"]?.OfType<JObject>().Single(a => a["class"]?.ToString() == "ec_capacity_unit"))?["fields"]?["capacity"]?.ToString(), out var value) && value > 0 ? value : (int?)null;
+                    // in the confirmed reservation snapshot. SingleOrDefault throws if there are
+                    // several such assets. A missing asset or a missing, unparsable or non-positive
+                    // value counts as no capacity.
+                    var resourceCapacity = int.TryParse((approvedResource?["snapshot"]?["assets"]?.OfType<JObject>().SingleOrDefault(a => a["class"]?.ToString() == "ec_capacity_unit"))?["fields"]?["capacity"]?.ToString(), out var value) && value > 0 ? value : (int?)null;
                     var effective = CenterCalendarRules.EffectiveCapacity(sessionCapacity, resourceCapacity, approvedResource != null);
                     var free = CenterCalendarRules.FreeSeats(effective, reservedSeats, F(term, "status"));
                     var panel = new StackPanel { Spacing = 8 };
@@ -113,7 +113,7 @@ public sealed partial class NativeWorkspacePage : Page
                     panel.Children.Add(Text($"{T("Текст во терминот")}: {(F(term, "room") == "" ? "—" : F(term, "room"))} · {T(F(term, "status") switch { "scheduled" => "Закажан", "completed" => "Одржан", "cancelled" => "Откажан", _ => "Непознат статус" })}", 15));
                     var resource = Text(approvedResource == null
                         ? T("Нема вчитана тековно потврдена ресурсна резервација за овој час. Старите задржувања проверете ги во ресурсниот дневник.")
-                        : $"{T("Локација")}: {approvedResource["snapshot"]["assets"].OfType<JObject>().Single(a => a["class"]?.ToString() == "ec_resource_location")["fields"].Value<string>("name")} · {T("Резервирана просторија")}: {approvedResource["snapshot"]["assets"].OfType<JObject>().Single(a => a["class"]?.ToString() == "ec_resource_unit")["fields"].Value<string>("name")}", 15);
+                        : $"{T("Локација")}: {approvedResource["snapshot"]["assets"].OfType<JObject>().SingleOrDefault(a => a["class"]?.ToString() == "ec_resource_location")?["fields"]?.Value<string>("name")} · {T("Резервирана просторија")}: {approvedResource["snapshot"]["assets"].OfType<JObject>().SingleOrDefault(a => a["class"]?.ToString() == "ec_resource_unit")?["fields"]?.Value<string>("name")}", 15);
                     // Automation ids include the session id, so each card's elements stay
                     // addressable by UI tests.
                     AutomationProperties.SetAutomationId(resource, $"CenterCalendarResource-{term["id"]}");
@@ -202,7 +202,7 @@ public sealed partial class NativeWorkspacePage : Page
                                 // center-resolution modes post a single session-level request. Any
                                 // other mode posts nothing and still reports the outcome as saved.
                                 if (mode is "one_attended_child_chooses_and_session_capacity_exists" or "all_attended_children_agree_on_receiving_center" or "all_attended_children_agree_on_hosted_center_within_hosted_capacity")
-                                    foreach (var booking in Rows("ec_bookings", detail["session"])) { var result = await CenterJson("POST", $"sessions/{term["id"]}/outcome", null, new JObject { ["childId"] = NativeWorkspacePage.BigId(booking), ["mode"] = mode }); NativeWorkspacePage.RequiredSuccess(result, "Исходот за детето не може да се потврди."); results.Add(result); }
+                                    foreach (var booking in Rows("ec_bookings", detail["session"])) { var result = await CenterJson("POST", $"sessions/{term["id"]}/outcome", null, new JObject { ["childId"] = NativeWorkspacePage.BigId(booking, "child_id"), ["mode"] = mode }); NativeWorkspacePage.RequiredSuccess(result, "Исходот за детето не може да се потврди."); results.Add(result); }
                                 else if (mode is "no_child_selects_hosting_center" or "no_child_selects_hosted_center_and_hosted_capacity_exists")
                                 { var result = await CenterJson("POST", $"sessions/{term["id"]}/center-resolution", null, new JObject { ["mode"] = mode, ["sessionRowVer"] = version }); NativeWorkspacePage.RequiredSuccess(result, "Исходот за сесијата не може да се потврди."); results.Add(result); }
                                 Notice = T("Исходот е зачуван."); App.MainAppWindow?.ShowNativeWorkspace("kg_ec_terms", BigId(term)); });
