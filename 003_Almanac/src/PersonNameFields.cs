@@ -34,11 +34,24 @@ static class PersonNameFields
         var pair = new StackPanel { Spacing = 8, Children = { first, last } };
         var syncing = false;
 
+        string Joined()
+        {
+            var parts = new[] { first.Text.Trim(), last.Text.Trim() };
+            return required && (parts[0].Length is 0 || parts[1].Length is 0) ? "" :
+                string.Join(" ", parts.Where(part => part.Length > 0));
+        }
+        (string, string) SplitValue()
+        {
+            var text = combined.Text.Trim();
+            var at = text.LastIndexOf(' ');
+            return at < 0 ? (text, "") : (text[..at].TrimEnd(), text[(at + 1)..]);
+        }
+
         void FromCombined()
         {
-            // Setting the other side's text raises its TextChanged, so this flag stops the two
-            // handlers from feeding each other in a loop.
-            if (syncing) return;
+            // Setting the other side's text raises its TextChanged later, so each handler also
+            // returns when the two sides already agree, instead of feeding each other in a loop.
+            if (syncing || Joined() == combined.Text) return;
             syncing = true;
             var value = combined.Text.Trim();
             // The last space divides given names from the family name, so "Ana Maria Petrova"
@@ -51,7 +64,7 @@ static class PersonNameFields
         }
         void FromParts()
         {
-            if (syncing) return;
+            if (syncing || SplitValue() == (first.Text.Trim(), last.Text.Trim())) return;
             syncing = true;
             var fields = new[]
             {
@@ -70,8 +83,8 @@ static class PersonNameFields
             first.IsReadOnly = last.IsReadOnly = combined.IsReadOnly;
         }
 
-        // Fills the parts from the existing value before the change handlers are attached, so this
-        // first copy does not write back.
+        // Fills the parts from the existing value; the handlers skip the change events this raises
+        // because both sides already agree, so this first copy does not write back.
         FromCombined();
         SetEditability();
         first.TextChanged += (_, _) => FromParts();
