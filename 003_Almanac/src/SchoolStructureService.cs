@@ -148,7 +148,9 @@ public sealed partial class SchoolStructureService
                 _edits.RequireSame(current);
                 result = await AlmanacApiClient.SendAsync(
                     _user, "almanac.school.data", request,
-                    mutation: true);
+                    mutation: true,
+                    beforeAcknowledge: beforeAcknowledge,
+                    beforeSend: beforeSend);
                 // The snapshot is updated with the write result, so the next write compares
                 // against the data this write produced.
                 _edits.Saved(result);

@@ -1,3 +1,6 @@
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
 using Almanac;
 using Microsoft.VisualBasic.FileIO;
 using Newtonsoft.Json.Linq;
@@ -5,6 +8,7 @@ using Xunit;
 
 namespace Almanac.Tests;
 
+[Collection(CommandsEndpointCollection.Name)]
 public class SchoolTests
 {
     static string Folder()
@@ -168,5 +172,80 @@ public class SchoolTests
         Assert.Contains("FIZ", gymnasium);
         Assert.DoesNotContain("SOC", gymnasium);
         Assert.All(SchoolCatalogService.RequiredSubjects("", 11), s => Assert.Equal(0, s.Hours));
+    }
+
+    [Fact]
+    public async Task AnEnrolmentSaveStoresItsContinuationUnderTheWritesMessageBeforeItIsAcknowledged()
+    {
+        var school = new root.User_Connection { Company_ID = Guid.NewGuid().ToString("D"), Role = root.User_Role.Direktor };
+        var service = new SchoolStructureService(new root.User { ID = 7, Username = "school-enrolment", Password = "secret" }, school);
+        var key = StudentEnrollmentRecovery.Key("school-enrolment", school.Company_ID, new { FirstName = "Ана", ClassId = 3 });
+
+        // A host that keeps no journal rows, stores the continuation it is sent and answers the
+        // student save with the new student's id.
+        var probe = new TcpListener(IPAddress.Loopback, 0);
+        probe.Start();
+        var url = $"http://127.0.0.1:{((IPEndPoint)probe.LocalEndpoint).Port}/api/commands/";
+        probe.Stop();
+        using var host = new HttpListener();
+        host.Prefixes.Add(url);
+        host.Start();
+        var endpoint = Environment.GetEnvironmentVariable(AlmanacApiClient.EndpointVariable);
+        Environment.SetEnvironmentVariable(AlmanacApiClient.EndpointVariable, url);
+        var actions = new List<string>();
+        JToken? stored = null;
+        string? write = null;
+        // An accept still waiting when one call ends takes the first request of the next call.
+        Task<HttpListenerContext>? next = null;
+        async Task Answer(Task work)
+        {
+            while (!work.IsCompleted)
+            {
+                next ??= host.GetContextAsync();
+                if (await Task.WhenAny(next, work, Task.Delay(10000)) != next) break;
+                var context = await next;
+                next = null;
+                using var reader = new StreamReader(context.Request.InputStream);
+                var request = JObject.Parse(await reader.ReadToEndAsync());
+                var data = (JObject)request["data"]!;
+                var action = data.Value<string>("action")!;
+                var result = new JObject();
+                if (request.Value<string>("operation") == WriteRecovery.Operation)
+                {
+                    result["recoveryVersion"] = 1; result["entries"] = new JObject(); result["reserved"] = data["entry"]; result["replay"] = false;
+                    if (action.StartsWith("enrollment_", StringComparison.Ordinal)) { actions.Add(action); result["enrollment"] = action == "enrollment_save" ? stored = data["enrollment"] : null; }
+                }
+                else
+                {
+                    actions.Add(action);
+                    result["students"] = new JArray();
+                    result["_audit"] = new JObject { ["version"] = 1, ["eventId"] = 41, ["messageId"] = request["messageId"], ["correlation"] = Guid.NewGuid().ToString("D"), ["source"] = "server", ["phase"] = "completed" };
+                    if (action == "save_student") { result["saved_id"] = 5; write = request.Value<string>("messageId"); }
+                }
+                var answer = new JObject { ["schemaVersion"] = 1, ["messageId"] = request["messageId"], ["operation"] = request["operation"], ["sentAtUtc"] = DateTimeOffset.UtcNow.ToString("O"), ["status"] = "completed", ["data"] = result };
+                await context.Response.OutputStream.WriteAsync(Encoding.UTF8.GetBytes(answer.ToString()));
+                context.Response.Close();
+            }
+            await work;
+        }
+        try
+        {
+            await Answer(service.ReadAsync());
+            await Answer(service.SaveStudentForEnrollmentAsync(new root.Almanac_Structure_Data_In { Action = "save_student", First_Name = "Ана", Last_Name = "Петрова" }, key, 3, 2, "enroll_student"));
+        }
+        finally
+        {
+            Environment.SetEnvironmentVariable(AlmanacApiClient.EndpointVariable, endpoint);
+        }
+
+        // The save is sent only after no continuation was found under the key, and the
+        // continuation is stored before the write is acknowledged.
+        Assert.Equal(["read", "read", "enrollment_read", "save_student", "enrollment_save"], actions);
+        Assert.NotNull(stored);
+        Assert.Equal(5, stored.Value<long>("StudentId"));
+        Assert.Equal(3, stored.Value<long>("ClassId"));
+        Assert.Equal(2, stored.Value<long>("YearId"));
+        Assert.Equal("enroll_student", stored.Value<string>("Action"));
+        Assert.Equal(write, stored.Value<string>("SaveRequestId"));
     }
 }
