@@ -293,9 +293,24 @@ public sealed partial class SchoolWindow : Window
         }
     }
     /// <summary>
-    /// This goes through the same Closing handler, so unsaved work is still confirmed.
+    /// This goes through the same unsaved-work check as the Closing handler, so unsaved work is still confirmed.
     /// </summary>
-    private void SchoolPage_BackRequested(object sender, EventArgs e) => Close();
+    private void SchoolPage_BackRequested(object sender, EventArgs e) => RequestClose();
+    private async void RequestClose()
+    {
+        if (_checkingClose) return;
+        _checkingClose = true;
+        try
+        {
+            if (SchoolFrame.Content is SchoolPage page && !await page.CanLeaveAsync()) return;
+            _closingApproved = true;
+            Close();
+        }
+        finally
+        {
+            _checkingClose = false;
+        }
+    }
     private void SchoolPage_SchoolSettingsRequested(object sender, EventArgs e)
     {
         // Only one settings window at a time; a user-less login cannot open settings at all.
@@ -336,7 +351,7 @@ public sealed partial class SchoolWindow : Window
         UpdateMaximizeButton();
     }
 
-    private void Close_Click(object sender, RoutedEventArgs e) => Close();
+    private void Close_Click(object sender, RoutedEventArgs e) => RequestClose();
 
     /// <summary>
     /// Maximize or restore done outside the button, such as by snapping, reaches the glyph only
