@@ -117,7 +117,7 @@ public sealed partial class SetupWindow : Window
     /// </summary>
     private readonly bool _removal =
         Environment.GetCommandLineArgs().Contains("--uninstall");
-    private readonly MenuFlyout _languages = new();
+    private readonly MenuFlyout _languageMenu = new();
     private Labels _labels = Languages[0];
     private bool _busy;
     private bool _readyToLaunch;
@@ -173,9 +173,9 @@ public sealed partial class SetupWindow : Window
                 Tag  = language
             };
             item.Click += Language_Click;
-            _languages.Items.Add(item);
+            _languageMenu.Items.Add(item);
         }
-        LanguageButton.Flyout = _languages;
+        LanguageButton.Flyout = _languageMenu;
         // Matches the UI culture by two-letter code and falls back to the first language when none
         // match.
         _labels = Array.Find(Languages, language =>
@@ -212,7 +212,7 @@ public sealed partial class SetupWindow : Window
         TitleBox.Subtitle                    = _labels.Subtitle;
         LanguageButton.Content               = _labels.Code.ToUpperInvariant();
         // Keeps exactly one menu item checked, the one whose tag is the current language.
-        foreach (ToggleMenuFlyoutItem item in _languages.Items)
+        foreach (ToggleMenuFlyoutItem item in _languageMenu.Items)
             item.IsChecked = Equals(item.Tag, _labels);
         SetCaption(LanguageButton,           _labels.Language);
         SetCaption(MinimizeButton,           _labels.Minimize);
