@@ -43,8 +43,7 @@ internal static class CalculatorExpression
 
     try
     {
-      Parser parser = new(expression);
-      result = parser.Parse();
+      result = new Parser(expression).Parse();
       return double.IsFinite(result);
     }
     catch

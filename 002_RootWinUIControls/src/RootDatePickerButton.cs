@@ -200,8 +200,7 @@ public sealed class RootDatePickerButton : Button
 
     private void ApplyLanguage()
     {
-        var culture = CultureName(LanguageCode);
-        _calendar.Language = culture;
+        _calendar.Language = CultureName(LanguageCode);
         // Monday is set again after Language so the week start does not follow the culture.
         _calendar.FirstDayOfWeek = Windows.Globalization.DayOfWeek.Monday;
         var text = LocalizedText();
