@@ -362,9 +362,9 @@ Public Module WpfTranslationService
         End If
 
         descriptor.AddValueChanged(target, Sub(sender, args)
-                                               Dim value = TryCast(sender, DependencyObject)
+                                               Dim source = TryCast(sender, DependencyObject)
 
-                                               If value Is Nothing Then
+                                               If source Is Nothing Then
                                                    Return
                                                End If
 
@@ -373,10 +373,10 @@ Public Module WpfTranslationService
                                                ' IsApplying is set while this service writes, so
                                                ' its own translated values are not taken as a new
                                                ' original.
-                                               If Not ObservedValues.TryGetValue(value, sourceBag) OrElse sourceBag.IsApplying Then
+                                               If Not ObservedValues.TryGetValue(source, sourceBag) OrElse sourceBag.IsApplying Then
                                                    Return
                                                End If
-                                               Dim sourceValue = TryCast(value.GetValue(observedProperty), String)
+                                               Dim sourceValue = TryCast(source.GetValue(observedProperty), String)
 
                                                If sourceValue Is Nothing Then
                                                    Return
@@ -385,7 +385,7 @@ Public Module WpfTranslationService
                                                ' A value set from outside, for example by code at
                                                ' run time, becomes the new original and is then
                                                ' translated.
-                                               OriginalValues.GetValue(value, Function(key) New OriginalValueBag()).SetValue(propertyName, sourceValue)
+                                               OriginalValues.GetValue(source, Function(key) New OriginalValueBag()).SetValue(propertyName, sourceValue)
                                                Dim translatedValue = TextTranslationData.Translate(sourceValue, TranslationManager.CurrentLanguage)
 
                                                ' When there is no different translation, the
@@ -394,7 +394,7 @@ Public Module WpfTranslationService
                                                    Return
                                                End If
 
-                                               SetTranslatedValue(value, Sub() value.SetValue(observedProperty, translatedValue))
+                                               SetTranslatedValue(source, Sub() source.SetValue(observedProperty, translatedValue))
                                            End Sub)
     End Sub
 
