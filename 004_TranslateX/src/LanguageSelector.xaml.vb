@@ -66,12 +66,10 @@ Public Class LanguageSelector
 
         ' There is one option per enum value, so the dropdown order follows the order in which the
         ' enum is declared.
-        Dim loadedLanguages =
+        Languages = New ObservableCollection(Of LanguageOption)(
             [Enum].GetValues(GetType(LanguageX)) _
                 .Cast(Of LanguageX)() _
-                .Select(Function(language As LanguageX) New LanguageOption(language, GetLanguageName(language)))
-
-        Languages = New ObservableCollection(Of LanguageOption)(loadedLanguages)
+                .Select(Function(language As LanguageX) New LanguageOption(language, GetLanguageName(language))))
         LanguageComboBox.ItemsSource = Languages
         ' Brings the dropdown, SelectionText and SelectionCode in line with the default language.
         SyncComboBoxSelection()

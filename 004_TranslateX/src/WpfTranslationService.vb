@@ -74,9 +74,7 @@ Public Module WpfTranslationService
         ApplyElement(root)
 
         Try
-            Dim logicalChildren = LogicalTreeHelper.GetChildren(root)
-
-            For Each logicalChild In logicalChildren
+            For Each logicalChild In LogicalTreeHelper.GetChildren(root)
                 Dim childObject = TryCast(logicalChild, DependencyObject)
 
                 If childObject IsNot Nothing Then
@@ -297,8 +295,7 @@ Public Module WpfTranslationService
 
     Private Sub TranslateProperty(ByVal target As Object, ByVal propertyName As String)
 
-        Dim targetType = target.[GetType]()
-        Dim [property] = targetType.GetProperty(propertyName)
+        Dim [property] = target.[GetType]().GetProperty(propertyName)
 
         If [property] Is Nothing OrElse
            Not [property].CanRead OrElse
