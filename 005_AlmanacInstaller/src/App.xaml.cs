@@ -31,11 +31,10 @@ private SetupWindow _window;
             // GetCommandLineArgs includes the executable path at index 0; the slice drops it, so
             // the switch test sees only user arguments.
             string[] commandLineArgs = Environment.GetCommandLineArgs()[1..];
-            string? firstCommandLineArg = commandLineArgs.FirstOrDefault();
 
             // Only an exact first argument selects silent mode; the switch elsewhere opens the
             // window.
-            if (firstCommandLineArg == "--silent-update")
+            if (commandLineArgs.FirstOrDefault() == "--silent-update")
             {
                 // The process exit code carries the update's result, since no window reports it.
                 Environment.ExitCode = SilentUpdate.Run(commandLineArgs);
