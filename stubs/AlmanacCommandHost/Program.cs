@@ -158,7 +158,7 @@ public sealed class CommandHost
                     ["items"] = new JsonArray(_schools.OfType<JsonObject>()
                         .Where(school => (Text(school, "institutionType") ?? "school") == type &&
                             new[] { "shortName", "wholeName", "city" }.Any(key => Text(school, key)?.Contains(search, StringComparison.OrdinalIgnoreCase) == true))
-                        .Select(school => (JsonNode)new JsonObject
+                        .Select(school => new JsonObject
                         {
                             ["guid"] = Text(school, "guid"),
                             ["shortName"] = Text(school, "shortName"),
