@@ -169,7 +169,7 @@ Partial Public Class ArticlesMain
             ' reloads, so the grid matches stored data.
             SetArticleProperty(article, clickedColumn.SortMemberPath, newValue)
             ' Refreshes the view so sorting and filtering pick up the changed flag.
-            CType(ArticlesDataGrid.Items, CollectionView).Refresh()
+            ArticlesDataGrid.Items.Refresh()
             UpdateSummary(TryCast(ArticlesDataGrid.ItemsSource, IEnumerable(Of Article)))
             e.Handled = True
         Catch ex As Exception

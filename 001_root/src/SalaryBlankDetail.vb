@@ -27,7 +27,7 @@ Partial Public Class SalaryWindow
         End Try
 
         If UpdateEmployeeField(employee, field, editor.Text) Then
-            CType(EmployeesGrid.Items, CollectionView).Refresh()
+            EmployeesGrid.Items.Refresh()
         End If
     End Sub
 

@@ -33,7 +33,7 @@ Partial Public Class SalaryWindow
         ' Replaces the whole entry rather than changing it, so the grid is refreshed to show it.
         company.Months(month - 1) = CreateSalaryMonthStatus(month, year, True, isPrepared, isUploaded)
         If CompaniesGrid IsNot Nothing Then
-            CType(CompaniesGrid.Items, CollectionView).Refresh()
+            CompaniesGrid.Items.Refresh()
         End If
     End Sub
 
@@ -298,7 +298,7 @@ Partial Public Class SalaryWindow
         ' Commits and refreshes before saving so the cleared value is in the row that gets stored.
         ' The key is marked handled only when a cell was cleared.
         DetailsGrid.CommitEdit(DataGridEditingUnit.Cell, True)
-        CType(DetailsGrid.Items, CollectionView).Refresh()
+        DetailsGrid.Items.Refresh()
         SaveActiveSalaryDetails()
         e.Handled = True
     End Sub
@@ -496,7 +496,7 @@ Partial Public Class SalaryWindow
         ' handled when it fails.
         If UpdateEmployeeField(employee, "Municipality_Code", selected.Code) Then
             employee.Municipality_Code = selected.Code
-            CType(EmployeesGrid.Items, CollectionView).Refresh()
+            EmployeesGrid.Items.Refresh()
         End If
 
         e.Handled = True
