@@ -102,8 +102,7 @@ Partial Public Class ArticlesMain
                                                Dim sysBarcode = GenerateSystemBarcode(article.Group_ID, False)
                                                ' Ако е затворен EAN-13 → ставаме, каде на крајот има 0
                                                If IsClosedEanBarcode(sysBarcode) Then
-                                                   Dim b = sysBarcode.Substring(0, sysBarcode.Length - 1) & "0"
-                                                   barcodeTextBox.Text = b
+                                                   barcodeTextBox.Text = sysBarcode.Substring(0, sysBarcode.Length - 1) & "0"
                                                Else
                                                    barcodeTextBox.Text = sysBarcode
                                                End If

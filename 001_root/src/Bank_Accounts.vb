@@ -52,8 +52,7 @@ Public Class Bank_Accounts
         List.Add(New Insert_Pair("account", Account))
         List.Add(New Insert_Pair("note", Note))
         Dim Data_In As New Insert_Data With {.Database = XX.Database, .Table = $"{XX.Prefix}bank_accounts", .List = List}
-        Dim Data_Out = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = Data_In})
-        Return Data_Out
+        Return Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = Data_In})
     End Function
 
     Public Sub Register_New(Bank As String, Account As String, Iban As String, Swift As String, Note As String)
@@ -80,8 +79,7 @@ Public Class Bank_Accounts
         List.Add(New Insert_Pair("is_foreign", 1))
         List.Add(New Insert_Pair("note", Note))
         Dim Data_In As New Insert_Data With {.Database = XX.Database, .Table = $"{XX.Prefix}bank_accounts", .List = List}
-        Dim Data_Out = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = Data_In})
-        Return Data_Out
+        Return Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = Data_In})
     End Function
 
     ''' <summary>

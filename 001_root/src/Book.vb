@@ -75,8 +75,7 @@ Public Class Book
     ''' </summary>
     Public ReadOnly Property Subject_MK_Title As String
         Get
-            Dim result = If(Subject Is Nothing, "⚡" & ChrW(&HFE0E), Subject.MK_Title)
-            Return result
+            Return If(Subject Is Nothing, "⚡" & ChrW(&HFE0E), Subject.MK_Title)
         End Get
     End Property
     Public Property Language_ID As Integer

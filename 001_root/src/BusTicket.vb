@@ -210,8 +210,7 @@ Public Class BusTicket
             Try
                 ' If Stanicna or Cena has no value, the sum has no value, so the conversion throws
                 ' and Amount is 0. With Stanicna 20, Cena 100 and Rate 1 the total is 120.
-                Dim Total = CDec(Stanicna + Cena) * Rate
-                Return Total
+                Return CDec(Stanicna + Cena) * Rate
             Catch ex As Exception
                 Return 0
             End Try

@@ -490,8 +490,7 @@ DoAgain:
             .Columns = Columns
         }
 
-        Dim Out = Zallavex_Module.Get_Data(New Data_In(Parent_Connection.User, Operation_Type.Update) With {.Update_Data = MyData}, Parent_Connection.Server_Address)
-        Return Out
+        Return Zallavex_Module.Get_Data(New Data_In(Parent_Connection.User, Operation_Type.Update) With {.Update_Data = MyData}, Parent_Connection.Server_Address)
     End Function
 
     ''' <summary>
@@ -816,8 +815,7 @@ DoAgain:
     End Function
 
     Public Function Warrant_Items_In_Year(From_Date As Date, To_Date As Date, Date_Column As String) As List(Of Warrant_Item)
-        Dim List = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Warrant_Item))(Parent_Connection.Get_Records(Warrant_Items_Table(From_Date.Year), $"{Date_Column} between '{From_Date.ToString("yyyy-MM-dd")}' and '{To_Date.ToString("yyyy-MM-dd")}'", "number", ""))
-        Return List
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Warrant_Item))(Parent_Connection.Get_Records(Warrant_Items_Table(From_Date.Year), $"{Date_Column} between '{From_Date.ToString("yyyy-MM-dd")}' and '{To_Date.ToString("yyyy-MM-dd")}'", "number", ""))
     End Function
     ''' <summary>
     ''' The row goes to the accountant's database when an accountant is present, and to the
@@ -1728,9 +1726,7 @@ Do_Again:
         List.Add(Inv)
         Dim MyInvoiceList As New New_Invoices_Data With {.Database = Parent_Connection.Database, .List = List}
         Dim Transaction As New Data_In(Parent_Connection.User, Operation_Type.Register_Invoices) With {.New_Invoices_Data = MyInvoiceList}
-        Dim Out As Data_Out = Zallavex_Module.Get_Data(Transaction, Parent_Connection.Server_Address)
-
-        Return Out
+        Return Zallavex_Module.Get_Data(Transaction, Parent_Connection.Server_Address)
     End Function
 
     ''' <summary>

@@ -215,8 +215,7 @@ Public Class DocumentX
     End Property
     ReadOnly Property Amount_Out_Material As Decimal
         Get
-            Dim a = Items.FindAll(Function(x) x.Is_Service = False).Sum(Function(x) x.Amount_Out)
-            Return a
+            Return Items.FindAll(Function(x) x.Is_Service = False).Sum(Function(x) x.Amount_Out)
         End Get
     End Property
     ''' <summary>

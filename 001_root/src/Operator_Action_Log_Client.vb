@@ -176,9 +176,7 @@ Public Module Operator_Action_Log_Client
             .Operator_Action_Log = logEntry
         }
         ' The result is returned as is, with no check of success.
-        Dim result = Get_Data(dataIn, connection.Server_Address)
-
-        Return result
+        Return Get_Data(dataIn, connection.Server_Address)
     End Function
 
     ''' <summary>
@@ -192,9 +190,7 @@ Public Module Operator_Action_Log_Client
         Dim dataIn As New Data_In(user, Operation_Type.Operator_Action_Log_List) With {
             .Operator_Action_Log_Filter = If(filter, New Operator_Action_Log_Filter_Data_In())
         }
-        Dim result = Get_Data(dataIn, serverAddress)
-
-        Return result
+        Return Get_Data(dataIn, serverAddress)
     End Function
 
     Public Function Get_Operator_Action_Log(user As User, logId As Long, Optional serverAddress As String = "") As Data_Out
@@ -213,9 +209,7 @@ Public Module Operator_Action_Log_Client
                 .LogId = logId
             }
         }
-        Dim result = Get_Data(dataIn, serverAddress)
-
-        Return result
+        Return Get_Data(dataIn, serverAddress)
     End Function
 
     ''' <summary>

@@ -282,9 +282,7 @@ Public Class Quick_Dayly_Report
 
             End Try
             ' For example, a ticket net of 70 plus a markica net of 25 gives 95.
-            Dim amount As Decimal = Karte_Amount + markiciAmount
-
-            Return amount
+            Return Karte_Amount + markiciAmount
         End Get
     End Property
 
@@ -306,8 +304,7 @@ Public Class Quick_Dayly_Report
             Catch ex As Exception
 
             End Try
-            Dim totalTax As Decimal = Karte_Tax + markiciTax
-            Return totalTax
+            Return Karte_Tax + markiciTax
         End Get
     End Property
 

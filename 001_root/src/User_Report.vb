@@ -117,8 +117,7 @@ Public Class User_Report
     Public ReadOnly Property Sold_Amount As Decimal?
         Get
             ' Zero is returned as 0 here, unlike the per-rate sums that return Nothing.
-            Dim _Sum = Tickets.FindAll(Function(x) x.User_ID = User_ID).Sum(Function(x) x.Amount)
-            Return _Sum
+            Return Tickets.FindAll(Function(x) x.User_ID = User_ID).Sum(Function(x) x.Amount)
         End Get
     End Property
 

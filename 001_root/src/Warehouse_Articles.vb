@@ -18,8 +18,7 @@ Public Class Warehouse_Articles
     ''' </summary>
     Public Function Make_Transfer(List As List(Of Transfer_Article_Unit), From As Integer, [To] As Integer) As Data_Out
         Dim Data_In As New Transfer_Articles_Data_In With {.Database = XX.Database, .List = List, .From = From, .To = [To]}
-        Dim Data_Out = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Transfer_Articles) With {.Transfer_Articles = Data_In})
-        Return Data_Out
+        Return Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Transfer_Articles) With {.Transfer_Articles = Data_In})
     End Function
 
 

@@ -249,8 +249,7 @@ Public Class User
              .ID = ID,
              .Code = ConfirmationCode
          }
-        Dim Data_Out = Get_Data(New Data_In(Me, Operation_Type.Confirm_Code) With {.Simple_String = New_Confirmation_Code_Data.ToJson}, "")
-        Return Data_Out
+        Return Get_Data(New Data_In(Me, Operation_Type.Confirm_Code) With {.Simple_String = New_Confirmation_Code_Data.ToJson}, "")
     End Function
 
 End Class
