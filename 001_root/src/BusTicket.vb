@@ -109,10 +109,10 @@ Public Class BusTicket
     Public ReadOnly Property GenderX As GenderType
         Get
             ' Code 1 and any unknown code, including Nothing, both map to None.
-            If Gender = 1 Then Return GenderType.None
-            If Gender = 2 Then Return GenderType.Male
-            If Gender = 3 Then Return GenderType.Female
-            If Gender = 4 Then Return GenderType.Kid
+            If Gender = GenderType.None Then Return GenderType.None
+            If Gender = GenderType.Male Then Return GenderType.Male
+            If Gender = GenderType.Female Then Return GenderType.Female
+            If Gender = GenderType.Kid Then Return GenderType.Kid
             Return GenderType.None
         End Get
     End Property
@@ -133,10 +133,10 @@ Public Class BusTicket
     Public ReadOnly Property Age_Name As String
         Get
             ' A Nothing Age is not treated as 0; it falls through to the backslash.
-            If Age = 0 Then Return "возрасен"
-            If Age = 1 Then Return "дете"
-            If Age = 2 Then Return "студент"
-            If Age = 3 Then Return "инвалид"
+            If Age = PatnikVozrast.Vozrasen Then Return "возрасен"
+            If Age = PatnikVozrast.Dete Then Return "дете"
+            If Age = PatnikVozrast.Student Then Return "студент"
+            If Age = PatnikVozrast.Invalid Then Return "инвалид"
             Return "\"
         End Get
     End Property

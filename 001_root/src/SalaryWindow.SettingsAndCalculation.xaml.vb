@@ -527,7 +527,7 @@ Partial Public Class SalaryWindow
         Dim daysInMonth = Date.DaysInMonth(year, month)
         For day As Integer = 1 To daysInMonth
             Dim d = New Date(year, month, day)
-            If d.DayOfWeek <> DayOfWeek.Saturday AndAlso d.DayOfWeek <> DayOfWeek.Sunday Then total += 8D
+            If d.DayOfWeek <> DayOfWeek.Saturday AndAlso d.DayOfWeek <> DayOfWeek.Sunday Then total += DefaultDailyWorkingHours
         Next
         Return total
     End Function

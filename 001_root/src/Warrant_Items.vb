@@ -20,9 +20,9 @@ Public Class Warrant_Items
                 Of List(Of Warrant_Item))(XX.Parent_Connection.Get_Records(XX.Warrant_Items_Table(WarrantYear), "uid=" & UID, "", ""))
             For Each item In List
                 item.XX = XX
-                ' Source 0 takes the account plan of the parent accountant. Konto stays Nothing
+                ' The Accountant source takes the parent accountant's account plan. Konto stays Nothing
                 ' when no plan entry has that number.
-                If XX.Konten_Plan_Source = 0 Then
+                If XX.Konten_Plan_Source = Konten_Plan_Source.Accountant Then
                     item.Konto = XX.ParentAccountent.Accountant_Plan.List.Find(Function(x) x.Number = item.Account_X)
                 Else
                     item.Konto = XX.Accountant_Plan.List.Find(Function(x) x.Number = item.Account_X)

@@ -133,7 +133,7 @@ Public Class ForexCalculationPrintWindow
 
             Dim pageTitle As String = $"{U("041F0440043E0441043C043E0442044004410020043F043E043C043504260020043D043E0432044B04350020044004430030044104300020")} {U("412044104350020044104420440043004540438044604430020043F044004300432044F0442044C")} {SelectedDocument.Number.GetValueOrDefault(0)}:"
             Dim titleSize As SizeF = graphics.MeasureString(pageTitle, titleFont)
-            graphics.DrawString(pageTitle, titleFont, Brushes.Black, (1169.0F - titleSize.Width) / 2.0F, 26.0F)
+            graphics.DrawString(pageTitle, titleFont, Brushes.Black, (PageWidth - titleSize.Width) / 2.0F, 26.0F)
             graphics.DrawString($"{U("0421044204400430043D04380446043004200020")} {CurrentPage} / {PageCount}", valueFont, Brushes.Black, 1085.0F, 26.0F)
 
             DrawGroupBox(graphics, boxTitleFont, valueFont, 10, 66, 330, 132, U("041E0442043F04400430043204380442043504410440"), New List(Of KeyValuePair(Of String, String)) From {
