@@ -18,10 +18,7 @@ Public Class Accountant_Plan
                 Dim accL = Accountx.Number.ToLower
                 Dim nameL = Accountx.Name.ToLower
 
-                Dim a = accL.Contains(FilterL)
-                Dim b = nameL.Contains(FilterL)
-
-                If a Or b Then
+                If accL.Contains(FilterL) Or nameL.Contains(FilterL) Then
                     answ.Add(Accountx)
                 End If
 

@@ -10,8 +10,8 @@ Public Class Articles
     Private XX As Company
 
 
-    Private dtTop30 As DataTable
-    Private Top30Loaded As Boolean
+    Private dtTopHits As DataTable
+    Private TopHitsLoaded As Boolean
 
     Public Sub New(ByVal Company As Company)
         XX = Company
@@ -183,12 +183,12 @@ Public Class Articles
     Public Function Top25(Optional ByVal Reload As Boolean = False) As DataTable
         ' The result is cached after the first call. It holds at most 32 rows and leaves out repro
         ' articles.
-        If Not Top30Loaded Or Reload Then
-            dtTop30 = XX.GetRecords("select * from " & pref & "articles where is_repro = 0 order by out_hits desc limit 0, 32")
-            Top30Loaded = True
+        If Not TopHitsLoaded Or Reload Then
+            dtTopHits = XX.GetRecords("select * from " & pref & "articles where is_repro = 0 order by out_hits desc limit 0, 32")
+            TopHitsLoaded = True
         End If
 
-        Return dtTop30
+        Return dtTopHits
     End Function
 
     Public Function Get_Uncensused_Quantities(ByVal From_Date As Date) As List(Of Uncensused_Quantities_Out)
