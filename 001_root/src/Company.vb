@@ -1733,7 +1733,7 @@ Do_Again:
     ''' Only Database and Prefix are sent. The service derives the rest itself.
     ''' </summary>
     Public Function Get_Accountant_Client_States() As Accountant_Client_States_Out
-        Return Zallavex_Module.Get_Data(New Data_In(Parent_Connection.User, Operation_Type.Get_Accounatn_Client_States) With {
+        Return Zallavex_Module.Get_Data(New Data_In(Parent_Connection.User, Operation_Type.Get_Accountant_Client_States) With {
                                    .Accountant_Client_States = New Accountant_Client_States With {.Database = Database, .Prefix = Prefix}
                                    }, Parent_Connection.Server_Address).Accountant_Client_States_Result
 

@@ -29,7 +29,7 @@ Public Enum Operation_Type
     Get_Number
     Get_UID
     Get_Client_States
-    Get_Accounatn_Client_States
+    Get_Accountant_Client_States
     Get_Uncensused_Quantities
     Get_Warehouse_Articles
     Transfer_Articles

@@ -44,7 +44,7 @@ Public Class School
 
     End Sub
 
-    Public Sub Register_Sutdent(S As Student)
+    Public Sub Register_Student(S As Student)
 
     End Sub
 

@@ -505,8 +505,8 @@ Public Class SyneNo
             If Not Added Then
                 ' The copy carries only these fields. Anything else on the source item is not
                 ' carried into the merged list.
-                Dim NewIetm As SyneNo.DocumentXItemKitchen = New SyneNo.DocumentXItemKitchen(Me) With {.Article_ID = item.Article_ID, .Price_Out = item.Price_Out, .Note = item.Note, .Quantity = item.Quantity, .Is_Kitchen = item.Is_Kitchen, .Tax_Out = item.Tax_Out}
-                NewList.Add(NewIetm)
+                Dim NewItem As SyneNo.DocumentXItemKitchen = New SyneNo.DocumentXItemKitchen(Me) With {.Article_ID = item.Article_ID, .Price_Out = item.Price_Out, .Note = item.Note, .Quantity = item.Quantity, .Is_Kitchen = item.Is_Kitchen, .Tax_Out = item.Tax_Out}
+                NewList.Add(NewItem)
             End If
         Next
         Return NewList
