@@ -49,7 +49,7 @@ Partial Public Class ArticlesMain
             UpdateSummary(TryCast(ArticlesDataGrid.ItemsSource, IEnumerable(Of Article)))
         Catch ex As Exception
             MessageBox.Show(ex.Message, Tr("Грешка при зачувување"), MessageBoxButton.OK, MessageBoxImage.Warning)
-            ReloadArticlesAsync()
+            ReloadArticles()
         End Try
 
     End Sub

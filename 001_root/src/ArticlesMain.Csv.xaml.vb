@@ -56,7 +56,7 @@ Partial Public Class ArticlesMain
             If Not dialog.ShowDialog(Window.GetWindow(Me)).GetValueOrDefault(False) Then Exit Sub
 
             Dim result = ImportArticlesFromCsv(dialog.FileName)
-            ReloadArticlesAsync()
+            ReloadArticles()
             ' The tuple is (inserted, updated), so Item2 is the updated count and Item1 the new
             ' count.
             MessageBox.Show(String.Format(Tr("Импортот е завршен. Ажурирани: {0}. Нови: {1}."), result.Item2, result.Item1), Tr("Импорт"), MessageBoxButton.OK, MessageBoxImage.Information)

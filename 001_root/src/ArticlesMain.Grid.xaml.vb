@@ -294,7 +294,7 @@ Partial Public Class ArticlesMain
             ArticlesDataGrid.Items.Refresh()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Tr("Грешка при избор на група"), MessageBoxButton.OK, MessageBoxImage.Error)
-            ReloadArticlesAsync()
+            ReloadArticles()
         End Try
     End Sub
 

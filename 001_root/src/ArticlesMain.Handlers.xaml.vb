@@ -174,7 +174,7 @@ Partial Public Class ArticlesMain
             e.Handled = True
         Catch ex As Exception
             MessageBox.Show(ex.Message, Tr("Грешка при зачувување"), MessageBoxButton.OK, MessageBoxImage.Error)
-            ReloadArticlesAsync()
+            ReloadArticles()
         End Try
     End Sub
 
@@ -202,7 +202,7 @@ Partial Public Class ArticlesMain
             UpdateSummary(TryCast(ArticlesDataGrid.ItemsSource, IEnumerable(Of Article)))
         Catch ex As Exception
             MessageBox.Show(ex.Message, Tr("Грешка при зачувување"), MessageBoxButton.OK, MessageBoxImage.Error)
-            ReloadArticlesAsync()
+            ReloadArticles()
         End Try
     End Sub
 
@@ -239,7 +239,7 @@ Partial Public Class ArticlesMain
             ' Clears the selection before the reload so the deleted article is not looked up
             ' again.
             _selectedArticle = Nothing
-            ReloadArticlesAsync()
+            ReloadArticles()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Tr("Грешка при бришење"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try

@@ -85,7 +85,7 @@ Partial Public Class ArticlesMain
 
 #Region "Load and Refresh"
 
-    Public Sub ReloadArticlesAsync()
+    Public Sub ReloadArticles()
         Try
             ' With no company the list is emptied through the normal filter path, which also
             ' resets the summary and buttons.
@@ -140,7 +140,7 @@ Partial Public Class ArticlesMain
     ''' </summary>
     Private Shared Sub OnCompanyChanged(d As DependencyObject, e As System.Windows.DependencyPropertyChangedEventArgs)
         Dim control = TryCast(d, ArticlesMain)
-        If control IsNot Nothing Then control.ReloadArticlesAsync()
+        If control IsNot Nothing Then control.ReloadArticles()
     End Sub
 
     Private Sub ApplyFilteredArticles()
