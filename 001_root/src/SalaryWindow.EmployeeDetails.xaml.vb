@@ -13,15 +13,15 @@ Partial Public Class SalaryWindow
     Inherits Window
 
     Private Shared Function CreatePickerButtonStyle(isPrimary As Boolean) As Style
-        Dim backgroundBrush As Color = If(isPrimary, Color.FromRgb(123, 227, 190), Color.FromRgb(86, 34, 38))
-        Dim hoverBrush As Color = If(isPrimary, Color.FromRgb(142, 238, 205), Color.FromRgb(104, 42, 47))
+        Dim backgroundColor As Color = If(isPrimary, Color.FromRgb(123, 227, 190), Color.FromRgb(86, 34, 38))
+        Dim hoverColor As Color = If(isPrimary, Color.FromRgb(142, 238, 205), Color.FromRgb(104, 42, 47))
         Dim borderColor As Color = If(isPrimary, Color.FromRgb(123, 227, 190), Color.FromRgb(132, 57, 63))
-        Dim textBrush As Color = If(isPrimary, Color.FromRgb(10, 23, 32), Color.FromRgb(255, 235, 235))
+        Dim textColor As Color = If(isPrimary, Color.FromRgb(10, 23, 32), Color.FromRgb(255, 235, 235))
 
         Dim buttonTemplate As New ControlTemplate(GetType(Button))
         Dim buttonBorder As New FrameworkElementFactory(GetType(Border))
         buttonBorder.Name = "ButtonBorder"
-        buttonBorder.SetValue(Border.BackgroundProperty, New SolidColorBrush(backgroundBrush))
+        buttonBorder.SetValue(Border.BackgroundProperty, New SolidColorBrush(backgroundColor))
         buttonBorder.SetValue(Border.BorderBrushProperty, New SolidColorBrush(borderColor))
         buttonBorder.SetValue(Border.BorderThicknessProperty, New Thickness(1))
         buttonBorder.SetValue(Border.CornerRadiusProperty, New CornerRadius(0))
@@ -29,25 +29,25 @@ Partial Public Class SalaryWindow
         Dim presenter As New FrameworkElementFactory(GetType(ContentPresenter))
         presenter.SetValue(HorizontalAlignmentProperty, HorizontalAlignment.Center)
         presenter.SetValue(VerticalAlignmentProperty, VerticalAlignment.Center)
-        presenter.SetValue(TextElement.ForegroundProperty, New SolidColorBrush(textBrush))
+        presenter.SetValue(TextElement.ForegroundProperty, New SolidColorBrush(textColor))
         buttonBorder.AppendChild(presenter)
         buttonTemplate.VisualTree = buttonBorder
 
         Dim hoverTrigger As New Trigger With {.Property = UIElement.IsMouseOverProperty, .Value = True}
         ' The setter targets the border by its template name, so the "ButtonBorder" name above
         ' must match.
-        hoverTrigger.Setters.Add(New Setter(Border.BackgroundProperty, New SolidColorBrush(hoverBrush), "ButtonBorder"))
+        hoverTrigger.Setters.Add(New Setter(Border.BackgroundProperty, New SolidColorBrush(hoverColor), "ButtonBorder"))
         buttonTemplate.Triggers.Add(hoverTrigger)
 
         Dim pressedTrigger As New Trigger With {.Property = ButtonBase.IsPressedProperty, .Value = True}
-        pressedTrigger.Setters.Add(New Setter(Border.BackgroundProperty, New SolidColorBrush(hoverBrush), "ButtonBorder"))
+        pressedTrigger.Setters.Add(New Setter(Border.BackgroundProperty, New SolidColorBrush(hoverColor), "ButtonBorder"))
         buttonTemplate.Triggers.Add(pressedTrigger)
 
         Dim buttonStyle As New Style(GetType(Button))
         buttonStyle.Setters.Add(New Setter(Control.TemplateProperty, buttonTemplate))
-        buttonStyle.Setters.Add(New Setter(Control.BackgroundProperty, New SolidColorBrush(backgroundBrush)))
+        buttonStyle.Setters.Add(New Setter(Control.BackgroundProperty, New SolidColorBrush(backgroundColor)))
         buttonStyle.Setters.Add(New Setter(Control.BorderBrushProperty, New SolidColorBrush(borderColor)))
-        buttonStyle.Setters.Add(New Setter(Control.ForegroundProperty, New SolidColorBrush(textBrush)))
+        buttonStyle.Setters.Add(New Setter(Control.ForegroundProperty, New SolidColorBrush(textColor)))
         buttonStyle.Setters.Add(New Setter(Control.FontSizeProperty, 14.0R))
         buttonStyle.Setters.Add(New Setter(Control.FontWeightProperty, FontWeights.SemiBold))
         buttonStyle.Setters.Add(New Setter(FrameworkElement.CursorProperty, Cursors.Hand))
