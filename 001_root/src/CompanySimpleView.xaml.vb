@@ -196,7 +196,7 @@ Public Class CompanySimpleView
             If parts.Length >= 2 Then
                 ' Two or more words give their first letters, e.g. "north star ltd" gives "NS";
                 ' only spaces split words.
-                Return (parts(0)(0) & parts(1)(0)).ToString().ToUpperInvariant()
+                Return (parts(0)(0) & parts(1)(0)).ToUpperInvariant()
             End If
 
             If parts.Length = 1 AndAlso parts(0).Length > 0 Then

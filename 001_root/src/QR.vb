@@ -145,9 +145,9 @@ Public Class QR
 
                 Select Case data.Status.ToLower
                     Case "ok"
-                        ' A missing Created_ID converts to 0, so 0 can come back on "ok"; a
-                        ' non-numeric value throws and gives -1.
-                        Return Convert.ToInt32(data.Created_ID)
+                        ' A missing Created_ID is read as 0, so 0 can come back on "ok"; a
+                        ' non-numeric value throws while the JSON is read and gives -1.
+                        Return data.Created_ID
                     Case Else
                         Return -1
                 End Select
