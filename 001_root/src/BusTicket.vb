@@ -109,10 +109,10 @@ Public Class BusTicket
     Public ReadOnly Property GenderX As GenderType
         Get
             ' Code 1 and any unknown code, including Nothing, both map to None.
-            If Gender = 1 Then Return GenderType.None
-            If Gender = 2 Then Return GenderType.Male
-            If Gender = 3 Then Return GenderType.Female
-            If Gender = 4 Then Return GenderType.Kid
+            If Gender = GenderType.None Then Return GenderType.None
+            If Gender = GenderType.Male Then Return GenderType.Male
+            If Gender = GenderType.Female Then Return GenderType.Female
+            If Gender = GenderType.Kid Then Return GenderType.Kid
             Return GenderType.None
         End Get
     End Property
@@ -133,10 +133,10 @@ Public Class BusTicket
     Public ReadOnly Property Age_Name As String
         Get
             ' A Nothing Age is not treated as 0; it falls through to the backslash.
-            If Age = 0 Then Return "возрасен"
-            If Age = 1 Then Return "дете"
-            If Age = 2 Then Return "студент"
-            If Age = 3 Then Return "инвалид"
+            If Age = PatnikVozrast.Vozrasen Then Return "возрасен"
+            If Age = PatnikVozrast.Dete Then Return "дете"
+            If Age = PatnikVozrast.Student Then Return "студент"
+            If Age = PatnikVozrast.Invalid Then Return "инвалид"
             Return "\"
         End Get
     End Property
@@ -210,8 +210,7 @@ Public Class BusTicket
             Try
                 ' If Stanicna or Cena has no value, the sum has no value, so the conversion throws
                 ' and Amount is 0. With Stanicna 20, Cena 100 and Rate 1 the total is 120.
-                Dim Total = CDec(Stanicna + Cena) * Rate
-                Return Total
+                Return CDec(Stanicna + Cena) * Rate
             Catch ex As Exception
                 Return 0
             End Try
