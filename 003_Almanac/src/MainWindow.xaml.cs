@@ -1,67 +1,163 @@
 using System;
-using System.Collections.Concurrent;
-using System.Linq;
-using System.Diagnostics.CodeAnalysis;
-using System.Net.Http;
-using System.Net.NetworkInformation;
-using System.Net.Sockets;
-using System.Runtime.CompilerServices;
-using System.Security.Cryptography.X509Certificates;
-using System.Security.Cryptography;
-using Windows.ApplicationModel;
-using Windows.Graphics;
-using Windows.Storage;
-using Windows.Storage.Pickers;
-using Windows.UI;
-using Microsoft.UI;
+using System.Runtime.InteropServices;
 using Microsoft.UI.Windowing;
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
-using Microsoft.UI.Xaml.Media;
-using Newtonsoft.Json;
-using Newtonsoft.Json.Linq;
-using WinRT.Interop;
+using Root.WinUI;
+using Root.WinUI.Support;
+using TranslateX;
+using WinRT;
 
-namespace Almanac
+namespace Almanac;
+
+public sealed partial class MainWindow : Window
 {
-  internal static class CatalogCompatibility
-  {
-    internal const string Mismatch = "Клиентскиот и серверскиот каталог не се усогласени за оваа функција. Потребен е соодветен пакет; зачувувањето не е испратено.";
+    private readonly MenuFlyout _languageMenu = new();
+    private readonly DesktopUpdateNotice _updateNotice;
+    [DllImport("user32.dll", EntryPoint = "GetDpiForWindow")]
+    private static extern uint GetDpiForWindow(nint hwnd);
+    public event EventHandler<LanguageX>? LanguageChanged;
+    public LanguageX SelectedLanguage { get; private set; } = LanguageX.Makedonski;
+    public MainWindow()
+    {
+        InitializeComponent();
+        AppWindow.SetIcon(DesktopUpdateNotice.GetIconPath());
+        RootShell.Apply(this, TitleBox, IntPtr.Zero);
+        TitleBox.ThirdSecondaryButton.Foreground = Controls.Brush(Controls.Dark);
+        TitleBox.FullHeightButton.Foreground = Controls.Brush(Controls.Dark);
+        TitleBox.FullHeightButton.Click += (_, _) => FocusUsername();
+        // Built before ApplyLanguage runs below, because ApplyLanguage calls into it and would hit
+        // a null field otherwise.
+        _updateNotice = new DesktopUpdateNotice(this, UpdateBar, UpdateLabel, UpdateTitleText, UpdateVersionText);
+        AppWindow.Changed += AppWindow_Changed;
+        // The menu items must exist before ApplyLanguage so it can set their check marks.
+        BuildLanguageMenu();
+        ApplyLanguage();
+        RootFrame.Content = new MainPage();
+        // The update check is not awaited, so the window opens without waiting for it, and its
+        // failures are not observed here.
+        _ = _updateNotice.CheckAsync();
+    }
+    private void Language_Click(object sender, RoutedEventArgs e)
+    {
+        // Only toggle items tagged with a LanguageX switch the language. Any other sender is
+        // ignored.
+        if (sender is not ToggleMenuFlyoutItem { Tag: LanguageX language })
+            return;
+        // The property is updated before ApplyLanguage and the event, so both read the new
+        // language.
+        SelectedLanguage = language;
+        LocalizationService.SelectLanguage(language);
+        ApplyLanguage();
+        LanguageChanged?.Invoke(this, SelectedLanguage);
+    }
     /// <summary>
-    /// Any institutionType other than "education_center", including a missing one, selects the
-    /// kindergarten catalogue.
+    /// This re-applies every localized text, caption and check mark. It is safe to call again on
+    /// each language switch.
     /// </summary>
-    private static JArray Modules(JObject profile) => profile.Value<string>("institutionType")=="education_center" ? KindergartenService.CenterDefinitions : KindergartenService.Definitions;
-    internal static void Require(JObject profile, JObject published, string action)
+    private void ApplyLanguage()
     {
-      var local = Modules(profile).OfType<JObject>().FirstOrDefault(m=>m.Value<string>("key")==published.Value<string>("key"));
-      // A module absent locally is treated the same as one whose wire shape differs.
-      if (local==null || !JToken.DeepEquals(Wire(local), Wire(published))) throw new AlmanacContractException(Mismatch,false);
-      // Only save, finalize and archive are blocked by readOnly; "read" passes even when either
-      // side marks the module read-only.
-      if ((action=="save"||action=="finalize"||action=="archive") && (local.Value<bool?>("readOnly")==true || published.Value<bool?>("readOnly")==true)) throw new AlmanacContractException("Оваа функција не е достапна со тековните верзии на клиентот и серверот. Потребно е усогласување.",false);
+        _updateNotice.ApplyLanguage(SelectedLanguage);
+        TitleBox.Subtitle = LocalizationService.Get(SelectedLanguage, "SignIn");
+        UserState.Text = LocalizationService.Get(SelectedLanguage, "Guest");
+        UserHint.Text = LocalizationService.Get(SelectedLanguage, "LoginPrompt");
+        TitleBox.ThirdSecondaryButton.Content = LocalizationService.Get(
+            SelectedLanguage,
+            "LanguageShort");
+        // The typed foreach casts every item. A menu item that is not a ToggleMenuFlyoutItem would
+        // throw here.
+        foreach (ToggleMenuFlyoutItem item in _languageMenu.Items)
+        {
+            item.IsChecked = item.Tag is LanguageX language && language == SelectedLanguage;
+        }
+        SetCaption(
+            TitleBox.ThirdSecondaryButton,
+            LocalizationService.Get(SelectedLanguage, "Language"));
+        SetCaption(
+            TitleBox.FullHeightButton,
+            LocalizationService.Get(SelectedLanguage, "LoginPrompt"));
+        SetCaption(
+            MinimizeButton,
+            LocalizationService.Get(SelectedLanguage, "Minimize"));
+        SetCaption(
+            CloseButton,
+            LocalizationService.Get(SelectedLanguage, "Close"));
+        // The maximize caption depends on both the language and the window state, so it is
+        // refreshed last.
+        UpdateMaximizeButton();
     }
-    internal static JObject EffectiveDefinition(JObject profile,JObject local)
+    private void BuildLanguageMenu()
     {
-      var published=(profile["modules"] as JArray ?? new JArray()).OfType<JObject>().FirstOrDefault(m=>m.Value<string>("key")==local.Value<string>("key")); if(published==null) throw new AlmanacContractException("Оваа функција не е достапна со тековните верзии на клиентот и серверот. Потребно е усогласување.",false);
-      // The returned copy comes from the local catalogue, not the server entry, and readOnly is
-      // true if either side sets it; cloning keeps the shared catalogue unchanged.
-      Require(profile,published,"read"); var effective=(JObject)Modules(profile).OfType<JObject>().First(m=>m.Value<string>("key")==local.Value<string>("key")).DeepClone(); effective["readOnly"]=effective.Value<bool?>("readOnly")==true||published.Value<bool?>("readOnly")==true; return effective;
+        foreach (LanguageOption option in LocalizationService.LanguageOptions)
+        {
+            var item = new ToggleMenuFlyoutItem { Text = option.Name, Tag = option.Value };
+            item.Click += Language_Click;
+            _languageMenu.Items.Add(item);
+        }
+        TitleBox.ThirdSecondaryButton.Flyout = _languageMenu;
     }
-    internal static JObject Summary(JObject profile)
+    private void FocusUsername()
     {
-      var server=(profile["modules"] as JArray ?? new JArray()).OfType<JObject>().ToArray(); var result=new JObject();
-      // Only local modules are reported; server modules unknown to the client never appear in the
-      // result.
-      foreach(var local in Modules(profile).OfType<JObject>()){ var published=server.FirstOrDefault(m=>m.Value<string>("key")==local.Value<string>("key")); result[local.Value<string>("key")]=published==null?"not-advertised":(JToken.DeepEquals(Wire(local),Wire(published))?"matching":"mismatch");}
-      return result;
+        if (RootFrame.Content is MainPage page)
+        {
+            page.FocusUsername();
+        }
+    }
+    private void Minimize_Click(object sender, RoutedEventArgs e)
+    {
+        if (AppWindow.Presenter is OverlappedPresenter presenter)
+        {
+            presenter.Minimize();
+        }
+    }
+    private void Maximize_Click(object sender, RoutedEventArgs e)
+    {
+        // Only an overlapped presenter can maximize or restore. Other presenters leave the button
+        // doing nothing.
+        if (AppWindow.Presenter is not OverlappedPresenter presenter)
+        {
+            return;
+        }
+        if (presenter.State == OverlappedPresenterState.Maximized)
+        {
+            presenter.Restore();
+        }
+        else
+        {
+            presenter.Maximize();
+        }
+        UpdateMaximizeButton();
+    }
+    private void Close_Click(object sender, RoutedEventArgs e)
+    {
+        Close();
+    }
+    private void AppWindow_Changed(AppWindow sender, AppWindowChangedEventArgs args)
+    {
+        // The glyph and caption follow presenter changes made outside this button too, not only
+        // clicks here.
+        if (args.DidPresenterChange)
+        {
+            UpdateMaximizeButton();
+        }
+    }
+    private void UpdateMaximizeButton()
+    {
+        var isMaximized = AppWindow.Presenter is OverlappedPresenter presenter
+            && presenter.State == OverlappedPresenterState.Maximized;
+        MaximizeGlyph.Glyph = isMaximized ? "\uE923" : "\uE922";
+        SetCaption(
+            MaximizeButton,
+            LocalizationService.Get(
+                SelectedLanguage,
+                isMaximized ? "Restore" : "Maximize"));
     }
     /// <summary>
-    /// Normalised shape compared across client and server: fields sorted by key ordinally, missing
-    /// type becomes "text", missing required/periodIndependent become false, missing ref becomes
-    /// "", and options reduce to their sorted values. Labels and other properties are ignored, so
-    /// only these differences count as a mismatch.
+    /// The same text serves as the accessible name and the tooltip, so the two cannot drift apart.
     /// </summary>
-    private static JObject Wire(JObject module)=>new JObject{["key"]=module["key"]?.DeepClone(),["periodIndependent"]=module.Value<bool?>("periodIndependent")==true,["fields"]=new JArray(((module["fields"] as JArray ?? new JArray()).OfType<JObject>().OrderBy(f=>f.Value<string>("key"),StringComparer.Ordinal).Select(f=>new JObject{["key"]=f["key"]?.DeepClone(),["type"]=f.Value<string>("type")??"text",["required"]=f.Value<bool?>("required")==true,["ref"]=f.Value<string>("ref")??"",["options"]=new JArray((f["options"] as JArray ?? new JArray()).OfType<JObject>().Select(o=>o.Value<string>("value")??"").Order(StringComparer.Ordinal))})))};
-  }
+    private static void SetCaption(Button button, string text)
+    {
+        Microsoft.UI.Xaml.Automation.AutomationProperties.SetName(button, text);
+        ToolTipService.SetToolTip(button, text);
+    }
 }
