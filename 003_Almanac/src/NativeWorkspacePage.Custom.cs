@@ -11,9 +11,9 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage
 {
-    private sealed partial class avg
+    private sealed partial class RecordEditScope
     {
-        internal async Task lew(JObject values)
+        internal async Task SaveAsync(JObject values)
         {
             var portal = Request(row);
             portal["module"] = module;
@@ -67,54 +67,54 @@ public sealed partial class NativeWorkspacePage
             saved = await owner._service.PortalAsync("save", portal);
         }
     }
-    private sealed class avh
+    private sealed class AllowedOptionFilter
     {
         public HashSet<long>? allowed;
         /// <summary>
         /// Options without an id, or with an id that is not a long, are filtered out; allowed must
         /// be set before this is used as a predicate.
         /// </summary>
-        internal bool lex(JObject option)
+        internal bool Matches(JObject option)
         {
             var token = option["id"];
             return token is not null && long.TryParse(token.ToString(), out var id) && allowed!.Contains(id);
         }
     }
 
-    private sealed class avi
+    private sealed class RecordFormInputs
     {
         public Dictionary<string, FrameworkElement>? controls;
-        public avg ley = null!;
+        public RecordEditScope scope = null!;
 
-        internal void lez()
+        internal void AddInputs()
         {
             // The cast assumes every registered element is a Control; any other element type
             // throws here.
-            foreach (var item in controls!) ley.form.Inputs[item.Key] = (Control)item.Value;
+            foreach (var item in controls!) scope.form.Inputs[item.Key] = (Control)item.Value;
         }
     }
-    private sealed class avj
+    private sealed class RecordGroupLookup
     {
         public List<JObject>? groups;
-        public avg lfa = null!;
+        public RecordEditScope scope = null!;
 
-        internal JObject lfb(JObject e)
+        internal JObject GroupOf(JObject e)
         {
-            var match = new avk { lfc = this, e = e };
+            var match = new RecordGroupMatch { lookup = this, e = e };
             // Returns null when no group matches the entry's group_id.
-            return groups!.FirstOrDefault(match.lfd)!;
+            return groups!.FirstOrDefault(match.Matches)!;
         }
     }
-    private sealed class avk
+    private sealed class RecordGroupMatch
     {
         public JObject? e;
-        public avj lfc = null!;
+        public RecordGroupLookup lookup = null!;
 
         /// <summary>
         /// Group ids are compared as strings, so the numeric id and the stored text must format
         /// identically.
         /// </summary>
-        internal bool lfd(JObject g) => g["id"]!.ToString() == lfc.lfa.owner.F(e!, "group_id");
+        internal bool Matches(JObject g) => g["id"]!.ToString() == lookup.scope.owner.F(e!, "group_id");
     }
     private sealed class avo
     {

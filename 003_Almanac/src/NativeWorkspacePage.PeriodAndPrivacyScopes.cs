@@ -127,7 +127,7 @@ public InfoBar error;
 internal async Task LoadMoreAsync(){more.IsEnabled=false;try{var data=await owner._privacyRequests.HistoryAsync(row,page,policy);foreach(var item in ((JArray)data["items"]).OfType<JObject>()){var panel=new StackPanel{Spacing=8};panel.Children.Add(owner.Text(item["at"]?.ToString()+" · #"+item["actorId"]?.ToString()+" · "+owner.T("Ревизија")+" "+item["revision"]?.ToString(),15));owner.PrivacyDetails(panel,(JObject)item["record"],policy);if(!policy)panel.Children.Add(owner.Text(owner.T(NativeWorkspacePage.PrivacyLabel(item["record"].Value<string>("status"))),15));entries.Children.Add(panel);}page++;more.Visibility=data.Value<bool>("hasMore")?Visibility.Visible:Visibility.Collapsed;}catch(Exception ex){error.Message=owner.T(ex.Message);error.IsOpen=true;error.Severity=InfoBarSeverity.Error;}finally{more.IsEnabled=true;}}
 internal async void MoreClick(object sender,RoutedEventArgs e){await LoadMoreAsync();}
 }
-private sealed partial class avg
+private sealed partial class RecordEditScope
 {
 public string module;
 public NativeWorkspacePage owner;

@@ -276,10 +276,10 @@ public sealed partial class NativeWorkspacePage : Page
         // Final records open with evidence required.
         if (row?.Value<string>("state") == "final")
             form.Evidence(true);
-        // The edited values are saved through the page's record save (avg.lew), which keeps the
-        // host's answer.
-        var save = new avg { module = module, owner = this, row = row!, form = form, fields = fields, referenceScope = referenceScope!, guardianRelationship = guardianRelationship!, normalize = normalize! };
-        await EditAsync("Преглед / промена", form, save.lew);
+        // The edited values are saved through the page's record save (RecordEditScope.SaveAsync),
+        // which keeps the host's answer.
+        var save = new RecordEditScope { module = module, owner = this, row = row!, form = form, fields = fields, referenceScope = referenceScope!, guardianRelationship = guardianRelationship!, normalize = normalize! };
+        await EditAsync("Преглед / промена", form, save.SaveAsync);
         // Null when the dialog is cancelled.
         return save.saved!;
     }
