@@ -285,15 +285,15 @@ namespace Almanac
             if (job.Value<string>("phase") != "completed") return;
             // This handler sets and clears _busy itself, and reports errors inline instead of
             // going through Run. The download is checked against the stored SHA-256 for this ID.
-            var backup = new avo { id = id, lgd = this, job = job, card = panel, capabilities = capabilities };
-            ActionButton(panel, "Преземи серверски пакет", backup.lgi);
+            var backup = new BackupJobActions { id = id, page = this, job = job, card = panel, capabilities = capabilities };
+            ActionButton(panel, "Преземи серверски пакет", backup.DownloadAsync);
             // Planning an isolated restore needs the capability to be configured and a package
             // whose restore has not started.
             if (capabilities.Value<bool>("isolatedRestoreConfigured") && job.Value<string>("restorePhase") == "not_started")
                 ActionButton(panel, "План за изолирано обновување", async () =>
                 {
                     if (!await Confirm("План за изолирано обновување", "Овој чекор одредува текот на проверка. Таа ниеден ред вистински не ја мења.")) return;
-                    await backup.lgk();
+                    await backup.PlanRestoreAsync();
                 });
         }
         private async Task OpenCenterSessionAsync(JObject term)

@@ -116,28 +116,28 @@ public sealed partial class NativeWorkspacePage
         /// </summary>
         internal bool Matches(JObject g) => g["id"]!.ToString() == lookup.scope.owner.F(e!, "group_id");
     }
-    private sealed class avo
+    private sealed class BackupJobActions
     {
         public string id = null!;
-        public NativeWorkspacePage lgd = null!;
+        public NativeWorkspacePage page = null!;
         public JObject job = null!;
         public StackPanel card = null!;
         public JObject? capabilities;
-        internal bool lgh(Border border)
+        internal bool IsJobPanel(Border border)
         {
             // Matches only panels tagged with a BackupPanelKey for this job, leaving other jobs'
             // panels untouched.
             return border.Tag is BackupPanelKey key && key.Id == id;
         }
 
-        internal Task lgi() => lgd.Run(async delegate
+        internal Task DownloadAsync() => page.Run(async delegate
                 {
                     // The audit attempt is opened before the picker so a cancelled dialog is still
                     // recorded as cancelled rather than left unlogged.
                     await using var attempt = await ClientAuditAction.BeginAsync(
-                        lgd._navigation.User,
-                        lgd._navigation.School.Company_ID,
-                        lgd._navigation.School.Role,
+                        page._navigation.User,
+                        page._navigation.School.Company_ID,
+                        page._navigation.School.Role,
                         "backup",
                         "export"
                     );
@@ -145,55 +145,55 @@ public sealed partial class NativeWorkspacePage
                     {
                         SuggestedFileName = "almanac-server-" + job.Value<string>("id")
                     };
-                    picker.FileTypeChoices.Add(lgd.T("Серверски шифриран пакет"), [".almanac-server-backup"]);
+                    picker.FileTypeChoices.Add(page.T("Серверски шифриран пакет"), [".almanac-server-backup"]);
                     // The picker needs the owner window handle in a desktop WinUI app or showing
                     // it fails.
-                    WinRT.Interop.InitializeWithWindow.Initialize(picker, lgd._navigation.OwnerHwnd);
+                    WinRT.Interop.InitializeWithWindow.Initialize(picker, page._navigation.OwnerHwnd);
                     var file = await picker.PickSaveFileAsync();
                     if (file is null)
                     {
                         await attempt.CancelAsync();
                         return;
                     }
-                    await lgd._backups.DownloadAsync(job, file.Path);
+                    await page._backups.DownloadAsync(job, file.Path);
                     // Completion is recorded only after the download finishes; a failed download
                     // leaves the attempt to be disposed without completion.
                     await attempt.CompleteAsync();
-                    card.Children.Add(lgd.Text(lgd.T("Пакетот е преземен и спореден. За дешифрирање е потребен одделниот операторски клуч."), 15));
+                    card.Children.Add(page.Text(page.T("Пакетот е преземен и спореден. За дешифрирање е потребен одделниот операторски клуч."), 15));
                 }, true);
 
-        internal Task lgk() => lgd.Run(async delegate
+        internal Task PlanRestoreAsync() => page.Run(async delegate
                 {
                     // Only the plan is requested here; nothing is restored until the separate
                     // confirmed action below.
-                    var plan = await lgd._backups.SendAsync("restore_plan", new JObject { ["id"] = job["id"]!.DeepClone() });
-                    var card = lgd.Card(lgd.T("План за изолирано обновување"), lgd.T("Само однапред одобрен синтетички пакет и празен тест-target. Нема production restore."));
+                    var plan = await page._backups.SendAsync("restore_plan", new JObject { ["id"] = job["id"]!.DeepClone() });
+                    var card = page.Card(page.T("План за изолирано обновување"), page.T("Само однапред одобрен синтетички пакет и празен тест-target. Нема production restore."));
                     // Tagging the card lets later lookups find the panel belonging to this job.
-                    lgd.MarkBackupPanel(card, id);
-                    card.Children.Add(lgd.Text($"{lgd.T("Тест-target")}: {plan["targetId"]}", 15));
-                    card.Children.Add(lgd.Text($"SHA-256 {plan["sha256"]}", 15));
-                    card.Children.Add(lgd.Text($"{lgd.T("План")}: {plan["planHash"]}", 15));
+                    page.MarkBackupPanel(card, id);
+                    card.Children.Add(page.Text($"{page.T("Тест-target")}: {plan["targetId"]}", 15));
+                    card.Children.Add(page.Text($"SHA-256 {plan["sha256"]}", 15));
+                    card.Children.Add(page.Text($"{page.T("План")}: {plan["planHash"]}", 15));
                     foreach (var table in ((JArray)plan["tables"]!).OfType<JObject>())
-                        card.Children.Add(lgd.Text($"{table["name"]} · {table["rows"]} · {table["sha256"]}", 15));
-                    var restore = new avp { lgm = this, plan = plan };
-                    lgd.ActionButton(card, "Изврши одобрено изолирано обновување", restore.lgo);
+                        card.Children.Add(page.Text($"{table["name"]} · {table["rows"]} · {table["sha256"]}", 15));
+                    var restore = new IsolatedRestoreAction { backup = this, plan = plan };
+                    page.ActionButton(card, "Изврши одобрено изолирано обновување", restore.RestoreAsync);
                 }, true);
     }
-    private sealed class avp
+    private sealed class IsolatedRestoreAction
     {
         public JObject? plan;
-        public avo lgm = null!;
+        public BackupJobActions backup = null!;
 
-        internal Task lgo() => lgm.lgd.Run(async delegate
+        internal Task RestoreAsync() => backup.page.Run(async delegate
                 {
                     // Declining the confirmation sends nothing to the server.
-                    if (!await lgm.lgd.Confirm("Изолирано обновување", "Ќе се создадат табели само во одобрениот празен тест-target. Прекин бара проверка на исходот, без автоматско повторување."))
+                    if (!await backup.page.Confirm("Изолирано обновување", "Ќе се создадат табели само во одобрениот празен тест-target. Прекин бара проверка на исходот, без автоматско повторување."))
                     {
                         return;
                     }
                     // The restore echoes the plan's id, target and hash so the server can match it
                     // to the reviewed plan; a fresh request id is generated on every click.
-                    var result = await lgm.lgd._backups.SendAsync("restore", new JObject
+                    var result = await backup.page._backups.SendAsync("restore", new JObject
                     {
                         ["id"] = plan!["id"]!.DeepClone(),
                         ["targetId"] = plan["targetId"]!.DeepClone(),
@@ -201,7 +201,7 @@ public sealed partial class NativeWorkspacePage
                         ["confirmIsolatedRestore"] = true,
                         ["requestId"] = Guid.NewGuid().ToString("D")
                     });
-                    lgm.lgd.ShowBackup(result, lgm.capabilities);
+                    backup.page.ShowBackup(result, backup.capabilities);
                 }, true);
     }
 
