@@ -205,42 +205,42 @@ public sealed partial class NativeWorkspacePage
                 }, true);
     }
 
-    private sealed class avr
+    private sealed class CenterSetupChecklist
     {
-        public NativeWorkspacePage lgr = null!;
+        public NativeWorkspacePage page = null!;
         public Dictionary<string, List<JObject>>? sources;
 
-        internal void lgt(string id, string title, string instruction, string target, int? count)
+        internal void AddItem(string id, string title, string instruction, string target, int? count)
         {
-            var card = lgr.Card(lgr.T(title), lgr.T(instruction));
+            var card = page.Card(page.T(title), page.T(instruction));
             AutomationProperties.SetAutomationId(card, "CenterSetup-" + id);
             // A null count means the module was not loaded and is shown as needing a check; zero
             // and negative counts both read as no records.
-            var text = lgr.Text(lgr.T(count switch { null => "Потребна е проверка", > 0 => "Има записи", _ => "Нема записи" }) + (count is null ? "" : ": " + count.Value.ToString(AlmanacValues.Culture(lgr._language))), 15);
+            var text = page.Text(page.T(count switch { null => "Потребна е проверка", > 0 => "Има записи", _ => "Нема записи" }) + (count is null ? "" : ": " + count.Value.ToString(AlmanacValues.Culture(page._language))), 15);
             AutomationProperties.SetAutomationId(text, "CenterSetupState-" + id);
             card.Children.Add(text);
             // The open button is added only when the target can be opened in this context.
-            if (lgr.CanOpenCenterTarget(target))
+            if (page.CanOpenCenterTarget(target))
             {
-                AutomationProperties.SetAutomationId(lgr.ActionButton(card, "Отвори постапка", () => lgr.OpenCenterTargetAsync(target)), "CenterSetupOpen-" + id);
+                AutomationProperties.SetAutomationId(page.ActionButton(card, "Отвори постапка", () => page.OpenCenterTargetAsync(target)), "CenterSetupOpen-" + id);
             }
         }
-        internal int? lgu(string module)
+        internal int? ActiveRecords(string module)
         {
             // Archived rows are excluded; rows with no state count as active.
             return sources!.TryGetValue(module, out var rows)
                 ? rows.Count(r => r.Value<string>("state") != "archived")
                 : null;
         }
-        internal Task lgv() => lgr.Run(() => lgr.CenterPeriodsAsync(null, false), true);
+        internal Task OpenPeriodsAsync() => page.Run(() => page.CenterPeriodsAsync(null, false), true);
     }
 
-    private sealed class avs
+    private sealed class CenterSetupLink
     {
         public string target = null!;
-        public avr lgx = null!;
+        public CenterSetupChecklist checklist = null!;
 
-        internal Task lgy() => lgx.lgr.OpenCenterTargetAsync(target);
+        internal Task OpenAsync() => checklist.page.OpenCenterTargetAsync(target);
     }
 
     private sealed partial class avt
