@@ -12,26 +12,26 @@ namespace Almanac
     {
         private sealed partial class avt
         {
-            internal Task CenterCalendar() => lgz.Run(lgz.CenterCalendarAsync, true);
+            internal Task CenterCalendar() => page.Run(page.CenterCalendarAsync, true);
             internal ComboBox Combo(string label, string allLabel, string id, IEnumerable<(string Tag, string Label)> values, string selected)
             {
                 var box = new ComboBox { MinWidth = 200 };
-                AutomationProperties.SetName(box, lgz.T(label));
+                AutomationProperties.SetName(box, page.T(label));
                 AutomationProperties.SetAutomationId(box, id);
-                box.Items.Add(new ComboBoxItem { Content = lgz.T(allLabel), Tag = null });
+                box.Items.Add(new ComboBoxItem { Content = page.T(allLabel), Tag = null });
                 // Values are sorted case-insensitively in the page language's culture; the "all"
                 // entry stays first because it is added before sorting.
-                foreach (var v in values.OrderBy(v => v.Label, StringComparer.Create(AlmanacValues.Culture(lgz._language), true))) box.Items.Add(new ComboBoxItem { Content = v.Label, Tag = v.Tag });
+                foreach (var v in values.OrderBy(v => v.Label, StringComparer.Create(AlmanacValues.Culture(page._language), true))) box.Items.Add(new ComboBoxItem { Content = v.Label, Tag = v.Tag });
                 // Falls back to the first item, the "all" entry without a tag, when no value
                 // carries the selected tag, so the box always has a selection.
                 box.SelectedItem = box.Items.OfType<ComboBoxItem>().FirstOrDefault(i => (string)i.Tag == selected) ?? box.Items[0];
                 controls.Children.Add(box);
                 return box;
             }
-            internal (string Tag, string Label) Classroom(JObject r) => (r["id"]!.ToString(), $"{lgz.F(r, "title")} · {lgz.F(r, "year")}");
-            internal (string Tag, string Label) Teacher(JObject r) => (r["id"]!.ToString(), lgz.F(r, "full_name"));
-            internal (string Tag, string Label) Child(JObject r) => (r["id"]!.ToString(), lgz.F(r, "title"));
-            internal string RoomName(JObject r) => lgz.F(r, "room");
+            internal (string Tag, string Label) Classroom(JObject r) => (r["id"]!.ToString(), $"{page.F(r, "title")} · {page.F(r, "year")}");
+            internal (string Tag, string Label) Teacher(JObject r) => (r["id"]!.ToString(), page.F(r, "full_name"));
+            internal (string Tag, string Label) Child(JObject r) => (r["id"]!.ToString(), page.F(r, "title"));
+            internal string RoomName(JObject r) => page.F(r, "room");
             /// <summary>
             /// Shows "—" when no location asset has this id.
             /// </summary>
@@ -50,13 +50,13 @@ namespace Almanac
             /// carries the chosen option when one is given.
             /// </summary>
             internal JObject[] Filter(JObject term) => bookings.Where(x =>
-                (ChildId(x) == term.Value<long>("child_id") || x.Value<long>("teacher_id") == term.Value<long>("teacher_id") || lgz.F(x, "room_id") == term.Value<string>("room_id")) &&
-                TermMatches(lgz.F(x, "term_id"), term.Value<string>("scope"), term.Value<string>("date")) && (lgz.F(x, "status")=="active" || term.Value<bool>("all")) && lgz.F(x, "status")!="cancelled" && (string.IsNullOrWhiteSpace(term.Value<string>("option")) || lgz.F(x, "kindergarten_option")==term.Value<string>("option"))).ToArray();
+                (ChildId(x) == term.Value<long>("child_id") || x.Value<long>("teacher_id") == term.Value<long>("teacher_id") || page.F(x, "room_id") == term.Value<string>("room_id")) &&
+                TermMatches(page.F(x, "term_id"), term.Value<string>("scope"), term.Value<string>("date")) && (page.F(x, "status")=="active" || term.Value<bool>("all")) && page.F(x, "status")!="cancelled" && (string.IsNullOrWhiteSpace(term.Value<string>("option")) || page.F(x, "kindergarten_option")==term.Value<string>("option"))).ToArray();
             /// <summary>
             /// Parsing uses the invariant culture, so the id reads the same whatever the page
             /// language; a missing or non-numeric child id throws.
             /// </summary>
-            internal long ChildId(JObject booking) => long.Parse(lgz.F(lhi("ec_enrollments", booking, "enrollment_id"), "child_id"), System.Globalization.CultureInfo.InvariantCulture);
+            internal long ChildId(JObject booking) => long.Parse(page.F(FindRow("ec_enrollments", booking, "enrollment_id"), "child_id"), System.Globalization.CultureInfo.InvariantCulture);
         }
     }
 }

@@ -12,12 +12,12 @@ namespace Almanac
             internal async void OnReloadClick(object sender, global::Microsoft.UI.Xaml.RoutedEventArgs args)
             {
                 // A click during a running operation is dropped instead of queued.
-                if (lgz._busy)
+                if (page._busy)
                 {
                     return;
                 }
 
-                await lgz.Run(ReloadAsync, true).ConfigureAwait(true);
+                await page.Run(ReloadAsync, true).ConfigureAwait(true);
             }
 
             internal async global::System.Threading.Tasks.Task ReloadAsync()
@@ -25,25 +25,25 @@ namespace Almanac
                 await LoadReservationsAsync().ConfigureAwait(true);
                 // After the awaited reload the page may already be disposed, so the view is
                 // rebuilt only while it is still alive.
-                if (!lgz._disposed)
+                if (!page._disposed)
                 {
-                    _ = lhe!();
+                    _ = refresh!();
                 }
             }
 
             internal void OnViewOptionChanged(object a, global::Microsoft.UI.Xaml.RoutedEventArgs b)
             {
-                if (!lgz._busy)
+                if (!page._busy)
                 {
-                    _ = lhe!();
+                    _ = refresh!();
                 }
             }
 
             internal void OnDisplayOptionChanged(object a, global::Microsoft.UI.Xaml.RoutedEventArgs b)
             {
-                if (!lgz._busy)
+                if (!page._busy)
                 {
-                    _ = lhe!();
+                    _ = refresh!();
                 }
             }
 
@@ -57,7 +57,7 @@ namespace Almanac
                 };
                 // Date changes made while suppressDate is set or while another operation is
                 // running are ignored, so programmatic date updates do not trigger a reload.
-                if (suppressDate || lgz._busy)
+                if (suppressDate || page._busy)
                 {
                     return;
                 }
@@ -70,12 +70,12 @@ namespace Almanac
                 }
 
                 selection.value = picked.GetValueOrDefault();
-                await lgz.Run(selection.ApplyAsync, true).ConfigureAwait(true);
+                await page.Run(selection.ApplyAsync, true).ConfigureAwait(true);
             }
 
             internal async global::System.Threading.Tasks.Task GoBackAsync()
             {
-                await lgz.TryGoBackAsync().ConfigureAwait(true);
+                await page.TryGoBackAsync().ConfigureAwait(true);
             }
 
             internal async global::System.Threading.Tasks.Task LoadReservationsAsync()
@@ -93,11 +93,11 @@ namespace Almanac
                         return;
                     }
 
-                    await lgz.RequireCenterAdminAsync().ConfigureAwait(true);
+                    await page.RequireCenterAdminAsync().ConfigureAwait(true);
                     // Week view starts at the day CenterCalendarRules.StartOfWeek returns for the
                     // selected date and spans 7 days; otherwise only the selected date itself is
                     // loaded.
-                    global::System.DateOnly start = (((bool?)week.IsChecked) == true) ? CenterCalendarRules.StartOfWeek(lgz._calendarDate) : lgz._calendarDate;
+                    global::System.DateOnly start = (((bool?)week.IsChecked) == true) ? CenterCalendarRules.StartOfWeek(page._calendarDate) : page._calendarDate;
                     int days = (((bool?)week.IsChecked) == true) ? 7 : 1;
                     global::System.Collections.Generic.List<global::Newtonsoft.Json.Linq.JObject> loaded = new global::System.Collections.Generic.List<global::Newtonsoft.Json.Linq.JObject>();
                     for (int day = 0; day < days; day++)
@@ -113,7 +113,7 @@ namespace Almanac
                             // The page may be disposed while the request is in flight; returning
                             // here leaves loaded discarded and skips updating loadedAt, though the
                             // finally block still runs.
-                            if (lgz._disposed)
+                            if (page._disposed)
                             {
                                 return;
                             }
@@ -181,7 +181,7 @@ namespace Almanac
             internal bool Matches(global::Newtonsoft.Json.Linq.JObject b)
             {
                 // The term id is compared as text against the term_id field read through F.
-                return scope.lgz.F(b, "term_id") == ((object)term["id"]).ToString();
+                return scope.page.F(b, "term_id") == ((object)term["id"]).ToString();
             }
         }
 
@@ -193,18 +193,18 @@ namespace Almanac
 
             internal async global::System.Threading.Tasks.Task OpenResourcesAsync()
             {
-                await scope.lgz.OpenCenterResourceDialogAsync(scope.lgz.F(term, "date")).ConfigureAwait(true);
-                await scope.lgz.Run(scope.lgz.CenterCalendarAsync, true).ConfigureAwait(true);
+                await scope.page.OpenCenterResourceDialogAsync(scope.page.F(term, "date")).ConfigureAwait(true);
+                await scope.page.Run(scope.page.CenterCalendarAsync, true).ConfigureAwait(true);
             }
 
             internal global::System.Threading.Tasks.Task OpenSessionAsync()
             {
-                return scope.lgz.OpenCenterSessionAsync(term);
+                return scope.page.OpenCenterSessionAsync(term);
             }
 
             internal global::System.Threading.Tasks.Task OpenScheduleAsync()
             {
-                return scope.lgz.OpenCenterScheduleAsync(term, scope.visibleTerms);
+                return scope.page.OpenCenterScheduleAsync(term, scope.visibleTerms);
             }
         }
 
@@ -218,7 +218,7 @@ namespace Almanac
 
             internal global::System.Threading.Tasks.Task ShowAsync()
             {
-                return actions.scope.lgz.CenterTermDetailsAsync(actions.term, program, reservations, actions.scope.tables, actions.scope.lhi);
+                return actions.scope.page.CenterTermDetailsAsync(actions.term, program, reservations, actions.scope.tables, actions.scope.FindRow);
             }
         }
 
@@ -232,11 +232,11 @@ namespace Almanac
             {
                 // Only the calendar date part of the picked value is kept; the time and offset are
                 // dropped.
-                scope.lgz._calendarDate = global::System.DateOnly.FromDateTime(value.DateTime);
+                scope.page._calendarDate = global::System.DateOnly.FromDateTime(value.DateTime);
                 await scope.LoadReservationsAsync().ConfigureAwait(true);
-                if (!scope.lgz._disposed)
+                if (!scope.page._disposed)
                 {
-                    _ = scope.lhe!();
+                    _ = scope.refresh!();
                 }
             }
         }

@@ -246,19 +246,19 @@ public sealed partial class NativeWorkspacePage
     private sealed partial class avt
     {
         public Dictionary<string, Dictionary<string, JObject>>? byId;
-        public NativeWorkspacePage lgz = null!;
+        public NativeWorkspacePage page = null!;
 
-        internal JObject lhi(string module, JObject source, string key)
+        internal JObject FindRow(string module, JObject source, string key)
         {
             // Throws when the referenced id is absent from the module's lookup; an unknown module
             // throws from the dictionary indexer.
-            return byId![module].GetValueOrDefault(lgz.F(source, key)) ?? throw new AlmanacValueException(false);
+            return byId![module].GetValueOrDefault(page.F(source, key)) ?? throw new AlmanacValueException(false);
         }
-        internal void lhj(string label, string glyph, Func<Task> action)
+        internal void AddIconButton(string label, string glyph, Func<Task> action)
         {
             var button = new Button { Width = 36, Height = 36, Padding = new Thickness(0), Content = new FontIcon { Glyph = glyph, FontSize = 16 } };
-            AutomationProperties.SetName(button, lgz.T(label));
-            ToolTipService.SetToolTip(button, lgz.T(label));
+            AutomationProperties.SetName(button, page.T(label));
+            ToolTipService.SetToolTip(button, page.T(label));
             // The handler awaits the action so its exceptions surface in the click handler instead
             // of being dropped.
             button.Click += async (_, _) => await action();
@@ -285,13 +285,13 @@ public sealed partial class NativeWorkspacePage
         public Dictionary<string, List<JObject>>? tables;
         public bool suppressDate;
         public CalendarDatePicker? date;
-        public Func<JObject, bool>? lha;
-        public Func<JObject, string>? lhb;
-        public Func<JObject, bool>? lhc;
-        public Func<JObject, (long, string, bool)>? lhd;
-        public Func<Task>? lhe;
-        public Func<Task>? lhf;
-        public Func<Task>? lhg;
-        public SelectionChangedEventHandler? lhh;
+        public Func<JObject, bool>? termFilter;
+        public Func<JObject, string>? termKey;
+        public Func<JObject, bool>? bookingFilter;
+        public Func<JObject, (long, string, bool)>? seatSelector;
+        public Func<Task>? refresh;
+        public Func<Task>? previous;
+        public Func<Task>? next;
+        public SelectionChangedEventHandler? filterChanged;
     }
 }

@@ -268,7 +268,7 @@ public sealed partial class NativeWorkspacePage
         /// </summary>
         bool TermMatches(string termId, string? scope, string? date) =>
             byId!["ec_terms"].GetValueOrDefault(termId) is { } term
-            && AlmanacValues.TryWireDate(lgz.F(term, "date"), out var day) && AlmanacValues.TryWireDate(date, out var selected)
+            && AlmanacValues.TryWireDate(page.F(term, "date"), out var day) && AlmanacValues.TryWireDate(date, out var selected)
             && CenterCalendarRules.InView(day, selected, scope == "week");
     }
 

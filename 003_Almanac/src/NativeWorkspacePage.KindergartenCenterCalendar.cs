@@ -117,7 +117,7 @@ public sealed partial class NativeWorkspacePage
         foreach(var m in new[]{"ec_terms","ec_programs","ec_groups","ec_staff","ec_children","ec_bookings","ec_enrollments","ec_attendance"})t[m]=await AllAsync(m);
         // Each table is indexed by id, so a duplicate or missing id in any loaded module throws
         // here and the whole calendar fails to load.
-        if(_disposed)return;var byId=t.ToDictionary(pair=>pair.Key,pair=>pair.Value.ToDictionary(r=>r["id"]!.ToString()!));var scope=new avt{lgz=this,byId=byId,tables=t};_calendarTables=t;
+        if(_disposed)return;var byId=t.ToDictionary(pair=>pair.Key,pair=>pair.Value.ToDictionary(r=>r["id"]!.ToString()!));var scope=new avt{page=this,byId=byId,tables=t};_calendarTables=t;
         var visibleTerms=t["ec_terms"].Where(r=>r.Value<string>("state")!="archived").ToArray();
         // Every visible term must carry a valid date, valid start and end times with the end
         // strictly after the start, and resolvable program, group and teacher references,
@@ -125,14 +125,14 @@ public sealed partial class NativeWorkspacePage
         foreach(var term in visibleTerms)
             if(!AlmanacValues.TryWireDate(F(term,"date"),out _)||!AlmanacValues.TryWireTime(F(term,"start_time"),out var termStart)||!AlmanacValues.TryWireTime(F(term,"end_time"),out var termEnd)||termEnd<=termStart)
                 throw new AlmanacValueException(false);
-            else{var program=scope.lhi("ec_programs",term,"program_id");scope.lhi("ec_groups",program,"group_id");scope.lhi("ec_staff",term,"teacher_id");}
+            else{var program=scope.FindRow("ec_programs",term,"program_id");scope.FindRow("ec_groups",program,"group_id");scope.FindRow("ec_staff",term,"teacher_id");}
         var bookings=t["ec_bookings"].Where(r=>r.Value<string>("state")!="archived").ToArray();
         // Bookings are checked the same way: their term, enrollment and child references must
         // resolve.
         foreach(var booking in bookings){
-            scope.lhi("ec_terms",booking,"term_id");
-            var enrollment=scope.lhi("ec_enrollments",booking,"enrollment_id");
-            scope.lhi("ec_children",enrollment,"child_id");
+            scope.FindRow("ec_terms",booking,"term_id");
+            var enrollment=scope.FindRow("ec_enrollments",booking,"enrollment_id");
+            scope.FindRow("ec_children",enrollment,"child_id");
         }
         var resourceSupported=AlmanacContract.Supports(_profile!,"centerResourceVersion");
         // The previous resource service is invalidated before a new one replaces it, so a stale
@@ -146,7 +146,7 @@ public sealed partial class NativeWorkspacePage
         // after that.
         if(_disposed)return;
         _records.Children.Clear();Card(T("Календар на центарот"),T("Слободните места бараат потврдена просторија и важат за вчитаниот преглед. Конечната проверка се прави при зачувување."));
-        var controls=new FlowPanel{Spacing=10};_records.Children.Add(controls);scope.controls=controls;void icon(string title,string glyph,Func<Task> action)=>scope.lhj(title,glyph,action);
+        var controls=new FlowPanel{Spacing=10};_records.Children.Add(controls);scope.controls=controls;void icon(string title,string glyph,Func<Task> action)=>scope.AddIconButton(title,glyph,action);
         icon("Назад","\uE72B",scope.GoBackAsync);icon("Освежи","\uE72C",()=>LoadSectionAsync(_sections.SelectedItem is ComboBoxItem selected?(string?)selected.Tag??"kg_ec_calendar":"kg_ec_calendar"));
         var date=new CalendarDatePicker{Date=AlmanacValues.ForPicker(_calendarDate),MinDate=AlmanacValues.ForPicker(new DateOnly(1900,1,8)),MaxDate=AlmanacValues.ForPicker(new DateOnly(2100,12,24)),Language=AlmanacValues.LanguageTag(_language)};AutomationProperties.SetName(date,T("Датум"));AutomationProperties.SetAutomationId(date,"CenterCalendarDate");controls.Children.Add(date);
         var week=new CheckBox{Content=T("Неделен преглед"),IsChecked=_calendarWeek};AutomationProperties.SetAutomationId(week,"CenterCalendarWeek");controls.Children.Add(week);
@@ -162,7 +162,7 @@ public sealed partial class NativeWorkspacePage
         var actions=new FlowPanel{Spacing=10};_records.Children.Add(actions);var result=new StackPanel{Spacing=12};AutomationProperties.SetAutomationId(result,"CenterCalendarResults");_records.Children.Add(result);
         var loadedAt=AlmanacValues.BusinessNow;var suppressDate=false;
         // The calendar's state object holds what its reload, filter and busy handlers share.
-        scope.resourceAssets=resourceAssets;scope.resourceSupported=resourceSupported;scope.resourceService=resourceService;scope.resourceBindings=resourceBindings;scope.result=result;scope.actions=actions;scope.week=week;scope.cancelled=cancelled;scope.date=date;scope.location=location;scope.typedRoom=typedRoom;scope.period=period;scope.group=group;scope.teacher=teacher;scope.child=child;scope.room=room;scope.bookings=bookings;scope.visibleTerms=visibleTerms;scope.lhe=refresh;
+        scope.resourceAssets=resourceAssets;scope.resourceSupported=resourceSupported;scope.resourceService=resourceService;scope.resourceBindings=resourceBindings;scope.result=result;scope.actions=actions;scope.week=week;scope.cancelled=cancelled;scope.date=date;scope.location=location;scope.typedRoom=typedRoom;scope.period=period;scope.group=group;scope.teacher=teacher;scope.child=child;scope.room=room;scope.bookings=bookings;scope.visibleTerms=visibleTerms;scope.refresh=refresh;
         AutomationProperties.SetAutomationId(ActionButton(actions,"Претходна",()=>shift(-1)),"CenterCalendarPrevious");AutomationProperties.SetAutomationId(ActionButton(actions,"Денес",today),"CenterCalendarToday");AutomationProperties.SetAutomationId(ActionButton(actions,"Следна",()=>shift(1)),"CenterCalendarNext");
         ActionButton(actions,"Уреди термини",()=>OpenCenterTargetAsync("kg_ec_terms"));
         if(AlmanacContract.Supports(_profile!,"centerNoticeVersion"))AutomationProperties.SetAutomationId(ActionButton(actions,"Известувања за часови",OpenCenterNoticesAsync),"CenterCalendarNotices");
@@ -180,7 +180,7 @@ public sealed partial class NativeWorkspacePage
             // Archived terms were already dropped; cancelled terms stay only when the cancelled
             // box is ticked, and a null filter means no restriction on that field.
             var rows=visibleTerms.Where(r=>_calendarCancelled||F(r,"state")!="cancelled")
-                .Where(r=>(_calendarGroup==null||F(scope.lhi("ec_programs",r,"program_id"),"group_id")==_calendarGroup)&&(_calendarTeacher==null||F(r,"teacher_id")==_calendarTeacher)&&(_calendarRoom==null||F(r,"room")==_calendarRoom)&&(_calendarChild==null||t["ec_bookings"].Any(b=>!b.Value<bool>("archived")&&scope.ChildId(b).ToString()==_calendarChild&&new TermReservationFilter{term=r,scope=scope}.Matches(b)))&&(_calendarLocation==null||scope.ResourceBound(_calendarLocation,r))&&(_calendarTypedRoom==null||scope.ResourceBound(_calendarTypedRoom,r)))
+                .Where(r=>(_calendarGroup==null||F(scope.FindRow("ec_programs",r,"program_id"),"group_id")==_calendarGroup)&&(_calendarTeacher==null||F(r,"teacher_id")==_calendarTeacher)&&(_calendarRoom==null||F(r,"room")==_calendarRoom)&&(_calendarChild==null||t["ec_bookings"].Any(b=>!b.Value<bool>("archived")&&scope.ChildId(b).ToString()==_calendarChild&&new TermReservationFilter{term=r,scope=scope}.Matches(b)))&&(_calendarLocation==null||scope.ResourceBound(_calendarLocation,r))&&(_calendarTypedRoom==null||scope.ResourceBound(_calendarTypedRoom,r)))
                 .OrderBy(r=>F(r,"date")).ThenBy(r=>F(r,"start_time")).ToArray();
             // The handler is detached while the picker bounds and date are rewritten, so these
             // assignments cannot re-enter refresh; it is reattached only after the date is
@@ -196,7 +196,7 @@ public sealed partial class NativeWorkspacePage
             {
                 Terms=rows.Select(rowToIndependentTerm).ToArray(),AllBookings=bookings.Select(rowToIndependentBooking).ToArray(),
                 Assets=resourceAssets.Select(rowToIndependentAsset).ToArray(),Bindings=resourceBindings.Select(rowToIndependentBinding).ToArray(),SourceRows=visibleTerms,
-                ItemSelected=(termId,_)=>CenterTermDetailsAsync((JObject)byId["ec_terms"][termId],scope.lhi("ec_programs",byId["ec_terms"][termId],"program_id"),bookings.Where(b=>F(b,"term_id")==termId).ToArray(),t,scope.lhi)
+                ItemSelected=(termId,_)=>CenterTermDetailsAsync((JObject)byId["ec_terms"][termId],scope.FindRow("ec_programs",byId["ec_terms"][termId],"program_id"),bookings.Where(b=>F(b,"term_id")==termId).ToArray(),t,scope.FindRow)
             });
         }
         // Every filter, the week and cancelled boxes and the date picker rebuild the view through
