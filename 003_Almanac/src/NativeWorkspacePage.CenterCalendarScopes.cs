@@ -97,8 +97,8 @@ namespace Almanac
                     // Week view starts at the day CenterCalendarRules.StartOfWeek returns for the
                     // selected date and spans 7 days; otherwise only the selected date itself is
                     // loaded.
-                    global::System.DateOnly start = (((bool?)week.IsChecked) == true) ? CenterCalendarRules.StartOfWeek(page._calendarDate) : page._calendarDate;
-                    int days = (((bool?)week.IsChecked) == true) ? 7 : 1;
+                    global::System.DateOnly start = week.IsChecked == true ? CenterCalendarRules.StartOfWeek(page._calendarDate) : page._calendarDate;
+                    int days = week.IsChecked == true ? 7 : 1;
                     global::System.Collections.Generic.List<global::Newtonsoft.Json.Linq.JObject> loaded = new global::System.Collections.Generic.List<global::Newtonsoft.Json.Linq.JObject>();
                     for (int day = 0; day < days; day++)
                     {
@@ -120,7 +120,7 @@ namespace Almanac
 
                             // Only object entries of items are kept; other token kinds are skipped
                             // by OfType.
-                            loaded.AddRange(((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)response["items"]!).OfType<global::Newtonsoft.Json.Linq.JObject>());
+                            loaded.AddRange(((global::Newtonsoft.Json.Linq.JArray)response["items"]!).OfType<global::Newtonsoft.Json.Linq.JObject>());
                             if (!response.Value<bool>("hasMore"))
                             {
                                 complete = true;
@@ -181,7 +181,7 @@ namespace Almanac
             internal bool Matches(global::Newtonsoft.Json.Linq.JObject b)
             {
                 // The term id is compared as text against the term_id field read through F.
-                return scope.page.F(b, "term_id") == ((object)term["id"]).ToString();
+                return scope.page.F(b, "term_id") == term["id"]!.ToString();
             }
         }
 
@@ -267,7 +267,7 @@ namespace Almanac
             {
                 // Archived rows never match. The booking id is compared as text, since F returns
                 // strings.
-                return ((global::Newtonsoft.Json.Linq.JToken)a).Value<string>("state") != "archived" && lookup.page.F(a, "booking_id") == ((object)booking["id"]).ToString();
+                return a.Value<string>("state") != "archived" && lookup.page.F(a, "booking_id") == booking["id"]!.ToString();
             }
         }
 
@@ -311,16 +311,16 @@ namespace Almanac
 
                 // Only people of the selected kind are offered, and only those that no active link
                 // of the same kind already points at; inactive links do not block a record.
-                global::Microsoft.UI.Xaml.Controls.ComboBox comboBox = form.Reference("recordId", "Центарски запис", page._service.SelectionScope, CenterIdentityContract.Module(selectedKind), ((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)data["people"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Where((global::Newtonsoft.Json.Linq.JObject p) => ((global::Newtonsoft.Json.Linq.JToken)p).Value<string>("kind") == selectedKind && !((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)data["links"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Any((global::Newtonsoft.Json.Linq.JObject l) => ((global::Newtonsoft.Json.Linq.JToken)l).Value<string>("kind") == selectedKind && ((global::Newtonsoft.Json.Linq.JToken)l).Value<long>("recordId") == ((global::Newtonsoft.Json.Linq.JToken)p).Value<long>("id") && ((global::Newtonsoft.Json.Linq.JToken)l).Value<bool>("active"))), "", true, false);
+                global::Microsoft.UI.Xaml.Controls.ComboBox comboBox = form.Reference("recordId", "Центарски запис", page._service.SelectionScope, CenterIdentityContract.Module(selectedKind), ((global::Newtonsoft.Json.Linq.JArray)data["people"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Where((global::Newtonsoft.Json.Linq.JObject p) => p.Value<string>("kind") == selectedKind && !((global::Newtonsoft.Json.Linq.JArray)data["links"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Any((global::Newtonsoft.Json.Linq.JObject l) => l.Value<string>("kind") == selectedKind && l.Value<long>("recordId") == p.Value<long>("id") && l.Value<bool>("active"))), "", true, false);
                 form.Children.Remove(comboBox);
                 // The new picker is moved to index 1 so it stays directly after the first child of
                 // the form, wherever Reference placed it.
                 form.Children.Insert(1, comboBox);
                 // Users are narrowed to the role that CenterIdentityContract.Role maps the
                 // selected kind to.
-                form.SetChoices("userId", from u in ((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)data["users"]).OfType<global::Newtonsoft.Json.Linq.JObject>()
-                                          where ((global::Newtonsoft.Json.Linq.JToken)u).Value<int>("role") == CenterIdentityContract.Role(selectedKind)
-                                          select (((object)u["id"]).ToString(), ((global::Newtonsoft.Json.Linq.JToken)u).Value<string>("name")), "");
+                form.SetChoices("userId", from u in ((global::Newtonsoft.Json.Linq.JArray)data["users"]).OfType<global::Newtonsoft.Json.Linq.JObject>()
+                                          where u.Value<int>("role") == CenterIdentityContract.Role(selectedKind)
+                                          select (u["id"]!.ToString(), u.Value<string>("name")), "");
             }
 
             internal void OnKindChanged(object a, global::Microsoft.UI.Xaml.Controls.SelectionChangedEventArgs b)
@@ -349,7 +349,7 @@ namespace Almanac
                 {
                     // recordId and userId are parsed with the invariant culture; a missing or
                     // non-numeric value throws here and takes the catch path.
-                    await service.LinkAsync(((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("kind"), long.Parse(((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("recordId"), global::System.Globalization.CultureInfo.InvariantCulture), int.Parse(((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("userId"), global::System.Globalization.CultureInfo.InvariantCulture), ((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("reason")).ConfigureAwait(true);
+                    await service.LinkAsync(values.Value<string>("kind"), long.Parse(values.Value<string>("recordId"), global::System.Globalization.CultureInfo.InvariantCulture), int.Parse(values.Value<string>("userId"), global::System.Globalization.CultureInfo.InvariantCulture), values.Value<string>("reason")).ConfigureAwait(true);
                     // The form is marked clean before the reload, so the refresh does not count as
                     // unsaved input.
                     page._dirty = false;

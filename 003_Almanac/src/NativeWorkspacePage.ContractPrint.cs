@@ -25,7 +25,7 @@ namespace Almanac
                 try { snapshot = JObject.Parse(F(data, "template_snapshot")); } catch { }
                 NativeForm f = new(_language);
                 List<(string, string)> templates = Items(_listing, "templates").OfType<JObject>()
-                    .Select(t => (((object?)t["id"])?.ToString() ?? "", ((string?)t["name"] ?? "") + " · v" + ((object?)t["revision"])?.ToString())).ToList();
+                    .Select(t => (t["id"]?.ToString() ?? "", ((string?)t["name"] ?? "") + " · v" + t["revision"]?.ToString())).ToList();
                 // The snapshot saved with the contract goes first under the id "saved", so it is
                 // the default when present.
                 if (snapshot != null) templates.Insert(0, ("saved", ((string?)snapshot["name"] ?? "") + " · " + T("Зачуван со договорот")));
@@ -33,12 +33,12 @@ namespace Almanac
                 JObject? selected = snapshot;
                 if (!await EditAsync("Печатење договор", f, v =>
                 {
-                    selected = (string?)v["template"] == "saved" ? snapshot : Items(_listing, "templates").OfType<JObject>().FirstOrDefault(t => ((object?)t["id"])?.ToString() == (string?)v["template"]);
+                    selected = (string?)v["template"] == "saved" ? snapshot : Items(_listing, "templates").OfType<JObject>().FirstOrDefault(t => t["id"]?.ToString() == (string?)v["template"]);
                     return Task.CompletedTask;
                 })) return;
                 // Cancelling the choice or picking a template without a document object ends the
                 // print silently.
-                if (((JToken?)selected?["document"]) is not JObject doc) return;
+                if (selected?["document"] is not JObject doc) return;
                 // A template's own language wins over the record's language for both values and
                 // layout.
                 JObject printValues = NativeDocumentSchema.Values(data, ((string?)selected?["language"]) ?? language);
@@ -83,7 +83,7 @@ namespace Almanac
             var content = new JArray
             {
                 new JObject { ["type"] = "heading", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = F(data, "institution_name") }) },
-                new JObject { ["type"] = "heading", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = title2 + " · " + ((object?)data["number"])?.ToString() }) },
+                new JObject { ["type"] = "heading", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = title2 + " · " + data["number"]?.ToString() }) },
             };
             var rows = new JArray();
             // Only non-empty strings print; underscore-prefixed keys and stored JSON blobs are
@@ -91,7 +91,7 @@ namespace Almanac
             foreach (var p in fallback.Properties().Where(p => p.Value.Type == JTokenType.String && ((string?)p.Value) != "" && !p.Name.StartsWith('_') && p.Name is not ("template_snapshot" or "custom_values" or "document_json")))
                 rows.Add(new JObject { ["type"] = "tableRow", ["content"] = new JArray(
                     new JObject { ["type"] = "tableHeader", ["content"] = new JArray(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = Label(p.Name, printLanguage) }) }) },
-                    new JObject { ["type"] = "tableCell", ["content"] = new JArray(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = ((object?)p.Value)?.ToString() }) }) }) });
+                    new JObject { ["type"] = "tableCell", ["content"] = new JArray(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = p.Value?.ToString() }) }) }) });
             content.Add(new JObject { ["type"] = "table", ["content"] = rows });
             content.Add(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = Lt("Родител / старател") + " __________________     " + Lt("Директор / управител") + " __________________" }) });
             // The generic table always prints in the record's language, unlike the template path.

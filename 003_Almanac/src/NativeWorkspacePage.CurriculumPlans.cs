@@ -88,7 +88,7 @@ namespace Almanac
             {
                 var id = Guid.NewGuid();
                 await CenterCurriculumPreview.UpdateAsync(_navigation, _service, data =>
-                    data.Programs.Add(new(id, id, 1, ((JToken)fields).Value<string>("title")!, [], [], false)));
+                    data.Programs.Add(new(id, id, 1, fields.Value<string>("title")!, [], [], false)));
                 _curriculumProgramId = id;
                 // Resets the subject selection because the new program has no subjects yet.
                 _curriculumSubjectId = 0;
@@ -106,7 +106,7 @@ namespace Almanac
                 .Select(row => (row.Value<long>("id").ToString(), F(row, "title"))));
             if (!await EditAsync("Додај предмет", form, async fields =>
             {
-                var subjectId = ((JToken)fields).Value<long>("subject");
+                var subjectId = fields.Value<long>("subject");
                 var lessons = CurriculumLessons(await _service.PortalAsync("get_subject_outline",
                     new JObject { ["id"] = subjectId })); // Parse before writing. Network or JSON failures must not publish a partial program.
                 await CenterCurriculumPreview.UpdateAsync(_navigation, _service, version =>
@@ -208,7 +208,7 @@ namespace Almanac
 
         CurriculumLesson[] CurriculumLessons(JObject outline) => [.. Items(outline, "lessons").OfType<JObject>()
             .Where(ActiveCurriculumRecord).Select(lesson =>
-                new CurriculumLesson(((JToken)lesson).Value<long>("id"), F(lesson, "title")))];
+                new CurriculumLesson(lesson.Value<long>("id"), F(lesson, "title")))];
 
         async Task<SubjectCurriculum> WriteSubjectCurriculumAsync(
             long subjectId, string subject, string title, CurriculumLesson[] lessons,
@@ -266,7 +266,7 @@ namespace Almanac
             _records.Children.Add(Text(T("Наставна програма"), 24));
             var panel = CurriculumCard(_records, CurriculumGroupLabel(group));
             if (!ServerCurriculum) panel.Children.Add(Text(T("Локалните наставни програми се достапни само за читање."), 15));
-            panel.Children.Add(Text((object?)assigned is null ? T("Нема доделена наставна програма.") : VersionLabel(assigned.Title, assigned.Version), 15));
+            panel.Children.Add(Text(assigned is null ? T("Нема доделена наставна програма.") : VersionLabel(assigned.Title, assigned.Version), 15));
             // The assign button appears only when some program passes ReadyToAssign.
             if (ServerCurriculum && data.Programs.Any(plan => ReadyToAssign(data, plan))) ActionButton(panel, "Додели програма на група", () => AssignGroupCurriculumAsync(groupId, data));
         }
@@ -283,7 +283,7 @@ namespace Almanac
         /// <summary>
         /// Any record whose state is not "archived", including one with no state, counts as active.
         /// </summary>
-        static bool ActiveCurriculumRecord(JObject row) => ((JToken)row).Value<string>("state") != "archived";
+        static bool ActiveCurriculumRecord(JObject row) => row.Value<string>("state") != "archived";
 
         async Task TemplatesAsync() {
             // A new template starts with id and revision 0, inactive, with a starter document read
