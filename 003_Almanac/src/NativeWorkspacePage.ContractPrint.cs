@@ -62,9 +62,8 @@ namespace Almanac
             string Lt(string s) => new EmbeddedPrintScope { page = this, printLanguage = printLanguage }.TranslateForPrint(s);
             // A confirmation reads confirmationEnrolled as a bool, so that flag must be present
             // for confirmations.
-            string title = confirmation ? ((bool)data["confirmationEnrolled"] == true ? "Потврда за запишување" : "Потврда за одобрен прием") :
-                ((string?)data["kind"]) switch { "application" => "Барање за запишување", "admission" => "Одлука за прием на дете", "annex" => "Анекс на договор", "termination" => "Одлука за предвремен прекин на престојот", _ => "Договор" };
-            string title2 = Lt(title);
+            string title = Lt(confirmation ? ((bool)data["confirmationEnrolled"] == true ? "Потврда за запишување" : "Потврда за одобрен прием") :
+                ((string?)data["kind"]) switch { "application" => "Барање за запишување", "admission" => "Одлука за прием на дете", "annex" => "Анекс на договор", "termination" => "Одлука за предвремен прекин на престојот", _ => "Договор" });
             // Works on a copy so pruning never alters the fields object in data.
             JObject fallback = (JObject)(data["fields"]?.DeepClone() ?? new JObject());
             // Confirmations only show this base set; other kinds add their catalog fields plus
@@ -83,7 +82,7 @@ namespace Almanac
             var content = new JArray
             {
                 new JObject { ["type"] = "heading", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = F(data, "institution_name") }) },
-                new JObject { ["type"] = "heading", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = title2 + " · " + data["number"]?.ToString() }) },
+                new JObject { ["type"] = "heading", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = title + " · " + data["number"]?.ToString() }) },
             };
             var rows = new JArray();
             // Only non-empty strings print; underscore-prefixed keys and stored JSON blobs are
@@ -95,7 +94,7 @@ namespace Almanac
             content.Add(new JObject { ["type"] = "table", ["content"] = rows });
             content.Add(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = Lt("Родител / старател") + " __________________     " + Lt("Директор / управител") + " __________________" }) });
             // The generic table always prints in the record's language, unlike the template path.
-            await PrintNativeAsync(NativeDocumentSchema.ForPrint(new JObject { ["type"] = "doc", ["content"] = content }, title2, language));
+            await PrintNativeAsync(NativeDocumentSchema.ForPrint(new JObject { ["type"] = "doc", ["content"] = content }, title, language));
         }
     }
 }

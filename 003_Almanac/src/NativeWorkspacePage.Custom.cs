@@ -100,9 +100,8 @@ public sealed partial class NativeWorkspacePage
 
         internal JObject GroupOf(JObject e)
         {
-            var match = new RecordGroupMatch { lookup = this, e = e };
             // Returns null when no group matches the entry's group_id.
-            return groups!.FirstOrDefault(match.Matches)!;
+            return groups!.FirstOrDefault(new RecordGroupMatch { lookup = this, e = e }.Matches)!;
         }
     }
     private sealed class RecordGroupMatch
