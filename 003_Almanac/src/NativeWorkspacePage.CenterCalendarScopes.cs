@@ -12,12 +12,12 @@ namespace Almanac
             internal async void OnReloadClick(object sender, global::Microsoft.UI.Xaml.RoutedEventArgs args)
             {
                 // A click during a running operation is dropped instead of queued.
-                if (lgz._busy)
+                if (page._busy)
                 {
                     return;
                 }
 
-                await lgz.Run(ReloadAsync, true).ConfigureAwait(true);
+                await page.Run(ReloadAsync, true).ConfigureAwait(true);
             }
 
             internal async global::System.Threading.Tasks.Task ReloadAsync()
@@ -25,25 +25,25 @@ namespace Almanac
                 await LoadReservationsAsync().ConfigureAwait(true);
                 // After the awaited reload the page may already be disposed, so the view is
                 // rebuilt only while it is still alive.
-                if (!lgz._disposed)
+                if (!page._disposed)
                 {
-                    _ = lhe!();
+                    _ = refresh!();
                 }
             }
 
             internal void OnViewOptionChanged(object a, global::Microsoft.UI.Xaml.RoutedEventArgs b)
             {
-                if (!lgz._busy)
+                if (!page._busy)
                 {
-                    _ = lhe!();
+                    _ = refresh!();
                 }
             }
 
             internal void OnDisplayOptionChanged(object a, global::Microsoft.UI.Xaml.RoutedEventArgs b)
             {
-                if (!lgz._busy)
+                if (!page._busy)
                 {
-                    _ = lhe!();
+                    _ = refresh!();
                 }
             }
 
@@ -57,7 +57,7 @@ namespace Almanac
                 };
                 // Date changes made while suppressDate is set or while another operation is
                 // running are ignored, so programmatic date updates do not trigger a reload.
-                if (suppressDate || lgz._busy)
+                if (suppressDate || page._busy)
                 {
                     return;
                 }
@@ -70,12 +70,12 @@ namespace Almanac
                 }
 
                 selection.value = picked.GetValueOrDefault();
-                await lgz.Run(selection.ApplyAsync, true).ConfigureAwait(true);
+                await page.Run(selection.ApplyAsync, true).ConfigureAwait(true);
             }
 
             internal async global::System.Threading.Tasks.Task GoBackAsync()
             {
-                await lgz.TryGoBackAsync().ConfigureAwait(true);
+                await page.TryGoBackAsync().ConfigureAwait(true);
             }
 
             internal async global::System.Threading.Tasks.Task LoadReservationsAsync()
@@ -93,12 +93,12 @@ namespace Almanac
                         return;
                     }
 
-                    await lgz.RequireCenterAdminAsync().ConfigureAwait(true);
+                    await page.RequireCenterAdminAsync().ConfigureAwait(true);
                     // Week view starts at the day CenterCalendarRules.StartOfWeek returns for the
                     // selected date and spans 7 days; otherwise only the selected date itself is
                     // loaded.
-                    global::System.DateOnly start = (((bool?)week.IsChecked) == true) ? CenterCalendarRules.StartOfWeek(lgz._calendarDate) : lgz._calendarDate;
-                    int days = (((bool?)week.IsChecked) == true) ? 7 : 1;
+                    global::System.DateOnly start = week.IsChecked == true ? CenterCalendarRules.StartOfWeek(page._calendarDate) : page._calendarDate;
+                    int days = week.IsChecked == true ? 7 : 1;
                     global::System.Collections.Generic.List<global::Newtonsoft.Json.Linq.JObject> loaded = new global::System.Collections.Generic.List<global::Newtonsoft.Json.Linq.JObject>();
                     for (int day = 0; day < days; day++)
                     {
@@ -113,14 +113,14 @@ namespace Almanac
                             // The page may be disposed while the request is in flight; returning
                             // here leaves loaded discarded and skips updating loadedAt, though the
                             // finally block still runs.
-                            if (lgz._disposed)
+                            if (page._disposed)
                             {
                                 return;
                             }
 
                             // Only object entries of items are kept; other token kinds are skipped
                             // by OfType.
-                            loaded.AddRange(((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)response["items"]!).OfType<global::Newtonsoft.Json.Linq.JObject>());
+                            loaded.AddRange(((global::Newtonsoft.Json.Linq.JArray)response["items"]!).OfType<global::Newtonsoft.Json.Linq.JObject>());
                             if (!response.Value<bool>("hasMore"))
                             {
                                 complete = true;
@@ -181,7 +181,7 @@ namespace Almanac
             internal bool Matches(global::Newtonsoft.Json.Linq.JObject b)
             {
                 // The term id is compared as text against the term_id field read through F.
-                return scope.lgz.F(b, "term_id") == ((object)term["id"]).ToString();
+                return scope.page.F(b, "term_id") == term["id"]!.ToString();
             }
         }
 
@@ -193,18 +193,18 @@ namespace Almanac
 
             internal async global::System.Threading.Tasks.Task OpenResourcesAsync()
             {
-                await scope.lgz.OpenCenterResourceDialogAsync(scope.lgz.F(term, "date")).ConfigureAwait(true);
-                await scope.lgz.Run(scope.lgz.CenterCalendarAsync, true).ConfigureAwait(true);
+                await scope.page.OpenCenterResourceDialogAsync(scope.page.F(term, "date")).ConfigureAwait(true);
+                await scope.page.Run(scope.page.CenterCalendarAsync, true).ConfigureAwait(true);
             }
 
             internal global::System.Threading.Tasks.Task OpenSessionAsync()
             {
-                return scope.lgz.OpenCenterSessionAsync(term);
+                return scope.page.OpenCenterSessionAsync(term);
             }
 
             internal global::System.Threading.Tasks.Task OpenScheduleAsync()
             {
-                return scope.lgz.OpenCenterScheduleAsync(term, scope.visibleTerms);
+                return scope.page.OpenCenterScheduleAsync(term, scope.visibleTerms);
             }
         }
 
@@ -218,7 +218,7 @@ namespace Almanac
 
             internal global::System.Threading.Tasks.Task ShowAsync()
             {
-                return actions.scope.lgz.CenterTermDetailsAsync(actions.term, program, reservations, actions.scope.tables, actions.scope.lhi);
+                return actions.scope.page.CenterTermDetailsAsync(actions.term, program, reservations, actions.scope.tables, actions.scope.FindRow);
             }
         }
 
@@ -232,11 +232,11 @@ namespace Almanac
             {
                 // Only the calendar date part of the picked value is kept; the time and offset are
                 // dropped.
-                scope.lgz._calendarDate = global::System.DateOnly.FromDateTime(value.DateTime);
+                scope.page._calendarDate = global::System.DateOnly.FromDateTime(value.DateTime);
                 await scope.LoadReservationsAsync().ConfigureAwait(true);
-                if (!scope.lgz._disposed)
+                if (!scope.page._disposed)
                 {
-                    _ = scope.lhe!();
+                    _ = scope.refresh!();
                 }
             }
         }
@@ -267,7 +267,7 @@ namespace Almanac
             {
                 // Archived rows never match. The booking id is compared as text, since F returns
                 // strings.
-                return ((global::Newtonsoft.Json.Linq.JToken)a).Value<string>("state") != "archived" && lookup.page.F(a, "booking_id") == ((object)booking["id"]).ToString();
+                return a.Value<string>("state") != "archived" && lookup.page.F(a, "booking_id") == booking["id"]!.ToString();
             }
         }
 
@@ -311,16 +311,16 @@ namespace Almanac
 
                 // Only people of the selected kind are offered, and only those that no active link
                 // of the same kind already points at; inactive links do not block a record.
-                global::Microsoft.UI.Xaml.Controls.ComboBox comboBox = form.Reference("recordId", "Центарски запис", page._service.SelectionScope, CenterIdentityContract.Module(selectedKind), ((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)data["people"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Where((global::Newtonsoft.Json.Linq.JObject p) => ((global::Newtonsoft.Json.Linq.JToken)p).Value<string>("kind") == selectedKind && !((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)data["links"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Any((global::Newtonsoft.Json.Linq.JObject l) => ((global::Newtonsoft.Json.Linq.JToken)l).Value<string>("kind") == selectedKind && ((global::Newtonsoft.Json.Linq.JToken)l).Value<long>("recordId") == ((global::Newtonsoft.Json.Linq.JToken)p).Value<long>("id") && ((global::Newtonsoft.Json.Linq.JToken)l).Value<bool>("active"))), "", true, false);
+                global::Microsoft.UI.Xaml.Controls.ComboBox comboBox = form.Reference("recordId", "Центарски запис", page._service.SelectionScope, CenterIdentityContract.Module(selectedKind), ((global::Newtonsoft.Json.Linq.JArray)data["people"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Where((global::Newtonsoft.Json.Linq.JObject p) => p.Value<string>("kind") == selectedKind && !((global::Newtonsoft.Json.Linq.JArray)data["links"]).OfType<global::Newtonsoft.Json.Linq.JObject>().Any((global::Newtonsoft.Json.Linq.JObject l) => l.Value<string>("kind") == selectedKind && l.Value<long>("recordId") == p.Value<long>("id") && l.Value<bool>("active"))), "", true, false);
                 form.Children.Remove(comboBox);
                 // The new picker is moved to index 1 so it stays directly after the first child of
                 // the form, wherever Reference placed it.
                 form.Children.Insert(1, comboBox);
                 // Users are narrowed to the role that CenterIdentityContract.Role maps the
                 // selected kind to.
-                form.SetChoices("userId", from u in ((global::System.Collections.IEnumerable)(global::Newtonsoft.Json.Linq.JArray)data["users"]).OfType<global::Newtonsoft.Json.Linq.JObject>()
-                                          where ((global::Newtonsoft.Json.Linq.JToken)u).Value<int>("role") == CenterIdentityContract.Role(selectedKind)
-                                          select (((object)u["id"]).ToString(), ((global::Newtonsoft.Json.Linq.JToken)u).Value<string>("name")), "");
+                form.SetChoices("userId", from u in ((global::Newtonsoft.Json.Linq.JArray)data["users"]).OfType<global::Newtonsoft.Json.Linq.JObject>()
+                                          where u.Value<int>("role") == CenterIdentityContract.Role(selectedKind)
+                                          select (u["id"]!.ToString(), u.Value<string>("name")), "");
             }
 
             internal void OnKindChanged(object a, global::Microsoft.UI.Xaml.Controls.SelectionChangedEventArgs b)
@@ -349,7 +349,7 @@ namespace Almanac
                 {
                     // recordId and userId are parsed with the invariant culture; a missing or
                     // non-numeric value throws here and takes the catch path.
-                    await service.LinkAsync(((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("kind"), long.Parse(((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("recordId"), global::System.Globalization.CultureInfo.InvariantCulture), int.Parse(((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("userId"), global::System.Globalization.CultureInfo.InvariantCulture), ((global::Newtonsoft.Json.Linq.JToken)values).Value<string>("reason")).ConfigureAwait(true);
+                    await service.LinkAsync(values.Value<string>("kind"), long.Parse(values.Value<string>("recordId"), global::System.Globalization.CultureInfo.InvariantCulture), int.Parse(values.Value<string>("userId"), global::System.Globalization.CultureInfo.InvariantCulture), values.Value<string>("reason")).ConfigureAwait(true);
                     // The form is marked clean before the reload, so the refresh does not count as
                     // unsaved input.
                     page._dirty = false;

@@ -11,9 +11,9 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage
 {
-    private sealed partial class avg
+    private sealed partial class RecordEditScope
     {
-        internal async Task lew(JObject values)
+        internal async Task SaveAsync(JObject values)
         {
             var portal = Request(row);
             portal["module"] = module;
@@ -67,77 +67,76 @@ public sealed partial class NativeWorkspacePage
             saved = await owner._service.PortalAsync("save", portal);
         }
     }
-    private sealed class avh
+    private sealed class AllowedOptionFilter
     {
         public HashSet<long>? allowed;
         /// <summary>
         /// Options without an id, or with an id that is not a long, are filtered out; allowed must
         /// be set before this is used as a predicate.
         /// </summary>
-        internal bool lex(JObject option)
+        internal bool Matches(JObject option)
         {
             var token = option["id"];
             return token is not null && long.TryParse(token.ToString(), out var id) && allowed!.Contains(id);
         }
     }
 
-    private sealed class avi
+    private sealed class RecordFormInputs
     {
         public Dictionary<string, FrameworkElement>? controls;
-        public avg ley = null!;
+        public RecordEditScope scope = null!;
 
-        internal void lez()
+        internal void AddInputs()
         {
             // The cast assumes every registered element is a Control; any other element type
             // throws here.
-            foreach (var item in controls!) ley.form.Inputs[item.Key] = (Control)item.Value;
+            foreach (var item in controls!) scope.form.Inputs[item.Key] = (Control)item.Value;
         }
     }
-    private sealed class avj
+    private sealed class RecordGroupLookup
     {
         public List<JObject>? groups;
-        public avg lfa = null!;
+        public RecordEditScope scope = null!;
 
-        internal JObject lfb(JObject e)
+        internal JObject GroupOf(JObject e)
         {
-            var match = new avk { lfc = this, e = e };
             // Returns null when no group matches the entry's group_id.
-            return groups!.FirstOrDefault(match.lfd)!;
+            return groups!.FirstOrDefault(new RecordGroupMatch { lookup = this, e = e }.Matches)!;
         }
     }
-    private sealed class avk
+    private sealed class RecordGroupMatch
     {
         public JObject? e;
-        public avj lfc = null!;
+        public RecordGroupLookup lookup = null!;
 
         /// <summary>
         /// Group ids are compared as strings, so the numeric id and the stored text must format
         /// identically.
         /// </summary>
-        internal bool lfd(JObject g) => g["id"]!.ToString() == lfc.lfa.owner.F(e!, "group_id");
+        internal bool Matches(JObject g) => g["id"]!.ToString() == lookup.scope.owner.F(e!, "group_id");
     }
-    private sealed class avo
+    private sealed class BackupJobActions
     {
         public string id = null!;
-        public NativeWorkspacePage lgd = null!;
+        public NativeWorkspacePage page = null!;
         public JObject job = null!;
         public StackPanel card = null!;
         public JObject? capabilities;
-        internal bool lgh(Border border)
+        internal bool IsJobPanel(Border border)
         {
             // Matches only panels tagged with a BackupPanelKey for this job, leaving other jobs'
             // panels untouched.
             return border.Tag is BackupPanelKey key && key.Id == id;
         }
 
-        internal Task lgi() => lgd.Run(async delegate
+        internal Task DownloadAsync() => page.Run(async delegate
                 {
                     // The audit attempt is opened before the picker so a cancelled dialog is still
                     // recorded as cancelled rather than left unlogged.
                     await using var attempt = await ClientAuditAction.BeginAsync(
-                        lgd._navigation.User,
-                        lgd._navigation.School.Company_ID,
-                        lgd._navigation.School.Role,
+                        page._navigation.User,
+                        page._navigation.School.Company_ID,
+                        page._navigation.School.Role,
                         "backup",
                         "export"
                     );
@@ -145,55 +144,55 @@ public sealed partial class NativeWorkspacePage
                     {
                         SuggestedFileName = "almanac-server-" + job.Value<string>("id")
                     };
-                    picker.FileTypeChoices.Add(lgd.T("Серверски шифриран пакет"), [".almanac-server-backup"]);
+                    picker.FileTypeChoices.Add(page.T("Серверски шифриран пакет"), [".almanac-server-backup"]);
                     // The picker needs the owner window handle in a desktop WinUI app or showing
                     // it fails.
-                    WinRT.Interop.InitializeWithWindow.Initialize(picker, lgd._navigation.OwnerHwnd);
+                    WinRT.Interop.InitializeWithWindow.Initialize(picker, page._navigation.OwnerHwnd);
                     var file = await picker.PickSaveFileAsync();
                     if (file is null)
                     {
                         await attempt.CancelAsync();
                         return;
                     }
-                    await lgd._backups.DownloadAsync(job, file.Path);
+                    await page._backups.DownloadAsync(job, file.Path);
                     // Completion is recorded only after the download finishes; a failed download
                     // leaves the attempt to be disposed without completion.
                     await attempt.CompleteAsync();
-                    card.Children.Add(lgd.Text(lgd.T("Пакетот е преземен и спореден. За дешифрирање е потребен одделниот операторски клуч."), 15));
+                    card.Children.Add(page.Text(page.T("Пакетот е преземен и спореден. За дешифрирање е потребен одделниот операторски клуч."), 15));
                 }, true);
 
-        internal Task lgk() => lgd.Run(async delegate
+        internal Task PlanRestoreAsync() => page.Run(async delegate
                 {
                     // Only the plan is requested here; nothing is restored until the separate
                     // confirmed action below.
-                    var plan = await lgd._backups.SendAsync("restore_plan", new JObject { ["id"] = job["id"]!.DeepClone() });
-                    var card = lgd.Card(lgd.T("План за изолирано обновување"), lgd.T("Само однапред одобрен синтетички пакет и празен тест-target. Нема production restore."));
+                    var plan = await page._backups.SendAsync("restore_plan", new JObject { ["id"] = job["id"]!.DeepClone() });
+                    var card = page.Card(page.T("План за изолирано обновување"), page.T("Само однапред одобрен синтетички пакет и празен тест-target. Нема production restore."));
                     // Tagging the card lets later lookups find the panel belonging to this job.
-                    lgd.MarkBackupPanel(card, id);
-                    card.Children.Add(lgd.Text($"{lgd.T("Тест-target")}: {plan["targetId"]}", 15));
-                    card.Children.Add(lgd.Text($"SHA-256 {plan["sha256"]}", 15));
-                    card.Children.Add(lgd.Text($"{lgd.T("План")}: {plan["planHash"]}", 15));
+                    page.MarkBackupPanel(card, id);
+                    card.Children.Add(page.Text($"{page.T("Тест-target")}: {plan["targetId"]}", 15));
+                    card.Children.Add(page.Text($"SHA-256 {plan["sha256"]}", 15));
+                    card.Children.Add(page.Text($"{page.T("План")}: {plan["planHash"]}", 15));
                     foreach (var table in ((JArray)plan["tables"]!).OfType<JObject>())
-                        card.Children.Add(lgd.Text($"{table["name"]} · {table["rows"]} · {table["sha256"]}", 15));
-                    var restore = new avp { lgm = this, plan = plan };
-                    lgd.ActionButton(card, "Изврши одобрено изолирано обновување", restore.lgo);
+                        card.Children.Add(page.Text($"{table["name"]} · {table["rows"]} · {table["sha256"]}", 15));
+                    var restore = new IsolatedRestoreAction { backup = this, plan = plan };
+                    page.ActionButton(card, "Изврши одобрено изолирано обновување", restore.RestoreAsync);
                 }, true);
     }
-    private sealed class avp
+    private sealed class IsolatedRestoreAction
     {
         public JObject? plan;
-        public avo lgm = null!;
+        public BackupJobActions backup = null!;
 
-        internal Task lgo() => lgm.lgd.Run(async delegate
+        internal Task RestoreAsync() => backup.page.Run(async delegate
                 {
                     // Declining the confirmation sends nothing to the server.
-                    if (!await lgm.lgd.Confirm("Изолирано обновување", "Ќе се создадат табели само во одобрениот празен тест-target. Прекин бара проверка на исходот, без автоматско повторување."))
+                    if (!await backup.page.Confirm("Изолирано обновување", "Ќе се создадат табели само во одобрениот празен тест-target. Прекин бара проверка на исходот, без автоматско повторување."))
                     {
                         return;
                     }
                     // The restore echoes the plan's id, target and hash so the server can match it
                     // to the reviewed plan; a fresh request id is generated on every click.
-                    var result = await lgm.lgd._backups.SendAsync("restore", new JObject
+                    var result = await backup.page._backups.SendAsync("restore", new JObject
                     {
                         ["id"] = plan!["id"]!.DeepClone(),
                         ["targetId"] = plan["targetId"]!.DeepClone(),
@@ -201,64 +200,64 @@ public sealed partial class NativeWorkspacePage
                         ["confirmIsolatedRestore"] = true,
                         ["requestId"] = Guid.NewGuid().ToString("D")
                     });
-                    lgm.lgd.ShowBackup(result, lgm.capabilities);
+                    backup.page.ShowBackup(result, backup.capabilities);
                 }, true);
     }
 
-    private sealed class avr
+    private sealed class CenterSetupChecklist
     {
-        public NativeWorkspacePage lgr = null!;
+        public NativeWorkspacePage page = null!;
         public Dictionary<string, List<JObject>>? sources;
 
-        internal void lgt(string id, string title, string instruction, string target, int? count)
+        internal void AddItem(string id, string title, string instruction, string target, int? count)
         {
-            var card = lgr.Card(lgr.T(title), lgr.T(instruction));
+            var card = page.Card(page.T(title), page.T(instruction));
             AutomationProperties.SetAutomationId(card, "CenterSetup-" + id);
             // A null count means the module was not loaded and is shown as needing a check; zero
             // and negative counts both read as no records.
-            var text = lgr.Text(lgr.T(count switch { null => "Потребна е проверка", > 0 => "Има записи", _ => "Нема записи" }) + (count is null ? "" : ": " + count.Value.ToString(AlmanacValues.Culture(lgr._language))), 15);
+            var text = page.Text(page.T(count switch { null => "Потребна е проверка", > 0 => "Има записи", _ => "Нема записи" }) + (count is null ? "" : ": " + count.Value.ToString(AlmanacValues.Culture(page._language))), 15);
             AutomationProperties.SetAutomationId(text, "CenterSetupState-" + id);
             card.Children.Add(text);
             // The open button is added only when the target can be opened in this context.
-            if (lgr.CanOpenCenterTarget(target))
+            if (page.CanOpenCenterTarget(target))
             {
-                AutomationProperties.SetAutomationId(lgr.ActionButton(card, "Отвори постапка", () => lgr.OpenCenterTargetAsync(target)), "CenterSetupOpen-" + id);
+                AutomationProperties.SetAutomationId(page.ActionButton(card, "Отвори постапка", () => page.OpenCenterTargetAsync(target)), "CenterSetupOpen-" + id);
             }
         }
-        internal int? lgu(string module)
+        internal int? ActiveRecords(string module)
         {
             // Archived rows are excluded; rows with no state count as active.
             return sources!.TryGetValue(module, out var rows)
                 ? rows.Count(r => r.Value<string>("state") != "archived")
                 : null;
         }
-        internal Task lgv() => lgr.Run(() => lgr.CenterPeriodsAsync(null, false), true);
+        internal Task OpenPeriodsAsync() => page.Run(() => page.CenterPeriodsAsync(null, false), true);
     }
 
-    private sealed class avs
+    private sealed class CenterSetupLink
     {
         public string target = null!;
-        public avr lgx = null!;
+        public CenterSetupChecklist checklist = null!;
 
-        internal Task lgy() => lgx.lgr.OpenCenterTargetAsync(target);
+        internal Task OpenAsync() => checklist.page.OpenCenterTargetAsync(target);
     }
 
     private sealed partial class avt
     {
         public Dictionary<string, Dictionary<string, JObject>>? byId;
-        public NativeWorkspacePage lgz = null!;
+        public NativeWorkspacePage page = null!;
 
-        internal JObject lhi(string module, JObject source, string key)
+        internal JObject FindRow(string module, JObject source, string key)
         {
             // Throws when the referenced id is absent from the module's lookup; an unknown module
             // throws from the dictionary indexer.
-            return byId![module].GetValueOrDefault(lgz.F(source, key)) ?? throw new AlmanacValueException(false);
+            return byId![module].GetValueOrDefault(page.F(source, key)) ?? throw new AlmanacValueException(false);
         }
-        internal void lhj(string label, string glyph, Func<Task> action)
+        internal void AddIconButton(string label, string glyph, Func<Task> action)
         {
             var button = new Button { Width = 36, Height = 36, Padding = new Thickness(0), Content = new FontIcon { Glyph = glyph, FontSize = 16 } };
-            AutomationProperties.SetName(button, lgz.T(label));
-            ToolTipService.SetToolTip(button, lgz.T(label));
+            AutomationProperties.SetName(button, page.T(label));
+            ToolTipService.SetToolTip(button, page.T(label));
             // The handler awaits the action so its exceptions surface in the click handler instead
             // of being dropped.
             button.Click += async (_, _) => await action();
@@ -285,13 +284,13 @@ public sealed partial class NativeWorkspacePage
         public Dictionary<string, List<JObject>>? tables;
         public bool suppressDate;
         public CalendarDatePicker? date;
-        public Func<JObject, bool>? lha;
-        public Func<JObject, string>? lhb;
-        public Func<JObject, bool>? lhc;
-        public Func<JObject, (long, string, bool)>? lhd;
-        public Func<Task>? lhe;
-        public Func<Task>? lhf;
-        public Func<Task>? lhg;
-        public SelectionChangedEventHandler? lhh;
+        public Func<JObject, bool>? termFilter;
+        public Func<JObject, string>? termKey;
+        public Func<JObject, bool>? bookingFilter;
+        public Func<JObject, (long, string, bool)>? seatSelector;
+        public Func<Task>? refresh;
+        public Func<Task>? previous;
+        public Func<Task>? next;
+        public SelectionChangedEventHandler? filterChanged;
     }
 }
