@@ -135,7 +135,7 @@ public sealed partial class NativeWorkspacePage
         // sections.
         Task EnsureSectionPaths()
         {
-            _dossierPaths = new awq { llx = this, module = module, childId = childId, backToList = backToList, child = child, visible = visible, detail = detail, loadingText = loadingText, sectionRing = sectionRing, sectionLoading = sectionLoading };
+            _dossierPaths = new DossierPaths { page = this, module = module, childId = childId, backToList = backToList, child = child, visible = visible, detail = detail, loadingText = loadingText, sectionRing = sectionRing, sectionLoading = sectionLoading };
             return Task.CompletedTask;
         }
         // A record opens in its editor, or read-only when it is archived or calculated and

@@ -15,7 +15,7 @@ public sealed partial class NativeWorkspacePage
     /// The open dossier's state: its child, sections and detail area, through which the section
     /// tables read the records linked to the child.
     /// </summary>
-    awq? _dossierPaths;
+    DossierPaths? _dossierPaths;
 
     ChildTimeline? _activeTimeline;
 

@@ -13,14 +13,14 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage : Page
 {
-    private sealed partial class awq
+    private sealed partial class DossierPaths
     {
         async System.Threading.Tasks.Task OpenSectionAsync(string key)
         {
             // The view is remembered and the refresh delegate is replaced before anything loads,
             // so that going back or refreshing reopens this same section even if loading it fails.
-            llx.RememberView(() => llx.ShowChildDossierById(module, childId, backToList, key));
-            llx._refresh = () => llx.ShowChildDossierById(module, childId, backToList, key);
+            page.RememberView(() => page.ShowChildDossierById(module, childId, backToList, key));
+            page._refresh = () => page.ShowChildDossierById(module, childId, backToList, key);
             detail.Children.Clear();
             // Only the three fixed keys have built-in titles. Any other key must be present in
             // visible, or the indexer throws before the loading indicator appears.
@@ -32,7 +32,7 @@ public sealed partial class NativeWorkspacePage : Page
                         : key == "history"
                             ? "Историја на детето"
                             : visible[key].Title,
-                () => lmq(key)
+                () => ShowDossierAsync(key)
             );
         }
 
@@ -40,7 +40,7 @@ public sealed partial class NativeWorkspacePage : Page
         {
             // The title is translated separately from the loading prefix. For a title of "Преглед"
             // the text reads as the translated prefix, a newline, then the translated title.
-            loadingText.Text = llx.T("Се вчитува…") + "\n" + llx.T(title);
+            loadingText.Text = page.T("Се вчитува…") + "\n" + page.T(title);
             // The ring is given the same text as its accessible name, so screen readers announce
             // what is loading.
             AutomationProperties.SetName(sectionRing, loadingText.Text);
@@ -66,18 +66,18 @@ public sealed partial class NativeWorkspacePage : Page
     {
         public ChildSection? link;
         public HashSet<long> parentIds;
-        public awq owner;
+        public DossierPaths owner;
         public long LinkedId(JObject row)
         {
             // A missing or non-numeric reference value gives 0 rather than throwing. Callers
             // cannot tell that apart from a real id of 0.
-            return long.TryParse(owner.llx.F(row, link!.Reference), out long value) ? value : 0;
+            return long.TryParse(owner.page.F(row, link!.Reference), out long value) ? value : 0;
         }
         public bool IsLinkedToParent(JObject row)
         {
             // A reference that does not parse is never treated as linked, even if parentIds
             // contains 0.
-            return long.TryParse(owner.llx.F(row, link!.Reference), out long value) && parentIds.Contains(value);
+            return long.TryParse(owner.page.F(row, link!.Reference), out long value) && parentIds.Contains(value);
         }
     }
 
@@ -127,10 +127,10 @@ public sealed partial class NativeWorkspacePage : Page
     private sealed class SectionReload
     {
         public string key;
-        public awq owner;
+        public DossierPaths owner;
         public System.Threading.Tasks.Task Reload()
         {
-            return owner.lmp(key);
+            return owner.ReopenSectionAsync(key);
         }
     }
 
@@ -156,7 +156,7 @@ public sealed partial class NativeWorkspacePage : Page
         public ParentEnrollments enrollments;
         public bool Matches(JObject enrollment)
         {
-            NativeWorkspacePage page = enrollments.parentLink.owner.llx;
+            NativeWorkspacePage page = enrollments.parentLink.owner.page;
             string program = page.F(enrollment, "program_id");
             // A program id, when it is present and not "0", decides the match by itself. Only
             // without one is the match made on both group_id and year together.
@@ -176,7 +176,7 @@ public sealed partial class NativeWorkspacePage : Page
         public ChildSection? link;
         public bool canWrite;
         public JObject? definition;
-        public awq owner;
+        public DossierPaths owner;
         public Func<System.Threading.Tasks.Task>? reload;
 
         public async System.Threading.Tasks.Task NewApplicationAsync()
@@ -184,19 +184,19 @@ public sealed partial class NativeWorkspacePage : Page
             // The fetched admission form is stored in _listing before the editor opens.
             // AdmissionEditAsync is called after this assignment, so _listing is already set when
             // it runs.
-            JObject form = await owner.llx._service.PortalAsync("admission_page", new JObject { ["kind"] = "application", ["childId"] = owner.childId, ["page"] = 0 });
-            owner.llx._listing = form;
-            await owner.llx.AdmissionEditAsync(null, "application", null, owner.child, () => owner.lmp(key));
+            JObject form = await owner.page._service.PortalAsync("admission_page", new JObject { ["kind"] = "application", ["childId"] = owner.childId, ["page"] = 0 });
+            owner.page._listing = form;
+            await owner.page.AdmissionEditAsync(null, "application", null, owner.child, () => owner.ReopenSectionAsync(key));
         }
 
         public System.Threading.Tasks.Task ReloadAfterSave()
         {
-            return owner.lmp(key);
+            return owner.ReopenSectionAsync(key);
         }
 
         public System.Threading.Tasks.Task ReloadAfterRemove()
         {
-            return owner.lmp(key);
+            return owner.ReopenSectionAsync(key);
         }
 
         public async System.Threading.Tasks.Task OpenRecordAsync(JObject row)
@@ -205,25 +205,25 @@ public sealed partial class NativeWorkspacePage : Page
             // open read-only. link must be set even on this path.
             if (!canWrite || row.Value<string>("state") is "archived" or "calculated")
             {
-                await owner.llx.ShowReadOnlyDialogAsync(link!.Title, owner.llx.ChildRecordFields(row, definition));
+                await owner.page.ShowReadOnlyDialogAsync(link!.Title, owner.page.ChildRecordFields(row, definition));
                 return;
             }
             // The list reloads only when the editor returns a result, so cancelling the editor
             // leaves the list as it is.
-            if (await owner.llx.EditRecordAsync(key, row, null, link!.Reference, null) is not null)
+            if (await owner.page.EditRecordAsync(key, row, null, link!.Reference, null) is not null)
             {
-                await owner.llx.Run(() => owner.lmp(key), false);
+                await owner.page.Run(() => owner.ReopenSectionAsync(key), false);
             }
         }
 
         public System.Threading.Tasks.Task ReloadList()
         {
-            return owner.lmp(key);
+            return owner.ReopenSectionAsync(key);
         }
 
         public string StatusLabel(JObject row)
         {
-            string status = owner.llx.F(row, "status");
+            string status = owner.page.F(row, "status");
             // The status text falls back to the raw value when there is no status field, it has no
             // options, or no option matches. That value is passed through T in every case.
             JObject? item = System.Linq.Enumerable.FirstOrDefault(System.Linq.Enumerable.OfType<JObject>(Items(definition!, "fields")), field =>
@@ -233,25 +233,25 @@ public sealed partial class NativeWorkspacePage : Page
             {
                 return choice.Value<string>("value") == status;
             }) : null;
-            return owner.llx.T(item?.Value<string>("mk") ?? status);
+            return owner.page.T(item?.Value<string>("mk") ?? status);
         }
 
         public System.Threading.Tasks.Task OpenDossier()
         {
-            return owner.llx.ShowChildDossierById(owner.module, owner.childId, owner.backToList, key);
+            return owner.page.ShowChildDossierById(owner.module, owner.childId, owner.backToList, key);
         }
     }
 
     private sealed class DecisionAction
     {
         public string action;
-        public awq owner;
+        public DossierPaths owner;
         public async System.Threading.Tasks.Task SendAsync(JObject values)
         {
             // This throws if child is null or has no usable revision. The revision is passed with
             // the decision, reason and action so the service can check it against the child's
             // current state.
-            await owner.llx._service.SendAsync(action, owner.module, null, owner.childId, owner.child!.Value<int>("revision"), "", 0, values.Value<string>("decision") ?? "", values.Value<string>("reason") ?? "", null, "", "");
+            await owner.page._service.SendAsync(action, owner.module, null, owner.childId, owner.child!.Value<int>("revision"), "", 0, values.Value<string>("decision") ?? "", values.Value<string>("reason") ?? "", null, "", "");
         }
     }
 
@@ -269,11 +269,11 @@ public sealed partial class NativeWorkspacePage : Page
                 // culture, so the new record starts tied to this child.
                 values[section.link!.Reference] = section.owner.childId.ToString(CultureInfo.InvariantCulture);
             }
-            if (await section.owner.llx.EditRecordAsync(section.key, null, values, direct ? section.link!.Reference : null, scope) is not null)
+            if (await section.owner.page.EditRecordAsync(section.key, null, values, direct ? section.link!.Reference : null, scope) is not null)
             {
                 // The reload delegate is created on first use and cached on the section, so later
                 // creations reuse it.
-                await section.owner.llx.Run(section.reload ??= () => section.owner.lmp(section.key), false);
+                await section.owner.page.Run(section.reload ??= () => section.owner.ReopenSectionAsync(section.key), false);
             }
         }
     }

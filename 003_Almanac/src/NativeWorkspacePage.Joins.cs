@@ -97,9 +97,9 @@ public sealed partial class NativeWorkspacePage
     /// The child dossier's state that its section views and link scopes read: the page, the child
     /// and its module, the visible sections and the detail area with its loading indicator.
     /// </summary>
-    private sealed partial class awq
+    private sealed partial class DossierPaths
     {
-        public NativeWorkspacePage llx;
+        public NativeWorkspacePage page;
         public string module;
         public long childId;
         public Func<Task>? backToList;
@@ -110,9 +110,9 @@ public sealed partial class NativeWorkspacePage
         public ProgressRing sectionRing;
         public StackPanel sectionLoading;
 
-        Task lmq(string key) => llx.ShowChildDossierById(module, childId, backToList, key);
+        Task ShowDossierAsync(string key) => page.ShowChildDossierById(module, childId, backToList, key);
 
-        internal Task lmp(string key) => OpenSectionAsync(key);
+        internal Task ReopenSectionAsync(string key) => OpenSectionAsync(key);
     }
 
     private sealed partial class RecordHistory

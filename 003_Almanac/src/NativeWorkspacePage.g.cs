@@ -8,7 +8,7 @@ namespace Almanac
 {
     public sealed partial class NativeWorkspacePage : Page, global::Microsoft.UI.Xaml.Markup.IComponentConnector
     {
-        private sealed partial class awq
+        private sealed partial class DossierPaths
         {
             internal async Task<List<JObject>> LoadLinkedChildRecordsAsync(NativeWorkspacePage.ChildSection link)
             {
@@ -27,7 +27,7 @@ namespace Almanac
                         {
                             return new List<JObject>();
                         }
-                        List<JObject> programs = await llx.AllAsync(sharedScope.parentLink.link.Module, "");
+                        List<JObject> programs = await page.AllAsync(sharedScope.parentLink.link.Module, "");
                         return programs.Where(sharedScope.HasEnrollment).ToList();
                     }
                     sharedScope.linkedIds = sharedScope.parents
@@ -38,7 +38,7 @@ namespace Almanac
                     {
                         return new List<JObject>();
                     }
-                    List<JObject> shared = await llx.AllAsync(sharedScope.parentLink.link.Module, "");
+                    List<JObject> shared = await page.AllAsync(sharedScope.parentLink.link.Module, "");
                     return shared.Where(sharedScope.IsLinked).ToList();
                 }
 
@@ -57,7 +57,7 @@ namespace Almanac
                 {
                     return new List<JObject>();
                 }
-                List<JObject> records = await llx.AllAsync(linkScope.link.Module, "");
+                List<JObject> records = await page.AllAsync(linkScope.link.Module, "");
                 return records.Where(linkScope.IsLinkedToParent).ToList();
             }
         }
