@@ -10,7 +10,7 @@ namespace Almanac
 {
     public sealed partial class NativeWorkspacePage : Page
     {
-        private sealed partial class avt
+        private sealed partial class CenterCalendarScope
         {
             internal Task CenterCalendar() => lgz.Run(lgz.CenterCalendarAsync, true);
             internal ComboBox Combo(string label, string allLabel, string id, IEnumerable<(string Tag, string Label)> values, string selected)

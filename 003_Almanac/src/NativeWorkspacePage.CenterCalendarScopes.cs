@@ -7,7 +7,7 @@ namespace Almanac
     public sealed partial class NativeWorkspacePage : global::Microsoft.UI.Xaml.Controls.Page, global::Microsoft.UI.Xaml.Markup.IComponentConnector
     {
 
-        private sealed partial class avt
+        private sealed partial class CenterCalendarScope
         {
             internal async void OnReloadClick(object sender, global::Microsoft.UI.Xaml.RoutedEventArgs args)
             {
@@ -176,7 +176,7 @@ namespace Almanac
         {
             public global::Newtonsoft.Json.Linq.JObject term;
 
-            public avt scope;
+            public CenterCalendarScope scope;
 
             internal bool Matches(global::Newtonsoft.Json.Linq.JObject b)
             {
@@ -189,7 +189,7 @@ namespace Almanac
         {
             public global::Newtonsoft.Json.Linq.JObject term;
 
-            public avt scope;
+            public CenterCalendarScope scope;
 
             internal async global::System.Threading.Tasks.Task OpenResourcesAsync()
             {
@@ -226,7 +226,7 @@ namespace Almanac
         {
             public global::System.DateTimeOffset value;
 
-            public avt scope;
+            public CenterCalendarScope scope;
 
             internal async global::System.Threading.Tasks.Task ApplyAsync()
             {

@@ -243,7 +243,7 @@ public sealed partial class NativeWorkspacePage
         internal Task lgy() => lgx.lgr.OpenCenterTargetAsync(target);
     }
 
-    private sealed partial class avt
+    private sealed partial class CenterCalendarScope
     {
         public Dictionary<string, Dictionary<string, JObject>>? byId;
         public NativeWorkspacePage lgz = null!;

@@ -252,7 +252,7 @@ public sealed partial class NativeWorkspacePage
         }
     }
 
-    private sealed partial class avt
+    private sealed partial class CenterCalendarScope
     {
         /// <summary>
         /// True when a reservation of the location or room holds the term: the room itself, or a

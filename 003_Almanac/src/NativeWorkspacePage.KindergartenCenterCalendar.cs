@@ -117,7 +117,7 @@ public sealed partial class NativeWorkspacePage
         foreach(var m in new[]{"ec_terms","ec_programs","ec_groups","ec_staff","ec_children","ec_bookings","ec_enrollments","ec_attendance"})t[m]=await AllAsync(m);
         // Each table is indexed by id, so a duplicate or missing id in any loaded module throws
         // here and the whole calendar fails to load.
-        if(_disposed)return;var byId=t.ToDictionary(pair=>pair.Key,pair=>pair.Value.ToDictionary(r=>r["id"]!.ToString()!));var scope=new avt{lgz=this,byId=byId,tables=t};_calendarTables=t;
+        if(_disposed)return;var byId=t.ToDictionary(pair=>pair.Key,pair=>pair.Value.ToDictionary(r=>r["id"]!.ToString()!));var scope=new CenterCalendarScope{lgz=this,byId=byId,tables=t};_calendarTables=t;
         var visibleTerms=t["ec_terms"].Where(r=>r.Value<string>("state")!="archived").ToArray();
         // Every visible term must carry a valid date, valid start and end times with the end
         // strictly after the start, and resolvable program, group and teacher references,
