@@ -271,7 +271,7 @@ namespace Almanac
             }
         }
 
-        private sealed partial class awd
+        private sealed partial class CenterIdentityLinkForm
         {
             public NativeWorkspacePage page;
 
@@ -283,19 +283,19 @@ namespace Almanac
 
             public CenterIdentityService service;
 
-            public global::System.Func<global::System.Threading.Tasks.Task> firstAction;
+            public global::System.Func<global::System.Threading.Tasks.Task> searchAction;
 
             public global::System.Func<global::System.Threading.Tasks.Task> linkAction;
 
-            public global::System.Func<global::System.Threading.Tasks.Task> thirdAction;
+            public global::System.Func<global::System.Threading.Tasks.Task> previousPageAction;
 
-            public global::System.Func<global::System.Threading.Tasks.Task> fourthAction;
+            public global::System.Func<global::System.Threading.Tasks.Task> nextPageAction;
 
-            internal global::System.Threading.Tasks.Task RunFirstActionAsync()
+            internal global::System.Threading.Tasks.Task RunSearchAsync()
             {
                 // Each action delegate is created on first use and reused afterwards, and it is
                 // always run through page.Run.
-                return page.Run(firstAction ?? (firstAction = () => page.SearchCenterIdentitiesAsync(search)), true);
+                return page.Run(searchAction ?? (searchAction = () => page.SearchCenterIdentitiesAsync(search)), true);
             }
 
             internal void RefreshRecordChoices()
@@ -365,14 +365,14 @@ namespace Almanac
                 }
             }
 
-            internal global::System.Threading.Tasks.Task RunThirdActionAsync()
+            internal global::System.Threading.Tasks.Task RunPreviousPageAsync()
             {
-                return page.Run(thirdAction ?? (thirdAction = () => page.ChangeCenterIdentityPageAsync(-1)), true);
+                return page.Run(previousPageAction ?? (previousPageAction = () => page.ChangeCenterIdentityPageAsync(-1)), true);
             }
 
-            internal global::System.Threading.Tasks.Task RunFourthActionAsync()
+            internal global::System.Threading.Tasks.Task RunNextPageAsync()
             {
-                return page.Run(fourthAction ?? (fourthAction = () => page.ChangeCenterIdentityPageAsync(1)), true);
+                return page.Run(nextPageAction ?? (nextPageAction = () => page.ChangeCenterIdentityPageAsync(1)), true);
             }
         }
     }

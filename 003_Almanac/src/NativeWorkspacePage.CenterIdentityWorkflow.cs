@@ -56,7 +56,7 @@ public sealed partial class NativeWorkspacePage
         ((TextBox)form.Inputs["reason"]).MaxLength = 1000;
         // The form's state object adds the record picker and narrows the profiles to the kind's
         // role; it runs before the default profile is chosen.
-        var identity = new awd { page = this, search = search, form = form, data = data, service = service };
+        var identity = new CenterIdentityLinkForm { page = this, search = search, form = form, data = data, service = service };
         kind.SelectionChanged += identity.OnKindChanged;
         identity.RefreshRecordChoices();
         // Preselects the first approved profile whose role matches the chosen kind, by its id;
