@@ -45,9 +45,9 @@ public sealed partial class NativeWorkspacePage
     /// <summary>
     /// The other half of the metric row editor: the result view it belongs to and its row.
     /// </summary>
-    private sealed partial class atl
+    private sealed partial class MetricRowScope
     {
-        public MetricResultsScope kwf;
+        public MetricResultsScope view;
         public JObject row;
     }
 

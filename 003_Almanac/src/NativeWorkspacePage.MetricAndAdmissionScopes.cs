@@ -9,15 +9,15 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage : Page
 {
-	private sealed partial class atl
+	private sealed partial class MetricRowScope
 	{
 		internal async Task EditAsync()
 		{
 			// The list is reloaded only when the edit returns a result, so a cancelled edit leaves
 			// the list as it was.
-			if (await kwf.list.scope.page.EditRecordAsync(kwf.list.scope.prefix + kwf.list.module, row, null, null, null) != null)
+			if (await view.list.scope.page.EditRecordAsync(view.list.scope.prefix + view.list.module, row, null, null, null) != null)
 			{
-				await kwf.list.scope.page.Run(kwf.list.ReloadAsync, true);
+				await view.list.scope.page.Run(view.list.ReloadAsync, true);
 			}
 		}
 	}
@@ -216,8 +216,8 @@ public sealed partial class NativeWorkspacePage : Page
 			// whole result list from the full row set.
 			foreach (JObject row in list.rows.Where(Matches))
 			{
-				atl edit = new atl();
-				edit.kwf = this;
+				MetricRowScope edit = new MetricRowScope();
+				edit.view = this;
 				edit.row = row;
 				StackPanel stackPanel = new StackPanel
 				{
