@@ -20,8 +20,8 @@ public sealed partial class NativeWorkspacePage : IComponentConnector
     {
         public async Task OpenAdmissionAsync()
         {
-            var admission = await kxy.page._service.PortalAsync("admission_get", new JObject { ["id"] = id });
-            await kxy.page.AdmissionDetailAsync(admission, kxy.back);
+            var admission = await admissionScope.page._service.PortalAsync("admission_get", new JObject { ["id"] = id });
+            await admissionScope.page.AdmissionDetailAsync(admission, admissionScope.back);
         }
     }
     private sealed class AdmissionCasesScope

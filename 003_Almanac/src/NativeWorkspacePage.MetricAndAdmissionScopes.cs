@@ -356,15 +356,15 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		public long id;
 
-		public AdmissionScope kxy;
+		public AdmissionScope admissionScope;
 
-		public Func<Task> kxz;
+		public Func<Task> openAdmissionAction;
 
-		internal Task kya()
+		internal Task RunOpenAdmissionAsync()
 		{
 			// The fallback is cached in the field on first use, so later calls reuse the same
 			// delegate.
-			return kxy.page.Run(kxz ?? (kxz = OpenAdmissionAsync), true);
+			return admissionScope.page.Run(openAdmissionAction ?? (openAdmissionAction = OpenAdmissionAsync), true);
 		}
 	}
 }
