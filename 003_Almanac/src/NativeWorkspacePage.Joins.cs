@@ -168,15 +168,15 @@ public sealed partial class NativeWorkspacePage
     /// The template editor's state: the page, the template row, its form and document, the field
     /// picker and the two cached actions.
     /// </summary>
-    private sealed partial class ark
+    private sealed partial class TemplateEditor
     {
-        public NativeWorkspacePage klk;
+        public NativeWorkspacePage page;
         public JObject row;
         public NativeForm form;
         public NativeDocumentEditor editor;
         public ComboBox placeholders;
-        public Func<JObject, Task> klp;
-        public Func<Task> klq;
+        public Func<JObject, Task> insertFieldAction;
+        public Func<Task> saveAction;
     }
 
     /// <summary>

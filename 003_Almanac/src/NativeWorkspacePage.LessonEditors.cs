@@ -12,7 +12,7 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage : Page
 {
-	private sealed partial class arr
+	private sealed partial class LessonEditor
 	{
 		public Newtonsoft.Json.Linq.JObject row;
 
@@ -144,26 +144,26 @@ public sealed partial class NativeWorkspacePage : Page
 		}
 	}
 
-	private sealed partial class ark
+	private sealed partial class TemplateEditor
 	{
 		internal Task InsertPlaceholder()
 		{
-			if (((Selector)placeholders).SelectedItem is ComboBoxItem { } comboBoxItem && ((FrameworkElement)comboBoxItem).Tag is JObject { } jObject)
+			if (((Selector)placeholders).SelectedItem is ComboBoxItem { } comboBoxItem && ((FrameworkElement)comboBoxItem).Tag is JObject { } field)
 			{
-				string text = jObject.Value<string>((object)"key");
+				string key = field.Value<string>((object)"key");
 				// The display label falls back to the key when the item has no "mk" value.
-				string text2 = jObject.Value<string>((object)"mk") ?? jObject.Value<string>((object)"key");
-				editor.InsertField(text, text2);
+				string label = field.Value<string>((object)"mk") ?? field.Value<string>((object)"key");
+				editor.InsertField(key, label);
 			}
 			return Task.CompletedTask;
 		}
 
 		internal async Task AddCustomFieldAsync()
 		{
-			NativeForm newSchemapainted = new NativeForm(klk._language);
-			newSchemapainted.Text("key", "Ознака на полето (латиница)", "", true, false, false);
-			newSchemapainted.Text("label", "Назив", "", true, false, false);
-			await klk.EditAsync("Дополнително поле", newSchemapainted, klp ?? (klp = InsertCustomFieldAsync), "Зачувај", false, 360.0);
+			NativeForm fieldForm = new NativeForm(page._language);
+			fieldForm.Text("key", "Ознака на полето (латиница)", "", true, false, false);
+			fieldForm.Text("label", "Назив", "", true, false, false);
+			await page.EditAsync("Дополнително поле", fieldForm, insertFieldAction ?? (insertFieldAction = InsertCustomFieldAsync), "Зачувај", false, 360.0);
 		}
 
 		internal Task InsertCustomFieldAsync(JObject values)
@@ -174,7 +174,7 @@ public sealed partial class NativeWorkspacePage : Page
 			// "grade_1" becomes "custom_grade_1".
 			if (!Regex.IsMatch(text, "^custom_[a-z0-9_]{1,50}$"))
 			{
-				throw new InvalidOperationException(klk.T("Користете мали латинични букви, бројки и долна црта."));
+				throw new InvalidOperationException(page.T("Користете мали латинични букви, бројки и долна црта."));
 			}
 			editor.InsertField(text, ((JToken)values).Value<string>((object)"label"));
 			return Task.CompletedTask;
@@ -182,40 +182,40 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task SaveAsync()
 		{
-			return klk.Run(klq ?? (klq = SaveCoreAsync), true);
+			return page.Run(saveAction ?? (saveAction = SaveCoreAsync), true);
 		}
 
 		internal async Task SaveCoreAsync()
 		{
 			JObject values = form.Values();
 			JObject obj = editor.Document;
-			JObject tempSchemaAndUri = NativeWorkspacePage.Request(row);
-			tempSchemaAndUri["name"] = values["name"];
-			tempSchemaAndUri["language"] = values["language"];
-			tempSchemaAndUri["active"] = form.Value("active") == "yes";
-			tempSchemaAndUri["document"] = obj;
+			JObject request = NativeWorkspacePage.Request(row);
+			request["name"] = values["name"];
+			request["language"] = values["language"];
+			request["active"] = form.Value("active") == "yes";
+			request["document"] = obj;
 			// The saved row replaces the local one, so later saves send whatever the service
 			// returned, such as a new id.
-			row = await klk._service.PortalAsync("admission_template_save", tempSchemaAndUri);
+			row = await page._service.PortalAsync("admission_template_save", request);
 			// Clean state is marked only after the save call returns; if it throws, the page stays
 			// dirty.
 			editor.MarkSaved();
-			klk._dirty = false;
+			page._dirty = false;
 		}
 
 		internal Task PrintAsync()
 		{
-			return klk.PrintNativeAsync(NativeDocumentSchema.ForPrint(editor.Document, form.Value("name"), form.Value("language"), null));
+			return page.PrintNativeAsync(NativeDocumentSchema.ForPrint(editor.Document, form.Value("name"), form.Value("language"), null));
 		}
 
 		internal async Task BackAsync()
 		{
 			// The dirty flag is cleared only after the user agrees to discard, so the template
 			// list does not ask a second time.
-			if (await klk.ConfirmDiscardAsync())
+			if (await page.ConfirmDiscardAsync())
 			{
-				klk._dirty = false;
-				await klk.Run(klk.TemplatesAsync, true);
+				page._dirty = false;
+				await page.Run(page.TemplatesAsync, true);
 			}
 		}
 
@@ -223,13 +223,13 @@ public sealed partial class NativeWorkspacePage : Page
 		{
 			// An id above zero means a stored template that must be fetched; otherwise the row is
 			// a new template and is cloned so the editor does not share it with the caller.
-			JObject financialAid = ((((JToken)row).Value<long>((object)"id") > 0L) ? (await klk._service.PortalAsync("admission_template_get", new JObject
+			JObject template = ((((JToken)row).Value<long>((object)"id") > 0L) ? (await page._service.PortalAsync("admission_template_get", new JObject
 			{
 				["id"] = row["id"]
 			})) : ((JObject)((JToken)row).DeepClone()));
-			JObject obj = await klk._service.PortalAsync("admission_template_page", null);
-			JObject termsArray = obj;
-			await klk.TemplateEditorAsync(financialAid, termsArray);
+			JObject obj = await page._service.PortalAsync("admission_template_page", null);
+			JObject options = obj;
+			await page.TemplateEditorAsync(template, options);
 		}
 	}
 
@@ -257,15 +257,15 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task NewLessonAsync()
 		{
-			JObject jObject = new JObject();
+			JObject lesson = new JObject();
 			// Id 0 marks an unsaved lesson; subject_id is stored as a string in the fields.
-			jObject["id"] = 0;
-			jObject["revision"] = 0;
-			jObject["state"] = "draft";
-			JObject jObject2 = new JObject();
-			jObject2["subject_id"] = subjectId.ToString();
-			jObject["fields"] = jObject2;
-			return page.LessonEditorAsync(jObject, data);
+			lesson["id"] = 0;
+			lesson["revision"] = 0;
+			lesson["state"] = "draft";
+			JObject fields = new JObject();
+			fields["subject_id"] = subjectId.ToString();
+			lesson["fields"] = fields;
+			return page.LessonEditorAsync(lesson, data);
 		}
 
 		internal async void OnBackClick(object sender, RoutedEventArgs e)
@@ -328,15 +328,15 @@ public sealed partial class NativeWorkspacePage : Page
 				{
 					page.ActionButton(stackPanel, "Уреди тема", () => page.TopicEditAsync(topic));
 				}
-				foreach (JObject locator in source)
+				foreach (JObject lesson in source)
 				{
 					// Each button fetches the full lesson by id rather than opening the outline
 					// row, so the editor works on the service's current copy.
-					page.ActionButton(stackPanel, page.F(locator, "title"), () => page.Run(async delegate
+					page.ActionButton(stackPanel, page.F(lesson, "title"), () => page.Run(async delegate
 					{
 						JObject input = await page._service.PortalAsync("center_lesson_get", new JObject
 						{
-							["id"] = locator["id"]
+							["id"] = lesson["id"]
 						});
 						await page.LessonEditorAsync(input, data);
 					}, true));

@@ -32,7 +32,7 @@ public sealed partial class NativeWorkspacePage
         foreach(var input in form.Inputs.Values){if(input is TextBox text)text.TextChanged+=(_,_)=>_dirty=true; if(input is ComboBox combo)combo.SelectionChanged+=(_,_)=>_dirty=true; if(input is CheckBox check){check.Checked+=(_,_)=>_dirty=true;check.Unchecked+=(_,_)=>_dirty=true;}}
         var placeholders=new ComboBox{Header=T("Поле во договорот"),MinWidth=280};
         foreach(var key in Items(options,"placeholders").OfType<JObject>())placeholders.Items.Add(new ComboBoxItem{Content=T(key.Value<string>("mk")??key.Value<string>("en")??key.Value<string>("key")??""),Tag=key});
-        form.Children.Add(placeholders); var template=new ark{klk=this,row=row,form=form,editor=editor,placeholders=placeholders}; ActionButton(form,"Вметни поле",template.InsertPlaceholder); ActionButton(form,"Дополнително поле",template.AddCustomFieldAsync);
+        form.Children.Add(placeholders); var template=new TemplateEditor{page=this,row=row,form=form,editor=editor,placeholders=placeholders}; ActionButton(form,"Вметни поле",template.InsertPlaceholder); ActionButton(form,"Дополнително поле",template.AddCustomFieldAsync);
         var commands=new FlowPanel{Spacing=8};_records.Children.Add(commands);
         // Saving sends the template and marks it clean; printing uses the document as edited.
         ActionButton(commands,"Зачувај",template.SaveAsync);
