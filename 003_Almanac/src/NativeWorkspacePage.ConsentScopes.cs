@@ -8,7 +8,7 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage
 {
-    private sealed partial class axm
+    private sealed partial class NewConsentScope
     {
         /// <summary>Create a consent for the selected child and guardian pair.</summary>
         internal async Task SubmitAsync(JObject values)
@@ -17,7 +17,7 @@ public sealed partial class NativeWorkspacePage
             // choice matches, or more than one does, nothing is created.
             var row = choices.OfType<JObject>().SingleOrDefault(r => $"{r["childId"]}/{r["guardianId"]}" == form.Value("pair")) ?? throw new AlmanacValueException(false);
             values["originalConfirmed"] = ((CheckBox)form.Inputs["originalConfirmed"]).IsChecked.GetValueOrDefault();
-            await lqf._consents.ChangeAsync("create", row, values);
+            await page._consents.ChangeAsync("create", row, values);
         }
 
         /// <summary>Show the previous page of choices.</summary>
@@ -30,13 +30,13 @@ public sealed partial class NativeWorkspacePage
             try
             {
                 // There is no lower bound here. The page can go below zero, and the value is left
-                // changed if lqi throws.
+                // changed if loadOptions throws.
                 optionPage--;
-                await lqi();
+                await loadOptions();
             }
             catch (Exception error)
             {
-                lqf.Error(error);
+                page.Error(error);
             }
             finally
             {
@@ -52,11 +52,11 @@ public sealed partial class NativeWorkspacePage
             try
             {
                 optionPage++;
-                await lqi();
+                await loadOptions();
             }
             catch (Exception error)
             {
-                lqf.Error(error);
+                page.Error(error);
             }
             finally
             {
@@ -68,7 +68,7 @@ public sealed partial class NativeWorkspacePage
         internal async Task PickOriginalAsync()
         {
             var picker = new FileOpenPicker { FileTypeFilter = { "*" } };
-            WinRT.Interop.InitializeWithWindow.Initialize(picker, lqf._navigation.OwnerHwnd);
+            WinRT.Interop.InitializeWithWindow.Initialize(picker, page._navigation.OwnerHwnd);
             var picked = await picker.PickSingleFileAsync();
             if (picked is null) return;
             // The hash is read from the original file bytes. An unreadable file throws to the

@@ -199,7 +199,7 @@ public sealed partial class NativeWorkspacePage
         form.Text("originalReference", "Референца на оригиналот", "", true, false, false);
         (form.Inputs["originalReference"] as TextBox)!.MaxLength = 1000;
         form.Text("originalSha256", "SHA-256 на оригиналот", "", true, false, true);
-        ActionButton(form, "Избери оригинал за отпечаток", async () => await new axm { lqf = this, form = form }.PickOriginalAsync());
+        ActionButton(form, "Избери оригинал за отпечаток", async () => await new NewConsentScope { page = this, form = form }.PickOriginalAsync());
         form.Children.Add(Text(T("Датотеката не се прикачува. Внесете архивска референца до зачуваниот потпишан оригинал."), 15));
         form.Check("originalConfirmed", "Го проверив потпишаниот оригинал и потписникот", false);
         // Options are loaded once before the dialog opens so the pair choice is filled on first

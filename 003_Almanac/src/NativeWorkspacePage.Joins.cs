@@ -331,13 +331,13 @@ public sealed partial class NativeWorkspacePage
     /// The new-consent form's state: the page, the form, the last page of pair choices, its page
     /// number and the loader that fetches it.
     /// </summary>
-    private sealed partial class axm
+    private sealed partial class NewConsentScope
     {
-        public NativeWorkspacePage lqf;
+        public NativeWorkspacePage page;
         public NativeForm form;
         public JArray choices = [];
         public int optionPage;
-        public Func<Task> lqi;
+        public Func<Task> loadOptions;
     }
 }
 
