@@ -48,7 +48,7 @@ internal sealed class CenterFinanceService
     private JObject Request(string action)
     {
         Require();
-        return new JObject { ["companyGuid"] = (JToken)Almanac.InstitutionId.Read(_company).WireValue, ["action"] = (JToken)action, ["expectedActorUserId"] = (JToken)_actor, ["expectedActorRole"] = (JToken)(int)_role };
+        return new JObject { ["companyGuid"] = Almanac.InstitutionId.Read(_company).WireValue, ["action"] = action, ["expectedActorUserId"] = _actor, ["expectedActorRole"] = (int)_role };
     }
     private async Task<JObject> Send(JObject q)
     {
@@ -79,7 +79,7 @@ internal sealed class CenterFinanceService
         {
             throw new DesktopAccessException();
         }
-        var q = Request("center_finance_report"); q["from"] = (JToken)from; q["until"] = (JToken)until; q["programId"] = (JToken)programId; q["periodId"] = (JToken)periodId; return Send(q);
+        var q = Request("center_finance_report"); q["from"] = from; q["until"] = until; q["programId"] = programId; q["periodId"] = periodId; return Send(q);
     }
     internal Task<JObject> ExportAsync(string from, string until)
     {
@@ -91,16 +91,16 @@ internal sealed class CenterFinanceService
         // Export is a separate permission, so a role allowed to read reports may still be refused
         // here.
         SensitiveDataAccess.Require(_role, "financial", SensitiveDataAccess.Operation.Export);
-        var q = Request("center_finance_export"); q["from"] = (JToken)from; q["until"] = (JToken)until; return Send(q);
+        var q = Request("center_finance_export"); q["from"] = from; q["until"] = until; return Send(q);
     }
     /// <summary>The records a staff payout form may link: approved staff rates, or issued staff accruals.</summary>
     internal Task<JObject> ForUpdateAsync(string entity, long before) => PageAsync(entity, entity == "staff_rate" ? "approved" : "issued", before);
     internal Task<JObject> OptionsAsync() => Send(Request("center_finance_options"));
-    internal Task<JObject> PageAsync(string entity, string state = "all", long before = 0) { var q = Request("center_finance_page"); q["entity"] = (JToken)entity; q["state"] = (JToken)state; q["beforeId"] = (JToken)before; return Send(q); }
-    internal Task<JObject> GetAsync(long id) { var q = Request("center_finance_get"); q["id"] = (JToken)id; return Send(q); }
-    internal Task<JObject> HistoryAsync(long id, long before = 0) { var q = Request("center_finance_history"); q["id"] = (JToken)id; q["beforeId"] = (JToken)before; return Send(q); }
-    internal Task<JObject> StatusAsync(string request) { var q = Request("center_finance_status"); q["requestId"] = (JToken)request; return Send(q); }
-    internal Task<JObject> PreviewAsync(string entity, string command, JObject fields, long id = 0) { var q = Request("center_finance_preview"); q["entity"] = (JToken)entity; q["command"] = (JToken)command; q["id"] = (JToken)id; q["fields"] = (JToken)CenterFinanceContract.InputFields(command == "allocate" || command == "reverse" || command == "refund" || command == "match" || command == "unmatch" || command == "recover_refund" ? command : entity, fields); return Send(q); }
+    internal Task<JObject> PageAsync(string entity, string state = "all", long before = 0) { var q = Request("center_finance_page"); q["entity"] = entity; q["state"] = state; q["beforeId"] = before; return Send(q); }
+    internal Task<JObject> GetAsync(long id) { var q = Request("center_finance_get"); q["id"] = id; return Send(q); }
+    internal Task<JObject> HistoryAsync(long id, long before = 0) { var q = Request("center_finance_history"); q["id"] = id; q["beforeId"] = before; return Send(q); }
+    internal Task<JObject> StatusAsync(string request) { var q = Request("center_finance_status"); q["requestId"] = request; return Send(q); }
+    internal Task<JObject> PreviewAsync(string entity, string command, JObject fields, long id = 0) { var q = Request("center_finance_preview"); q["entity"] = entity; q["command"] = command; q["id"] = id; q["fields"] = CenterFinanceContract.InputFields(command == "allocate" || command == "reverse" || command == "refund" || command == "match" || command == "unmatch" || command == "recover_refund" ? command : entity, fields); return Send(q); }
     internal async Task<JObject> SaveAsync(JObject preview, string entity, string command, JObject fields, string reason, bool confirmed)
     {
         // A preview built for another entity or command cannot be used to confirm this save.
@@ -108,18 +108,18 @@ internal sealed class CenterFinanceService
         var q = Request("center_finance_save"); var item = preview["item"] as JObject;
         // Pins the contract version so a server on a different version refuses the save rather
         // than guessing.
-        q["expectedCenterFinanceVersion"] = (JToken)1;
+        q["expectedCenterFinanceVersion"] = 1;
         // A fresh request id per call lets the status query find this exact save; a retry through
         // this method gets a new id.
         q["requestId"] = Guid.NewGuid().ToString("D");
-        q["entity"] = (JToken)entity; q["command"] = (JToken)command; q["reason"] = (JToken)reason; q["confirmed"] = (JToken)confirmed;
+        q["entity"] = entity; q["command"] = command; q["reason"] = reason; q["confirmed"] = confirmed;
         q["expectedScope"] = preview["sourceScope"].DeepClone();
         // Creates carry id and revision zero; every other command needs the previewed item, whose
         // revision guards against concurrent edits.
-        q["id"] = (JToken)(command == "create" ? 0L : (item ?? throw new AlmanacValueException(false)).Value<long>("id")); q["expectedRevision"] = (JToken)(command == "create" ? 0 : item.Value<int>("revision"));
+        q["id"] = command == "create" ? 0L : (item ?? throw new AlmanacValueException(false)).Value<long>("id"); q["expectedRevision"] = command == "create" ? 0 : item.Value<int>("revision");
         // Linking commands validate fields by the command's own schema, the others by the
         // entity's; a null fields object is rejected before sending.
-        if (command == "create" || command == "update" || command == "refund" || command == "allocate" || command == "reverse" || command == "unmatch" || command == "match" || command == "recover_refund") { q["fields"] = (JToken)CenterFinanceContract.InputFields(command == "allocate" || command == "reverse" || command == "refund" || command == "match" || command == "unmatch" || command == "recover_refund" ? command : entity, fields ?? throw new AlmanacValueException(false)); }
+        if (command == "create" || command == "update" || command == "refund" || command == "allocate" || command == "reverse" || command == "unmatch" || command == "match" || command == "recover_refund") { q["fields"] = CenterFinanceContract.InputFields(command == "allocate" || command == "reverse" || command == "refund" || command == "match" || command == "unmatch" || command == "recover_refund" ? command : entity, fields ?? throw new AlmanacValueException(false)); }
         var r = await Send(q);
         if (command == "allocate" || command == "reverse" || command == "refund" || command == "match" || command == "unmatch" || command == "recover_refund")
         {

@@ -26,7 +26,7 @@ internal sealed class CenterPublicationService
     /// user or connection fails every call.
     /// </summary>
     private void Require() { DesktopAccessPolicy.Require(_school.Role, "governance"); if (_school.Role != _role || _user.ID != _actor || !string.Equals(_user.Username, _username, System.StringComparison.OrdinalIgnoreCase)) throw new DesktopAccessException(); AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID, _company); }
-    private JObject Request(string action) => new() { ["companyGuid"] = (JToken)InstitutionId.Read(_company).WireValue, ["action"] = action, ["expectedActorUserId"] = _actor, ["expectedActorRole"] = (int)_role };
+    private JObject Request(string action) => new() { ["companyGuid"] = InstitutionId.Read(_company).WireValue, ["action"] = action, ["expectedActorUserId"] = _actor, ["expectedActorRole"] = (int)_role };
     /// <summary>
     /// The checks run again after the await so a response is dropped if the session, or the epoch
     /// through Invalidate, changed while the call was in flight.
