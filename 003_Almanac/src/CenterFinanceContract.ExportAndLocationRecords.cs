@@ -56,7 +56,7 @@ internal static partial class CenterFinanceContract
     {
         var text = new System.Text.StringBuilder(string.Join(',', ExportColumns) + "\n");
         foreach (JObject row in rows.OfType<JObject>())
-            text.Append(string.Join(',', ExportColumns.Select(k => ExportCell(((JToken)row[k]!).ToString())))).Append('\n');
+            text.Append(string.Join(',', ExportColumns.Select(k => ExportCell(row[k]!.ToString())))).Append('\n');
         return text.ToString();
     }
 

@@ -123,7 +123,7 @@ namespace Almanac
                 // Matching is by id. Together with the count check and the duplicate sets, this
                 // makes the effects a one-to-one cover of the accruals.
                 var s = expected.SingleOrDefault(x => x.Value<long>("id") == e.Value<long>("id"));
-                Check(s is not null && ids.Add(e.Value<long>("id")) && events.Add(N((JObject)effect, "eventId", 1, long.MaxValue)) &&
+                Check(s is not null && ids.Add(e.Value<long>("id")) && events.Add(N(effect, "eventId", 1, long.MaxValue)) &&
                     e.Value<string>("entity") == "staff_accrual" && e.Value<string>("state") == "issued" &&
                     e.Value<int>("revision") == s.Value<int>("revision") + (voiding ? 2 : 1) &&
                     JToken.DeepEquals(e["payload"], s["payload"]));

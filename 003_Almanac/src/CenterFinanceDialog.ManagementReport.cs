@@ -271,7 +271,7 @@ internal sealed partial class CenterFinanceDialog
     /// separator of the user's language.
     /// </summary>
     private string ManagementAmount(long minor)
-        => ((decimal)minor / 100m).ToString("0.00", AlmanacValues.Culture(_language)) + " MKD";
+        => (minor / 100m).ToString("0.00", AlmanacValues.Culture(_language)) + " MKD";
 
     private async Task ManagementPrint()
     {

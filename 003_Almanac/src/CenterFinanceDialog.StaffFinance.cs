@@ -79,11 +79,11 @@ internal sealed partial class CenterFinanceDialog
             choice.Unchecked += (_, _) => { _staffAccrualIds.Remove(id); Changed(); };
             _fieldsHost.Children.Add(choice);
         }
-        if (((JToken)page).Value<bool>("hasMore"))
+        if (page.Value<bool>("hasMore"))
         {
             var next = new Button();
             // Each further page is requested with the cursor returned by the previous page.
-            Wire(next, "Следна", "FinanceNextStaffSources", () => LoadStaffSources(kind, ((JToken)page).Value<long>("nextBeforeId")));
+            Wire(next, "Следна", "FinanceNextStaffSources", () => LoadStaffSources(kind, page.Value<long>("nextBeforeId")));
             _fieldsHost.Children.Add(next);
         }
         Changed();
@@ -96,8 +96,8 @@ internal sealed partial class CenterFinanceDialog
         if (_entity == "staff_rate") Text(_summary, T("Договорен износ (ден.)") + ": " + Display(payload["input"].Value<string>("amount")));
         if (_entity == "staff_accrual")
         {
-            Text(_summary, T("Пресметани минути") + ": " + ((JToken)payload).Value<int>("minutes"));
-            if (balance is not null) Text(_summary, T("Неисплатен договорен износ") + ": " + Display(((JToken)balance).Value<string>("payable") ?? "0.00"));
+            Text(_summary, T("Пресметани минути") + ": " + payload.Value<int>("minutes"));
+            if (balance is not null) Text(_summary, T("Неисплатен договорен износ") + ": " + Display(balance.Value<string>("payable") ?? "0.00"));
         }
         if (_entity == "staff_payout") Text(_summary, T("Наставнички пресметки") + ": " + ((JArray)payload["source"]["accruals"]).Count);
     }

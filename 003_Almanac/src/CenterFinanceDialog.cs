@@ -77,7 +77,7 @@ internal sealed partial class CenterFinanceDialog
         if(_command=="unmatch")return CenterFinanceContract.InputFields("unmatch",new JObject{["matchId"]=Number("matchId",false)});
         // The rows are cloned again on read, so the returned object does not share tokens with the
         // dialog's own copy.
-        return CenterFinanceContract.InputFields("bank_statement",new JObject{["bankAccount"]=Value("bankAccount"),["statementReference"]=Value("statementReference"),["fileSha256"]=_bankHash,["from"]=Value("from"),["until"]=Value("until"),["rows"]=((JArray)_bankRows).DeepClone()});
+        return CenterFinanceContract.InputFields("bank_statement",new JObject{["bankAccount"]=Value("bankAccount"),["statementReference"]=Value("statementReference"),["fileSha256"]=_bankHash,["from"]=Value("from"),["until"]=Value("until"),["rows"]=_bankRows.DeepClone()});
     }
     void BankRows(StackPanel host,JArray rows,string hash)
     {
