@@ -783,7 +783,7 @@ namespace Almanac
             // History pages hold at most 20 items in descending id order; when more remain,
             // nextBeforeId must be the last id on this page so the next request continues after
             // it, otherwise it must be 0.
-            Check((bool)result["hasMore"] ? ((JArray)items).Count == 20 && (long)result["nextBeforeId"] == previous : (long)result["nextBeforeId"] == 0);
+            Check((bool)result["hasMore"] ? items.Count == 20 && (long)result["nextBeforeId"] == previous : (long)result["nextBeforeId"] == 0);
             output["activityId"] = result["activityId"].DeepClone();
             output["childId"] = result["childId"].DeepClone();
             output["items"] = items;

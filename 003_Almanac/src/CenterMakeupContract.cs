@@ -397,7 +397,7 @@ internal static class CenterMakeupContract
             }
             // A page may claim more rows only when it is full; a short page with hasMore set is
             // rejected.
-            Check(!hasMore || ((JArray)rows).Count == 25);
+            Check(!hasMore || rows.Count == 25);
             result["items"] = rows;
             result["hasMore"] = hasMore;
             if (action == "center_makeup_options")

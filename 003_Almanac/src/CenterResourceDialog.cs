@@ -377,7 +377,7 @@ internal sealed class CenterResourceDialog
             // save.
             foreach (var a in assets.Where(a => a.Value<string>("kind") == "equipment" && a.Value<long>("locationId") == chosen.Value<long>("id") && a["fields"]!.Value<string>("condition") == "available"))
             {
-                var line = ((JArray?)(previous?["snapshot"]?["equipment"] as JArray))?.OfType<JObject>().FirstOrDefault(e => e.Value<long>("id") == a.Value<long>("id"));
+                var line = (previous?["snapshot"]?["equipment"] as JArray)?.OfType<JObject>().FirstOrDefault(e => e.Value<long>("id") == a.Value<long>("id"));
                 var include = new CheckBox { Content = Name(a) + " · " + T("Вкупна количина") + ": " + a["fields"]!["quantity"], IsChecked = line is not null };
                 AutomationProperties.SetAutomationId(include, "ResourceEquipment-" + a["id"]);
                 include.Checked += (_, _) => _dirty = true; include.Unchecked += (_, _) => _dirty = true;

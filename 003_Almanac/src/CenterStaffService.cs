@@ -74,7 +74,7 @@ internal sealed class CenterStaffService
     {
         var found = ((JArray)snapshot["terms"]!).OfType<JObject>().SingleOrDefault(t => t.Value<long>("id") == term);
         var booked = found?["children"] is JArray children
-            ? (JObject?)children.OfType<JObject>().SingleOrDefault(c => c.Value<long>("bookingId") == booking)
+            ? children.OfType<JObject>().SingleOrDefault(c => c.Value<long>("bookingId") == booking)
             : null;
         return found is null || booked is null
             ? throw new DesktopAccessException()
