@@ -346,13 +346,11 @@ internal sealed class CenterSafetyDialog
             // reviewedOn becomes today's business date only when approval is ticked. Otherwise the
             // earlier review date is kept, or an empty string is sent.
             var input = new JObject { ["kind"] = kind, ["validFrom"] = AlmanacValues.WireDate(from.Date), ["validTo"] = to.Date is null ? "" : AlmanacValues.WireDate(to.Date), ["reviewedOn"] = share.IsChecked == true ? data.Value<string>("businessDate") : (fields.Value<string>("reviewedOn") ?? ""), ["shareWithStaff"] = share.IsChecked == true };
-            // body and input are the same object. The text fields are added to it under their wire
-            // keys.
-            var body = input;
-            foreach (var field in controls) body[field.Key] = field.Value.Text;
-            if (kind == "contact") body["priority"] = int.Parse(Selected(priority!), System.Globalization.CultureInfo.InvariantCulture);
-            else body["category"] = Selected(category!);
-            await _service.SaveAsync(row, body, reason.Text, false);
+            // The text fields are added to the input under their wire keys.
+            foreach (var field in controls) input[field.Key] = field.Value.Text;
+            if (kind == "contact") input["priority"] = int.Parse(Selected(priority!), System.Globalization.CultureInfo.InvariantCulture);
+            else input["category"] = Selected(category!);
+            await _service.SaveAsync(row, input, reason.Text, false);
             await Records(child, 0);
         }, true);
         Button("Откажи", "SafetyEditCancel", () => Records(child, _page));
