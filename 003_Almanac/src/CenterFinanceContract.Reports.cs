@@ -221,8 +221,7 @@ internal static partial class CenterFinanceContract
                 Check(JToken.DeepEquals(earlier, recordKey));
             else
                 seen.Add(id, recordKey);
-            JObject normalized = (JObject)row.DeepClone();
-            rows.Add(normalized);
+            rows.Add(row.DeepClone());
         }
         Check(N(r, "recordCount", 0, 1000) == seen.Count);
         Check(r["totals"] is JObject && JToken.DeepEquals(ReportNumbers((JObject)r["totals"]!, true), ReportTotals(rows.OfType<JObject>())));
