@@ -102,8 +102,8 @@ internal static class CenterBulkAttendanceContract
             S(r, "action", 80) == action);
         AlmanacIdentityContract.RequireSameInstitution(
             S(r, "companyGuid", 36), S(q, "companyGuid", 36));
-        Check(N(r, "actorUserId", 1, 2147483647) ==
-            N(q, "expectedActorUserId", 1, 2147483647));
+        Check(N(r, "actorUserId", 1, int.MaxValue) ==
+            N(q, "expectedActorUserId", 1, int.MaxValue));
         long role = N(r, "actorRole", 1, 23);
         Check(Role(role) && role == N(q, "expectedActorRole", 1, 23));
         // Exactly one of canWrite and licenseReadOnly must be true.
@@ -115,7 +115,7 @@ internal static class CenterBulkAttendanceContract
     {
         Exact(o, "id", "revision", "state", "title", "date", "startTime",
             "endTime", "status");
-        N(o, "id"); N(o, "revision", 1, 2147483647); S(o, "title", 12000);
+        N(o, "id"); N(o, "revision", 1, int.MaxValue); S(o, "title", 12000);
         Check(S(o, "state", 16) is "draft" or "final" or "archived");
         Check(S(o, "status", 16) is "scheduled" or "completed" or "cancelled");
         // End time must be strictly after start time on the same day, so a term cannot cross
@@ -133,10 +133,10 @@ internal static class CenterBulkAttendanceContract
             N(o, k);
         foreach (string k in new[] { "bookingRevision", "enrollmentRevision",
             "childRevision" })
-            N(o, k, 1, 2147483647);
+            N(o, k, 1, int.MaxValue);
         S(o, "childName", 500);
         long id = N(o, "attendanceId", 0),
-            rev = N(o, "attendanceRevision", 0, 2147483647);
+            rev = N(o, "attendanceRevision", 0, int.MaxValue);
         string state = S(o, "attendanceState", 16),
             status = S(o, "status", 12);
         // With no attendance the row must be revision 0, state "none" and status "unrecorded";
@@ -200,7 +200,7 @@ internal static class CenterBulkAttendanceContract
     {
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
-        N(q, "expectedActorUserId", 1, 2147483647);
+        N(q, "expectedActorUserId", 1, int.MaxValue);
         Check(Role(N(q, "expectedActorRole", 1, 23)));
         string action = S(q, "action", 80);
         List<string> keys = new(["companyGuid", "action",
@@ -233,7 +233,7 @@ internal static class CenterBulkAttendanceContract
     private static DateTimeOffset Stamp(JObject o)
     {
         Exact(o, "atUtc", "localTime", "actorUserId", "actorRole");
-        N(o, "actorUserId", 1, 2147483647); Check(Role(N(o, "actorRole", 1, 23)));
+        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", 1, 23)));
         DateTimeOffset at; DateTime local;
         // atUtc must carry a zero offset, and localTime must be exactly that instant converted to
         // Europe/Skopje, compared tick for tick.
@@ -260,7 +260,7 @@ internal static class CenterBulkAttendanceContract
             // A changed row advances its revision by exactly one from the expected one; for
             // example, expectedRevision 4 gives 5, while an unchanged row keeps 4. This is why
             // expectedRevision is capped one below the Int32 maximum.
-            Check(N(actual, "attendanceRevision", 0, 2147483647) ==
+            Check(N(actual, "attendanceRevision", 0, int.MaxValue) ==
                 N(expected, "expectedRevision", 0, 2147483646) +
                 (changed ? 1 : 0));
             long id = N(expected, "attendanceId", 0);
@@ -318,7 +318,7 @@ internal static class CenterBulkAttendanceContract
         Exact(o, "id", "termId", "actorUserId", "actorRole", "reason", "stamp",
             "sourceScope", "changedCount", "beforeRows", "afterRows");
         N(o, "id"); Check(N(o, "termId") == term);
-        N(o, "actorUserId", 1, 2147483647); Check(Role(N(o, "actorRole", 1, 23)));
+        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", 1, 23)));
         S(o, "reason", 1000); Digest(o, "sourceScope");
         var stamp = O(o, "stamp"); Stamp(stamp);
         Check(N(stamp, "actorUserId") == N(o, "actorUserId") &&

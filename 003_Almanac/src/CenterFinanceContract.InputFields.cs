@@ -57,8 +57,8 @@ static void BillingSource(JObject payload, string kind)
 	JObject policyInput=(JObject)policy["payload"]["input"];
 	Check(source["term"] is JObject && source["enrollment"] is JObject);
 	JObject term=(JObject)source["term"], enrollment=(JObject)source["enrollment"];
-	Check(N(term, "id")==input.Value<long>("termId") && N(term, "programId")==policyInput.Value<long>("programId")); N(term, "revision", 1, 2147483647L);
-	Check(N(enrollment, "id")==input.Value<long>("enrollmentId")); N(enrollment, "revision", 1, 2147483647L);
+	Check(N(term, "id")==input.Value<long>("termId") && N(term, "programId")==policyInput.Value<long>("programId")); N(term, "revision", 1, int.MaxValue);
+	Check(N(enrollment, "id")==input.Value<long>("enrollmentId")); N(enrollment, "revision", 1, int.MaxValue);
 	Check(enrollment["fields"] is JObject); JObject fields=(JObject)enrollment["fields"];
 	// Enrollment fields hold ids as strings, so they are compared with the invariant-culture text
 	// of the numeric payer child id and term program id.
@@ -68,13 +68,13 @@ static void BillingSource(JObject payload, string kind)
 	Check(string.CompareOrdinal(serviceDate, Date(fields, "start_date")) >= 0);
 	string end=S(fields, "end_date", 10, true); Check(end.Length==0 || (AlmanacValues.TryWireDate(end, out _) && string.CompareOrdinal(serviceDate, end) <= 0));
 	Check(S(fields, "status", 20)=="active" || S(fields, "status", 20)=="withdrawn");
-	N(source, "bookingId"); N(source, "bookingRevision", 1, 2147483647L);
+	N(source, "bookingId"); N(source, "bookingRevision", 1, int.MaxValue);
 	string status=S(source, "attendanceStatus", 20); bool cancelled=status=="cancelled";
 	Check(S(term, "status", 20)=="completed" || S(term, "status", 20)=="cancelled");
 	// A cancelled session must carry no attendance report, so both its revision and hash are
 	// empty; any other attendance status needs a completed term and a report with a 64-hex digest.
-	if(cancelled){ Check(N(source, "reportRevision", 0, 2147483647L)==0 && S(source, "reportHash", 64, true)==""); }
-	else{ Check(term.Value<string>("status")=="completed"); N(source, "reportRevision", 1, 2147483647L); Digest(source, "reportHash"); }
+	if(cancelled){ Check(N(source, "reportRevision", 0, int.MaxValue)==0 && S(source, "reportHash", 64, true)==""); }
+	else{ Check(term.Value<string>("status")=="completed"); N(source, "reportRevision", 1, int.MaxValue); Digest(source, "reportHash"); }
 	long packageId=N(input, "packageId", 0), used=N(source, "usedUnits", 0, 100000000), remaining=N(source, "remainingUnits", 0, 100000000);
 	// Without a package (id 0) there must be no package snapshot and no unit counts; with one, the
 	// package must be approved, belong to the same payer and enrollment, and cover the service
@@ -92,7 +92,7 @@ static void BillingSource(JObject payload, string kind)
 	else{ N(makeup, "sourceBookingId"); N(makeup, "sourceEventId"); N(makeup, "makeupEventId");
 		// consumedUnits of the original usage is limited to 0 or 1 because each session uses at
 		// most one unit.
-		if(source["originalUsage"] is JObject original){ N(original, "id"); N(original, "revision", 1, 2147483647L); consumed=N(original, "consumedUnits", 0, 1); }
+		if(source["originalUsage"] is JObject original){ N(original, "id"); N(original, "revision", 1, int.MaxValue); consumed=N(original, "consumedUnits", 0, 1); }
 		else Check(source["originalUsage"] == null || source["originalUsage"].Type==JTokenType.Null);
 	}
 	var expected=BillingDecision(policyInput, status, cancelled, makeup!=null, consumed, packageId>0);
@@ -198,7 +198,7 @@ internal static JObject InputFields(string kind, JObject f)
 	else if(kind=="refund_correction") RefundCorrectionInput(f);
 	else if(kind=="credit_note") CreditInput(f);
 	else if(kind=="bank_statement") BankInput(f);
-	else if(kind=="match") { Exact(f, "lineId", "recordId", "expectedRecordRevision", "allowDateDifference", "allowReferenceDifference"); N(f, "lineId", 1, 2147483647L); N(f, "recordId"); N(f, "expectedRecordRevision", 1, 2147483647L); B(f, "allowDateDifference"); B(f, "allowReferenceDifference"); }
+	else if(kind=="match") { Exact(f, "lineId", "recordId", "expectedRecordRevision", "allowDateDifference", "allowReferenceDifference"); N(f, "lineId", 1, int.MaxValue); N(f, "recordId"); N(f, "expectedRecordRevision", 1, int.MaxValue); B(f, "allowDateDifference"); B(f, "allowReferenceDifference"); }
 	else if(kind=="unmatch") { Exact(f, "matchId"); N(f, "matchId"); }
 	else if(kind=="concession") ConcessionFields(f);
 	else if(kind=="tax_profile")

@@ -46,7 +46,7 @@ namespace Almanac
         {
             Check(Handles(q));
             InstitutionId.Read(S(q, "companyGuid", 36));
-            N(q, "expectedActorUserId", 1, 2147483647);
+            N(q, "expectedActorUserId", 1, int.MaxValue);
             long role = N(q, "expectedActorRole", 1, 3);
             string action = S(q, "action", 40);
             HashSet<string> keys = new HashSet<string>(new[] { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" });

@@ -102,7 +102,7 @@ internal static class CenterPayerContract
         Check(string.CompareOrdinal(Date(f, "validFrom"), Date(f, "validUntil")) <= 0);
         if (output)
         {
-            N(f, "childRevision", 1, 2147483647);
+            N(f, "childRevision", 1, int.MaxValue);
             S(f, "childName", 500, true);
         }
 
@@ -113,7 +113,7 @@ internal static class CenterPayerContract
     {
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
-        N(q, "expectedActorUserId", 1, 2147483647);
+        N(q, "expectedActorUserId", 1, int.MaxValue);
         N(q, "expectedActorRole", 1, 3);
         var action = S(q, "action", 40);
         var keys = new System.Collections.Generic.HashSet<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
@@ -146,7 +146,7 @@ internal static class CenterPayerContract
         {
             keys.UnionWith(new[] { "expectedCenterPayerVersion", "id", "expectedRevision", "expectedScope", "command", "reason" });
             // Only contract version 1 is accepted.
-            Check(N(q, "expectedCenterPayerVersion", 1, 9223372036854775807) == 1);
+            Check(N(q, "expectedCenterPayerVersion", 1, long.MaxValue) == 1);
             Digest(q, "expectedScope");
             S(q, "reason", 1000);
             var command = S(q, "command", 16);
@@ -193,8 +193,8 @@ internal static class CenterPayerContract
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid"));
         // The query side was already range-checked in ValidateInput, so the wide upper bound only
         // reads the value.
-        Check(N(r, "actorUserId", 1, 2147483647) == N(q, "expectedActorUserId", 1, 9223372036854775807)
-            && N(r, "actorRole", 1, 3) == N(q, "expectedActorRole", 1, 9223372036854775807)
+        Check(N(r, "actorUserId", 1, int.MaxValue) == N(q, "expectedActorUserId", 1, long.MaxValue)
+            && N(r, "actorRole", 1, 3) == N(q, "expectedActorRole", 1, long.MaxValue)
             && S(r, "action", 40) == action
             && S(r, "currency", 3) == "MKD");
         Date(r, "businessDate");
@@ -219,9 +219,9 @@ internal static class CenterPayerContract
     private static Newtonsoft.Json.Linq.JObject Item(Newtonsoft.Json.Linq.JObject p)
     {
         var id = N(p, "id");
-        N(p, "revision", 1, 2147483647);
-        N(p, "createdBy", 1, 2147483647);
-        var approvedBy = N(p, "approvedBy", 0, 2147483647);
+        N(p, "revision", 1, int.MaxValue);
+        N(p, "createdBy", 1, int.MaxValue);
+        var approvedBy = N(p, "approvedBy", 0, int.MaxValue);
         var approvedAt = S(p, "approvedAtUtc", 40, true);
         // approvedBy is zero exactly when approvedAtUtc is empty.
         Check(approvedBy == 0 == (approvedAt == ""));
@@ -265,7 +265,7 @@ internal static class CenterPayerContract
             Check(token is Newtonsoft.Json.Linq.JObject);
             var child = (Newtonsoft.Json.Linq.JObject)token;
             Check(ids.Add(N(child, "id")));
-            N(child, "revision", 1, 2147483647);
+            N(child, "revision", 1, int.MaxValue);
             var state = S(child, "state", 16);
             Check(state is "draft" or "final");
             S(child, "name", 500, true);
@@ -471,8 +471,8 @@ internal static class CenterPayerContract
                     }
                     else
                     {
-                        N(item, "revision", 1, 2147483647);
-                        N(item, "actorUserId", 1, 2147483647);
+                        N(item, "revision", 1, int.MaxValue);
+                        N(item, "actorUserId", 1, int.MaxValue);
                         N(item, "actorRole", 1, 3);
                         var command = S(item, "command", 16);
                         Check(command is "create" or "update" or "approve" or "supersede" or "withdraw");
