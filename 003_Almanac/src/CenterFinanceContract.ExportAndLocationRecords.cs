@@ -1,6 +1,7 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Security.Cryptography;
+using root;
 
 namespace Almanac;
 
@@ -11,7 +12,7 @@ internal static partial class CenterFinanceContract
     private static void CreditReceipt(JObject r, JObject item, JArray effects)
     {
         var command = r.Value<string>("command");
-        Check(r.Value<int>("actorRole") is 1 or 2
+        Check(r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor
             && item.Value<string>("state") == (command == "issue" ? "issued" : "cancelled")
             && r["details"] is JObject);
         var d = (JObject)r["details"]!;
@@ -63,7 +64,7 @@ internal static partial class CenterFinanceContract
     private static JObject Export(JObject q, JObject r, JObject result)
     {
         Check(N(r, "centerFinanceExportVersion", 1, long.MaxValue) == 1
-            && r.Value<int>("actorRole") is 1 or 2
+            && r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor
             && S(r, "format", 40, false) == "almanac.finance.journal.v1"
             && Date(r, "from") == q.Value<string>("from") && Date(r, "until") == q.Value<string>("until")
             && S(r, "timeZone", 40, false) == "Europe/Skopje");
@@ -99,7 +100,7 @@ internal static partial class CenterFinanceContract
                 or "issue" or "match" or "withdraw" or "allocate" or "credit_reverse" or "refund_correct"
                 or "refund_restore" or "recover_refund" or "package_reopen" or "contract_close"
                 or "recovery_void" or "package_close" or "contract_reopen" or "staff_pay" or "staff_pay_reverse");
-            N(row, "actor_id", 1, int.MaxValue); N(row, "actor_role", 1, 3);
+            N(row, "actor_id", 1, int.MaxValue); N(row, "actor_role", (int)User_Role.Owner, (int)User_Role.Manager);
             Check(DateTimeOffset.TryParse(S(row, "created_at_utc", 40, false), System.Globalization.CultureInfo.InvariantCulture,
                 System.Globalization.DateTimeStyles.None, out var created) && created.Offset == TimeSpan.Zero
                 && created.UtcDateTime >= fromUtc && created.UtcDateTime < untilUtc && created <= generatedAt);
@@ -147,8 +148,8 @@ internal static partial class CenterFinanceContract
         Check(CenterFinanceLocationContract.Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36, false));
         N(q, "expectedActorUserId", 1, int.MaxValue);
-        long role = N(q, "expectedActorRole", 1, 2);
-        Check(role is 1 or 2);
+        long role = N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Direktor);
+        Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
         var action = S(q, "action", 50, false);
         var keys = new HashSet<string>(["companyGuid", "action", "expectedActorUserId", "expectedActorRole"]);
         if (action is "center_finance_location_save" or "center_finance_location_status")
@@ -237,7 +238,7 @@ internal static partial class CenterFinanceContract
     private static JObject LocationHeader(JObject q, JObject r, string action)
     {
         Check(N(r, "centerFinanceLocationVersion", 1, long.MaxValue) == 1 && N(r, "actorUserId", 1, int.MaxValue) == q.Value<int>("expectedActorUserId")
-            && N(r, "actorRole", 1, 2) == q.Value<int>("expectedActorRole") && S(r, "action", 50, false) == action
+            && N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Direktor) == q.Value<int>("expectedActorRole") && S(r, "action", 50, false) == action
             && S(r, "currency", 3, false) == "MKD");
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36, false), q.Value<string>("companyGuid")!);
         Date(r, "businessDate"); Check(B(r, "canWrite") == !B(r, "licenseReadOnly"));
@@ -248,7 +249,7 @@ internal static partial class CenterFinanceContract
     private static JObject LocationReceipt(JObject q, JObject r)
     {
         var status = (JObject)q.DeepClone();
-        if (q.Value<string>("action") == "center_finance_location_status") status["expectedActorRole"] = N(r, "actorRole", 1, 2);
+        if (q.Value<string>("action") == "center_finance_location_status") status["expectedActorRole"] = N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Direktor);
         var result = LocationHeader(status, r, "center_finance_location_save");
         Check(S(r, "operation", 40, false) == "almanac.kindergarten" && Uuid(q) == Uuid(r));
         Digest(r, "requestHash"); N(r, "eventId", 1, long.MaxValue);

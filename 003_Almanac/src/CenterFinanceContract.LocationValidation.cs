@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac;
 
@@ -53,7 +54,7 @@ internal static partial class CenterFinanceContract {
 					if (action == "center_finance_location_page") { items.Add(LocationItem(row)); continue; }
 					Exact(row, ["id", "revision", "actorUserId", "actorRole", "command", "reason", "snapshot", "createdAtUtc"]);
 					N(row, "actorUserId", 1, int.MaxValue);
-					N(row, "actorRole", 1, 2);
+					N(row, "actorRole", (int)User_Role.Owner, (int)User_Role.Direktor);
 					S(row, "reason", 1000);
 					// Only timestamps whose offset is zero are accepted, so local-time values are
 					// rejected even if they parse.
@@ -266,7 +267,7 @@ internal static partial class CenterFinanceContract {
 
 	static void PackageClosureReceipt(JObject r, JObject item, JArray effects) {
 		var withdrawn = r.Value<string>("command") == "withdraw";
-		Check((r.Value<int>("actorRole") is 1 or 2) && item.Value<string>("state") == (withdrawn ? "cancelled" : "issued") && effects.Count == 1 && r["details"] is JObject);
+		Check((r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor) && item.Value<string>("state") == (withdrawn ? "cancelled" : "issued") && effects.Count == 1 && r["details"] is JObject);
 		var d = (JObject)r["details"]!;
 		var source = item["payload"]!["source"]!["package"]!;
 		Check(N(d, "closureId", 1, long.MaxValue) == item.Value<long>("id") && N(d, "packageId", 1, long.MaxValue) == source.Value<long>("id"));

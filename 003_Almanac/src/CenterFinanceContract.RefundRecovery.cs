@@ -4,6 +4,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Security.Cryptography;
+using root;
 using J = Newtonsoft.Json.Linq.JToken;
 
 namespace Almanac {
@@ -20,7 +21,7 @@ namespace Almanac {
     bool origin=item.Value<long>("approvedBy")==0;
     Check(state==(origin||entity=="tax_profile"||entity=="concession"||entity=="staff_rate"||entity=="billing_policy"||entity=="bank_statement"||entity=="package"||entity=="usage"?"withdrawn":entity=="payment"||entity=="staff_payout"?"voided":"cancelled")&&entity!="refund");
     // Role 3 may only withdraw unapproved records that were never given a number.
-    if(r.Value<int>("actorRole")==3)Check(origin&&item.Value<string>("number")=="");
+    if(r.Value<int>("actorRole")==(int)User_Role.Manager)Check(origin&&item.Value<string>("number")=="");
    }
    // The order matters: each effect check claims its command first, and the generic allocate,
    // reverse and refund branch below only runs when none of them matched.
@@ -78,7 +79,7 @@ namespace Almanac {
    return command=="recover_refund"||command=="withdraw"&&item.Value<string>("entity")=="payment"&&item["payload"]?["source"]?["returnedRefund"] is JObject&&item.Value<string>("state")=="voided";
   }
   private static void RecoveryReceipt(JObject q,JObject r,JObject item,JArray effects){
-   Check((r.Value<int>("actorRole")==1||r.Value<int>("actorRole")==2)&&effects.Count==1&&r["details"] is JObject);
+   Check((r.Value<int>("actorRole")==(int)User_Role.Owner||r.Value<int>("actorRole")==(int)User_Role.Direktor)&&effects.Count==1&&r["details"] is JObject);
    var d=(JObject)r["details"];var recovery=(JObject)effects[0]["item"];
    if(r.Value<string>("command")=="recover_refund"){
     Check(item.Value<string>("entity")=="refund"&&item.Value<string>("state")=="posted"&&recovery.Value<string>("entity")=="payment"&&recovery.Value<string>("state")=="posted"&&
@@ -146,7 +147,7 @@ namespace Almanac {
   }
   private static void RefundCorrectionReceipt(JObject r,JObject item,JArray effects){
    bool withdraw=r.Value<string>("command")=="withdraw";
-   Check((r.Value<int>("actorRole")==1||r.Value<int>("actorRole")==2)&&
+   Check((r.Value<int>("actorRole")==(int)User_Role.Owner||r.Value<int>("actorRole")==(int)User_Role.Direktor)&&
     item.Value<string>("state")==(withdraw?"cancelled":"issued")&&effects.Count==2&&
     r["details"] is JObject);
    var d=(JObject)r["details"];

@@ -1,4 +1,5 @@
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac;
 
@@ -122,7 +123,7 @@ internal static partial class CenterFinanceContract
     private static JObject Report(JObject q, JObject r, JObject result, bool filteredParts = false)
     {
         Check(N(r, "centerFinanceReportsVersion", 1, long.MaxValue) == 1 &&
-            r.Value<int>("actorRole") is 1 or 2 && S(r, "format", 50, false) == "almanac.finance.management.v1");
+            r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor && S(r, "format", 50, false) == "almanac.finance.management.v1");
         Check(Date(r, "from") == q.Value<string>("from") && Date(r, "until") == q.Value<string>("until") &&
             string.CompareOrdinal(r.Value<string>("until"), r.Value<string>("businessDate")) <= 0 &&
             N(r, "programId", 0, long.MaxValue) == N(q, "programId", 0, long.MaxValue) &&

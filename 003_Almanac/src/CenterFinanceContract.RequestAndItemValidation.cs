@@ -4,6 +4,7 @@ using System.Globalization;
 using System.Linq;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac
 {
@@ -47,25 +48,25 @@ namespace Almanac
             Check(Handles(q));
             InstitutionId.Read(S(q, "companyGuid", 36));
             N(q, "expectedActorUserId", 1, int.MaxValue);
-            long role = N(q, "expectedActorRole", 1, 3);
+            long role = N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Manager);
             string action = S(q, "action", 40);
             HashSet<string> keys = new HashSet<string>(new[] { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" });
             // Only state-changing actions carry a requestId.
             if (action == "center_finance_save" || action == "center_finance_status"){ keys.Add("requestId"); Uuid(q); }
             if(action=="center_finance_get"||action=="center_finance_history"){ keys.Add("id"); N(q,"id",1,long.MaxValue); }
             if(action=="center_finance_history"||action=="center_finance_page"){ keys.Add("beforeId"); N(q,"beforeId",0,long.MaxValue); }
-            if(action=="center_finance_report"){ keys.UnionWith(new[]{"from","until","programId","periodId"}); Check(role is 1 or 2); N(q,"programId",0,long.MaxValue); N(q,"periodId",0,long.MaxValue); ExportRange(q.Value<string>("from"),q.Value<string>("until")); }
-            if(action=="center_finance_export"){ keys.UnionWith(new[]{"from","until"}); Check(role is 1 or 2); ExportRange(q.Value<string>("from"),q.Value<string>("until")); }
+            if(action=="center_finance_report"){ keys.UnionWith(new[]{"from","until","programId","periodId"}); Check(role is (int)User_Role.Owner or (int)User_Role.Direktor); N(q,"programId",0,long.MaxValue); N(q,"periodId",0,long.MaxValue); ExportRange(q.Value<string>("from"),q.Value<string>("until")); }
+            if(action=="center_finance_export"){ keys.UnionWith(new[]{"from","until"}); Check(role is (int)User_Role.Owner or (int)User_Role.Direktor); ExportRange(q.Value<string>("from"),q.Value<string>("until")); }
             if(action=="center_finance_page"){
                 keys.UnionWith(new[]{"entity","state"});
                 Check(Entities.Contains(S(q,"entity",20)));
-                if(StaffEntity(q.Value<string>("entity"))) Check(role is 1 or 2);
+                if(StaffEntity(q.Value<string>("entity"))) Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
                 Check(S(q,"state",20) is "all" or "draft" or "issued" or "posted" or "voided" or "approved" or "withdrawn" or "cancelled");
             }
             if(action=="center_finance_save"||action=="center_finance_preview"){
                 keys.UnionWith(new[]{"entity","id","command"});
                 string entity=S(q,"entity",20); Check(Entities.Contains(entity));
-                if(StaffEntity(entity)) Check(role is 1 or 2);
+                if(StaffEntity(entity)) Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
                 string command=S(q,"command",20); long id=N(q,"id",0,long.MaxValue);
                 // A create must not name an existing record, and every other command must name
                 // one.
@@ -92,11 +93,11 @@ namespace Almanac
                     // Every command except create and update changes state or money, so it needs
                     // explicit confirmation.
                     Check((command is "create" or "update") || confirmed);
-                    if(command is "issue" or "approve" or "reverse" or "refund" or "unmatch" or "recover_refund") Check(role is 1 or 2);
+                    if(command is "issue" or "approve" or "reverse" or "refund" or "unmatch" or "recover_refund") Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
                     if(command is "match" or "unmatch") Check(entity=="bank_statement");
                     // Role 3 may match bank lines only when the dates and references agree
                     // exactly. Allowing either difference needs role 1 or 2.
-                    if(command=="match" && role==3) Check(!q["fields"].Value<bool>("allowDateDifference") && !q["fields"].Value<bool>("allowReferenceDifference"));
+                    if(command=="match" && role==(int)User_Role.Manager) Check(!q["fields"].Value<bool>("allowDateDifference") && !q["fields"].Value<bool>("allowReferenceDifference"));
                     if(command=="approve") Check(entity is "tax_profile" or "concession" or "staff_rate" or "billing_policy" or "bank_statement" or "package" or "usage");
                     if(command=="issue") Check(entity is "charge" or "payment" or "invoice" or "credit_note" or "refund_correction" or "package_closure" or "contract_closure" or "staff_accrual" or "staff_payout");
                     if(command is "allocate" or "reverse" or "refund") Check(entity=="payment"); Check(command!="recover_refund"||entity=="refund");

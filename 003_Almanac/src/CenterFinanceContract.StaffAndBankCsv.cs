@@ -5,6 +5,7 @@ using System.Data;
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
+using root;
 
 namespace Almanac
 {
@@ -109,7 +110,7 @@ namespace Almanac
         {
             var voiding = r.Value<string>("command") == "withdraw";
             // Only roles 1 and 2 are accepted on both the request and the receipt.
-            Check(q.Value<int>("expectedActorRole") is 1 or 2 && r.Value<int>("actorRole") is 1 or 2 &&
+            Check(q.Value<int>("expectedActorRole") is (int)User_Role.Owner or (int)User_Role.Direktor && r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor &&
                 item.Value<string>("state") == (voiding ? "voided" : "posted") && r["details"] is JObject);
             Check(N((JObject)r["details"], "staffId", 1, long.MaxValue) == item["payload"]["source"]["staff"].Value<long>("id"));
             var expected = ((JArray)item["payload"]["source"]["accruals"]).OfType<JObject>().ToArray();

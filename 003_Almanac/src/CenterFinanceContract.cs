@@ -5,6 +5,7 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac;
 
@@ -166,7 +167,7 @@ internal static partial class CenterFinanceContract
         {
             // Unmatch needs actor role 1 or 2, must be reversed by the same actor, and the match
             // must be gone from the active list.
-            Check(r.Value<int>("actorRole") is 1 or 2 && match.Value<long>("reversedBy") == actor && match.Value<long>("id") == input.Value<long>("matchId") && !matches.OfType<JObject>().Any(m => m.Value<long>("id") == match.Value<long>("id")));
+            Check(r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor && match.Value<long>("reversedBy") == actor && match.Value<long>("id") == input.Value<long>("matchId") && !matches.OfType<JObject>().Any(m => m.Value<long>("id") == match.Value<long>("id")));
         }
         // On a save, the echoed input must equal the submitted fields exactly.
         if (q.Value<string>("action") == "center_finance_save") Check(JToken.DeepEquals(input, q["fields"]));
@@ -200,7 +201,7 @@ internal static partial class CenterFinanceContract
         Check(f.Value<bool>("allowDateDifference") || payment.Value<string>("date") == bank.Value<string>("date"));
         Check(f.Value<bool>("allowReferenceDifference") || BankReference(payment.Value<string>("reference")!) == BankReference(bank.Value<string>("transactionId")!));
         // Accepting a date or reference mismatch needs role 1 or 2. Exact matches need no role.
-        if (f.Value<bool>("allowDateDifference") || f.Value<bool>("allowReferenceDifference")) Check(q.Value<int>("expectedActorRole") is 1 or 2);
+        if (f.Value<bool>("allowDateDifference") || f.Value<bool>("allowReferenceDifference")) Check(q.Value<int>("expectedActorRole") is (int)User_Role.Owner or (int)User_Role.Direktor);
     }
 
     internal static JObject BillingPolicyFields(JObject f)
