@@ -11,6 +11,7 @@ using System.Threading.Tasks;
 using TranslateX;
 using Windows.UI;
 using Windows.UI.Core;
+using root;
 
 namespace Almanac;
 
@@ -206,23 +207,23 @@ internal sealed class CenterActivitiesDialog
     {
         // The role decides which list the server returns. Any role other than these two gets the
         // administrator list.
-        var data = Role == 23 ? await _service.TeacherAsync(_page) : Role == 24 ? await _service.ChildAsync(_page) : await _service.AdminAsync(_page);
+        var data = Role == (int)User_Role.Teacher ? await _service.TeacherAsync(_page) : Role == (int)User_Role.Student ? await _service.ChildAsync(_page) : await _service.AdminAsync(_page);
         _list = data;
         Reset();
         Add(T("Учеството е доброволно. Одговорите се приватни."));
         // Placed near the top so an unresolved write is visible before any action buttons in the
         // list.
         Recovery();
-        if (Role == 24 && data.Value<bool>("assisted")) Add(T("Побарај помош од возрасен за читање и внесување."));
-        if (Role == 23 && data.Value<bool>("canWrite"))
+        if (Role == (int)User_Role.Student && data.Value<bool>("assisted")) Add(T("Побарај помош од возрасен за читање и внесување."));
+        if (Role == (int)User_Role.Teacher && data.Value<bool>("canWrite"))
             Button("Нова активност", "ActivityCreate", () => { Editor(null, data); return Task.CompletedTask; }, true);
-        if (Role == 24) Button("Мои пријавени проблеми", "ActivityReports", () => Reports(0));
+        if (Role == (int)User_Role.Student) Button("Мои пријавени проблеми", "ActivityReports", () => Reports(0));
         foreach (var row in ((JArray)data["items"]!).OfType<JObject>())
         {
             Add($"{row.Value<string>("title")} · {State(row.Value<string>("state")!)}", "ActivityListTitle-" + row["id"]);
             Add($"{Kind(row.Value<string>("kind")!)} · {row.Value<string>("date")}");
             // Open report counts are shown only to roles at or below 3.
-            if (Role <= 3) Add($"{T("Отворени пријави")}: {row["openReports"]}");
+            if (Role <= (int)User_Role.Manager) Add($"{T("Отворени пријави")}: {row["openReports"]}");
             Button("Отвори", "ActivityOpen-" + row["id"], () => Detail(row, 0));
         }
         if (((JArray)data["items"]!).Count == 0) Add(T("Нема записи."));
@@ -244,8 +245,8 @@ internal sealed class CenterActivitiesDialog
         string? due = activity.Value<string>("dueDate");
         if (due is { Length: > 0 }) Add($"{T("Рок")}: {due}");
         Recovery();
-        if (Role == 23) TeacherDetail(data, activity, page);
-        else if (Role == 24) ChildDetail(data, activity);
+        if (Role == (int)User_Role.Teacher) TeacherDetail(data, activity, page);
+        else if (Role == (int)User_Role.Student) ChildDetail(data, activity);
         else AdminDetail(data, activity, page);
     }
 
@@ -308,7 +309,7 @@ internal sealed class CenterActivitiesDialog
         if (feedback is { Length: > 0 }) Add($"{T("Наставнички одговор")}: {feedback}", "ActivityFeedback");
         // Internal notes are shown only in the teacher role, even when the server sends them to
         // others.
-        if (Role == 23)
+        if (Role == (int)User_Role.Teacher)
         {
             string? note = response.Value<string>("internalNote");
             if (note is { Length: > 0 }) Add($"{T("Интерна белешка")}: {note}", "ActivityInternalNote");
@@ -549,7 +550,7 @@ internal sealed class CenterActivitiesDialog
                 string? text = payload.Value<string>(key);
                 if (text is { Length: > 0 }) Add(text);
             }
-            if (Role == 23)
+            if (Role == (int)User_Role.Teacher)
             {
                 string? note = payload.Value<string>("internalNote");
                 if (note is { Length: > 0 }) Add($"{T("Интерна белешка")}: {note}");

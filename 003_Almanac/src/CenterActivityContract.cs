@@ -7,6 +7,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac
 {
@@ -115,11 +116,11 @@ namespace Almanac
         private static bool RoleAllowed(string action, long role)
         {
             return action switch {
-                "center_activity_teacher_read" or "center_activity_save" or "center_activity_review" => role == 23,
-                "center_activity_reports_read" or "center_activity_answer" or "center_activity_report" or "center_activity_child_read" => role == 24,
-                "center_activity_admin_read" or "center_activity_admin_get" or "center_activity_moderate" => role is >= 1 and <= 3,
-                "center_activity_get" or "center_activity_history" => role is 23 or 24,
-                "center_activity_status" => role is 1 or 2 or 3 or 23 or 24,
+                "center_activity_teacher_read" or "center_activity_save" or "center_activity_review" => role == (int)User_Role.Teacher,
+                "center_activity_reports_read" or "center_activity_answer" or "center_activity_report" or "center_activity_child_read" => role == (int)User_Role.Student,
+                "center_activity_admin_read" or "center_activity_admin_get" or "center_activity_moderate" => role is >= (int)User_Role.Owner and <= (int)User_Role.Manager,
+                "center_activity_get" or "center_activity_history" => role is (int)User_Role.Teacher or (int)User_Role.Student,
+                "center_activity_status" => role is (int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager or (int)User_Role.Teacher or (int)User_Role.Student,
                 _ => false };
         }
 
@@ -156,7 +157,7 @@ namespace Almanac
             InstitutionId.Read(S(d, "companyGuid", 36));
             N(d, "expectedActorUserId", 1, int.MaxValue);
             string action = S(d, "action", 40);
-            long role = N(d, "expectedActorRole", 1, 25);
+            long role = N(d, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Parent);
             Check(RoleAllowed(action, role));
             HashSet<string> keys = new HashSet<string>(["companyGuid", "action", "expectedActorUserId", "expectedActorRole"]);
             if (action is "center_activity_teacher_read" or "center_activity_child_read" or "center_activity_reports_read" or "center_activity_admin_read")
@@ -180,7 +181,7 @@ namespace Almanac
                 keys.UnionWith(["activityId", "expectedRevision"]);
                 Entity(d, "activityId", "center_activities");
                 N(d, "expectedRevision", 1, int.MaxValue);
-                if (action == "center_activity_get" && role == 23)
+                if (action == "center_activity_get" && role == (int)User_Role.Teacher)
                 {
                     keys.Add("responsePage");
                     N(d, "responsePage", 0, 100000);
@@ -193,7 +194,7 @@ namespace Almanac
                 if (action == "center_activity_history")
                 {
                     keys.UnionWith(["childId", "beforeId"]);
-                    Entity(d, "childId", "ec_children", role == 24 ? 1 : 0);
+                    Entity(d, "childId", "ec_children", role == (int)User_Role.Student ? 1 : 0);
                     N(d, "beforeId", 0, long.MaxValue);
                 }
             }
@@ -306,7 +307,7 @@ namespace Almanac
             Check(AlmanacContract.Supports(result, "centerActivityVersion"));
             AlmanacIdentityContract.RequireSameInstitution(S(result, "companyGuid", 36), (string)request["companyGuid"]);
             // The server must echo the same actor, role and action the request expected.
-            Check(N(result, "actorUserId", 1, int.MaxValue) == N(request, "expectedActorUserId", 1, int.MaxValue) && N(result, "actorRole", 1, 25) == N(request, "expectedActorRole", 1, 25) && S(result, "action", 40) == action);
+            Check(N(result, "actorUserId", 1, int.MaxValue) == N(request, "expectedActorUserId", 1, int.MaxValue) && N(result, "actorRole", (int)User_Role.Owner, (int)User_Role.Parent) == N(request, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Parent) && S(result, "action", 40) == action);
             Flag(result, "canWrite");
             Date(result, "businessDate");
             return Keep(result, "centerActivityVersion", "companyGuid", "actorUserId", "actorRole", "action", "canWrite", "businessDate");
@@ -429,7 +430,7 @@ namespace Almanac
             string action = S(row, "action", 40);
             Check(Writes.Contains(action));
             JObject output = Header(request, row, action);
-            Check(RoleAllowed(action, N(row, "actorRole", 1, 25)));
+            Check(RoleAllowed(action, N(row, "actorRole", (int)User_Role.Owner, (int)User_Role.Parent)));
             RequestId(row);
             Check((string)row["requestId"] == (string)request["requestId"] && S(row, "operation", 40) == "almanac.kindergarten");
             Hash(row, "requestHash");
@@ -552,7 +553,7 @@ namespace Almanac
                         Check(!(bool)result["hasMore"] || ((JArray)output["items"]).Count == 25);
                         return output;
                     }
-                    if (role == 23)
+                    if (role == (int)User_Role.Teacher)
                     {
                         Date(result, "date");
                         Check((string)result["date"] == (string)request["date"] && N(result, "termId", 1, long.MaxValue) == N(request, "termId", 1, long.MaxValue));
@@ -571,7 +572,7 @@ namespace Almanac
                         output["children"] = childOutput;
                         foreach (string key in new[] { "date", "termId", "staffScope" }) output[key] = result[key].DeepClone();
                     }
-                    if (role == 24)
+                    if (role == (int)User_Role.Student)
                     {
                         RowId(scope, result, "childId", "ec_children");
                         Flag(result, "assisted");
@@ -585,12 +586,12 @@ namespace Almanac
                         Check(value is JObject);
                         JObject a = (JObject)value;
                         Check(ids.Add(N(a, "id", 1, long.MaxValue)));
-                        JObject item = Meta(scope, a, false, role == 24);
-                        if (role == 23)
+                        JObject item = Meta(scope, a, false, role == (int)User_Role.Student);
+                        if (role == (int)User_Role.Teacher)
                         {
                             Check((long)a["termId"] == (long)request["termId"] && (string)a["date"] == (string)request["date"]);
                         }
-                        if (role == 24)
+                        if (role == (int)User_Role.Student)
                         {
                             long revision = N(a, "responseRevision", 0, int.MaxValue);
                             string state = S(a, "responseState", 16);
@@ -602,7 +603,7 @@ namespace Almanac
                             CanAnswer(output, item, new JObject { ["state"] = state }, (bool)a["canAnswer"]);
                             foreach (string key in new[] { "responseRevision", "responseState", "canAnswer" }) item[key] = a[key].DeepClone();
                         }
-                        else if (role <= 3)
+                        else if (role <= (int)User_Role.Manager)
                         {
                             N(a, "teacherUserId", 1, int.MaxValue);
                             N(a, "openReports", 0, int.MaxValue);
@@ -613,12 +614,12 @@ namespace Almanac
                     }
                     // A child's list may report hasMore on a short page; other lists must be full
                     // (25) when more pages exist.
-                    if (role != 24) Check(!(bool)result["hasMore"] || items.Count == 25);
+                    if (role != (int)User_Role.Student) Check(!(bool)result["hasMore"] || items.Count == 25);
                     output["items"] = items;
                     return output;
                 }
                 Check(result["activity"] is JObject);
-                JObject current = Meta(scope, (JObject)result["activity"], true, role == 24);
+                JObject current = Meta(scope, (JObject)result["activity"], true, role == (int)User_Role.Student);
                 // A single read must return the exact activity and revision the caller asked for.
                 Check(N(current, "id", 1, long.MaxValue) == N(request, "activityId", 1, long.MaxValue) && N(current, "revision", 1, long.MaxValue) == N(request, "expectedRevision", 1, long.MaxValue));
                 output["activity"] = current;
@@ -635,7 +636,7 @@ namespace Almanac
                     return output;
                 }
                 Check(action == "center_activity_get");
-                if (role == 24)
+                if (role == (int)User_Role.Student)
                 {
                     RowId(scope, result, "childId", "ec_children");
                     Flag(result, "assisted");
@@ -742,12 +743,12 @@ namespace Almanac
                 long child = RowId(scope, item, "childId", "ec_children", 0);
                 Check(child == 0 || child == (long)request["childId"]);
                 N(item, "actorId", 1, int.MaxValue);
-                long actorRole = N(item, "actorRole", 1, 25);
-                Check(actorRole is 1 or 2 or 3 or 23 or 24);
+                long actorRole = N(item, "actorRole", (int)User_Role.Owner, (int)User_Role.Parent);
+                Check(actorRole is (int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager or (int)User_Role.Teacher or (int)User_Role.Student);
                 string kind = S(item, "kind", 24);
                 Check(kind is "create" or "answer" or "review" or "report" or "edit" or "publish" or "close" or "withdraw" or "report-resolved" or "moderation");
                 // Teachers must not see report entries in history.
-                Check(!(role == 23 && (kind is "report" or "report-resolved")));
+                Check(!(role == (int)User_Role.Teacher && (kind is "report" or "report-resolved")));
                 N(item, "activityRevision", 1, int.MaxValue);
                 // History must not show revisions newer than the activity revision the caller
                 // expects.
@@ -758,7 +759,7 @@ namespace Almanac
                 JObject payload = (JObject)item["payload"], safe = new JObject();
                 // Only these payload fields are copied; children see a narrower set without
                 // reasons, titles or internal notes.
-                foreach (string name in role == 24 ? new[] { "command", "state", "choice", "text", "feedback", "decision", "reply" } : new[] { "command", "state", "reason", "title", "kind", "instructions", "setting", "dueDate", "choice", "text", "feedback", "decision", "internalNote" })
+                foreach (string name in role == (int)User_Role.Student ? new[] { "command", "state", "choice", "text", "feedback", "decision", "reply" } : new[] { "command", "state", "reason", "title", "kind", "instructions", "setting", "dueDate", "choice", "text", "feedback", "decision", "internalNote" })
                 {
                     if (payload[name] is not null)
                     {
@@ -766,12 +767,12 @@ namespace Almanac
                         safe[name] = payload[name].DeepClone();
                     }
                 }
-                if (role == 24 && payload["reportId"] is not null)
+                if (role == (int)User_Role.Student && payload["reportId"] is not null)
                 {
                     RowId(scope, payload, "reportId", "center_activity_reports");
                     safe["reportId"] = payload["reportId"].DeepClone();
                 }
-                if (role == 23 && payload["options"] is JArray options)
+                if (role == (int)User_Role.Teacher && payload["options"] is JArray options)
                 {
                     string opKind = S(payload, "kind", 24);
                     safe["options"] = Options(options, opKind, false);
