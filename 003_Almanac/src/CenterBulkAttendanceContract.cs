@@ -5,6 +5,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 namespace Almanac;
 
 internal static class CenterBulkAttendanceContract
@@ -31,7 +32,7 @@ internal static class CenterBulkAttendanceContract
     /// <summary>
     /// Accepted roles are 1 to 3 and 23.
     /// </summary>
-    private static bool Role(long n) => n is >= 1 and <= 3 or 23;
+    private static bool Role(long n) => n is >= (int)User_Role.Owner and <= (int)User_Role.Manager or (int)User_Role.Teacher;
     private static void Check(bool ok)
     {
         if (!ok) throw new AlmanacValueException(false);
@@ -104,8 +105,8 @@ internal static class CenterBulkAttendanceContract
             S(r, "companyGuid", 36), S(q, "companyGuid", 36));
         Check(N(r, "actorUserId", 1, int.MaxValue) ==
             N(q, "expectedActorUserId", 1, int.MaxValue));
-        long role = N(r, "actorRole", 1, 23);
-        Check(Role(role) && role == N(q, "expectedActorRole", 1, 23));
+        long role = N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher);
+        Check(Role(role) && role == N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Teacher));
         // Exactly one of canWrite and licenseReadOnly must be true.
         Check(B(r, "canWrite") != B(r, "licenseReadOnly"));
         Date(r, "businessDate"); Check(S(r, "timeZone", 40) == "Europe/Skopje");
@@ -201,7 +202,7 @@ internal static class CenterBulkAttendanceContract
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
         N(q, "expectedActorUserId", 1, int.MaxValue);
-        Check(Role(N(q, "expectedActorRole", 1, 23)));
+        Check(Role(N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
         string action = S(q, "action", 80);
         List<string> keys = new(["companyGuid", "action",
             "expectedActorUserId", "expectedActorRole"]);
@@ -233,7 +234,7 @@ internal static class CenterBulkAttendanceContract
     private static DateTimeOffset Stamp(JObject o)
     {
         Exact(o, "atUtc", "localTime", "actorUserId", "actorRole");
-        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", 1, 23)));
+        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
         DateTimeOffset at; DateTime local;
         // atUtc must carry a zero offset, and localTime must be exactly that instant converted to
         // Europe/Skopje, compared tick for tick.
@@ -318,7 +319,7 @@ internal static class CenterBulkAttendanceContract
         Exact(o, "id", "termId", "actorUserId", "actorRole", "reason", "stamp",
             "sourceScope", "changedCount", "beforeRows", "afterRows");
         N(o, "id"); Check(N(o, "termId") == term);
-        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", 1, 23)));
+        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
         S(o, "reason", 1000); Digest(o, "sourceScope");
         var stamp = O(o, "stamp"); Stamp(stamp);
         Check(N(stamp, "actorUserId") == N(o, "actorUserId") &&

@@ -49,14 +49,14 @@ internal static class CenterFamilyContracts
         {
             // Family reads are limited to roles 24 and 25; every other action needs a role from 1
             // to 3.
-            Check(role is 24 or 25);
+            Check(role is (int)User_Role.Student or (int)User_Role.Parent);
             // childId 0 is allowed and skips the entity lookup, meaning no single child is
             // selected.
             allowed.UnionWith(["childId", "page"]); Entity(d, "childId", "ec_children", 0); N(d, "page", 0, 100000);
         }
         else
         {
-            Check(role is >= 1 and <= 3);
+            Check(role is >= (int)User_Role.Owner and <= (int)User_Role.Manager);
             if (action == "center_publication_options") { allowed.Add("page"); N(d, "page", 0, 100000); }
             if (action == "center_publication_history") { allowed.UnionWith(["sourceId", "beforeId"]); Entity(d, "sourceId", "ec_progress"); N(d, "beforeId", 0); }
             if (action == "center_publication_status") { allowed.Add("requestId"); RequestId(d); }

@@ -2,6 +2,7 @@ using System.Security.Cryptography;
 using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac;
 
@@ -20,8 +21,8 @@ internal static class CenterIdentityContract
     /// Role numbers a target user must hold to be linked to a person of this kind; any other kind
     /// throws.
     /// </summary>
-    internal static int Role(string kind) => kind switch { "staff" => 23,
-        "child" => 24, "guardian" => 25,
+    internal static int Role(string kind) => kind switch { "staff" => (int)User_Role.Teacher,
+        "child" => (int)User_Role.Student, "guardian" => (int)User_Role.Parent,
         _ => throw new AlmanacIdentityException(false) };
     /// <summary>
     /// Requires a JSON integer, not a numeric string or float, within [min, max]; a missing key
@@ -71,7 +72,7 @@ internal static class CenterIdentityContract
     {
         InstitutionId.Read(d.Value<string>("companyGuid"));
         Number(d, "expectedActorUserId", 1, int.MaxValue);
-        Number(d, "expectedActorRole", 1, 3);
+        Number(d, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Manager);
         string action = Text(d, "action", 40);
         if (action == "center_identity_options")
         { Text(d, "search", 100, true); Number(d, "page", 0, 100000); return; }
@@ -139,7 +140,7 @@ internal static class CenterIdentityContract
                 request.Value<string>("companyGuid")!);
             Check(Number(result, "actorUserId", 1, int.MaxValue) ==
                     request.Value<long>("expectedActorUserId")
-                && Number(result, "actorRole", 1, 3) ==
+                && Number(result, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager) ==
                     request.Value<int>("expectedActorRole"));
             Flag(result, "canWrite");
             string action = Text(result, "action", 40);
@@ -188,9 +189,9 @@ internal static class CenterIdentityContract
                     long id = Number(item, "id", 1, int.MaxValue);
                     EntityId.Read(scope, "xnet_users", id);
                     Check(userKeys.Add(id));
-                    long role = Number(item, "role", 1, 25);
+                    long role = Number(item, "role", (int)User_Role.Owner, (int)User_Role.Parent);
                     // Only the three center roles are accepted, matching Role.
-                    Check(role is >= 23 and <= 25); Text(item, "name", 300);
+                    Check(role is >= (int)User_Role.Teacher and <= (int)User_Role.Parent); Text(item, "name", 300);
                     outUsers.Add(Keep(item, "id", "role", "name"));
                 }
                 Check(outUsers.Count == ((JArray)result["users"]!).Count);

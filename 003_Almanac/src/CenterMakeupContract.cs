@@ -4,6 +4,7 @@ using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json.Nodes;
+using root;
 
 namespace Almanac;
 internal static class CenterMakeupContract
@@ -80,7 +81,7 @@ internal static class CenterMakeupContract
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
         N(q, "expectedActorUserId", max: int.MaxValue);
-        N(q, "expectedActorRole", 1, 3);
+        N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Manager);
         HashSet<string> keys = ["companyGuid", "action", "expectedActorUserId", "expectedActorRole"];
         string action = q.Value<string>("action")!;
         if (action == "center_makeup_options")
@@ -133,7 +134,7 @@ internal static class CenterMakeupContract
         Check(AlmanacContract.Supports(r, "centerMakeupVersion") && r.Value<string>("action") == action);
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid")!);
         Check(N(r, "actorUserId", max: int.MaxValue) == q.Value<long>("expectedActorUserId") &&
-            N(r, "actorRole", 1, 3) == q.Value<long>("expectedActorRole") &&
+            N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager) == q.Value<long>("expectedActorRole") &&
             r["canWrite"]?.Type == JTokenType.Boolean);
         // Only the checked header fields are copied into the result, so extra reply fields never
         // pass through.
@@ -369,7 +370,7 @@ internal static class CenterMakeupContract
                     lower = id;
                     long targetTermId = N(row, "targetTermId");
                     N(row, "actorUserId", max: int.MaxValue);
-                    N(row, "actorRole", 1, 3);
+                    N(row, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager);
                     S(row, "reason", 1000);
                     Check(row["payload"] is JObject &&
                         DateTimeOffset.TryParse(S(row, "createdAtUtc", 50),

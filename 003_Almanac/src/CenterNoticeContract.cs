@@ -5,6 +5,7 @@ using System.Security.Cryptography;
 using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 
 internal static class CenterNoticeContract {
     internal static readonly string[] Reads = ["center_notice_options", "center_notice_preview", "center_notice_read", "center_notice_status", "center_notice_history", "center_notice_recipients"];
@@ -47,10 +48,10 @@ internal static class CenterNoticeContract {
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
         N(q, "expectedActorUserId", 1, int.MaxValue);
-        long role = N(q, "expectedActorRole", 1, 25);
-        Check(role is (>= 1 and <= 3) or (>= 23 and <= 25));
+        long role = N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Parent);
+        Check(role is (>= (int)User_Role.Owner and <= (int)User_Role.Manager) or (>= (int)User_Role.Teacher and <= (int)User_Role.Parent));
         string action = q.Value<string>("action")!;
-        bool admin = role <= 3;
+        bool admin = role <= (int)User_Role.Manager;
         // Roles 1 to 3 manage notices and 23 to 25 only receive them. Any role may ask for status.
         // Managers are refused read and seen, and the other roles are allowed nothing but read,
         // seen and status.
@@ -61,7 +62,7 @@ internal static class CenterNoticeContract {
         } else if (action == "center_notice_read") {
             // Role 23 always reads with childId 0. The other roles may pass 0 for all children or
             // name one child.
-            keys.UnionWith(["childId", "page"]); Check(N(q, "childId", 0) == 0 || q.Value<long>("expectedActorRole") != 23); N(q, "page", 0, 100000);
+            keys.UnionWith(["childId", "page"]); Check(N(q, "childId", 0) == 0 || q.Value<long>("expectedActorRole") != (int)User_Role.Teacher); N(q, "page", 0, 100000);
         } else if (action == "center_notice_status") {
             keys.Add("requestId"); Uuid(q);
         } else if (action == "center_notice_history") {
@@ -83,7 +84,7 @@ internal static class CenterNoticeContract {
                 Check(id > 0 || expectedRevision == 0);
                 // For role 23 childId must be 0. Every other role must name a child, so the
                 // minimum is 1.
-                if (action == "center_notice_seen") { keys.Add("childId"); Check(N(q, "childId", q.Value<long>("expectedActorRole") != 23 ? 1 : 0) == 0 || q.Value<long>("expectedActorRole") != 23); }
+                if (action == "center_notice_seen") { keys.Add("childId"); Check(N(q, "childId", q.Value<long>("expectedActorRole") != (int)User_Role.Teacher ? 1 : 0) == 0 || q.Value<long>("expectedActorRole") != (int)User_Role.Teacher); }
                 else {
                     keys.UnionWith(["command", "reason"]); string command = S(q, "command", 16); Check(command is "publish" or "withdraw"); S(q, "reason", 1000);
                     if (command == "withdraw") Check(id > 0);
@@ -99,14 +100,14 @@ internal static class CenterNoticeContract {
         // asked.
         Check(AlmanacContract.Supports(r, "centerNoticeVersion") && S(r, "action", 40) == action);
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid")!);
-        long role = N(r, "actorRole", 1, 25); Check(N(r, "actorUserId", 1, int.MaxValue) == q.Value<long>("expectedActorUserId") && role == q.Value<long>("expectedActorRole"));
+        long role = N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Parent); Check(N(r, "actorUserId", 1, int.MaxValue) == q.Value<long>("expectedActorUserId") && role == q.Value<long>("expectedActorRole"));
         // Manage rights must match the role class. Publishing also needs a licence that is not
         // read-only.
-        bool admin = role <= 3; Check(B(r, "canManage") == admin); bool ro = B(r, "licenseReadOnly");
+        bool admin = role <= (int)User_Role.Manager; Check(B(r, "canManage") == admin); bool ro = B(r, "licenseReadOnly");
         Check(B(r, "canPublish") == (admin && !ro)); bool ack = B(r, "canAcknowledge"); Check(!ack || (!admin && !ro));
         // Roles 23 and 25 can acknowledge exactly when the licence is writable. Role 24 may have
         // either value, and a manager never can.
-        Check((role is not (23 or 25) || ack == !ro)); Day(r, "businessDate");
+        Check((role is not ((int)User_Role.Teacher or (int)User_Role.Parent) || ack == !ro)); Day(r, "businessDate");
         return Keep(r, "centerNoticeVersion", "companyGuid", "actorUserId", "actorRole", "action", "canManage", "canPublish", "canAcknowledge", "licenseReadOnly", "businessDate");
     }
     private static JObject Public(JObject o) {
@@ -146,7 +147,7 @@ internal static class CenterNoticeContract {
         if (action == "center_notice_save") {
             // Only managers save. The state must follow the command, so publish gives published
             // and withdraw gives withdrawn.
-            Check(q.Value<long>("expectedActorRole") <= 3); N(r, "eventId"); Kind(r); N(r, "sourceId"); string command = S(r, "command", 16); Check(command is "publish" or "withdraw" && S(r, "state", 16) == (command == "publish" ? "published" : "withdrawn"));
+            Check(q.Value<long>("expectedActorRole") <= (int)User_Role.Manager); N(r, "eventId"); Kind(r); N(r, "sourceId"); string command = S(r, "command", 16); Check(command is "publish" or "withdraw" && S(r, "state", 16) == (command == "publish" ? "published" : "withdrawn"));
             if (!status) {
                 // A save moves the notice forward by exactly one revision. An id of 0 in the
                 // request creates a notice, so the server may assign any id.
@@ -156,7 +157,7 @@ internal static class CenterNoticeContract {
             foreach (string key in new[] { "eventId", "sourceKind", "sourceId", "command", "state" }) h[key] = r[key]!.DeepClone();
         }
         else {
-            long role = q.Value<long>("expectedActorRole"); Check(role is 23 or 24 or 25); Check(N(r, "childId", role != 23 ? 1 : 0) == 0 || role != 23); N(r, "seenId"); Utc(r, "seenAtUtc");
+            long role = q.Value<long>("expectedActorRole"); Check(role is (int)User_Role.Teacher or (int)User_Role.Student or (int)User_Role.Parent); Check(N(r, "childId", role != (int)User_Role.Teacher ? 1 : 0) == 0 || role != (int)User_Role.Teacher); N(r, "seenId"); Utc(r, "seenAtUtc");
             // Marking a notice as seen does not change its revision, so the reply must echo the
             // expected revision unchanged.
             if (!status) Check(r.Value<long>("id") == q.Value<long>("id") && r.Value<long>("revision") == q.Value<long>("expectedRevision") && r.Value<long>("childId") == q.Value<long>("childId"));
@@ -208,18 +209,18 @@ internal static class CenterNoticeContract {
                     // the same notice can appear once per child.
                     Check(seen.Add((z.Value<long>("sourceId"), 0)));
                 } else if (action == "center_notice_read") {
-                    long id = N(z, "id"); N(z, "revision", 1, int.MaxValue); Kind(z); N(z, "sourceId"); Check(S(z, "state", 16) == "published"); Day(z, "validFrom"); Day(z, "validUntil"); Utc(z, "publishedAtUtc"); long child = N(z, "childId", role != 23 ? 1 : 0); Check((role != 23 || child == 0) && (q.Value<long>("childId") == 0 || child == q.Value<long>("childId"))); S(z, "childName", 500, true);
+                    long id = N(z, "id"); N(z, "revision", 1, int.MaxValue); Kind(z); N(z, "sourceId"); Check(S(z, "state", 16) == "published"); Day(z, "validFrom"); Day(z, "validUntil"); Utc(z, "publishedAtUtc"); long child = N(z, "childId", role != (int)User_Role.Teacher ? 1 : 0); Check((role != (int)User_Role.Teacher || child == 0) && (q.Value<long>("childId") == 0 || child == q.Value<long>("childId"))); S(z, "childName", 500, true);
                     // Role 23 rows carry no child, so the child name must be empty. Each row's
                     // acknowledge flag must match the header's flag.
-                    Check(role != 23 || z.Value<string>("childName") == ""); Utc(z, "seenAtUtc", true); Check(B(z, "canAcknowledge") == r.Value<bool>("canAcknowledge") && z["public"] is JObject && seen.Add((id, child)));
+                    Check(role != (int)User_Role.Teacher || z.Value<string>("childName") == ""); Utc(z, "seenAtUtc", true); Check(B(z, "canAcknowledge") == r.Value<bool>("canAcknowledge") && z["public"] is JObject && seen.Add((id, child)));
                     x = Keep(z, "id", "revision", "sourceKind", "sourceId", "state", "validFrom", "validUntil", "publishedAtUtc", "childId", "childName", "seenAtUtc", "canAcknowledge");
                     x["public"] = Public((JObject)z["public"]!);
                 } else if (action == "center_notice_history") {
-                    N(z, "eventId"); N(z, "revision", 1, int.MaxValue); N(z, "actorUserId", 1, int.MaxValue); N(z, "actorRole", 1, 3); string c = S(z, "command", 16); Check(c is "publish" or "withdraw"); S(z, "reason", 1000, false); Utc(z, "atUtc");
+                    N(z, "eventId"); N(z, "revision", 1, int.MaxValue); N(z, "actorUserId", 1, int.MaxValue); N(z, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager); string c = S(z, "command", 16); Check(c is "publish" or "withdraw"); S(z, "reason", 1000, false); Utc(z, "atUtc");
                     x = Keep(z, "eventId", "revision", "actorUserId", "actorRole", "command", "reason", "atUtc");
                     Check(seen.Add((z.Value<long>("eventId"), 0)));
                 } else {
-                    N(z, "userId", 1, int.MaxValue); long itemRole = N(z, "role", 23, 25); long child = N(z, "childId", itemRole != 23 ? 1 : 0); Check(itemRole != 23 || child == 0);
+                    N(z, "userId", 1, int.MaxValue); long itemRole = N(z, "role", (int)User_Role.Teacher, (int)User_Role.Parent); long child = N(z, "childId", itemRole != (int)User_Role.Teacher ? 1 : 0); Check(itemRole != (int)User_Role.Teacher || child == 0);
                     S(z, "childName", 500, true); B(z, "inboxAvailable"); B(z, "canAcknowledge"); Utc(z, "seenAtUtc", true); string s = S(z, "state", 30); Check(s is "unavailable" or "seen" or "read_only" or "assistance_required" or "not_seen");
                     x = Keep(z, "userId", "role", "childId", "childName", "inboxAvailable", "canAcknowledge", "seenAtUtc", "state");
                 }

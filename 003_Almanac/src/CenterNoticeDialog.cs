@@ -8,6 +8,7 @@ using Microsoft.UI.Xaml.Automation;
 using Microsoft.UI.Xaml.Controls;
 using Newtonsoft.Json.Linq;
 using TranslateX;
+using root;
 
 namespace Almanac;
 
@@ -235,7 +236,7 @@ internal sealed class CenterNoticeDialog
     {
         var data = await _service.RecipientsAsync(id, revision, page); if (_closed) return; Reset(); Text(_content, T("Примачи и читање"), "NoticeRecipientsLoaded"); Text(_content, T("Достапноста во апликацијата не докажува доставена е-пошта или СМС.")); Button(_content, "Назад", "NoticeBack", () => Home(0));
         // Role values 23 and 24 map to teacher and child. Every other value is shown as parent.
-        foreach (var row in ((JArray)data["items"]!).OfType<JObject>()) Text(_content, "#" + row.Value<int>("userId") + " · " + T(row.Value<int>("role") == 23 ? "Наставник" : row.Value<int>("role") == 24 ? "Дете" : "Родител") + " · " + row.Value<string>("childName") + " · " + State(row.Value<string>("state")!) + (row["seenAtUtc"]is not null&&row["seenAtUtc"]!.Type==JTokenType.String?" · "+AlmanacValues.DisplayInstant(row.Value<string>("seenAtUtc")!,_language):""));
+        foreach (var row in ((JArray)data["items"]!).OfType<JObject>()) Text(_content, "#" + row.Value<int>("userId") + " · " + T(row.Value<int>("role") == (int)User_Role.Teacher ? "Наставник" : row.Value<int>("role") == (int)User_Role.Student ? "Дете" : "Родител") + " · " + row.Value<string>("childName") + " · " + State(row.Value<string>("state")!) + (row["seenAtUtc"]is not null&&row["seenAtUtc"]!.Type==JTokenType.String?" · "+AlmanacValues.DisplayInstant(row.Value<string>("seenAtUtc")!,_language):""));
         Text(_content, T("Без активна сметка") + ": " + ((JArray)data["targetsWithoutActiveAccount"]!).Count);
         if (page > 0) Button(_content, "Претходна", "NoticeRecipientsPrevious", () => Recipients(id, revision, page - 1));
         if (data.Value<bool>("hasMore")) Button(_content, "Следна", "NoticeRecipientsNext", () => Recipients(id, revision, page + 1));

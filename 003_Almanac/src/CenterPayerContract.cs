@@ -4,6 +4,7 @@ using System;
 using System.Globalization;
 using System.Linq;
 using System.Text.RegularExpressions;
+using root;
 
 internal static class CenterPayerContract
 {
@@ -114,7 +115,7 @@ internal static class CenterPayerContract
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
         N(q, "expectedActorUserId", 1, int.MaxValue);
-        N(q, "expectedActorRole", 1, 3);
+        N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Manager);
         var action = S(q, "action", 40);
         var keys = new System.Collections.Generic.HashSet<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
         if (action is "center_payer_status" or "center_payer_save")
@@ -160,7 +161,7 @@ internal static class CenterPayerContract
             if (command == "approve")
             {
                 var role = q.Value<int>("expectedActorRole");
-                Check(role is 1 or 2);
+                Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
             }
 
             if (command is "create" or "update")
@@ -194,7 +195,7 @@ internal static class CenterPayerContract
         // The query side was already range-checked in ValidateInput, so the wide upper bound only
         // reads the value.
         Check(N(r, "actorUserId", 1, int.MaxValue) == N(q, "expectedActorUserId", 1, long.MaxValue)
-            && N(r, "actorRole", 1, 3) == N(q, "expectedActorRole", 1, long.MaxValue)
+            && N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager) == N(q, "expectedActorRole", 1, long.MaxValue)
             && S(r, "action", 40) == action
             && S(r, "currency", 3) == "MKD");
         Date(r, "businessDate");
@@ -206,7 +207,7 @@ internal static class CenterPayerContract
         var canPrepare = r.Value<bool>("canPrepare");
         if (canPrepare)
         {
-            canPrepare = r.Value<int>("actorRole") is 1 or 2;
+            canPrepare = r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor;
         }
 
         Check(canApprove == canPrepare);
@@ -295,7 +296,7 @@ internal static class CenterPayerContract
         // untouched.
         if (q.Value<string>("action") == "center_payer_status")
         {
-            N(r, "actorRole", 1, 3);
+            N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager);
             headerQuery = (Newtonsoft.Json.Linq.JObject)q.DeepClone();
             headerQuery["expectedActorRole"] = r["actorRole"]!.DeepClone();
         }
@@ -318,7 +319,7 @@ internal static class CenterPayerContract
         if (command == "approve")
         {
             var role = r.Value<int>("actorRole");
-            Check(role is 1 or 2 && item.Value<int>("approvedBy") == r.Value<int>("actorUserId"));
+            Check(role is (int)User_Role.Owner or (int)User_Role.Direktor && item.Value<int>("approvedBy") == r.Value<int>("actorUserId"));
         }
 
         if (command == "create")
@@ -327,7 +328,7 @@ internal static class CenterPayerContract
         }
 
         // Role 3 may only withdraw records that were never approved.
-        if (command == "withdraw" && r.Value<int>("actorRole") == 3)
+        if (command == "withdraw" && r.Value<int>("actorRole") == (int)User_Role.Manager)
         {
             Check(item.Value<int>("approvedBy") == 0);
         }
@@ -473,7 +474,7 @@ internal static class CenterPayerContract
                     {
                         N(item, "revision", 1, int.MaxValue);
                         N(item, "actorUserId", 1, int.MaxValue);
-                        N(item, "actorRole", 1, 3);
+                        N(item, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager);
                         var command = S(item, "command", 16);
                         Check(command is "create" or "update" or "approve" or "supersede" or "withdraw");
                         S(item, "reason", 1000);

@@ -1,6 +1,7 @@
 using Newtonsoft.Json.Linq;
 using System.Security.Cryptography;
 using System.Text;
+using root;
 
 namespace Almanac;
 
@@ -190,8 +191,8 @@ internal static class CenterResourceContract
 		Check(Handles(q));
 		InstitutionId.Read(S(q, "companyGuid", 36));
 		N(q, "expectedActorUserId", 1, int.MaxValue);
-		var role = N(q, "expectedActorRole", 1, 3);
-		Check(role is 1 or 2 or 3);
+		var role = N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Manager);
+		Check(role is (int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager);
 		var action = S(q, "action", 40);
 		var keys = new List<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
 		if (action == "center_resource_status") { keys.Add("requestId"); Uuid(q); }
@@ -276,7 +277,7 @@ internal static class CenterResourceContract
 		// meant for another session is rejected.
 		AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid")!);
 		Check(N(r, "actorUserId", 1, int.MaxValue) == q.Value<long>("expectedActorUserId") &&
-			N(r, "actorRole", 1, 3) == q.Value<long>("expectedActorRole") && S(r, "action", 40) == action);
+			N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager) == q.Value<long>("expectedActorRole") && S(r, "action", 40) == action);
 		B(r, "canWrite");
 		Date(r, "businessDate");
 		return Keep(r, "centerResourceVersion", "companyGuid", "actorUserId", "actorRole", "action", "canWrite", "businessDate");
@@ -339,7 +340,7 @@ internal static class CenterResourceContract
 					// History pages run by strictly descending id below beforeId, where 0 means
 					// start from the newest.
 					var id = N(e, "id"); Check(id < previous); previous = id;
-					N(e, "actorUserId", 1, int.MaxValue); N(e, "actorRole", 1, 3);
+					N(e, "actorUserId", 1, int.MaxValue); N(e, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager);
 					var revision = N(e, "revision", 1, item.Value<long>("revision"));
 					var command = S(e, "command", 16);
 					Check(command is "create" or "update" or "archive" or "release");

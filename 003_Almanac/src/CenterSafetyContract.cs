@@ -4,6 +4,7 @@ using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
+using root;
 
 namespace Almanac
 {
@@ -54,7 +55,7 @@ namespace Almanac
         /// Role 23 is the only role allowed for the staff view; every other action accepts roles 1
         /// to 3.
         /// </summary>
-        private static bool Role(string action, int role) => action == "center_safety_staff" ? role == 23 : role is >= 1 and <= 3;
+        private static bool Role(string action, int role) => action == "center_safety_staff" ? role == (int)User_Role.Teacher : role is >= (int)User_Role.Owner and <= (int)User_Role.Manager;
 
         internal static void ValidateInput(JObject d)
         {
@@ -62,7 +63,7 @@ namespace Almanac
             InstitutionId.Read(S(d, "companyGuid", 36));
             N(d, "expectedActorUserId", 1, int.MaxValue);
             var action = S(d, "action", 32);
-            Check(Role(action, (int)N(d, "expectedActorRole", 1, 25)));
+            Check(Role(action, (int)N(d, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Parent)));
             var keys = new HashSet<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
             switch (action)
             {
@@ -208,7 +209,7 @@ namespace Almanac
                         // Events come newest first and strictly below beforeId; a beforeId of 0
                         // means the first page.
                         Check(eventId < previousEvent && (request.Value<long>("beforeId") == 0 || eventId < request.Value<long>("beforeId")));
-                        previousEvent = eventId; N(row, "actorId", 1, int.MaxValue); Check(N(row, "actorRole", 1, 3) is 1 or 2 or 3);
+                        previousEvent = eventId; N(row, "actorId", 1, int.MaxValue); Check(N(row, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager) is (int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager);
                         var recordRevision = N(row, "revision", 1, request.Value<long>("expectedRevision"));
                         var personRevision = N(row, "personRevision", 1, child.Value<long>("revision"));
                         var command = S(row, "command", 16); Check(command is "create" or "update" or "archive"); S(row, "reason", 1000); Instant(row, "at");
@@ -253,7 +254,7 @@ namespace Almanac
             Check(AlmanacContract.Supports(r, "centerSafetyVersion"));
             AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid")!);
             Check(N(r, "actorUserId", 1, int.MaxValue) == N(q, "expectedActorUserId", 1, long.MaxValue) &&
-                  N(r, "actorRole", 1, 25) == N(q, "expectedActorRole", 1, long.MaxValue) && S(r, "action", 32) == action);
+                  N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Parent) == N(q, "expectedActorRole", 1, long.MaxValue) && S(r, "action", 32) == action);
             // Staff readers must never be reported as able to write.
             Check(Role(action, r.Value<int>("actorRole"))); var writer = B(r, "canWrite"); if (action == "center_safety_staff") Check(!writer); Date(r, "businessDate");
             return Keep(r, "centerSafetyVersion", "companyGuid", "actorUserId", "actorRole", "action", "canWrite", "businessDate");

@@ -3,6 +3,7 @@ using System.Text.Json.Nodes;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Security.Cryptography;
+using root;
 
 namespace Almanac;
 internal static class CenterScheduleContract
@@ -25,7 +26,7 @@ internal static class CenterScheduleContract
     private static JObject Keep(JObject o, params string[] keys) => new JObject(keys.Select(k => new JProperty(k, o[k]?.DeepClone())));
     internal static void ValidateInput(JObject q)
     {
-        Check(Handles(q)); InstitutionId.Read(S(q, "companyGuid", 36)); N(q, "expectedActorUserId", max: int.MaxValue); N(q, "expectedActorRole", max: 3);
+        Check(Handles(q)); InstitutionId.Read(S(q, "companyGuid", 36)); N(q, "expectedActorUserId", max: int.MaxValue); N(q, "expectedActorRole", max: (int)User_Role.Manager);
         var keys = new HashSet<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
         var action = q.Value<string>("action");
         if (action == "center_schedule_status") { keys.Add("requestId"); Uuid(q); }

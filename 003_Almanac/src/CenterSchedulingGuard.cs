@@ -1,6 +1,7 @@
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;
+using root;
 
 namespace Almanac;
 
@@ -11,7 +12,7 @@ internal static class CenterSchedulingGuard
     {
         // Only save, finalize or archive on the three ec_ modules, for an education center, a
         // positive actor and role 1 to 3, reaches the version check; anything else throws.
-        if(IsWrite(data)&&profile.Value<string>("institutionType")=="education_center"&&actor>0&&role is >=1 and <=3) AlmanacContract.RequireVersion(profile,"centerSchedulingVersion");
+        if(IsWrite(data)&&profile.Value<string>("institutionType")=="education_center"&&actor>0&&role is >=(int)User_Role.Owner and <=(int)User_Role.Manager) AlmanacContract.RequireVersion(profile,"centerSchedulingVersion");
         else throw new DesktopAccessException();
         foreach(string name in new[]{"expectedCenterSchedulingVersion","expectedActorUserId","expectedActorRole"})
         {

@@ -2,6 +2,7 @@ using System.Globalization;
 using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac;
 
@@ -51,9 +52,9 @@ internal static class CenterSessionContract {
     Check(Handles(q));
     InstitutionId.Read(S(q,"companyGuid",36));
     N(q,"expectedActorUserId",1,int.MaxValue);
-    long role=N(q,"expectedActorRole",1,23);
+    long role=N(q,"expectedActorRole",(int)User_Role.Owner,(int)User_Role.Teacher);
     // Only roles 1, 2, 3 and 23 pass; the range check alone would admit 4 through 22.
-    Check(role is 1 or 2 or 3 or 23);
+    Check(role is (int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager or (int)User_Role.Teacher);
     N(q,"termId");
     Date(q,"date");
     HashSet<string> keys=new(["companyGuid","action","expectedActorUserId","expectedActorRole","termId","date"]);
@@ -63,7 +64,7 @@ internal static class CenterSessionContract {
     if(action=="center_session_save"){
       keys.UnionWith(["expectedCenterSessionReportVersion","expectedRevision","expectedScope","command","fields"]);
       // Only role 23 may save, matching the reply rule that canWrite implies role 23.
-      Check(q.Value<int>("expectedActorRole")==23);
+      Check(q.Value<int>("expectedActorRole")==(int)User_Role.Teacher);
       Check(N(q,"expectedCenterSessionReportVersion",1,long.MaxValue)==1);N(q,"expectedRevision",0,int.MaxValue-1);Digest(q,"expectedScope");
       string c=S(q,"command",16);Check(c is "draft" or "complete");Check(q["fields"] is JObject);Fields((JObject)q["fields"]!,c=="complete");
     }
@@ -78,7 +79,7 @@ internal static class CenterSessionContract {
     // account that sent it.
     Check(N(r,"actorUserId",1,int.MaxValue)==N(q,"expectedActorUserId",1,long.MaxValue)&&N(r,"actorRole",1)==N(q,"expectedActorRole",1)&&S(r,"action",40)==action&&N(r,"termId",1)==N(q,"termId",1,long.MaxValue)&&Date(r,"date")==q.Value<string>("date"));
     Date(r,"businessDate");
-    Check(!B(r,"canWrite")||r.Value<int>("actorRole")==23);
+    Check(!B(r,"canWrite")||r.Value<int>("actorRole")==(int)User_Role.Teacher);
     return Keep(r,"centerSessionReportVersion","companyGuid","actorUserId","actorRole","action","termId","date","canWrite","businessDate");
   }
   static JObject Snapshot(JObject q,JObject s){

@@ -19,7 +19,7 @@ internal sealed class CenterSessionService {
   /// Re-checks the captured user, username, role and institution, and the role's portal permission,
   /// before and after each call.
   /// </summary>
-  void Require(){if(!_active||_user.ID!=_actor||_school.Role!=_role||!string.Equals(_user.Username,_username,StringComparison.OrdinalIgnoreCase)||_role is not(User_Role)1 and not(User_Role)2 and not(User_Role)3 and not(User_Role)23)throw new DesktopAccessException();AlmanacIdentityContract.RequireSameInstitution(_company,_school.Company_ID);DesktopAccessPolicy.Require(_role,_role==(User_Role)23?"teacher_portal":"governance");}
+  void Require(){if(!_active||_user.ID!=_actor||_school.Role!=_role||!string.Equals(_user.Username,_username,StringComparison.OrdinalIgnoreCase)||_role is not User_Role.Owner and not User_Role.Direktor and not User_Role.Manager and not User_Role.Teacher)throw new DesktopAccessException();AlmanacIdentityContract.RequireSameInstitution(_company,_school.Company_ID);DesktopAccessPolicy.Require(_role,_role==(User_Role)23?"teacher_portal":"governance");}
   private Newtonsoft.Json.Linq.JObject Request(string action,long term,string date){Require();return new(){["companyGuid"]=InstitutionId.Read(_company).WireValue,["action"]=action,["expectedActorUserId"]=_actor,["expectedActorRole"]=(int)_role,["termId"]=term,["date"]=date};}
   /// <summary>
   /// The epoch is read before awaiting; if Invalidate ran meanwhile, the reply is refused even when

@@ -1,5 +1,6 @@
 using Newtonsoft.Json.Linq;
 using System.Globalization;
+using root;
 namespace Almanac;
 
 /// <summary>
@@ -40,7 +41,7 @@ internal static class CenterStaffContract
         _ = InstitutionId.Read(S(d, "companyGuid", 36));
         // The actor id must fit in int, because it is compared with User.ID. The role must be
         // exactly 23.
-        Check(N(d, "expectedActorUserId") <= int.MaxValue && N(d, "expectedActorRole") == 23);
+        Check(N(d, "expectedActorUserId") <= int.MaxValue && N(d, "expectedActorRole") == (int)User_Role.Teacher);
         // Exact yyyy-MM-dd with the invariant culture, so a local date format or a trailing time
         // is rejected.
         Check(DateOnly.TryParseExact(S(d, "date", 10), "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, out _));
@@ -110,7 +111,7 @@ internal static class CenterStaffMaterialsContract
         Check(Handles(d));
         var scope = IdentityScope.For(S(d, "companyGuid", 36), "education_center");
         _ = N(d, "expectedActorUserId", 1, int.MaxValue);
-        Check(N(d, "expectedActorRole") == 23);
+        Check(N(d, "expectedActorRole") == (int)User_Role.Teacher);
         _ = EntityId.Read(scope, "ec_terms", N(d, "termId"));
         Check(DateOnly.TryParseExact(S(d, "date", 10), "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, out _));
         // The allowed key set grows with the action. The final check then rejects anything outside
@@ -133,7 +134,7 @@ internal static class CenterStaffMaterialsContract
             ValidateInput(request); Check(AlmanacContract.Supports(result, "centerStaffMaterialsVersion")); AlmanacIdentityContract.RequireSameInstitution(S(result, "companyGuid", 36), request.Value<string>("companyGuid")!);
             // The reply must echo the request's actor, date, term and action. It must also carry
             // canWrite as a real boolean false.
-            Check(N(result, "actorUserId") == N(request, "expectedActorUserId") && N(result, "actorRole") == 23 && S(result, "date", 10) == request.Value<string>("date") && N(result, "termId") == N(request, "termId") && S(result, "action", 40) == request.Value<string>("action") && result["canWrite"] is { Type: JTokenType.Boolean } && !result.Value<bool>("canWrite"));
+            Check(N(result, "actorUserId") == N(request, "expectedActorUserId") && N(result, "actorRole") == (int)User_Role.Teacher && S(result, "date", 10) == request.Value<string>("date") && N(result, "termId") == N(request, "termId") && S(result, "action", 40) == request.Value<string>("action") && result["canWrite"] is { Type: JTokenType.Boolean } && !result.Value<bool>("canWrite"));
             JObject current = Keep(result, "centerStaffMaterialsVersion", "companyGuid", "actorUserId", "actorRole", "date", "termId", "action", "canWrite"); var scope = IdentityScope.For(request.Value<string>("companyGuid")!, "education_center");
             // For the list action: at most 1000 rows, no duplicate assignmentId, and each row
             // reduced to five fields.

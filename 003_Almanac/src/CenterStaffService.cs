@@ -37,7 +37,7 @@ internal sealed class CenterStaffService
     {
         ["companyGuid"] = InstitutionId.Read(_company).WireValue,
         ["action"] = action, ["date"] = date,
-        ["expectedActorUserId"] = _actor, ["expectedActorRole"] = 23,
+        ["expectedActorUserId"] = _actor, ["expectedActorRole"] = (int)User_Role.Teacher,
     };
     private async Task<JObject> Send(JObject request, int epoch)
     {
@@ -164,7 +164,7 @@ internal static class CenterStaffWriteContract
     private static JObject Keep(JObject o, params string[] keys) => new(keys.Select(k => new JProperty(k, o[k]!.DeepClone())));
     internal static void ValidateInput(JObject d)
     {
-        Check(Handles(d)); InstitutionId.Read(S(d, "companyGuid", 36)); Check(N(d, "expectedActorUserId") <= int.MaxValue && N(d, "expectedActorRole") == 23);
+        Check(Handles(d)); InstitutionId.Read(S(d, "companyGuid", 36)); Check(N(d, "expectedActorUserId") <= int.MaxValue && N(d, "expectedActorRole") == (int)User_Role.Teacher);
         Check(DateOnly.TryParseExact(S(d, "date", 10), "yyyy-MM-dd",
             System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out _));
         var allowed = new HashSet<string>(["companyGuid", "action", "date", "expectedActorUserId", "expectedActorRole"]);
@@ -205,7 +205,7 @@ internal static class CenterStaffWriteContract
         Check(AlmanacContract.Supports(r, "centerStaffWriteVersion"));
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), request.Value<string>("companyGuid")!);
         Check(N(r, "actorUserId") == N(request, "expectedActorUserId")
-            && N(r, "actorRole") == 23 && S(r, "date", 10) == request.Value<string>("date"));
+            && N(r, "actorRole") == (int)User_Role.Teacher && S(r, "date", 10) == request.Value<string>("date"));
         RequestId(r); Check(S(r, "requestId", 36) == request.Value<string>("requestId")
             && S(r, "operation", 40) == "almanac.kindergarten" && S(r, "action", 40) == "center_staff_save");
         Hash(r, "requestHash");
@@ -244,7 +244,7 @@ internal static class CenterStaffWriteContract
             {
                 AlmanacIdentityContract.RequireSameInstitution(S(result, "companyGuid", 36), request.Value<string>("companyGuid")!);
                 Check(N(result, "actorUserId") == N(request, "expectedActorUserId")
-                    && N(result, "actorRole") == 23 && S(result, "date", 10) == request.Value<string>("date")
+                    && N(result, "actorRole") == (int)User_Role.Teacher && S(result, "date", 10) == request.Value<string>("date")
                     && S(result, "requestId", 36) == request.Value<string>("requestId"));
                 var status = S(result, "status", 20);
                 Check(status is "unknown" or "completed");

@@ -5,6 +5,7 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
 using Newtonsoft.Json.Linq;
+using root;
 
 namespace Almanac;
 
@@ -104,7 +105,7 @@ internal static class CenterVisitContract
     /// The allowed roles are 1 to 3 and 23. Callers first bound the number to 1 to 23.
     /// </summary>
     private static bool Role(long role)
-        => role is >= 1 and <= 3 or 23;
+        => role is >= (int)User_Role.Owner and <= (int)User_Role.Manager or (int)User_Role.Teacher;
 
     internal static JObject Fields(string command, JObject f)
     {
@@ -141,7 +142,7 @@ internal static class CenterVisitContract
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
         N(q, "expectedActorUserId", 1, int.MaxValue);
-        var role = N(q, "expectedActorRole", 1, 23);
+        var role = N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Teacher);
         Check(Role(role));
         var a = S(q, "action", 30);
         var keys = new HashSet<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
@@ -172,7 +173,7 @@ internal static class CenterVisitContract
             {
                 // Correcting a departure or voiding a closed visit is allowed only for roles 1 and
                 // 2.
-                Check(role is 1 or 2);
+                Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
             }
         }
         if (a == "center_visit_save")
@@ -284,11 +285,11 @@ internal static class CenterVisitContract
                 out var local)
             && TimeZoneInfo.ConvertTimeBySystemTimeZoneId(utc.UtcDateTime, "Europe/Skopje").Ticks == local.Ticks);
         N(stamp, "actorUserId", 1, int.MaxValue);
-        var role = N(stamp, "actorRole", 1, 23);
+        var role = N(stamp, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher);
         Check(Role(role));
         if (kind is "correct_departure" or "void_closed")
         {
-            Check(role is 1 or 2);
+            Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
             S(stamp, "basisReference", 250);
             Digest(stamp, "basisSha256");
         }
@@ -366,7 +367,7 @@ internal static class CenterVisitContract
         // The reply must echo the actor and action from the request, and use version 1 and the
         // Europe/Skopje time zone.
         Check(N(r, "centerVisitVersion") == 1 && N(r, "actorUserId", 1, int.MaxValue) == q.Value<int>("expectedActorUserId")
-            && N(r, "actorRole", 1, 23) == q.Value<int>("expectedActorRole") && Role(r.Value<int>("actorRole"))
+            && N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher) == q.Value<int>("expectedActorRole") && Role(r.Value<int>("actorRole"))
             && S(r, "action", 30) == action && S(r, "timeZone", 30) == "Europe/Skopje");
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid")!);
         Date(r, "businessDate");
@@ -410,7 +411,7 @@ internal static class CenterVisitContract
         // These flags are recomputed from the header and item. The server's booleans must match
         // them exactly rather than being trusted on their own.
         var canDepart = canWrite && isOpen && !archived && guardians.Count > 0;
-        var canManageClosed = canWrite && (actorRole is 1 or 2)
+        var canManageClosed = canWrite && (actorRole is (int)User_Role.Owner or (int)User_Role.Direktor)
             && item.Value<string>("state") == "closed";
         Check(B(r, "canDepart") == canDepart && B(r, "canCorrectDeparture") == (canManageClosed && !archived && guardians.Count > 0)
             && B(r, "canVoidClosed") == canManageClosed);
@@ -442,7 +443,7 @@ internal static class CenterVisitContract
         var queryRecord = (JObject)q.DeepClone();
         var statusReceipt = q.Value<string>("action") == "center_visit_status";
         // This must happen before Header compares actorRole with the query.
-        if (statusReceipt) { queryRecord["expectedActorRole"] = N(r, "actorRole", 1, 23); }
+        if (statusReceipt) { queryRecord["expectedActorRole"] = N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher); }
         var receipt = Header(queryRecord, r, "center_visit_save");
         Check(B(r, "canWrite") && S(r, "operation", 30) == "almanac.kindergarten"
             && Uuid(q) == Uuid(r));
@@ -626,7 +627,7 @@ internal static class CenterVisitContract
                             default:
                                 Exact(pair, "id", "revision", "actorUserId", "actorRole", "command", "reason", "snapshot", "createdAtUtc");
                                 N(pair, "actorUserId", 1, int.MaxValue);
-                                Check(Role(N(pair, "actorRole", 1, 23)));
+                                Check(Role(N(pair, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
                                 S(pair, "reason", 1000);
                                 Check(DateTimeOffset.TryParse(S(pair, "createdAtUtc", 40), System.Globalization.CultureInfo.InvariantCulture,
                                         System.Globalization.DateTimeStyles.None, out var created)
