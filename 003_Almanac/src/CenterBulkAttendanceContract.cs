@@ -187,7 +187,7 @@ internal static class CenterBulkAttendanceContract
             Check(booking > previous && children.Add(N(o, "childId")));
             previous = booking;
             long id = N(o, "attendanceId", 0),
-                expected = N(o, "expectedRevision", 0, 2147483646);
+                expected = N(o, "expectedRevision", 0, int.MaxValue - 1);
             string status = S(o, "status", 12);
             // A new attendance expects revision 0 and an existing one a positive revision;
             // "unrecorded" is allowed only for a row without an attendance.
@@ -262,7 +262,7 @@ internal static class CenterBulkAttendanceContract
             // example, expectedRevision 4 gives 5, while an unchanged row keeps 4. This is why
             // expectedRevision is capped one below the Int32 maximum.
             Check(N(actual, "attendanceRevision", 0, int.MaxValue) ==
-                N(expected, "expectedRevision", 0, 2147483646) +
+                N(expected, "expectedRevision", 0, int.MaxValue - 1) +
                 (changed ? 1 : 0));
             long id = N(expected, "attendanceId", 0);
             // A row that already had an attendance keeps its id; a new row gets a positive id only

@@ -208,7 +208,7 @@ internal static JObject InputFields(string kind, JObject f)
 		// Only taxable profiles may have a non-zero rate, in basis points where 10000 is 100%.
 		Digest(f, "basisSha256"); Check(S(f, "priceBasis", 10)=="gross"); string mode=S(f, "mode", 20); long rate=N(f, "rateBps", 0, 10000); Check(mode=="taxable"||mode=="exempt"||mode=="not_registered"); Check(mode=="taxable" ? rate>0 : rate==0);
 	}
-	else if(kind=="allocate") { Exact(f, "chargeId", "expectedChargeRevision", "amount"); N(f, "chargeId"); N(f, "expectedChargeRevision", 1, 2147483646L); Money(S(f, "amount", 12), false); }
+	else if(kind=="allocate") { Exact(f, "chargeId", "expectedChargeRevision", "amount"); N(f, "chargeId"); N(f, "expectedChargeRevision", 1, int.MaxValue - 1); Money(S(f, "amount", 12), false); }
 	else if(kind=="reverse") { Exact(f, "allocationId"); N(f, "allocationId"); }
 	else throw new AlmanacValueException(false);
 	return (JObject)f.DeepClone();

@@ -68,7 +68,7 @@ namespace Almanac {
    if(origin==null){Check(parent==0);return;}
    var input=(JObject)payload["input"];
    Check(parent>0&&N(origin,"id",1,long.MaxValue)==parent);
-   N(origin,"revision",1,2147483646);S(origin,"number",80,false);N(origin,"paymentId",1,long.MaxValue);
+   N(origin,"revision",1,int.MaxValue - 1);S(origin,"number",80,false);N(origin,"paymentId",1,long.MaxValue);
    Check(N(origin,"payerId",1,long.MaxValue)==input.Value<long>("payerId")&&
     Money(S(origin,"amount",12,false))>=Money(payload.Value<string>("amount"))&&string.CompareOrdinal(Date(origin,"date"),input.Value<string>("date"))<=0);
    S(s,"basisReference",250,false);Digest(s,"basisSha256");Check(B(s,"fundsReceived"));

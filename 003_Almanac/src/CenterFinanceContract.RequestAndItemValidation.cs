@@ -88,7 +88,7 @@ namespace Almanac
                     Check(N(q,"expectedCenterFinanceVersion",1,long.MaxValue)==1);
                     // The upper bound leaves room for the stored revision to grow by one without
                     // passing int.MaxValue.
-                    long revision=N(q,"expectedRevision",0,2147483646); Check(command=="create"?revision==0:revision>0);
+                    long revision=N(q,"expectedRevision",0,int.MaxValue - 1); Check(command=="create"?revision==0:revision>0);
                     Digest(q,"expectedScope"); S(q,"reason",1000); bool confirmed=B(q,"confirmed");
                     // Every command except create and update changes state or money, so it needs
                     // explicit confirmation.

@@ -154,7 +154,7 @@ internal static class CenterPayerContract
             Check(command is "create" or "update" or "approve" or "withdraw");
             var id = N(q, "id", 0);
             // The upper bound leaves room for the +1 revision check to stay within int.
-            var revision = N(q, "expectedRevision", 0, 2147483646);
+            var revision = N(q, "expectedRevision", 0, int.MaxValue - 1);
             // A create must send id 0 and revision 0. All other commands need positive values for
             // both.
             Check(command == "create" ? id == 0 && revision == 0 : id > 0 && revision > 0);
@@ -175,7 +175,7 @@ internal static class CenterPayerContract
             {
                 keys.UnionWith(new[] { "supersedesId", "expectedParentRevision" });
                 var supersedes = N(q, "supersedesId", 0);
-                var parent = N(q, "expectedParentRevision", 0, 2147483646);
+                var parent = N(q, "expectedParentRevision", 0, int.MaxValue - 1);
                 // supersedesId and expectedParentRevision are either both zero or both set.
                 Check(supersedes == 0 == (parent == 0));
             }
@@ -232,7 +232,7 @@ internal static class CenterPayerContract
         }
 
         var supersedes = N(p, "supersedesId", 0);
-        var parent = N(p, "parentRevision", 0, 2147483646);
+        var parent = N(p, "parentRevision", 0, int.MaxValue - 1);
         // A record cannot supersede itself.
         Check(supersedes == 0 == (parent == 0) && supersedes != id);
         var state = S(p, "state", 16);

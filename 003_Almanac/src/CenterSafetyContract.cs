@@ -99,7 +99,7 @@ namespace Almanac
                         // The upper bound stays one below int.MaxValue so that the revision
                         // returned by the save, expectedRevision + 1, still fits the int range
                         // checked in Receipt.
-                        var revision = N(d, "expectedRevision", command == "create" ? 0 : 1, 2_147_483_646);
+                        var revision = N(d, "expectedRevision", command == "create" ? 0 : 1, int.MaxValue - 1);
                         if (command == "create") Check(id == 0 && revision == 0);
                         S(d, "reason", 1000);
                         // An archive carries no fields; create and update must send a complete

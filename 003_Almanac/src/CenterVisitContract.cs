@@ -130,9 +130,9 @@ internal static class CenterVisitContract
             if (k == "identityConfirmed") { Check(B(f, k)); continue; }
             if (k == "basisReference") { S(f, k, 250); continue; }
             if (k == "basisSha256") { Digest(f, k); continue; }
-            // Revision fields are limited to 2_147_483_646 so that the next revision still fits in
+            // Revision fields are limited to int.MaxValue - 1 so that the next revision still fits in
             // int. Plain ids may use the full long range.
-            N(f, k, 1, k.EndsWith("Revision", StringComparison.Ordinal) ? 2_147_483_646 : long.MaxValue);
+            N(f, k, 1, k.EndsWith("Revision", StringComparison.Ordinal) ? int.MaxValue - 1 : long.MaxValue);
         }
         return (JObject)f.DeepClone();
     }
@@ -163,9 +163,9 @@ internal static class CenterVisitContract
             var c = S(q, "command", 24);
             Fields(c, Object(q, "fields"));
             var id = N(q, "id", 0);
-            // 2_147_483_646 is the highest revision the request may expect, because the saved item
+            // int.MaxValue - 1 is the highest revision the request may expect, because the saved item
             // must then have revision + 1, which still fits in int.
-            var rev = N(q, "expectedRevision", 0, 2_147_483_646);
+            var rev = N(q, "expectedRevision", 0, int.MaxValue - 1);
             // Arrive creates a new visit, so id and revision must be 0. Every other command
             // targets an existing visit.
             Check(c == "arrive" ? id == 0 && rev == 0 : id > 0 && rev > 0);
@@ -547,7 +547,7 @@ internal static class CenterVisitContract
                     // The preview must echo the command, target and fields exactly. The fields are
                     // revalidated before they are compared.
                     Check(c == q.Value<string>("command") && N(r, "id", 0) == q.Value<long>("id")
-                        && N(r, "expectedRevision", 0, 2_147_483_646) == q.Value<int>("expectedRevision")
+                        && N(r, "expectedRevision", 0, int.MaxValue - 1) == q.Value<int>("expectedRevision")
                         && JToken.DeepEquals(Fields(c, Object(r, "fields")), q["fields"]));
                     var proposedRecord = Object(r, "proposal");
                     JObject proposal;
