@@ -148,12 +148,12 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		internal Task InsertPlaceholder()
 		{
-			if (((Selector)placeholders).SelectedItem is ComboBoxItem { } comboBoxItem && ((FrameworkElement)comboBoxItem).Tag is JObject { } field)
+			if (((Selector)placeholders).SelectedItem is ComboBoxItem { } comboBoxItem && ((FrameworkElement)comboBoxItem).Tag is JObject { } jObject)
 			{
-				string key = field.Value<string>((object)"key");
+				string text = jObject.Value<string>((object)"key");
 				// The display label falls back to the key when the item has no "mk" value.
-				string label = field.Value<string>((object)"mk") ?? field.Value<string>((object)"key");
-				editor.InsertField(key, label);
+				string text2 = jObject.Value<string>((object)"mk") ?? jObject.Value<string>((object)"key");
+				editor.InsertField(text, text2);
 			}
 			return Task.CompletedTask;
 		}
