@@ -5,6 +5,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using root;
 namespace Almanac;
 
 internal static class CenterBulkAttendanceContract
@@ -31,7 +32,7 @@ internal static class CenterBulkAttendanceContract
     /// <summary>
     /// Accepted roles are 1 to 3 and 23.
     /// </summary>
-    private static bool Role(long n) => n is >= 1 and <= 3 or 23;
+    private static bool Role(long n) => n is >= (int)User_Role.Owner and <= (int)User_Role.Manager or (int)User_Role.Teacher;
     private static void Check(bool ok)
     {
         if (!ok) throw new AlmanacValueException(false);
@@ -102,10 +103,10 @@ internal static class CenterBulkAttendanceContract
             S(r, "action", 80) == action);
         AlmanacIdentityContract.RequireSameInstitution(
             S(r, "companyGuid", 36), S(q, "companyGuid", 36));
-        Check(N(r, "actorUserId", 1, 2147483647) ==
-            N(q, "expectedActorUserId", 1, 2147483647));
-        long role = N(r, "actorRole", 1, 23);
-        Check(Role(role) && role == N(q, "expectedActorRole", 1, 23));
+        Check(N(r, "actorUserId", 1, int.MaxValue) ==
+            N(q, "expectedActorUserId", 1, int.MaxValue));
+        long role = N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher);
+        Check(Role(role) && role == N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Teacher));
         // Exactly one of canWrite and licenseReadOnly must be true.
         Check(B(r, "canWrite") != B(r, "licenseReadOnly"));
         Date(r, "businessDate"); Check(S(r, "timeZone", 40) == "Europe/Skopje");
@@ -115,7 +116,7 @@ internal static class CenterBulkAttendanceContract
     {
         Exact(o, "id", "revision", "state", "title", "date", "startTime",
             "endTime", "status");
-        N(o, "id"); N(o, "revision", 1, 2147483647); S(o, "title", 12000);
+        N(o, "id"); N(o, "revision", 1, int.MaxValue); S(o, "title", 12000);
         Check(S(o, "state", 16) is "draft" or "final" or "archived");
         Check(S(o, "status", 16) is "scheduled" or "completed" or "cancelled");
         // End time must be strictly after start time on the same day, so a term cannot cross
@@ -133,10 +134,10 @@ internal static class CenterBulkAttendanceContract
             N(o, k);
         foreach (string k in new[] { "bookingRevision", "enrollmentRevision",
             "childRevision" })
-            N(o, k, 1, 2147483647);
+            N(o, k, 1, int.MaxValue);
         S(o, "childName", 500);
         long id = N(o, "attendanceId", 0),
-            rev = N(o, "attendanceRevision", 0, 2147483647);
+            rev = N(o, "attendanceRevision", 0, int.MaxValue);
         string state = S(o, "attendanceState", 16),
             status = S(o, "status", 12);
         // With no attendance the row must be revision 0, state "none" and status "unrecorded";
@@ -186,7 +187,7 @@ internal static class CenterBulkAttendanceContract
             Check(booking > previous && children.Add(N(o, "childId")));
             previous = booking;
             long id = N(o, "attendanceId", 0),
-                expected = N(o, "expectedRevision", 0, 2147483646);
+                expected = N(o, "expectedRevision", 0, int.MaxValue - 1);
             string status = S(o, "status", 12);
             // A new attendance expects revision 0 and an existing one a positive revision;
             // "unrecorded" is allowed only for a row without an attendance.
@@ -200,8 +201,8 @@ internal static class CenterBulkAttendanceContract
     {
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
-        N(q, "expectedActorUserId", 1, 2147483647);
-        Check(Role(N(q, "expectedActorRole", 1, 23)));
+        N(q, "expectedActorUserId", 1, int.MaxValue);
+        Check(Role(N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
         string action = S(q, "action", 80);
         List<string> keys = new(["companyGuid", "action",
             "expectedActorUserId", "expectedActorRole"]);
@@ -233,7 +234,7 @@ internal static class CenterBulkAttendanceContract
     private static DateTimeOffset Stamp(JObject o)
     {
         Exact(o, "atUtc", "localTime", "actorUserId", "actorRole");
-        N(o, "actorUserId", 1, 2147483647); Check(Role(N(o, "actorRole", 1, 23)));
+        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
         DateTimeOffset at; DateTime local;
         // atUtc must carry a zero offset, and localTime must be exactly that instant converted to
         // Europe/Skopje, compared tick for tick.
@@ -260,8 +261,8 @@ internal static class CenterBulkAttendanceContract
             // A changed row advances its revision by exactly one from the expected one; for
             // example, expectedRevision 4 gives 5, while an unchanged row keeps 4. This is why
             // expectedRevision is capped one below the Int32 maximum.
-            Check(N(actual, "attendanceRevision", 0, 2147483647) ==
-                N(expected, "expectedRevision", 0, 2147483646) +
+            Check(N(actual, "attendanceRevision", 0, int.MaxValue) ==
+                N(expected, "expectedRevision", 0, int.MaxValue - 1) +
                 (changed ? 1 : 0));
             long id = N(expected, "attendanceId", 0);
             // A row that already had an attendance keeps its id; a new row gets a positive id only
@@ -318,7 +319,7 @@ internal static class CenterBulkAttendanceContract
         Exact(o, "id", "termId", "actorUserId", "actorRole", "reason", "stamp",
             "sourceScope", "changedCount", "beforeRows", "afterRows");
         N(o, "id"); Check(N(o, "termId") == term);
-        N(o, "actorUserId", 1, 2147483647); Check(Role(N(o, "actorRole", 1, 23)));
+        N(o, "actorUserId", 1, int.MaxValue); Check(Role(N(o, "actorRole", (int)User_Role.Owner, (int)User_Role.Teacher)));
         S(o, "reason", 1000); Digest(o, "sourceScope");
         var stamp = O(o, "stamp"); Stamp(stamp);
         Check(N(stamp, "actorUserId") == N(o, "actorUserId") &&

@@ -5,6 +5,7 @@ using System.Data;
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
+using root;
 
 namespace Almanac
 {
@@ -109,7 +110,7 @@ namespace Almanac
         {
             var voiding = r.Value<string>("command") == "withdraw";
             // Only roles 1 and 2 are accepted on both the request and the receipt.
-            Check(q.Value<int>("expectedActorRole") is 1 or 2 && r.Value<int>("actorRole") is 1 or 2 &&
+            Check(q.Value<int>("expectedActorRole") is (int)User_Role.Owner or (int)User_Role.Direktor && r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor &&
                 item.Value<string>("state") == (voiding ? "voided" : "posted") && r["details"] is JObject);
             Check(N((JObject)r["details"], "staffId", 1, long.MaxValue) == item["payload"]["source"]["staff"].Value<long>("id"));
             var expected = ((JArray)item["payload"]["source"]["accruals"]).OfType<JObject>().ToArray();
@@ -123,7 +124,7 @@ namespace Almanac
                 // Matching is by id. Together with the count check and the duplicate sets, this
                 // makes the effects a one-to-one cover of the accruals.
                 var s = expected.SingleOrDefault(x => x.Value<long>("id") == e.Value<long>("id"));
-                Check(s is not null && ids.Add(e.Value<long>("id")) && events.Add(N((JObject)effect, "eventId", 1, long.MaxValue)) &&
+                Check(s is not null && ids.Add(e.Value<long>("id")) && events.Add(N(effect, "eventId", 1, long.MaxValue)) &&
                     e.Value<string>("entity") == "staff_accrual" && e.Value<string>("state") == "issued" &&
                     e.Value<int>("revision") == s.Value<int>("revision") + (voiding ? 2 : 1) &&
                     JToken.DeepEquals(e["payload"], s["payload"]));

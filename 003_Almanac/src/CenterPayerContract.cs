@@ -4,6 +4,7 @@ using System;
 using System.Globalization;
 using System.Linq;
 using System.Text.RegularExpressions;
+using root;
 
 internal static class CenterPayerContract
 {
@@ -102,7 +103,7 @@ internal static class CenterPayerContract
         Check(string.CompareOrdinal(Date(f, "validFrom"), Date(f, "validUntil")) <= 0);
         if (output)
         {
-            N(f, "childRevision", 1, 2147483647);
+            N(f, "childRevision", 1, int.MaxValue);
             S(f, "childName", 500, true);
         }
 
@@ -113,8 +114,8 @@ internal static class CenterPayerContract
     {
         Check(Handles(q));
         InstitutionId.Read(S(q, "companyGuid", 36));
-        N(q, "expectedActorUserId", 1, 2147483647);
-        N(q, "expectedActorRole", 1, 3);
+        N(q, "expectedActorUserId", 1, int.MaxValue);
+        N(q, "expectedActorRole", (int)User_Role.Owner, (int)User_Role.Manager);
         var action = S(q, "action", 40);
         var keys = new System.Collections.Generic.HashSet<string> { "companyGuid", "action", "expectedActorUserId", "expectedActorRole" };
         if (action is "center_payer_status" or "center_payer_save")
@@ -146,21 +147,21 @@ internal static class CenterPayerContract
         {
             keys.UnionWith(new[] { "expectedCenterPayerVersion", "id", "expectedRevision", "expectedScope", "command", "reason" });
             // Only contract version 1 is accepted.
-            Check(N(q, "expectedCenterPayerVersion", 1, 9223372036854775807) == 1);
+            Check(N(q, "expectedCenterPayerVersion", 1, long.MaxValue) == 1);
             Digest(q, "expectedScope");
             S(q, "reason", 1000);
             var command = S(q, "command", 16);
             Check(command is "create" or "update" or "approve" or "withdraw");
             var id = N(q, "id", 0);
             // The upper bound leaves room for the +1 revision check to stay within int.
-            var revision = N(q, "expectedRevision", 0, 2147483646);
+            var revision = N(q, "expectedRevision", 0, int.MaxValue - 1);
             // A create must send id 0 and revision 0. All other commands need positive values for
             // both.
             Check(command == "create" ? id == 0 && revision == 0 : id > 0 && revision > 0);
             if (command == "approve")
             {
                 var role = q.Value<int>("expectedActorRole");
-                Check(role is 1 or 2);
+                Check(role is (int)User_Role.Owner or (int)User_Role.Direktor);
             }
 
             if (command is "create" or "update")
@@ -174,7 +175,7 @@ internal static class CenterPayerContract
             {
                 keys.UnionWith(new[] { "supersedesId", "expectedParentRevision" });
                 var supersedes = N(q, "supersedesId", 0);
-                var parent = N(q, "expectedParentRevision", 0, 2147483646);
+                var parent = N(q, "expectedParentRevision", 0, int.MaxValue - 1);
                 // supersedesId and expectedParentRevision are either both zero or both set.
                 Check(supersedes == 0 == (parent == 0));
             }
@@ -193,8 +194,8 @@ internal static class CenterPayerContract
         AlmanacIdentityContract.RequireSameInstitution(S(r, "companyGuid", 36), q.Value<string>("companyGuid"));
         // The query side was already range-checked in ValidateInput, so the wide upper bound only
         // reads the value.
-        Check(N(r, "actorUserId", 1, 2147483647) == N(q, "expectedActorUserId", 1, 9223372036854775807)
-            && N(r, "actorRole", 1, 3) == N(q, "expectedActorRole", 1, 9223372036854775807)
+        Check(N(r, "actorUserId", 1, int.MaxValue) == N(q, "expectedActorUserId", 1, long.MaxValue)
+            && N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager) == N(q, "expectedActorRole", 1, long.MaxValue)
             && S(r, "action", 40) == action
             && S(r, "currency", 3) == "MKD");
         Date(r, "businessDate");
@@ -206,7 +207,7 @@ internal static class CenterPayerContract
         var canPrepare = r.Value<bool>("canPrepare");
         if (canPrepare)
         {
-            canPrepare = r.Value<int>("actorRole") is 1 or 2;
+            canPrepare = r.Value<int>("actorRole") is (int)User_Role.Owner or (int)User_Role.Direktor;
         }
 
         Check(canApprove == canPrepare);
@@ -219,9 +220,9 @@ internal static class CenterPayerContract
     private static Newtonsoft.Json.Linq.JObject Item(Newtonsoft.Json.Linq.JObject p)
     {
         var id = N(p, "id");
-        N(p, "revision", 1, 2147483647);
-        N(p, "createdBy", 1, 2147483647);
-        var approvedBy = N(p, "approvedBy", 0, 2147483647);
+        N(p, "revision", 1, int.MaxValue);
+        N(p, "createdBy", 1, int.MaxValue);
+        var approvedBy = N(p, "approvedBy", 0, int.MaxValue);
         var approvedAt = S(p, "approvedAtUtc", 40, true);
         // approvedBy is zero exactly when approvedAtUtc is empty.
         Check(approvedBy == 0 == (approvedAt == ""));
@@ -231,7 +232,7 @@ internal static class CenterPayerContract
         }
 
         var supersedes = N(p, "supersedesId", 0);
-        var parent = N(p, "parentRevision", 0, 2147483646);
+        var parent = N(p, "parentRevision", 0, int.MaxValue - 1);
         // A record cannot supersede itself.
         Check(supersedes == 0 == (parent == 0) && supersedes != id);
         var state = S(p, "state", 16);
@@ -265,7 +266,7 @@ internal static class CenterPayerContract
             Check(token is Newtonsoft.Json.Linq.JObject);
             var child = (Newtonsoft.Json.Linq.JObject)token;
             Check(ids.Add(N(child, "id")));
-            N(child, "revision", 1, 2147483647);
+            N(child, "revision", 1, int.MaxValue);
             var state = S(child, "state", 16);
             Check(state is "draft" or "final");
             S(child, "name", 500, true);
@@ -295,7 +296,7 @@ internal static class CenterPayerContract
         // untouched.
         if (q.Value<string>("action") == "center_payer_status")
         {
-            N(r, "actorRole", 1, 3);
+            N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager);
             headerQuery = (Newtonsoft.Json.Linq.JObject)q.DeepClone();
             headerQuery["expectedActorRole"] = r["actorRole"]!.DeepClone();
         }
@@ -318,7 +319,7 @@ internal static class CenterPayerContract
         if (command == "approve")
         {
             var role = r.Value<int>("actorRole");
-            Check(role is 1 or 2 && item.Value<int>("approvedBy") == r.Value<int>("actorUserId"));
+            Check(role is (int)User_Role.Owner or (int)User_Role.Direktor && item.Value<int>("approvedBy") == r.Value<int>("actorUserId"));
         }
 
         if (command == "create")
@@ -327,7 +328,7 @@ internal static class CenterPayerContract
         }
 
         // Role 3 may only withdraw records that were never approved.
-        if (command == "withdraw" && r.Value<int>("actorRole") == 3)
+        if (command == "withdraw" && r.Value<int>("actorRole") == (int)User_Role.Manager)
         {
             Check(item.Value<int>("approvedBy") == 0);
         }
@@ -471,9 +472,9 @@ internal static class CenterPayerContract
                     }
                     else
                     {
-                        N(item, "revision", 1, 2147483647);
-                        N(item, "actorUserId", 1, 2147483647);
-                        N(item, "actorRole", 1, 3);
+                        N(item, "revision", 1, int.MaxValue);
+                        N(item, "actorUserId", 1, int.MaxValue);
+                        N(item, "actorRole", (int)User_Role.Owner, (int)User_Role.Manager);
                         var command = S(item, "command", 16);
                         Check(command is "create" or "update" or "approve" or "supersede" or "withdraw");
                         S(item, "reason", 1000);

@@ -242,7 +242,7 @@ public sealed partial class NativeWorkspacePage
         internal Task OpenAsync() => checklist.page.OpenCenterTargetAsync(target);
     }
 
-    private sealed partial class avt
+    private sealed partial class CenterCalendarScope
     {
         public Dictionary<string, Dictionary<string, JObject>>? byId;
         public NativeWorkspacePage page = null!;

@@ -45,9 +45,9 @@ public sealed partial class NativeWorkspacePage
     /// <summary>
     /// The other half of the metric row editor: the result view it belongs to and its row.
     /// </summary>
-    private sealed partial class atl
+    private sealed partial class MetricRowScope
     {
-        public MetricResultsScope kwf;
+        public MetricResultsScope view;
         public JObject row;
     }
 
@@ -97,9 +97,9 @@ public sealed partial class NativeWorkspacePage
     /// The child dossier's state that its section views and link scopes read: the page, the child
     /// and its module, the visible sections and the detail area with its loading indicator.
     /// </summary>
-    private sealed partial class awq
+    private sealed partial class DossierPaths
     {
-        public NativeWorkspacePage llx;
+        public NativeWorkspacePage page;
         public string module;
         public long childId;
         public Func<Task>? backToList;
@@ -110,9 +110,9 @@ public sealed partial class NativeWorkspacePage
         public ProgressRing sectionRing;
         public StackPanel sectionLoading;
 
-        Task lmq(string key) => llx.ShowChildDossierById(module, childId, backToList, key);
+        Task ShowDossierAsync(string key) => page.ShowChildDossierById(module, childId, backToList, key);
 
-        internal Task lmp(string key) => OpenSectionAsync(key);
+        internal Task ReopenSectionAsync(string key) => OpenSectionAsync(key);
     }
 
     private sealed partial class RecordHistory
@@ -168,15 +168,15 @@ public sealed partial class NativeWorkspacePage
     /// The template editor's state: the page, the template row, its form and document, the field
     /// picker and the two cached actions.
     /// </summary>
-    private sealed partial class ark
+    private sealed partial class TemplateEditor
     {
-        public NativeWorkspacePage klk;
+        public NativeWorkspacePage page;
         public JObject row;
         public NativeForm form;
         public NativeDocumentEditor editor;
         public ComboBox placeholders;
-        public Func<JObject, Task> klp;
-        public Func<Task> klq;
+        public Func<JObject, Task> insertFieldAction;
+        public Func<Task> saveAction;
     }
 
     /// <summary>
@@ -252,7 +252,7 @@ public sealed partial class NativeWorkspacePage
         }
     }
 
-    private sealed partial class avt
+    private sealed partial class CenterCalendarScope
     {
         /// <summary>
         /// True when a reservation of the location or room holds the term: the room itself, or a
@@ -331,13 +331,13 @@ public sealed partial class NativeWorkspacePage
     /// The new-consent form's state: the page, the form, the last page of pair choices, its page
     /// number and the loader that fetches it.
     /// </summary>
-    private sealed partial class axm
+    private sealed partial class NewConsentScope
     {
-        public NativeWorkspacePage lqf;
+        public NativeWorkspacePage page;
         public NativeForm form;
         public JArray choices = [];
         public int optionPage;
-        public Func<Task> lqi;
+        public Func<Task> loadOptions;
     }
 }
 
