@@ -17,20 +17,20 @@ public sealed partial class KindergartenService
         var action = data.Value<string>("action");
         if (action == "profile")
         {
-            DesktopAccessPolicy.RequireKindergarten(cuy.Role, data, null);
+            DesktopAccessPolicy.RequireKindergarten(_school.Role, data, null);
             return (JObject)(await ContractProfileAsync(true)).DeepClone();
         }
         var profile = await ContractProfileAsync(false);
         KindergartenContract.Require(profile, data);
-        DesktopAccessPolicy.RequireKindergarten(cuy.Role, data, profile);
+        DesktopAccessPolicy.RequireKindergarten(_school.Role, data, profile);
         await ValidatePeriodAsync(profile, data);
         if (CenterSchedulingGuard.IsWrite(data) && profile.Value<string>("institutionType") == "education_center")
-            CenterSchedulingGuard.Prepare(profile, data, cux.ID, (int)cuy.Role);
+            CenterSchedulingGuard.Prepare(profile, data, _user.ID, (int)_school.Role);
         if (action == "portal_save") await PrepareDailySaveAsync(data);
-        var result = await AlmanacApiClient.SendAsync(cux, "almanac.kindergarten", data);
+        var result = await AlmanacApiClient.SendAsync(_user, "almanac.kindergarten", data);
         if (action == "portal")
         {
-            DesktopAccessPolicy.RequireDailyResult(cuy.Role, result);
+            DesktopAccessPolicy.RequireDailyResult(_school.Role, result);
             StoreDailyScope(KindergartenDailyScope.Minimize(result), epoch);
         }
         return result;

@@ -49,7 +49,7 @@ public sealed partial class KindergartenService
 
     /// <summary>Whether the signed-in administrator may archive or reopen rows of a module the profile manages.</summary>
     internal bool CanAdmin(JObject profile, string module) =>
-        profile?.Value<bool>("canManage") == true && SchoolModuleAccess.IsAdministrator(cuy.Role) && SensitiveDataAccess.CanOpenModule(cuy.Role, module);
+        profile?.Value<bool>("canManage") == true && SchoolModuleAccess.IsAdministrator(_school.Role) && SensitiveDataAccess.CanOpenModule(_school.Role, module);
 
     /// <summary>
     /// Checks the {{key}} placeholders of a document text: every "{{" must close and name a key of

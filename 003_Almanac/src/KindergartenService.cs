@@ -17,18 +17,18 @@ using TranslateX;
 namespace Almanac;
 public sealed partial class KindergartenService
 {
- readonly root.User cux; readonly User_Connection cuy;
+ readonly root.User _user; readonly User_Connection _school;
  private readonly string _companyGuid, _username;
  readonly SemaphoreSlim _profileGate, _periodGate, _dailyGate;
  readonly object _dailyStateGate;
  long _dailyEpoch; JArray? _periodRows; long _periodReadAt; JObject? _contractProfile, _dailyPortal; long _profileReadAt;
- public KindergartenService(root.User user, User_Connection school){cux=user;cuy=school;_companyGuid=cuy.Company_ID;_username=cux.Username;_profileGate=new SemaphoreSlim(1,1);_periodGate=new SemaphoreSlim(1,1);_dailyGate=new SemaphoreSlim(1,1);_dailyStateGate=new();}
+ public KindergartenService(root.User user, User_Connection school){_user=user;_school=school;_companyGuid=_school.Company_ID;_username=_user.Username;_profileGate=new SemaphoreSlim(1,1);_periodGate=new SemaphoreSlim(1,1);_dailyGate=new SemaphoreSlim(1,1);_dailyStateGate=new();}
  /// <summary>
  /// Every use re-checks that the signed-in user and the institution still match the values captured
  /// at construction, and throws otherwise. The value returned is always the institution fixed at
  /// construction.
  /// </summary>
- private string CompanyGuid{get{ if(!string.Equals(_username,cux.Username,StringComparison.OrdinalIgnoreCase))throw new AlmanacIdentityException(false);InstitutionId.Read(cuy.Company_ID); AlmanacIdentityContract.RequireSameInstitution(cuy.Company_ID,_companyGuid); return InstitutionId.Read(_companyGuid).WireValue;}}
+ private string CompanyGuid{get{ if(!string.Equals(_username,_user.Username,StringComparison.OrdinalIgnoreCase))throw new AlmanacIdentityException(false);InstitutionId.Read(_school.Company_ID); AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID,_companyGuid); return InstitutionId.Read(_companyGuid).WireValue;}}
  /// <summary>
  /// The cached profile takes precedence over the static type table. Any type other than
  /// "education_center", including none at all, is treated as a kindergarten.
@@ -46,14 +46,14 @@ static readonly Dictionary<string,string> Types=new(StringComparer.OrdinalIgnore
 /// when the call throws, so a retry with the same object carries the same scope.
 /// </summary>
 public async Task<JObject> PortalAsync(string action,JObject? extra=null){var data=(extra?.DeepClone() as JObject)??new JObject();AlmanacIdentityContract.ValidateInstitutionHint(data,CompanyGuid);data["companyGuid"]=CompanyGuid;data["action"]=action;try{return await ExecuteAsync(data);}finally{if(action=="portal_save"&&extra!=null&&data["expectedPortalScope"]is JToken scope)extra["expectedPortalScope"]=scope.DeepClone();}}
-internal Task<ClientAuditAction> BeginAuditAsync(string module,string kind)=>ClientAuditAction.BeginAsync(cux,CompanyGuid,cuy.Role,module,kind);
-internal void RequireExport(string module){_=CompanyGuid;DesktopAccessPolicy.Require(cuy.Role,"administration");SensitiveDataAccess.RequireModule(cuy.Role,module,SensitiveDataAccess.Operation.Export);}
+internal Task<ClientAuditAction> BeginAuditAsync(string module,string kind)=>ClientAuditAction.BeginAsync(_user,CompanyGuid,_school.Role,module,kind);
+internal void RequireExport(string module){_=CompanyGuid;DesktopAccessPolicy.Require(_school.Role,"administration");SensitiveDataAccess.RequireModule(_school.Role,module,SensitiveDataAccess.Operation.Export);}
 internal async Task<List<JObject>> ReadAllAsync(string module,string year="",string state="",string parentKey="") => await AlmanacListing.ReadAllAsync(page=>SendAsync("read",module,parentKey.Length==0?null:new JObject{["parentKey"]=parentKey},page:page,year:year,state:state));
 /// <summary>
 /// Any response that carries institutionType updates the shared table. A null value is stored as
 /// "school".
 /// </summary>
-public async Task<JObject> SendAsync(string action,string? module=null,object? fields=null,long id=0,int revision=0,string year="",int page=0,string decision="",string reason="",string? institutionType=null,string state="",string signedOriginal=""){var result=await ExecuteAsync(JObject.FromObject(new{companyGuid=CompanyGuid,action,module,fields,id,revision,year,page,decision,reason,institutionType,state,signedOriginal}));if(result["institutionType"]!=null&&cuy.Company_ID is {} guid)lock(Types)Types[TypeKey(guid)]=result.Value<string>("institutionType")??"school";return result;}
+public async Task<JObject> SendAsync(string action,string? module=null,object? fields=null,long id=0,int revision=0,string year="",int page=0,string decision="",string reason="",string? institutionType=null,string state="",string signedOriginal=""){var result=await ExecuteAsync(JObject.FromObject(new{companyGuid=CompanyGuid,action,module,fields,id,revision,year,page,decision,reason,institutionType,state,signedOriginal}));if(result["institutionType"]!=null&&_school.Company_ID is {} guid)lock(Types)Types[TypeKey(guid)]=result.Value<string>("institutionType")??"school";return result;}
  private async Task<JObject> ExecuteAsync(JObject data)
  {
   var action = data.Value<string>("action");
@@ -103,19 +103,19 @@ public async Task<JObject> SendAsync(string action,string? module=null,object? f
   JObject portal;
   lock (_dailyStateGate) portal = _dailyPortal!;
   KindergartenDailyScope.RequireTarget(portal, data);
-  DesktopAccessPolicy.RequireDailyResult(cuy.Role, portal);
+  DesktopAccessPolicy.RequireDailyResult(_school.Role, portal);
   // Invalidates the cached portal before re-reading it. Until the fresh scope is stored, nothing
   // can reuse the old one, and an overlapping portal read makes StoreDailyScope reject this fetch.
   var epoch = InvalidateDailyScope();
   JObject current;
   try
   {
-   current = await AlmanacApiClient.SendAsync(cux, "almanac.kindergarten", new JObject { ["companyGuid"] = CompanyGuid, ["action"] = "portal", ["date"] = data["date"]!.DeepClone() });
-   DesktopAccessPolicy.RequireDailyResult(cuy.Role, current);
+   current = await AlmanacApiClient.SendAsync(_user, "almanac.kindergarten", new JObject { ["companyGuid"] = CompanyGuid, ["action"] = "portal", ["date"] = data["date"]!.DeepClone() });
+   DesktopAccessPolicy.RequireDailyResult(_school.Role, current);
    current = KindergartenDailyScope.Minimize(current); KindergartenDailyScope.RequireTarget(current, data); StoreDailyScope(current, epoch);
   }
   catch { InvalidateDailyScope(epoch); throw new KindergartenScopeException(); }
-  var recovery = WriteRecovery.Scope(cux.Username, "almanac.kindergarten", data);
+  var recovery = WriteRecovery.Scope(_user.Username, "almanac.kindergarten", data);
   // When the request id equals the pending recovery id, this is a replay of an interrupted write.
   // The revision check is skipped then, since the first attempt may already have advanced the
   // revision.
@@ -147,7 +147,7 @@ public async Task<JObject> SendAsync(string action,string? module=null,object? f
    {
     // Education centres use profile periods when present. Otherwise they use the first admission
     // page, cached for 30 seconds. This refresh does not hold _periodGate.
-    if(_periodRows is null||Stopwatch.GetElapsedTime(_periodReadAt)>=TimeSpan.FromSeconds(30)){var page=await AlmanacApiClient.SendAsync(cux,"almanac.kindergarten",new{companyGuid=CompanyGuid,action="admission_page",kind=data.Value<string>("kind")??"application",page=0});_periodRows=(JArray)((page["periods"] as JArray)??throw new AlmanacIdentityException(false)).DeepClone();_periodReadAt=Stopwatch.GetTimestamp();}
+    if(_periodRows is null||Stopwatch.GetElapsedTime(_periodReadAt)>=TimeSpan.FromSeconds(30)){var page=await AlmanacApiClient.SendAsync(_user,"almanac.kindergarten",new{companyGuid=CompanyGuid,action="admission_page",kind=data.Value<string>("kind")??"application",page=0});_periodRows=(JArray)((page["periods"] as JArray)??throw new AlmanacIdentityException(false)).DeepClone();_periodReadAt=Stopwatch.GetTimestamp();}
     centerPeriods = _periodRows;
    }
    PeriodReference.Resolve(scope, fields.Value<string>("year"), centerPeriods.OfType<JObject>());
@@ -159,7 +159,7 @@ public async Task<JObject> SendAsync(string action,string? module=null,object? f
   {
    // The cache is cleared before fetching so that a failed fetch leaves no stale rows behind. Rows
    // are kept for 30 seconds: a read at 29 s reuses them, and one at 30 s refetches.
-   if(_periodRows is null||Stopwatch.GetElapsedTime(_periodReadAt)>=TimeSpan.FromSeconds(30)){_periodRows=null;var current=await AlmanacApiClient.SendAsync(cux,"almanac.kindergarten",new{companyGuid=CompanyGuid,action="years"});_periodRows=(JArray?)current["items"]!.DeepClone();_periodReadAt=Stopwatch.GetTimestamp();}
+   if(_periodRows is null||Stopwatch.GetElapsedTime(_periodReadAt)>=TimeSpan.FromSeconds(30)){_periodRows=null;var current=await AlmanacApiClient.SendAsync(_user,"almanac.kindergarten",new{companyGuid=CompanyGuid,action="years"});_periodRows=(JArray?)current["items"]!.DeepClone();_periodReadAt=Stopwatch.GetTimestamp();}
    PeriodReference.Resolve(scope, fields.Value<string>("year"), _periodRows!.OfType<JObject>());
   }
   finally { _periodGate.Release(); }
@@ -176,7 +176,7 @@ public async Task<JObject> SendAsync(string action,string? module=null,object? f
    // Cleared first, so a failed fetch or validation leaves no profile cached and the next call
    // refetches.
    _contractProfile = null;
-   var current = await AlmanacApiClient.SendAsync(cux, "almanac.kindergarten", new { companyGuid = CompanyGuid, action = "profile" }, null, reconcileRead);
+   var current = await AlmanacApiClient.SendAsync(_user, "almanac.kindergarten", new { companyGuid = CompanyGuid, action = "profile" }, null, reconcileRead);
    KindergartenContract.ValidateProfile(current);
    // Period rows come from a different source for each institution type. A type change therefore
    // drops them.
