@@ -30,33 +30,33 @@ using Windows.UI.ViewManagement;
 /// Институциски backup,replay и restore.</summary>
 internal sealed class InstitutionBackupService
 {
-    private User cul;
-    private User_Connection cum;
+    private User _user;
+    private User_Connection _school;
     /// <summary>InstitutionBackupService(user, school)
     ///Гради InstitutionBackupService со зависности.</summary>
     public InstitutionBackupService(User user,
         User_Connection school)
     {
-        cul = user;
-        cum = school;
+        _user = user;
+        _school = school;
         // The institution id and role are read once here. Require compares later state against
         // these values.
-        _company = InstitutionId.Read(cum.Company_ID).WireValue;
-        _role = (int)cum.Role;
+        _company = InstitutionId.Read(_school.Company_ID).WireValue;
+        _role = (int)_school.Role;
     }
     private void Require(bool export = false)
     {
         // The current role must still be an administrator role and equal the role captured at
         // construction. A role change on the same connection therefore blocks every later call.
-        if ((!SchoolModuleAccess.IsAdministrator(cum.Role)) || ((int)cum.Role != _role))
+        if ((!SchoolModuleAccess.IsAdministrator(_school.Role)) || ((int)_school.Role != _role))
         {
             throw new DesktopAccessException();
         }
-        DesktopAccessPolicy.Require(cum.Role,
+        DesktopAccessPolicy.Require(_school.Role,
          "governance");
-        SensitiveDataAccess.RequireAll(cum.Role,
+        SensitiveDataAccess.RequireAll(_school.Role,
          export ? SensitiveDataAccess.Operation.Export : SensitiveDataAccess.Operation.Read);
-        AlmanacIdentityContract.RequireSameInstitution(cum.Company_ID,
+        AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID,
          _company);
     }
     /// <summary>
@@ -72,7 +72,7 @@ internal sealed class InstitutionBackupService
     {
         get
         {
-            return WriteRecovery.PendingId(WriteRecovery.Scope(cul.Username,
+            return WriteRecovery.PendingId(WriteRecovery.Scope(_user.Username,
              "almanac.backups",
              new JObject() { ["companyGuid"] = _company }));
         }
@@ -86,7 +86,7 @@ internal sealed class InstitutionBackupService
         this.Require(action is "create" or "download" or "restore");
         if (action == "restore")
         {
-            SensitiveDataAccess.RequireAll(cum.Role,
+            SensitiveDataAccess.RequireAll(_school.Role,
              SensitiveDataAccess.Operation.Write);
         }
         // The caller's fields are cloned before the identity fields are written, so the caller's
@@ -94,15 +94,15 @@ internal sealed class InstitutionBackupService
         JObject payload = fields is null ? new JObject() : (JObject)fields.DeepClone();
         payload["companyGuid"] = _company;
         payload["action"] = action;
-        payload["expectedActorUserId"] = cul.ID;
+        payload["expectedActorUserId"] = _user.ID;
         payload["expectedActorRole"] = _role;
-        JObject response = await AlmanacApiClient.SendAsync(cul,
+        JObject response = await AlmanacApiClient.SendAsync(_user,
          "almanac.backups",
          payload);
         // Access is checked a second time after the await, so a role change during the call still
         // stops the result. The echoed actor must match the one sent.
         this.Require(action is "create" or "download" or "restore");
-        if ((response.Value<int>("actorUserId") != cul.ID) || (response.Value<int>("actorRole") != _role))
+        if ((response.Value<int>("actorUserId") != _user.ID) || (response.Value<int>("actorRole") != _role))
         {
             throw new DesktopAccessException();
         }
