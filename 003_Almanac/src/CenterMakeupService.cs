@@ -14,7 +14,7 @@ namespace Almanac
     /// </summary>
     internal sealed class CenterMakeupService
     {
-        private User css; private User_Connection cst;
+        private User _user; private User_Connection _school;
         private readonly KindergartenService _api;
         private readonly int _actor;
         private readonly User_Role _role;
@@ -25,13 +25,13 @@ namespace Almanac
 
         public CenterMakeupService(User user, User_Connection school)
         {
-            css = user;
-            cst = school;
-            _api = new KindergartenService(css, cst);
-            _actor = css.ID;
-            _role = cst.Role;
-            _company = cst.Company_ID;
-            _username = css.Username;
+            _user = user;
+            _school = school;
+            _api = new KindergartenService(_user, _school);
+            _actor = _user.ID;
+            _role = _school.Role;
+            _company = _school.Company_ID;
+            _username = _user.Username;
             _active = true;
         }
 
@@ -46,11 +46,11 @@ namespace Almanac
             // The identity, role and username captured at construction are compared against the
             // live user and connection objects, so a sign-out, user switch or role change after
             // construction makes every later call throw.
-            if (!_active || css.ID != _actor || cst.Role != _role ||
-                !string.Equals(css.Username, _username, StringComparison.OrdinalIgnoreCase) ||
+            if (!_active || _user.ID != _actor || _school.Role != _role ||
+                !string.Equals(_user.Username, _username, StringComparison.OrdinalIgnoreCase) ||
                 _role is not (User_Role.Owner or User_Role.Direktor or User_Role.Manager))
                 throw new DesktopAccessException();
-            AlmanacIdentityContract.RequireSameInstitution(_company, cst.Company_ID);
+            AlmanacIdentityContract.RequireSameInstitution(_company, _school.Company_ID);
             DesktopAccessPolicy.Require(_role, "governance");
         }
 
