@@ -6,9 +6,9 @@ using Newtonsoft.Json.Linq;
 namespace Almanac
 {
     internal sealed class CenterPayerService {
-        private root.User csx;private root.User_Connection csy;private readonly KindergartenService _api;private readonly int _actor;private readonly root.User_Role _role;private readonly string _company;private readonly string _username;private bool _active;private int _epoch;
+        private root.User _user;private root.User_Connection _school;private readonly KindergartenService _api;private readonly int _actor;private readonly root.User_Role _role;private readonly string _company;private readonly string _username;private bool _active;private int _epoch;
         public CenterPayerService(root.User user,root.User_Connection school){
-            csx=user;csy=school;_api=new KindergartenService(csx,csy);_actor=csx.ID;_role=csy.Role;_company=csy.Company_ID;_username=csx.Username;_active=true;
+            _user=user;_school=school;_api=new KindergartenService(_user,_school);_actor=_user.ID;_role=_school.Role;_company=_school.Company_ID;_username=_user.Username;_active=true;
         }
         /// <summary>
         /// Once called, this service refuses all further requests.
@@ -18,8 +18,8 @@ namespace Almanac
             // Identity, role and username are compared against the values captured at
             // construction, so a user or school object changed after creation blocks every call;
             // only Manager, Owner and Direktor pass.
-            if(!_active||csx.ID!=_actor||csy.Role!=_role||!string.Equals(csx.Username,_username,StringComparison.OrdinalIgnoreCase)||!(_role==root.User_Role.Manager||_role==root.User_Role.Owner||_role==root.User_Role.Direktor))throw new DesktopAccessException();
-            AlmanacIdentityContract.RequireSameInstitution(_company,csy.Company_ID);DesktopAccessPolicy.Require(_role,"finance");SensitiveDataAccess.Require(_role,"financial",SensitiveDataAccess.Operation.Read);
+            if(!_active||_user.ID!=_actor||_school.Role!=_role||!string.Equals(_user.Username,_username,StringComparison.OrdinalIgnoreCase)||!(_role==root.User_Role.Manager||_role==root.User_Role.Owner||_role==root.User_Role.Direktor))throw new DesktopAccessException();
+            AlmanacIdentityContract.RequireSameInstitution(_company,_school.Company_ID);DesktopAccessPolicy.Require(_role,"finance");SensitiveDataAccess.Require(_role,"financial",SensitiveDataAccess.Operation.Read);
         }
         JObject Request(string action){Require();return new JObject{["companyGuid"]=InstitutionId.Read(_company).WireValue,["action"]=action,["expectedActorUserId"]=_actor,["expectedActorRole"]=(int)_role};}
         /// <summary>
