@@ -1178,25 +1178,25 @@ namespace Almanac
                         );
                         JObject i =
                             (JObject)token;
-                        long idv = N(
+                        long id = N(
                             i,
                             "id"
                         );
                         // Pages run in strictly descending id order, and every id stays below the
                         // cursor. beforeId 0 means the first page with no upper bound.
                         Check(
-                            idv < previous &&
+                            id < previous &&
                             (
                                 q.Value<long>(
                                     "beforeId"
                                 ) == 0 ||
-                                idv <
+                                id <
                                 q.Value<long>(
                                     "beforeId"
                                 )
                             )
                         );
-                        previous = idv;
+                        previous = id;
                         if (
                             action ==
                                 "center_price_page"
