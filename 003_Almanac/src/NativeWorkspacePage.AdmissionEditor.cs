@@ -58,9 +58,9 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				// guardianId unchanged.
 				var search=new TextBox{Header=T("Пребарај постојно дете (најмалку 3 знаци)"),MaxLength=100};form.Children.Insert(0,search);var results=new StackPanel{Spacing=6};form.Children.Insert(1,results);ActionButton(form,"Пребарај",new PortalSearch{Search=search,Results=results,Draft=new GuardianDraft{Scope=editor}}.Run);
 			}
-			var groupAges=await editor.SaAgeRanges();var startDate=(CalendarDatePicker)form.Inputs["start_date"];
+			var groupAges=await editor.GroupAgeRangesAsync();var startDate=(CalendarDatePicker)form.Inputs["start_date"];
 			var year=(ComboBox)form.Inputs["year"];var groupBox=(ComboBox)form.Inputs["group_id"];
-			schedule?.Connect(form,XamlRoot,ActualTheme,editor.SaSS);
+			schedule?.Connect(form,XamlRoot,ActualTheme,editor.ScheduleSlotsAsync);
 			var warningBrush=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.DarkOrange);var matchBrush=new Microsoft.UI.Xaml.Media.SolidColorBrush(Microsoft.UI.Colors.LimeGreen);
 			var refreshing=false;
 			year.SelectionChanged+=async(_,_)=>await RefreshDataAsync();
@@ -134,7 +134,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 		// A template snapshot that fails to parse is ignored. A valid one is offered only when no
 		// listed template carries contract_fields. Contract fields load at once when a template is
 		// already set.
-		if(kind=="contract"){var templates=Items(_listing,"templates").OfType<JObject>().ToList();JObject? snapshot=null;try{snapshot=JObject.Parse(values.Value<string>("template_snapshot")??"null");}catch{}if(snapshot!=null&&!templates.Any(t=>t["contract_fields"]!=null))templates.Add(snapshot);var template=form.Choice("template_id","Шаблон на договор",templates.Select(t=>(t["id"]!.ToString(),t.Value<string>("name")+" · v"+t["revision"])),values.Value<string>("template_id")??"",true);custom=new NativeForm(_language,null);editor.custom=custom;form.Children.Add(custom);template.SelectionChanged+=async(_,_)=>await editor.DocumentSaveAsync();if(form.Value("template_id")!="")await editor.DocumentSaveAsync();
+		if(kind=="contract"){var templates=Items(_listing,"templates").OfType<JObject>().ToList();JObject? snapshot=null;try{snapshot=JObject.Parse(values.Value<string>("template_snapshot")??"null");}catch{}if(snapshot!=null&&!templates.Any(t=>t["contract_fields"]!=null))templates.Add(snapshot);var template=form.Choice("template_id","Шаблон на договор",templates.Select(t=>(t["id"]!.ToString(),t.Value<string>("name")+" · v"+t["revision"])),values.Value<string>("template_id")??"",true);custom=new NativeForm(_language,null);editor.custom=custom;form.Children.Add(custom);template.SelectionChanged+=async(_,_)=>await editor.ApplyTemplateAsync();if(form.Value("template_id")!="")await editor.ApplyTemplateAsync();
 		}
 		// Typing in terms clears its Tag unless the change came from generation. Terms stay
 		// read-only unless the annex type tag is "custom".

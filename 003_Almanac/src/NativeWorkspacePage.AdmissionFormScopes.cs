@@ -241,7 +241,7 @@ public sealed partial class NativeWorkspacePage
             Template!.IsEnabled = false;
             try
             {
-                await Scope.DocumentSaveAsync();
+                await Scope.ApplyTemplateAsync();
             }
             catch (Exception ex)
             {

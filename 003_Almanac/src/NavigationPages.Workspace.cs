@@ -67,7 +67,7 @@ public sealed partial class NativeWorkspacePage
             form.Set("email", guardian?.Value<string>("email") ?? "");
         }
 
-        internal async Task<(DayOfWeek Day, TimeOnly Start, TimeOnly End)[]> SaSS()
+        internal async Task<(DayOfWeek Day, TimeOnly Start, TimeOnly End)[]> ScheduleSlotsAsync()
         {
             string group = form.Value("group_id"), year = form.Value("year");
             if (group.Length == 0) throw new InvalidOperationException(page.T("Изберете група."));
@@ -84,7 +84,7 @@ public sealed partial class NativeWorkspacePage
             return slots.OrderBy(slot => ((int)slot.Day + 6) % 7).ThenBy(slot => slot.Start).ThenBy(slot => slot.End).ToArray();
         }
 
-        internal async Task<Dictionary<string, (int Min, int Max)>> SaAgeRanges()
+        internal async Task<Dictionary<string, (int Min, int Max)>> GroupAgeRangesAsync()
         {
             Dictionary<string, (int Min, int Max)> ranges = [];
             foreach (JObject g in await page._service.ReadAllAsync("ec_groups"))
@@ -92,7 +92,7 @@ public sealed partial class NativeWorkspacePage
             return ranges;
         }
 
-        internal async Task DocumentSaveAsync()
+        internal async Task ApplyTemplateAsync()
         {
             string templateId = form.Value("template_id"); if (string.IsNullOrEmpty(templateId)) return;
             var template = await page._service.PortalAsync("admission_template_get", new JObject { ["id"] = long.Parse(templateId) });
