@@ -293,7 +293,7 @@ internal sealed class PrivacyRequestService
                 result["hasMore"] is JValue { Type: JTokenType.Boolean } &&
                 AlmanacValues.TryWireDate(RequiredString(result, "date", uncertain), out _) &&
                 result["items"] is JArray items && items.Count <= 25, uncertain);
-            var out0 = new JArray(); var ids = new HashSet<long>();
+            var itemsOut = new JArray(); var ids = new HashSet<long>();
             foreach (var item in (JArray)result["items"]!)
             {
                 Same(item is JObject row && ids.Add(RequiredInteger(row["id"], uncertain)), uncertain);
@@ -302,9 +302,9 @@ internal sealed class PrivacyRequestService
                 {
                     Same(RequiredString(o, "kind", uncertain) == request.Value<string>("subjectKind"), uncertain);
                     RequiredString(o, "name", uncertain);
-                    out0.Add(Pick(o, ["id", "name", "kind"]));
+                    itemsOut.Add(Pick(o, ["id", "name", "kind"]));
                 }
-                else if (action == "read") out0.Add(Row(o, false, uncertain));
+                else if (action == "read") itemsOut.Add(Row(o, false, uncertain));
                 else
                 {
                     Same(RequiredInteger(o["revision"], uncertain) <= int.MaxValue && RequiredInteger(o["actorId"], uncertain) <= int.MaxValue &&
@@ -322,12 +322,12 @@ internal sealed class PrivacyRequestService
                         policy.Value<int>("revision") == o.Value<int>("revision"), uncertain);
                     var e = Pick(o, ["id", "revision", "action", "actorId", "at"]);
                     e["record"] = policy;
-                    out0.Add(e);
+                    itemsOut.Add(e);
                 }
             }
             var resultOut = Pick(result, top.Concat(["page", "hasMore", "date"])
                 .Concat(action == "read" ? ["canWrite"] : action == "options" ? ["subjectKind", "search"] : ["id"]));
-            resultOut["items"] = out0;
+            resultOut["items"] = itemsOut;
             if (action == "read")
             {
                 Same(result["canWrite"] is JValue { Type: JTokenType.Boolean } &&
