@@ -78,7 +78,7 @@ namespace Almanac
             // Any mode other than "taxable" or "exempt" falls through to the unregistered-for-VAT
             // wording.
             title.Add(Paragraph(Text("Даночна основа") + ": " + Text(tax.Value<string>("mode") == "taxable" ? "Оданочиво" : tax.Value<string>("mode") == "exempt" ? "Ослободено со основа" : "Нерегистриран за ДДВ со основа")
-                          + " · " + ((decimal)tax.Value<int>("rateBps") / 100m).ToString("0.00", AlmanacValues.Culture(language)) + "%", false));
+                          + " · " + (tax.Value<int>("rateBps") / 100m).ToString("0.00", AlmanacValues.Culture(language)) + "%", false));
             title.Add(Paragraph(Text("Референца на даночна основа") + ": " + tax.Value<string>("basisReference"), false));
             title.Add(Paragraph(Text(credit ? "Кредитниот документ не е фискална сметка." : "Фактурата не е фискална сметка."), false));
             return new JObject{ ["title"]=Text(credit ? "Кредитен документ" : "Фактура") + " " + invoice.Value<string>("number"), ["blocks"]=title };
@@ -159,7 +159,7 @@ namespace Almanac
             string Text(string text) => KindergartenService.Translate(text, language);
             // Report totals are integer minor units, so dividing by 100 gives the display amount:
             // 123456 prints as 1234.56 in the language's number format, with " MKD" appended.
-            string Amount(long minor) => ((decimal)minor / 100m).ToString("0.00", AlmanacValues.Culture(language)) + " MKD";
+            string Amount(long minor) => (minor / 100m).ToString("0.00", AlmanacValues.Culture(language)) + " MKD";
         }
         internal static JObject Cell(string text, bool bold = false)
             => new JObject { ["runs"]=new JArray(new JObject { ["text"]=text, ["bold"]=bold, ["size"]=10 }) };

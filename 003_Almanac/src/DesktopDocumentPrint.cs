@@ -255,7 +255,7 @@ namespace Almanac
                     float sizeSum = widths.Sum();
                     for (int index = 0; index < tableColumns; index++)
                     {
-                        widths[index] = (float)(bounds.Width * widths[index] / sizeSum);
+                        widths[index] = bounds.Width * widths[index] / sizeSum;
                     }
 
                     float ColumnWidth(int first, int count) => widths.Skip(first).Take(count).Sum();

@@ -13,7 +13,7 @@ public static class KindergartenMainRegisterPrint
     {
         // Register numbers sort numerically within a book, so 9 comes before 10; a number that
         // does not parse goes after all numeric ones and is then ordered as text.
-        var rows = ((IEnumerable<object?>)packet["records"]!).OfType<JObject>()
+        var rows = packet["records"]!.OfType<JObject>()
             .Where(r => r.Value<string>("module") == "children" && r["fields"]?.Value<string>("year") == packet.Value<string>("year"))
             .OrderBy(r => r["fields"]?["register_book"]?.ToString())
             .ThenBy(r => long.TryParse(r["fields"]?["register_number"]?.ToString(), out var n) ? n : long.MaxValue)

@@ -234,13 +234,13 @@ public sealed partial class KindergartenPortalPage : Page
         // Captured so that link and unlink can later check that the options they act on are still
         // the ones on screen.
         JObject snapshot = _data!;
-        ComboBox user = Choice(users.Select(x => (((JToken)x["id"]!).ToString(), $"{x["name"]} ({x["username"]}) · #{x["id"]}")));
+        ComboBox user = Choice(users.Select(x => (x["id"]!.ToString(), $"{x["name"]} ({x["username"]}) · #{x["id"]}")));
         user.Header = T("Одобрен XNet профил", "Approved XNet profile", "Profil XNet aprobat");
         ComboBox entity = Choice([]);
         entity.Header = T("Запис за кадар / старател", "Staff / guardian record", "Înregistrare personal / tutore");
         // Role 23 maps to staff records and 25 to guardian records; any other role yields "",
         // which matches no entity kind, so the record list stays empty.
-        string Kind() => users.FirstOrDefault(x => ((JToken)x["id"]!).ToString() == Selected(user))?["role"]?.Value<int>() switch { 23 => "staff", 25 => "guardian", _ => "" };
+        string Kind() => users.FirstOrDefault(x => x["id"]!.ToString() == Selected(user))?["role"]?.Value<int>() switch { 23 => "staff", 25 => "guardian", _ => "" };
         user.SelectionChanged += (_, _) =>
         {
             entity.Items.Clear();
@@ -248,7 +248,7 @@ public sealed partial class KindergartenPortalPage : Page
             // inactive link to it belongs to another user. An inactive link for the selected user
             // does not hide the record, so that user can be linked again.
             foreach (JObject x in entities.Where(x =>
-                x.Value<string>("kind") == Kind() && !links.Any(l => l.Value<string>("kind") == Kind() && ((JToken)l["recordId"]!).ToString() == x["id"]!.ToString() && (l.Value<bool>("active") || ((JToken)l["userId"]!).ToString() != Selected(user)))))
+                x.Value<string>("kind") == Kind() && !links.Any(l => l.Value<string>("kind") == Kind() && l["recordId"]!.ToString() == x["id"]!.ToString() && (l.Value<bool>("active") || l["userId"]!.ToString() != Selected(user)))))
                 entity.Items.Add(new ComboBoxItem { Content = $"{x["name"]} · #{x["id"]}", Tag = x["id"]!.ToString() });
         };
         _rows.Children.Add(user);

@@ -83,7 +83,7 @@ internal static class SchoolPortalContract
                 foreach (var field in fields.Split(' ')) { var value = source[field]; if (value == null) continue;
                     // Only scalar values pass, so nested objects or arrays in a row reject the
                     // whole reply. Strings are capped at the schema's textMaxLength.
-                    Require(value.Type is JTokenType.String or JTokenType.Integer or JTokenType.Float or JTokenType.Boolean or JTokenType.Null); Require(value.Type!=JTokenType.String || value.Value<string>().Length<=((JToken)PublicResponsePrivacy.Schema.Value).Value<int>("textMaxLength"));
+                    Require(value.Type is JTokenType.String or JTokenType.Integer or JTokenType.Float or JTokenType.Boolean or JTokenType.Null); Require(value.Type!=JTokenType.String || value.Value<string>().Length<=PublicResponsePrivacy.Schema.Value.Value<int>("textMaxLength"));
                     row[field] = field == "choices_json" ? PublicResponsePrivacy.Choices(value, uncertain) : value.DeepClone(); }
                 copied.Add(row);
             }

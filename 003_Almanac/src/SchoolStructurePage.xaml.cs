@@ -537,7 +537,7 @@ public sealed partial class SchoolStructurePage : Page
                 // The enrolment action is re-sent only when the fresh read does not already show
                 // the student in the continuation's class. This makes resuming repeatable without
                 // enrolling twice.
-                if (!current.Students.Any(s => s.ID == continuation.StudentId && (long?)s.Class_ID == continuation.ClassId))
+                if (!current.Students.Any(s => s.ID == continuation.StudentId && s.Class_ID == continuation.ClassId))
                     await _service.SaveAsync(new Almanac_Structure_Data_In { Action = continuation.Action, Academic_Year_ID = (int)continuation.YearId, Class_ID = (int)continuation.ClassId, Student_ID = (int)continuation.StudentId });
                 // The continuation is cleared only after the enrolment is confirmed or re-sent. A
                 // failure before this line leaves it in place for the next attempt.

@@ -76,7 +76,7 @@ public sealed class RecordTable:ListView{
  _search=new TextBox{PlaceholderText=T("Пребарај во табелата"),Text=_query,MaxWidth=360,HorizontalAlignment=HorizontalAlignment.Left,MinWidth=160};AutomationProperties.SetName(_search,T("Пребарај во табелата"));
  _search.TextChanged+=(_,_)=>{_query=_search.Text;ApplyView();};toolbar.Children.Add(_search);
  _count=new TextBlock{VerticalAlignment=VerticalAlignment.Center};Grid.SetColumn(_count,1);toolbar.Children.Add(_count);
- _headings=new Grid{Padding=new Thickness(12,0,12,0),MinWidth=names.Length*100,Style=(Style)(object)global::Microsoft.UI.Xaml.Application.Current.Resources["AlmanacTableHeaderStyle"]};TableRowPresenter.AddColumns(_headings,names.Length,Weights);
+ _headings=new Grid{Padding=new Thickness(12,0,12,0),MinWidth=names.Length*100,Style=(Style)global::Microsoft.UI.Xaml.Application.Current.Resources["AlmanacTableHeaderStyle"]};TableRowPresenter.AddColumns(_headings,names.Length,Weights);
  // Clicking the sorted column again flips the direction; clicking another column sorts it
  // ascending.
  for(int i=0;i<names.Length;i++){int index=i;var heading=new Button{Content=T(names[i])+SortArrow(i),HorizontalAlignment=HorizontalAlignment.Stretch,HorizontalContentAlignment=HorizontalAlignment.Left,Padding=new Thickness(8,10,8,10),Background=new SolidColorBrush(Microsoft.UI.Colors.Transparent),BorderThickness=new Thickness(0),CornerRadius=new CornerRadius(0),FontWeight=FontWeights.SemiBold};AutomationProperties.SetName(heading,T("Подреди по")+" "+T(names[i]));heading.Click+=(_,_)=>{_descending=_sortColumn==index&&!_descending;_sortColumn=index;ApplyView();UpdateSortHeadings();};Grid.SetColumn(heading,i);_headings.Children.Add(heading);}
