@@ -231,7 +231,7 @@ internal static class AlmanacIdentityContract
                 if (action == "read" && String(request, "module") is { } module && result["items"] is JArray rows) ValidateRows(scope, module, rows);
                 if (action == "references" && result["references"] is JObject references)
                     foreach (var property in references.Properties())
-                        if (property.Value is JArray references2) ValidateRows(scope, property.Name, references2);
+                        if (property.Value is JArray referenceRows) ValidateRows(scope, property.Name, referenceRows);
                 if (action is "years" or "periods" && result["items"] is JArray periods)
                 {
                     if (periods.Any(p => p is not JObject)) throw new AlmanacIdentityException(false);

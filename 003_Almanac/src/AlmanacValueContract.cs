@@ -132,12 +132,12 @@ internal static partial class AlmanacValues
    private static string InputDigits(string text)
    {
       var builder = new System.Text.StringBuilder();
-      foreach (var c0 in text.Trim())
+      foreach (var c in text.Trim())
       {
-         var digit = CharUnicodeInfo.GetDecimalDigitValue(c0);
+         var digit = CharUnicodeInfo.GetDecimalDigitValue(c);
          // Any Unicode decimal digit becomes its ASCII form, and a comma or the Arabic decimal
          // separator becomes a point, so "١٢,٥" reads as "12.5".
-         builder.Append(digit >= 0 ? (char)('0' + digit) : (c0 is ',' or '\u066B' ? '.' : c0));
+         builder.Append(digit >= 0 ? (char)('0' + digit) : (c is ',' or '\u066B' ? '.' : c));
       }
       return builder.ToString();
    }

@@ -308,11 +308,11 @@ namespace Almanac
                             room = bounds.Bottom - y;
                         }
 
-                        float value_ = Math.Min(offsets[^1], offset + room);
+                        float fallbackEnd = Math.Min(offsets[^1], offset + room);
                         // The slice ends at the last row boundary that fits in the room. If none
                         // fits, it ends at the page bottom or the table end, which splits a tall
                         // row across pages.
-                        float end = offsets.Where(value => value > offset + 0.1f && value <= offset + room).DefaultIfEmpty(value_).Max();
+                        float end = offsets.Where(value => value > offset + 0.1f && value <= offset + room).DefaultIfEmpty(fallbackEnd).Max();
                         foreach ((Newtonsoft.Json.Linq.JObject cell, int top, int column, int span, int width, List<Line> lines) in measured)
                         {
                             float topY = offsets[top];

@@ -67,8 +67,8 @@ public static class KindergartenStatisticsPrint
             {
                 // Each first-axis value is split into male and female columns. Annexes 12 and 13
                 // list only three qualifications, while 12a and 13a list eight.
-                foreach (string first_ in axes[0] == "community" ? new[] { "mk", "sq", "tr", "vl", "sr", "rom", "bs", "other" } : annexKey is "12" or "13" ? new[] { "ВСС", "ВШС", "ССС" } : new[] { "ВСС", "ВШС", "ССС", "НСС", "ВКВ", "КВ", "ПКВ", "НКВ" })
-                    foreach (string sex in new[] { "male", "female" }) columns.Add([first_, sex]);
+                foreach (string firstValue in axes[0] == "community" ? new[] { "mk", "sq", "tr", "vl", "sr", "rom", "bs", "other" } : annexKey is "12" or "13" ? new[] { "ВСС", "ВШС", "ССС" } : new[] { "ВСС", "ВШС", "ССС", "НСС", "ВКВ", "КВ", "ПКВ", "НКВ" })
+                    foreach (string sex in new[] { "male", "female" }) columns.Add([firstValue, sex]);
             }
             else if (annexKey == "11")
             {
