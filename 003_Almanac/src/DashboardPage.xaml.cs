@@ -87,8 +87,7 @@ public sealed partial class DashboardPage : Page
         if (_loginResult == null) return;
 
         var user = _loginResult.User;
-        var displayName = BuildDisplayName(user);
-        ProfileNameText.Text = displayName;
+        ProfileNameText.Text = BuildDisplayName(user);
         // Accounts whose username starts with "google_" get no @login line, because the username
         // is an internal identifier; BuildDisplayName falls back to the e-mail for them instead.
         ProfileLoginText.Text = user == null || user.Username?.StartsWith("google_", StringComparison.OrdinalIgnoreCase) == true

@@ -50,8 +50,7 @@ namespace Almanac
                 {
                     content.Children.Add(new TextBlock { Text = T("Нема записи.") });
                 }
-                var result = await dialog.ShowAsync();
-                openNew = result == ContentDialogResult.Primary;
+                openNew = await dialog.ShowAsync() == ContentDialogResult.Primary;
             }
             catch (Exception ex)
             {

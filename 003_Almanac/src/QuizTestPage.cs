@@ -171,9 +171,8 @@ namespace Almanac {
 
         private void BindSaved(Almanac_Structure_Data_Out result) {
             if (_module == "admin_tests") {
-                var tests = result.Admin_Tests.OrderByDescending(item => item.ID)
+                SavedBox.ItemsSource = result.Admin_Tests.OrderByDescending(item => item.ID)
                     .Select(item => new ChoiceItem(item, item.Title)).ToList();
-                SavedBox.ItemsSource = tests;
                 SessionsList.ItemsSource = result.Admin_Test_Sessions
                     .OrderByDescending(item => item.Created_At)
                     .Select(item => new TableRow(item.Created_At ?? "",
@@ -182,9 +181,8 @@ namespace Almanac {
                     .ToList();
                 return;
             }
-            var quizzes = result.Teacher_Quizzes.OrderByDescending(item => item.ID)
+            SavedBox.ItemsSource = result.Teacher_Quizzes.OrderByDescending(item => item.ID)
                 .Select(item => new ChoiceItem(item, item.Title)).ToList();
-            SavedBox.ItemsSource = quizzes;
             SessionsList.ItemsSource = result.Quiz_Sessions.OrderByDescending(item => item.Created_At)
                 .Select(item => new TableRow(item.Created_At ?? "",
                     string.Create(AlmanacValues.Culture(_language), $"{item.Score_Percent:0.##}%"),

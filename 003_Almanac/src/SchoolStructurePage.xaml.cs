@@ -395,8 +395,7 @@ public sealed partial class SchoolStructurePage : Page
             var schoolClass = _data.Classes.FirstOrDefault(item => item.Academic_Year_ID == year.ID && item.Grade_Level == grade && string.Equals(item.Section, section, StringComparison.OrdinalIgnoreCase));
             if (schoolClass is not null) await AssignMandatorySubjectsAsync(schoolClass);
             // Re-read after assigning subjects so the lists reflect every link that was added.
-            data = await _service.ReadAsync();
-            _data = data; BuildEditor(); BindRecords();
+            _data = await _service.ReadAsync(); BuildEditor(); BindRecords();
             ShowStatus(T("Паралелката е зачувана."), false);
         }
         finally { SetBusy(false); }
@@ -576,8 +575,7 @@ public sealed partial class SchoolStructurePage : Page
             // marks them as the primary contact.
             if (saveData.Saved_ID is not > 0) throw new InvalidOperationException(T("Родителот не е зачуван."));
             await _service.SaveAsync(new Almanac_Structure_Data_In { Action = "link_guardian", Student_ID = student.ID, Guardian_ID = saveData.Saved_ID, Relationship = Value("relationship"), Primary_Contact = true });
-            var data = await _service.ReadAsync();
-            _data = data; BuildEditor(); BindRecords();
+            _data = await _service.ReadAsync(); BuildEditor(); BindRecords();
             ShowStatus(T("Родителот е зачуван и поврзан."), false);
         }
         finally { SetBusy(false); }
