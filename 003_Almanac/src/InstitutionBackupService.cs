@@ -128,7 +128,7 @@ internal sealed class InstitutionBackupService
         if ((d["expectedActorUserId"] is null) || (d["expectedActorUserId"]!.Type != JTokenType.Integer) || d.Value<long>("expectedActorUserId") is < 1 or > int.MaxValue || (d["expectedActorRole"] is null) || (d["expectedActorRole"]!.Type != JTokenType.Integer) || (d.Value<int>("expectedActorRole") is not (1 or 2 or 3))) { throw new AlmanacValueException(false); }
         // A download offset must fall inside the size cap and sit on a chunk boundary. For
         // example, 3145728 is accepted and 3145729 is rejected.
-        if (action == "download" && ((d["offset"] is null) || (d["offset"]!.Type != JTokenType.Integer) || d.Value<long>("offset") is < 0 or >= 512L * 1024 * 1024 || d.Value<long>("offset") % (1024 * 1024) != 0)) { throw new AlmanacValueException(false); }
+        if (action == "download" && ((d["offset"] is null) || (d["offset"]!.Type != JTokenType.Integer) || d.Value<long>("offset") is < 0 or >= MaxBytes || d.Value<long>("offset") % ChunkBytes != 0)) { throw new AlmanacValueException(false); }
         if (action == "restore")
         {
             GuidValue("targetId");
@@ -219,7 +219,7 @@ internal sealed class InstitutionBackupService
             Integer(j,
              "bytes",
              phase == "completed" ? 37 : 0,
-             512L * 1024 * 1024);
+             MaxBytes);
             OneHash(j,
              "sha256",
              phase != "completed");
@@ -273,7 +273,7 @@ internal sealed class InstitutionBackupService
                 Integer(j,
                  "fileBytes",
                  0,
-                 512L * 1024 * 1024);
+                 MaxBytes);
             }
             if (j["filesRestored"] is not null)
             {
@@ -452,7 +452,7 @@ internal sealed class InstitutionBackupService
                 // 1398104 characters.
                 byte[] chunk = Convert.FromBase64String(Text(content,
                  "data",
-                 (1024 * 1024 + 2) / 3 * 4));
+                 (ChunkBytes + 2) / 3 * 4));
                 // Every chunk except the last must be exactly ChunkBytes and none may be empty.
                 // For example, with a total of 2621440 bytes, the chunk at offset 2097152 must be
                 // 524288 bytes. "done" must be true exactly when this chunk reaches the total.
