@@ -100,7 +100,7 @@ internal static class AlmanacIdentityContract
                         // Operation types 310 and 311 on feedback tickets and filters are the only
                         // requests that may carry a per-user scope value instead of an institution
                         // GUID; every other GUID must parse as an institution.
-                        var personalScope = type is { Type: JTokenType.Integer } && (name, root.Value<int>("Operation_Type")) is ("Feedback_Ticket", 310) or ("Feedback_Filter", 311);
+                        var personalScope = type is { Type: JTokenType.Integer } && (name, root.Value<int>("Operation_Type")) is ("Feedback_Ticket", (int)global::root.Operation_Type.Feedback_Ticket_Create) or ("Feedback_Filter", (int)global::root.Operation_Type.Feedback_Ticket_List);
                         // The GUID parse is skipped only when the operation type matches, a
                         // positive user id is supplied, the context key is the main-user key, and
                         // the GUID equals that user's personal scope.

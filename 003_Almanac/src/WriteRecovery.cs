@@ -48,7 +48,7 @@ internal static class WriteRecovery
         "almanac.kindergarten" => !Reads.Contains(data.Value<string>("action") ?? ""),
         "almanac.portal.workspace" => !(data.Value<string>("action") ?? "").StartsWith("read", StringComparison.Ordinal),
         "almanac.school.data" => !(data.Value<string>("action") ?? "").StartsWith("read", StringComparison.Ordinal),
-        "root.data" => data["request"]?.Value<int>("Operation_Type") is not (311 or 312),
+        "root.data" => data["request"]?.Value<int>("Operation_Type") is not ((int)Operation_Type.Feedback_Ticket_List or (int)Operation_Type.Feedback_Ticket_Get),
         "almanac.portal.save" or "almanac.identity.link" or "almanac.school.connection.request" or "user.update" or "user.profile-picture.update" => true,
         _ => false,
     };
@@ -91,8 +91,8 @@ internal static class WriteRecovery
             "root.data" => data["request"]?.Value<int>("Operation_Type") switch
             {
                 140 => "creation",
-                81 => "settings",
-                315 => "receipt:" + IdentifierNumber.Read(data["request"]?["Feedback_Ticket"]?["TicketId"], false),
+                (int)Operation_Type.Update_Company => "settings",
+                (int)Operation_Type.Feedback_Ticket_Message_List_Read => "receipt:" + IdentifierNumber.Read(data["request"]?["Feedback_Ticket"]?["TicketId"], false),
                 _ => "feedback",
             },
             "almanac.kindergarten" => "kg:" + (action switch
