@@ -9,7 +9,7 @@ namespace Almanac;
 public sealed class SchoolService
 {
     const int CreateNewCompany = 140;
-    const int UpdateCompanyData = 81;
+    const int UpdateCompanyData = (int)Operation_Type.Update_Company;
 
     /// <summary>
     /// A pending request id for the same user and function means an earlier create may have
