@@ -20,12 +20,11 @@ namespace Almanac
                 ["page"] = _page,
                 ["periodId"] = _complaintPeriodId
             });
-            ComboBox periodBox = new ComboBox
+            view.periods = new ComboBox
             {
                 Header = T("Период")
             };
-            periodBox.MinWidth = 240.0;
-            view.periods = periodBox;
+            view.periods.MinWidth = 240.0;
             view.periods.Items.Add(new ComboBoxItem
             {
                 Content = T("Сите периоди"),
@@ -42,8 +41,7 @@ namespace Almanac
             _records.Children.Add(view.periods);
             if (!Admin && !_listing.Value<bool>("canManage"))
             {
-                bool? canCreate = _listing.Value<bool?>("canCreate");
-                if (canCreate != false)
+                if (_listing.Value<bool?>("canCreate") != false)
                     ActionButton(_tools, "Нова поплака", view.NewComplaintAsync);
             }
             foreach (JObject item in Items(_listing, "items").OfType<JObject>())
@@ -84,11 +82,10 @@ namespace Almanac
             bool loadingActive;
             if (!_loading.IsActive)
             {
-                ProgressRing homeLoading = _homeLoading;
-                if (homeLoading == null)
+                if (_homeLoading == null)
                     loadingActive = false;
                 else
-                    loadingActive = homeLoading.IsActive;
+                    loadingActive = _homeLoading.IsActive;
             }
             else
             {
@@ -168,12 +165,11 @@ namespace Almanac
                 periods = Items(await _service.PortalAsync("years", null), "items");
             else
                 periods = new JArray();
-            ComboBox periodBox = new ComboBox
+            home.period = new ComboBox
             {
                 Header = T(Center ? "Период" : "Воспитна година")
             };
-            periodBox.MinWidth = 280.0;
-            home.period = periodBox;
+            home.period.MinWidth = 280.0;
             home.period.Items.Add(new ComboBoxItem
             {
                 Content = T("Сите периоди"),
@@ -209,7 +205,7 @@ namespace Almanac
             if (home.listingError != null)
                 Error(home.listingError);
             home.today = AlmanacValues.WireDate(AlmanacValues.Today);
-            List<JObject> list = home.Filter("enrollments", home.IsCurrentEnrollment);
+            List<JObject> currentEnrollments = home.Filter("enrollments", home.IsCurrentEnrollment);
             home.todayTerms = home.Filter("terms", home.IsTodayActive);
             home.bookings = (home.todayTerms == null) ? null : home.Filter("bookings", home.IsBookedToday);
             home.cards = new FlowPanel
@@ -220,7 +216,7 @@ namespace Almanac
             home.AddCard("Вкупно деца", "children", home.sources["children"], null, Center ? "kg_ec_children" : null);
             home.AddCard(Center ? "Наставници" : "Вработени", "staff", home.sources["staff"], null, Center ? "kg_ec_staff" : null);
             home.AddCard(Center ? "Родители / старатели" : "Записи за родители", "guardians", home.sources["guardians"], null, Center ? "kg_ec_guardians" : null);
-            home.AddCard("Активни деца", "children", home.ChildrenOf(list), null, null);
+            home.AddCard("Активни деца", "children", home.ChildrenOf(currentEnrollments), null, null);
             home.AddCard("На чекање", "children", home.ChildrenOf(home.Filter("enrollments", home.IsWaiting)), null, null);
             home.AddCard(Center ? "Групи по период" : "Групи", "groups", home.sources["groups"], null, Center ? "kg_ec_groups" : null);
             if (_year != "")
@@ -229,7 +225,7 @@ namespace Almanac
                 long capacity = 0L;
                 long availableSpaces = 0L;
                 bool capacityUnknown = home.sources["groups"] == null;
-                bool availabilityUnknown = capacityUnknown || list == null;
+                bool availabilityUnknown = capacityUnknown || currentEnrollments == null;
                 foreach (JObject group in home.sources["groups"] ?? new List<JObject>())
                 {
                     GroupEntryMatch groupScope = new GroupEntryMatch { scope = home, group = group };
@@ -241,7 +237,7 @@ namespace Almanac
                     }
                     capacity += groupCapacity;
                     group["_metricAmount"] = groupCapacity;
-                    long groupFreeSpace = Math.Max(0L, groupCapacity - ((list == null) ? 0L : list.Where(groupScope.Matches).Select(home.EntryChildId).Distinct().Count()));
+                    long groupFreeSpace = Math.Max(0L, groupCapacity - ((currentEnrollments == null) ? 0L : currentEnrollments.Where(groupScope.Matches).Select(home.EntryChildId).Distinct().Count()));
                     availableSpaces += groupFreeSpace;
                     if (groupFreeSpace <= 0L)
                         continue;
@@ -249,7 +245,7 @@ namespace Almanac
                     metricGroup["_metricAmount"] = groupFreeSpace;
                     vacancies.Add(metricGroup);
                 }
-                if (list != null && list.Any(home.IsUngrouped))
+                if (currentEnrollments != null && currentEnrollments.Any(home.IsUngrouped))
                     availabilityUnknown = true;
                 home.AddCard("Капацитет", "groups", capacityUnknown ? null : home.sources["groups"], capacity, null);
                 home.AddCard("Слободни места", "groups", availabilityUnknown ? null : vacancies, availableSpaces, null);
@@ -284,7 +280,7 @@ namespace Almanac
                 "guardians",
                 "programs"
             };
-            CountsChanged?.Invoke(this, (IReadOnlyList<SchoolCount>)metricTypes.Select(home.CountOf).ToArray());
+            CountsChanged?.Invoke(this, metricTypes.Select(home.CountOf).ToArray());
             home.RefreshNavigation();
         }
     }
