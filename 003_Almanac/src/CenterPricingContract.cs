@@ -369,7 +369,7 @@ namespace Almanac
             N(
                 q,
                 "expectedActorUserId",
-                max: 2147483647
+                max: int.MaxValue
             );
             N(
                 q,
@@ -529,12 +529,12 @@ namespace Almanac
                 N(
                     r,
                     "actorUserId",
-                    max: 2147483647
+                    max: int.MaxValue
                 ) ==
                     N(
                         q,
                         "expectedActorUserId",
-                        max: 2147483647
+                        max: int.MaxValue
                     ) &&
                 N(
                     r,
@@ -592,13 +592,13 @@ namespace Almanac
         private static JObject Item(JObject p)
         {
             long id = N(p, "id");
-            N(p, "revision", max: 2147483647);
-            N(p, "createdBy", max: 2147483647);
+            N(p, "revision", max: int.MaxValue);
+            N(p, "createdBy", max: int.MaxValue);
             long approvedBy = N(
                 p,
                 "approvedBy",
                 0,
-                2147483647
+                int.MaxValue
             );
             string approvedAt = S(
                 p,
@@ -711,7 +711,7 @@ namespace Almanac
                 N(
                     p,
                     "revision",
-                    max: 2147483647
+                    max: int.MaxValue
                 );
                 Check(!B(p, "archived"));
                 string from = Date(p, "startDate", true);
@@ -748,7 +748,7 @@ namespace Almanac
                 N(
                     p,
                     "revision",
-                    max: 2147483647
+                    max: int.MaxValue
                 );
                 S(p, "name", 12000, true);
                 string state = S(p, "state", 16);
@@ -1222,12 +1222,12 @@ namespace Almanac
                             N(
                                 i,
                                 "revision",
-                                max: 2147483647
+                                max: int.MaxValue
                             );
                             N(
                                 i,
                                 "actorUserId",
-                                max: 2147483647
+                                max: int.MaxValue
                             );
                             N(
                                 i,
