@@ -358,7 +358,7 @@ internal sealed class AlmanacLifecycleService
         // The version must be exactly 64 hex digits.
         if (version is not { Length: 64 } || !version.All(Uri.IsHexDigit)) throw new AlmanacValueException(false);
         if (!AlmanacValues.TryCalendarDate(d.Value<string>("date"), out _)) throw new AlmanacValueException(false);
-        if (d.Value<int>("expectedActorRole") is not (1 or 2 or 3)) throw new AlmanacValueException(false);
+        if (d.Value<int>("expectedActorRole") is not ((int)root.User_Role.Owner or (int)root.User_Role.Direktor or (int)root.User_Role.Manager)) throw new AlmanacValueException(false);
         IdentifierNumber.Read(d["expectedActorUserId"], false, int.MaxValue);
         // Decision and reason are measured after trimming, so whitespace-only text fails; the
         // signed original may be empty but is limited to 12000 characters.

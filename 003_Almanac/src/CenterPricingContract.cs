@@ -449,7 +449,7 @@ namespace Almanac
                     q,
                     "expectedRevision",
                     0,
-                    2147483646
+                    int.MaxValue - 1
                 );
                 // A create has no id or revision yet. Every other command targets an existing item
                 // at a known revision.
@@ -463,7 +463,7 @@ namespace Almanac
                 if (command == "approve")
                 {
                     int role = q.Value<int>("expectedActorRole");
-                    Check(role == 1 || role == 2);
+                    Check(role == (int)root.User_Role.Owner || role == (int)root.User_Role.Direktor);
                 }
                 if (
                     command == "create" ||
@@ -494,7 +494,7 @@ namespace Almanac
                                 q,
                                 "expectedParentRevision",
                                 0,
-                                2147483646
+                                int.MaxValue - 1
                             ) == 0
                         )
                     );
@@ -627,7 +627,7 @@ namespace Almanac
                 p,
                 "parentRevision",
                 0,
-                2147483646
+                int.MaxValue - 1
             );
             Check(
                 (supersedes == 0) ==
@@ -878,7 +878,7 @@ namespace Almanac
             {
                 int role = r.Value<int>("actorRole");
                 Check(
-                    (role == 1 || role == 2) &&
+                    (role == (int)root.User_Role.Owner || role == (int)root.User_Role.Direktor) &&
                     item.Value<int>("approvedBy") ==
                     r.Value<int>("actorUserId")
                 );
@@ -894,7 +894,7 @@ namespace Almanac
             // Role 3 may withdraw only items that were never approved.
             if (
                 command == "withdraw" &&
-                r.Value<int>("actorRole") == 3
+                r.Value<int>("actorRole") == (int)root.User_Role.Manager
             )
             {
                 Check(item.Value<int>("approvedBy") == 0);

@@ -179,7 +179,7 @@ namespace Almanac {
                 // require 1 to 3.
                 Ensure(ReadLong(result, "actorUserId", true) <= int.MaxValue &&
                     result["actorRole"]?.Type == JTokenType.Integer &&
-                    result.Value<int>("actorRole") is >= 1 and <= 3 or >= 23 and <= 25);
+                    result.Value<int>("actorRole") is >= (int)root.User_Role.Owner and <= (int)root.User_Role.Manager or >= (int)root.User_Role.Teacher and <= (int)root.User_Role.Parent);
                 // Start and end replies only need an event id and correlation; the end reply must
                 // echo the request's correlation.
                 if (request.Value<string>("action") is not "read") {
@@ -191,7 +191,7 @@ namespace Almanac {
                     return Keep(result, common.Concat(
                         new[] { "eventId", "correlation" }));
                 }
-                Ensure(result.Value<int>("actorRole") is >= 1 and <= 3);
+                Ensure(result.Value<int>("actorRole") is >= (int)root.User_Role.Owner and <= (int)root.User_Role.Manager);
                 foreach (string k in new[] { "from", "to", "category",
                     "correlationFilter" })
                     Ensure(ReadString(result, k) == request.Value<string>(k));
@@ -222,7 +222,7 @@ namespace Almanac {
                     lastId = id;
                     Ensure(ReadLong(o, "actorId", true) <= int.MaxValue &&
                         o["roleAtStart"]?.Type == JTokenType.Integer &&
-                        o.Value<int>("roleAtStart") is >= 1 and <= 3 or >= 23 and <= 25);
+                        o.Value<int>("roleAtStart") is >= (int)root.User_Role.Owner and <= (int)root.User_Role.Manager or >= (int)root.User_Role.Teacher and <= (int)root.User_Role.Parent);
                     Ensure(ReadLong(o, "requestedId") >= 0 &&
                         ReadLong(o, "resolvedId") >= 0);
                     GuidField(o, "correlation");

@@ -230,7 +230,7 @@ internal static class DiagnosticPrivacy
     internal static Dictionary<string, object?> FeedbackSender(int role, int language) => new()
     {
         ["schema_version"] = 1,
-        ["role"] = role is 1 or 2 or 3 or 23 or 24 or 25 ? role : 0,
+        ["role"] = role is (int)root.User_Role.Owner or (int)root.User_Role.Direktor or (int)root.User_Role.Manager or (int)root.User_Role.Teacher or (int)root.User_Role.Student or (int)root.User_Role.Parent ? role : 0,
         ["language_id"] = Math.Clamp(language, 0, 1000)
     };
 
@@ -283,7 +283,7 @@ internal static class DiagnosticPrivacy
             {
                 // Sender snapshots drop a disallowed role entirely, while FeedbackSender replaces
                 // it with 0.
-                if (root["role"]?.Type == JTokenType.Integer && root.Value<long>("role") is 1 or 2 or 3 or 23 or 24 or 25)
+                if (root["role"]?.Type == JTokenType.Integer && root.Value<long>("role") is (int)global::root.User_Role.Owner or (int)global::root.User_Role.Direktor or (int)global::root.User_Role.Manager or (int)global::root.User_Role.Teacher or (int)global::root.User_Role.Student or (int)global::root.User_Role.Parent)
                     item["role"] = root["role"]!.DeepClone();
                 if (root["language_id"]?.Type == JTokenType.Integer && root.Value<long>("language_id") is >= 0 and <= 1000)
                     item["language_id"] = root["language_id"]!.DeepClone();

@@ -108,7 +108,7 @@ internal sealed class GuardianRightsService
         IdentifierNumber.Read(d["guardianId"],false); if (a=="history") return;
         // Revision must be an integer from 0 to int.MaxValue - 1. The expected role must be 1, 2,
         // 3 or 23.
-        string? t=d.Value<string>("institutionType"); if (t is not("school" or "kindergarten" or "education_center") || d["revision"] is not {Type:JTokenType.Integer} || d.Value<long>("revision") is < 0 or >=int.MaxValue || d.Value<int>("expectedActorRole") is not (>= 1 and <= 3 or 23)) throw new AlmanacValueException();
+        string? t=d.Value<string>("institutionType"); if (t is not("school" or "kindergarten" or "education_center") || d["revision"] is not {Type:JTokenType.Integer} || d.Value<long>("revision") is < 0 or >=int.MaxValue || d.Value<int>("expectedActorRole") is not (>= (int)root.User_Role.Owner and <= (int)root.User_Role.Manager or (int)root.User_Role.Teacher)) throw new AlmanacValueException();
         IdentifierNumber.Read(d["expectedActorUserId"],false,int.MaxValue);
         if (a=="pickup_record")
         {
@@ -117,7 +117,7 @@ internal sealed class GuardianRightsService
         }
         // Role 23 can only record pickups. Rights changes need a basis of 1 to 2000 characters
         // after trimming.
-        if (d.Value<int>("expectedActorRole") == 23 || d.Value<string>("basis")?.Trim().Length is not (>= 1 and <= 2000)) throw new AlmanacValueException();
+        if (d.Value<int>("expectedActorRole") == (int)root.User_Role.Teacher || d.Value<string>("basis")?.Trim().Length is not (>= 1 and <= 2000)) throw new AlmanacValueException();
         if (a=="set")
         {
             foreach (string f in new[]{"legalCustody","canView","canCommunicate","canPickup"}) if (d[f] is not {Type:JTokenType.Boolean}) throw new AlmanacValueException();

@@ -99,7 +99,7 @@ namespace Almanac
         /// A role may assign only the roles listed for it; any other role gets an empty list and so
         /// can assign nothing.
         /// </summary>
-        internal static int[] Assignable(int role) => role switch { 1 => [2, 3, 23, 24, 25], 2 => [3, 23, 24, 25], 3 => [23, 24, 25], _ => [] };
+        internal static int[] Assignable(int role) => role switch { (int)User_Role.Owner => [(int)User_Role.Direktor, (int)User_Role.Manager, (int)User_Role.Teacher, (int)User_Role.Student, (int)User_Role.Parent], (int)User_Role.Direktor => [(int)User_Role.Manager, (int)User_Role.Teacher, (int)User_Role.Student, (int)User_Role.Parent], (int)User_Role.Manager => [(int)User_Role.Teacher, (int)User_Role.Student, (int)User_Role.Parent], _ => [] };
         internal static void ValidateInput(JObject data)
         {
             InstitutionId.Read(data.Value<string>("companyGuid"));
@@ -114,7 +114,7 @@ namespace Almanac
                 // outgoing input, not a server reply.
                 Integer(data["expectedActorUserId"], int.MaxValue);
                 // The actor role must be 1 to 3 and have a non-empty assignable list.
-                if (Assignable(checked((int)Integer(data["expectedActorRole"], 3))).Length == 0) throw new AlmanacValueException(false);
+                if (Assignable(checked((int)Integer(data["expectedActorRole"], (int)User_Role.Manager))).Length == 0) throw new AlmanacValueException(false);
             }
             catch (AlmanacContractException) { throw new AlmanacValueException(false); }
             if (!Version(data["expectedVersion"]) || (action is "approve" or "reject" && kind != "requests") || (action is "role" or "revoke" && kind != "members")) throw new AlmanacValueException(false);

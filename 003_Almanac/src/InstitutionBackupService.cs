@@ -125,7 +125,7 @@ internal sealed class InstitutionBackupService
         if (action is "create" or "restore") { GuidValue("requestId"); }
         // The expected actor id must be a positive int, and the role must be 1, 2 or 3. The same
         // values are matched against the server's echo in Validate.
-        if ((d["expectedActorUserId"] is null) || (d["expectedActorUserId"]!.Type != JTokenType.Integer) || d.Value<long>("expectedActorUserId") is < 1 or > int.MaxValue || (d["expectedActorRole"] is null) || (d["expectedActorRole"]!.Type != JTokenType.Integer) || (d.Value<int>("expectedActorRole") is not (1 or 2 or 3))) { throw new AlmanacValueException(false); }
+        if ((d["expectedActorUserId"] is null) || (d["expectedActorUserId"]!.Type != JTokenType.Integer) || d.Value<long>("expectedActorUserId") is < 1 or > int.MaxValue || (d["expectedActorRole"] is null) || (d["expectedActorRole"]!.Type != JTokenType.Integer) || (d.Value<int>("expectedActorRole") is not ((int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager))) { throw new AlmanacValueException(false); }
         // A download offset must fall inside the size cap and sit on a chunk boundary. For
         // example, 3145728 is accepted and 3145729 is rejected.
         if (action == "download" && ((d["offset"] is null) || (d["offset"]!.Type != JTokenType.Integer) || d.Value<long>("offset") is < 0 or >= MaxBytes || d.Value<long>("offset") % ChunkBytes != 0)) { throw new AlmanacValueException(false); }
@@ -370,8 +370,8 @@ internal sealed class InstitutionBackupService
              "actorUserId",
              1) == request.Value<long>("expectedActorUserId") && Integer(result,
              "actorRole",
-             1,
-             3) == request.Value<long>("expectedActorRole"));
+             (int)User_Role.Owner,
+             (int)User_Role.Manager) == request.Value<long>("expectedActorRole"));
             OneOf(result["content"] is JObject);
             JObject content = (JObject)result["content"]!;
             string action = request.Value<string>("action")!;

@@ -85,14 +85,14 @@ sealed class InstitutionInvitationService(User user, User_Connection school)
         {
             // Usernames are checked after trimming and must be 1 to 160 characters.
             if (d.Value<string>("username")?.Trim().Length is not (> 0 and <= 160) || d["role"]?.Type != JTokenType.Integer ||
-                d.Value<int>("role") is not (23 or 25)) throw new AlmanacValueException();
+                d.Value<int>("role") is not ((int)User_Role.Teacher or (int)User_Role.Parent)) throw new AlmanacValueException();
         }
         else { IdentifierNumber.Read(d["id"]); IdentifierNumber.Read(d["revision"], false, int.MaxValue); }
         if (action != "accept")
         {
             IdentifierNumber.Read(d["expectedActorUserId"], false, int.MaxValue);
             // Actor roles outside 1 to 3 are treated as an access failure, not a value error.
-            if (d.Value<int>("expectedActorRole") is < 1 or > 3) throw new DesktopAccessException();
+            if (d.Value<int>("expectedActorRole") is < (int)User_Role.Owner or > (int)User_Role.Manager) throw new DesktopAccessException();
         }
     }
     static void EnsureCompatible(bool ok, ref ResponseState state) { if (!ok) throw new AlmanacContractException("Серверскиот одговор не е компатибилен со оваа верзија на апликацијата. Освежете или побарајте усогласување на верзиите.", state.uncertain); }

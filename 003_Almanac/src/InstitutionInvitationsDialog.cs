@@ -91,7 +91,7 @@ internal sealed class InstitutionInvitationsDialog
             Add(form, T("Испрати покана"));
             var username = new TextBox { Header = T("Точно XNet корисничко име"), MaxLength = 160 };
             var role = new ComboBox { Header = T("Улога"), HorizontalAlignment = HorizontalAlignment.Stretch };
-            foreach (var item in new[] { 23, 25 }) role.Items.Add(new ComboBoxItem { Tag = item, Content = Role(item) });
+            foreach (var item in new[] { (int)User_Role.Teacher, (int)User_Role.Parent }) role.Items.Add(new ComboBoxItem { Tag = item, Content = Role(item) });
             var days = Days();
             var confirm = new CheckBox { Content = T("Потврди") };
             var send = new Button { Content = T("Испрати покана"), IsEnabled = false };
@@ -162,7 +162,7 @@ internal sealed class InstitutionInvitationsDialog
     /// <summary>
     /// Any role other than 23 is labelled as parent, including unknown values.
     /// </summary>
-    private string Role(int value) => T(value == 23 ? "Кадар" : "Родител");
+    private string Role(int value) => T(value == (int)User_Role.Teacher ? "Кадар" : "Родител");
     /// <summary>
     /// Any status not listed, including null, is shown as revoked.
     /// </summary>

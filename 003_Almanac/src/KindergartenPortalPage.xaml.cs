@@ -240,7 +240,7 @@ public sealed partial class KindergartenPortalPage : Page
         entity.Header = T("Запис за кадар / старател", "Staff / guardian record", "Înregistrare personal / tutore");
         // Role 23 maps to staff records and 25 to guardian records; any other role yields "",
         // which matches no entity kind, so the record list stays empty.
-        string Kind() => users.FirstOrDefault(x => x["id"]!.ToString() == Selected(user))?["role"]?.Value<int>() switch { 23 => "staff", 25 => "guardian", _ => "" };
+        string Kind() => users.FirstOrDefault(x => x["id"]!.ToString() == Selected(user))?["role"]?.Value<int>() switch { (int)root.User_Role.Teacher => "staff", (int)root.User_Role.Parent => "guardian", _ => "" };
         user.SelectionChanged += (_, _) =>
         {
             entity.Items.Clear();

@@ -182,7 +182,7 @@ internal sealed class PrivacyRequestService
         if (!Guid.TryParse(d.Value<string>("requestId"), out var rid) || rid == Guid.Empty
             || d.Value<string>("institutionType") is not ("school" or "kindergarten" or "education_center")
             || d["revision"] is not JValue { Type: JTokenType.Integer } || d.Value<long>("revision") is < 0 or >= int.MaxValue
-            || d.Value<int>("expectedActorRole") is <1 or >3)
+            || d.Value<int>("expectedActorRole") is <(int)User_Role.Owner or >(int)User_Role.Manager)
             throw new AlmanacValueException(false);
         _ = IdentifierNumber.Read(d["expectedActorUserId"], false, int.MaxValue);
         if (action is "create" or "policy_save" && !Categories.Contains(d.Value<string>("category")))
@@ -273,7 +273,7 @@ internal sealed class PrivacyRequestService
                 result.Value<string>("companyGuid"), request.Value<string>("companyGuid"));
             Same(RequiredInteger(result["actorUserId"], uncertain) <= int.MaxValue &&
                 result["actorRole"] is JValue { Type: JTokenType.Integer } &&
-                result.Value<int>("actorRole") is >=1 and <=3, uncertain);
+                result.Value<int>("actorRole") is >=(int)User_Role.Owner and <=(int)User_Role.Manager, uncertain);
             if (action is "create" or "decide" or "complete" or "policy_save")
             {
                 Same(result["saved"] is JValue { Type: JTokenType.Boolean } &&

@@ -37,7 +37,7 @@ internal static class ProfileLinkSelection
             // Only roles 23 and 25 may be listed here; KindergartenRequest maps them to "staff"
             // and "guardian".
             Check(r["role"]?.Type == JTokenType.Integer
-                && r.Value<int>("role") is 23 or 25
+                && r.Value<int>("role") is (int)User_Role.Teacher or (int)User_Role.Parent
                 && r["name"]?.Type == JTokenType.String && r["username"]?.Type == JTokenType.String);
         }
         foreach (var r in entities.OfType<JObject>())
@@ -96,7 +96,7 @@ internal static class ProfileLinkSelection
                     RequireUnique(rows, "userId");
                     return [.. rows.Where(static r =>
                         r.Value<bool>("accountAvailable") && r.Value<bool>("userApproved")
-                        && r.Value<bool>("companyApproved") && r.Value<int>("role") is 23 or 24 or 25)];
+                        && r.Value<bool>("companyApproved") && r.Value<int>("role") is (int)User_Role.Teacher or (int)User_Role.Student or (int)User_Role.Parent)];
                 }
             }
             throw new AlmanacContractException(CompatibleErrorMessage, false);
@@ -132,8 +132,8 @@ internal static class ProfileLinkSelection
             ?? throw new AlmanacValueException(false);
         var allowedKind = user.Value<int>("role") switch
         {
-            23 => "staff",
-            25 => "guardian",
+            (int)User_Role.Teacher => "staff",
+            (int)User_Role.Parent => "guardian",
             _ => throw new AlmanacValueException(false),
         };
         if (kind != allowedKind || !entities.Any(r => r["id"]!.ToString() == recordId && r.Value<string>("kind") == kind))

@@ -131,14 +131,14 @@ namespace Almanac
             _body.Children.Add(_loading);
             _body.Children.Add(Action("Освежи", "Refresh", "Reîncarcă", Load, "\uE72C"));
             var actions = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 10 };
-            if (_role == 25) _parentActions = actions;
-            if (_role == 23)
+            if (_role == (int)root.User_Role.Parent) _parentActions = actions;
+            if (_role == (int)root.User_Role.Teacher)
             {
                 actions.Children.Add(Action("Домашни задачи", "Homework", "Teme", () => Edit("teacher.homework")));
                 actions.Children.Add(Action("Присуство", "Attendance", "Prezență", () => Edit("teacher.attendance")));
                 actions.Children.Add(Action("Оценки", "Grades", "Note", () => Edit("teacher.grade")));
             }
-            if (_role == 25)
+            if (_role == (int)root.User_Role.Parent)
             {
                 actions.Children.Add(Action("Нова порака", "New message", "Mesaj nou", () => Edit("parent.message")));
                 actions.Children.Add(Action("Оправдување", "Excuse", "Motivare", () => Edit("parent.excuse")));
@@ -252,7 +252,7 @@ namespace Almanac
             {
                 var box = new StackPanel { Spacing = 8 };
                 // Role 23 gets a pickup check on each student row, using that row's id.
-                if (_role == 23 && tag == "students" && _pickupNavigation is { } pickup)
+                if (_role == (int)root.User_Role.Teacher && tag == "students" && _pickupNavigation is { } pickup)
                     box.Children.Add(Action("Проверка при преземање", "Pickup check", "Verificare preluare",
                         () => GuardianPickupDialog.ShowAsync(
                             XamlRoot, pickup.User, pickup.School, _language, row.Value<long>("id"))));
@@ -265,7 +265,7 @@ namespace Almanac
                         TextWrapping = TextWrapping.Wrap
                     });
                 // The answer action appears only for role 24 on practice questions.
-                if (tag == "practice_questions" && _role == 24)
+                if (tag == "practice_questions" && _role == (int)root.User_Role.Student)
                     box.Children.Add(Action("Одговори", "Answer", "Răspunde", () => Answer(row), "\uE70F"));
                 _rows.Children.Add(new Border { Style = (Style)Application.Current.Resources["AlmanacCardStyle"], Child = box, Padding = new Thickness(18) });
             }

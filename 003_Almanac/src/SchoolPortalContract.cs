@@ -61,7 +61,7 @@ internal static class SchoolPortalContract
             clean["portalScope"] = result["portalScope"].DeepClone();
             clean["portalScopeVersion"] = 1;
         }
-        if (role == 25) {
+        if (role == (int)User_Role.Parent) {
             Require(result["guardianRightsVersion"]?.Type == JTokenType.Integer && result.Value<int>("guardianRightsVersion") == 1);
             clean["guardianRightsVersion"] = 1;
         }
@@ -69,7 +69,7 @@ internal static class SchoolPortalContract
             if (result[key] == null) {
                 // These lists may be absent, and so may practice_states for role 25. Every other
                 // schema list is required.
-                if (key is "practice_goals" or "recommendations" or "assigned_tests" || (role == 25 && key == "practice_states")) continue;
+                if (key is "practice_goals" or "recommendations" or "assigned_tests" || (role == (int)User_Role.Parent && key == "practice_states")) continue;
                 Require(false);
             }
             Require(result[key] is JArray); var values = (JArray)result[key];
