@@ -100,7 +100,7 @@ internal static class AlmanacIdentityContract
                         // Operation types 310 and 311 on feedback tickets and filters are the only
                         // requests that may carry a per-user scope value instead of an institution
                         // GUID; every other GUID must parse as an institution.
-                        var personalScope = type is { Type: JTokenType.Integer } && (name, root.Value<int>("Operation_Type")) is ("Feedback_Ticket", 310) or ("Feedback_Filter", 311);
+                        var personalScope = type is { Type: JTokenType.Integer } && (name, root.Value<int>("Operation_Type")) is ("Feedback_Ticket", (int)global::root.Operation_Type.Feedback_Ticket_Create) or ("Feedback_Filter", (int)global::root.Operation_Type.Feedback_Ticket_List);
                         // The GUID parse is skipped only when the operation type matches, a
                         // positive user id is supplied, the context key is the main-user key, and
                         // the GUID equals that user's personal scope.
@@ -231,7 +231,7 @@ internal static class AlmanacIdentityContract
                 if (action == "read" && String(request, "module") is { } module && result["items"] is JArray rows) ValidateRows(scope, module, rows);
                 if (action == "references" && result["references"] is JObject references)
                     foreach (var property in references.Properties())
-                        if (property.Value is JArray references2) ValidateRows(scope, property.Name, references2);
+                        if (property.Value is JArray referenceRows) ValidateRows(scope, property.Name, referenceRows);
                 if (action is "years" or "periods" && result["items"] is JArray periods)
                 {
                     if (periods.Any(p => p is not JObject)) throw new AlmanacIdentityException(false);
@@ -358,7 +358,7 @@ internal sealed class AlmanacLifecycleService
         // The version must be exactly 64 hex digits.
         if (version is not { Length: 64 } || !version.All(Uri.IsHexDigit)) throw new AlmanacValueException(false);
         if (!AlmanacValues.TryCalendarDate(d.Value<string>("date"), out _)) throw new AlmanacValueException(false);
-        if (d.Value<int>("expectedActorRole") is not (1 or 2 or 3)) throw new AlmanacValueException(false);
+        if (d.Value<int>("expectedActorRole") is not ((int)root.User_Role.Owner or (int)root.User_Role.Direktor or (int)root.User_Role.Manager)) throw new AlmanacValueException(false);
         IdentifierNumber.Read(d["expectedActorUserId"], false, int.MaxValue);
         // Decision and reason are measured after trimming, so whitespace-only text fails; the
         // signed original may be empty but is limited to 12000 characters.

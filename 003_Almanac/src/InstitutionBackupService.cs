@@ -30,33 +30,33 @@ using Windows.UI.ViewManagement;
 /// Институциски backup,replay и restore.</summary>
 internal sealed class InstitutionBackupService
 {
-    private User cul;
-    private User_Connection cum;
+    private User _user;
+    private User_Connection _school;
     /// <summary>InstitutionBackupService(user, school)
     ///Гради InstitutionBackupService со зависности.</summary>
     public InstitutionBackupService(User user,
         User_Connection school)
     {
-        cul = user;
-        cum = school;
+        _user = user;
+        _school = school;
         // The institution id and role are read once here. Require compares later state against
         // these values.
-        _company = InstitutionId.Read(cum.Company_ID).WireValue;
-        _role = (int)cum.Role;
+        _company = InstitutionId.Read(_school.Company_ID).WireValue;
+        _role = (int)_school.Role;
     }
     private void Require(bool export = false)
     {
         // The current role must still be an administrator role and equal the role captured at
         // construction. A role change on the same connection therefore blocks every later call.
-        if ((!SchoolModuleAccess.IsAdministrator(cum.Role)) || ((int)cum.Role != _role))
+        if ((!SchoolModuleAccess.IsAdministrator(_school.Role)) || ((int)_school.Role != _role))
         {
             throw new DesktopAccessException();
         }
-        DesktopAccessPolicy.Require(cum.Role,
+        DesktopAccessPolicy.Require(_school.Role,
          "governance");
-        SensitiveDataAccess.RequireAll(cum.Role,
+        SensitiveDataAccess.RequireAll(_school.Role,
          export ? SensitiveDataAccess.Operation.Export : SensitiveDataAccess.Operation.Read);
-        AlmanacIdentityContract.RequireSameInstitution(cum.Company_ID,
+        AlmanacIdentityContract.RequireSameInstitution(_school.Company_ID,
          _company);
     }
     /// <summary>
@@ -72,7 +72,7 @@ internal sealed class InstitutionBackupService
     {
         get
         {
-            return WriteRecovery.PendingId(WriteRecovery.Scope(cul.Username,
+            return WriteRecovery.PendingId(WriteRecovery.Scope(_user.Username,
              "almanac.backups",
              new JObject() { ["companyGuid"] = _company }));
         }
@@ -86,7 +86,7 @@ internal sealed class InstitutionBackupService
         this.Require(action is "create" or "download" or "restore");
         if (action == "restore")
         {
-            SensitiveDataAccess.RequireAll(cum.Role,
+            SensitiveDataAccess.RequireAll(_school.Role,
              SensitiveDataAccess.Operation.Write);
         }
         // The caller's fields are cloned before the identity fields are written, so the caller's
@@ -94,15 +94,15 @@ internal sealed class InstitutionBackupService
         JObject payload = fields is null ? new JObject() : (JObject)fields.DeepClone();
         payload["companyGuid"] = _company;
         payload["action"] = action;
-        payload["expectedActorUserId"] = cul.ID;
+        payload["expectedActorUserId"] = _user.ID;
         payload["expectedActorRole"] = _role;
-        JObject response = await AlmanacApiClient.SendAsync(cul,
+        JObject response = await AlmanacApiClient.SendAsync(_user,
          "almanac.backups",
          payload);
         // Access is checked a second time after the await, so a role change during the call still
         // stops the result. The echoed actor must match the one sent.
         this.Require(action is "create" or "download" or "restore");
-        if ((response.Value<int>("actorUserId") != cul.ID) || (response.Value<int>("actorRole") != _role))
+        if ((response.Value<int>("actorUserId") != _user.ID) || (response.Value<int>("actorRole") != _role))
         {
             throw new DesktopAccessException();
         }
@@ -125,10 +125,10 @@ internal sealed class InstitutionBackupService
         if (action is "create" or "restore") { GuidValue("requestId"); }
         // The expected actor id must be a positive int, and the role must be 1, 2 or 3. The same
         // values are matched against the server's echo in Validate.
-        if ((d["expectedActorUserId"] is null) || (d["expectedActorUserId"]!.Type != JTokenType.Integer) || d.Value<long>("expectedActorUserId") is < 1 or > int.MaxValue || (d["expectedActorRole"] is null) || (d["expectedActorRole"]!.Type != JTokenType.Integer) || (d.Value<int>("expectedActorRole") is not (1 or 2 or 3))) { throw new AlmanacValueException(false); }
+        if ((d["expectedActorUserId"] is null) || (d["expectedActorUserId"]!.Type != JTokenType.Integer) || d.Value<long>("expectedActorUserId") is < 1 or > int.MaxValue || (d["expectedActorRole"] is null) || (d["expectedActorRole"]!.Type != JTokenType.Integer) || (d.Value<int>("expectedActorRole") is not ((int)User_Role.Owner or (int)User_Role.Direktor or (int)User_Role.Manager))) { throw new AlmanacValueException(false); }
         // A download offset must fall inside the size cap and sit on a chunk boundary. For
         // example, 3145728 is accepted and 3145729 is rejected.
-        if (action == "download" && ((d["offset"] is null) || (d["offset"]!.Type != JTokenType.Integer) || d.Value<long>("offset") is < 0 or >= 512L * 1024 * 1024 || d.Value<long>("offset") % (1024 * 1024) != 0)) { throw new AlmanacValueException(false); }
+        if (action == "download" && ((d["offset"] is null) || (d["offset"]!.Type != JTokenType.Integer) || d.Value<long>("offset") is < 0 or >= MaxBytes || d.Value<long>("offset") % ChunkBytes != 0)) { throw new AlmanacValueException(false); }
         if (action == "restore")
         {
             GuidValue("targetId");
@@ -219,7 +219,7 @@ internal sealed class InstitutionBackupService
             Integer(j,
              "bytes",
              phase == "completed" ? 37 : 0,
-             512L * 1024 * 1024);
+             MaxBytes);
             OneHash(j,
              "sha256",
              phase != "completed");
@@ -273,7 +273,7 @@ internal sealed class InstitutionBackupService
                 Integer(j,
                  "fileBytes",
                  0,
-                 512L * 1024 * 1024);
+                 MaxBytes);
             }
             if (j["filesRestored"] is not null)
             {
@@ -370,8 +370,8 @@ internal sealed class InstitutionBackupService
              "actorUserId",
              1) == request.Value<long>("expectedActorUserId") && Integer(result,
              "actorRole",
-             1,
-             3) == request.Value<long>("expectedActorRole"));
+             (int)User_Role.Owner,
+             (int)User_Role.Manager) == request.Value<long>("expectedActorRole"));
             OneOf(result["content"] is JObject);
             JObject content = (JObject)result["content"]!;
             string action = request.Value<string>("action")!;
@@ -452,7 +452,7 @@ internal sealed class InstitutionBackupService
                 // 1398104 characters.
                 byte[] chunk = Convert.FromBase64String(Text(content,
                  "data",
-                 (1024 * 1024 + 2) / 3 * 4));
+                 (ChunkBytes + 2) / 3 * 4));
                 // Every chunk except the last must be exactly ChunkBytes and none may be empty.
                 // For example, with a total of 2621440 bytes, the chunk at offset 2097152 must be
                 // 524288 bytes. "done" must be true exactly when this chunk reaches the total.

@@ -395,8 +395,7 @@ public sealed partial class SchoolStructurePage : Page
             var schoolClass = _data.Classes.FirstOrDefault(item => item.Academic_Year_ID == year.ID && item.Grade_Level == grade && string.Equals(item.Section, section, StringComparison.OrdinalIgnoreCase));
             if (schoolClass is not null) await AssignMandatorySubjectsAsync(schoolClass);
             // Re-read after assigning subjects so the lists reflect every link that was added.
-            data = await _service.ReadAsync();
-            _data = data; BuildEditor(); BindRecords();
+            _data = await _service.ReadAsync(); BuildEditor(); BindRecords();
             ShowStatus(T("Паралелката е зачувана."), false);
         }
         finally { SetBusy(false); }
@@ -537,7 +536,7 @@ public sealed partial class SchoolStructurePage : Page
                 // The enrolment action is re-sent only when the fresh read does not already show
                 // the student in the continuation's class. This makes resuming repeatable without
                 // enrolling twice.
-                if (!current.Students.Any(s => s.ID == continuation.StudentId && (long?)s.Class_ID == continuation.ClassId))
+                if (!current.Students.Any(s => s.ID == continuation.StudentId && s.Class_ID == continuation.ClassId))
                     await _service.SaveAsync(new Almanac_Structure_Data_In { Action = continuation.Action, Academic_Year_ID = (int)continuation.YearId, Class_ID = (int)continuation.ClassId, Student_ID = (int)continuation.StudentId });
                 // The continuation is cleared only after the enrolment is confirmed or re-sent. A
                 // failure before this line leaves it in place for the next attempt.
@@ -576,8 +575,7 @@ public sealed partial class SchoolStructurePage : Page
             // marks them as the primary contact.
             if (saveData.Saved_ID is not > 0) throw new InvalidOperationException(T("Родителот не е зачуван."));
             await _service.SaveAsync(new Almanac_Structure_Data_In { Action = "link_guardian", Student_ID = student.ID, Guardian_ID = saveData.Saved_ID, Relationship = Value("relationship"), Primary_Contact = true });
-            var data = await _service.ReadAsync();
-            _data = data; BuildEditor(); BindRecords();
+            _data = await _service.ReadAsync(); BuildEditor(); BindRecords();
             ShowStatus(T("Родителот е зачуван и поврзан."), false);
         }
         finally { SetBusy(false); }

@@ -369,7 +369,7 @@ namespace Almanac
             N(
                 q,
                 "expectedActorUserId",
-                max: 2147483647
+                max: int.MaxValue
             );
             N(
                 q,
@@ -449,7 +449,7 @@ namespace Almanac
                     q,
                     "expectedRevision",
                     0,
-                    2147483646
+                    int.MaxValue - 1
                 );
                 // A create has no id or revision yet. Every other command targets an existing item
                 // at a known revision.
@@ -463,7 +463,7 @@ namespace Almanac
                 if (command == "approve")
                 {
                     int role = q.Value<int>("expectedActorRole");
-                    Check(role == 1 || role == 2);
+                    Check(role == (int)root.User_Role.Owner || role == (int)root.User_Role.Direktor);
                 }
                 if (
                     command == "create" ||
@@ -494,7 +494,7 @@ namespace Almanac
                                 q,
                                 "expectedParentRevision",
                                 0,
-                                2147483646
+                                int.MaxValue - 1
                             ) == 0
                         )
                     );
@@ -529,12 +529,12 @@ namespace Almanac
                 N(
                     r,
                     "actorUserId",
-                    max: 2147483647
+                    max: int.MaxValue
                 ) ==
                     N(
                         q,
                         "expectedActorUserId",
-                        max: 2147483647
+                        max: int.MaxValue
                     ) &&
                 N(
                     r,
@@ -592,13 +592,13 @@ namespace Almanac
         private static JObject Item(JObject p)
         {
             long id = N(p, "id");
-            N(p, "revision", max: 2147483647);
-            N(p, "createdBy", max: 2147483647);
+            N(p, "revision", max: int.MaxValue);
+            N(p, "createdBy", max: int.MaxValue);
             long approvedBy = N(
                 p,
                 "approvedBy",
                 0,
-                2147483647
+                int.MaxValue
             );
             string approvedAt = S(
                 p,
@@ -627,7 +627,7 @@ namespace Almanac
                 p,
                 "parentRevision",
                 0,
-                2147483646
+                int.MaxValue - 1
             );
             Check(
                 (supersedes == 0) ==
@@ -711,7 +711,7 @@ namespace Almanac
                 N(
                     p,
                     "revision",
-                    max: 2147483647
+                    max: int.MaxValue
                 );
                 Check(!B(p, "archived"));
                 string from = Date(p, "startDate", true);
@@ -748,7 +748,7 @@ namespace Almanac
                 N(
                     p,
                     "revision",
-                    max: 2147483647
+                    max: int.MaxValue
                 );
                 S(p, "name", 12000, true);
                 string state = S(p, "state", 16);
@@ -878,7 +878,7 @@ namespace Almanac
             {
                 int role = r.Value<int>("actorRole");
                 Check(
-                    (role == 1 || role == 2) &&
+                    (role == (int)root.User_Role.Owner || role == (int)root.User_Role.Direktor) &&
                     item.Value<int>("approvedBy") ==
                     r.Value<int>("actorUserId")
                 );
@@ -894,7 +894,7 @@ namespace Almanac
             // Role 3 may withdraw only items that were never approved.
             if (
                 command == "withdraw" &&
-                r.Value<int>("actorRole") == 3
+                r.Value<int>("actorRole") == (int)root.User_Role.Manager
             )
             {
                 Check(item.Value<int>("approvedBy") == 0);
@@ -1178,25 +1178,25 @@ namespace Almanac
                         );
                         JObject i =
                             (JObject)token;
-                        long idv = N(
+                        long id = N(
                             i,
                             "id"
                         );
                         // Pages run in strictly descending id order, and every id stays below the
                         // cursor. beforeId 0 means the first page with no upper bound.
                         Check(
-                            idv < previous &&
+                            id < previous &&
                             (
                                 q.Value<long>(
                                     "beforeId"
                                 ) == 0 ||
-                                idv <
+                                id <
                                 q.Value<long>(
                                     "beforeId"
                                 )
                             )
                         );
-                        previous = idv;
+                        previous = id;
                         if (
                             action ==
                                 "center_price_page"
@@ -1222,12 +1222,12 @@ namespace Almanac
                             N(
                                 i,
                                 "revision",
-                                max: 2147483647
+                                max: int.MaxValue
                             );
                             N(
                                 i,
                                 "actorUserId",
-                                max: 2147483647
+                                max: int.MaxValue
                             );
                             N(
                                 i,
