@@ -116,10 +116,10 @@ public sealed partial class NativeWorkspacePage {
 		// of adding to it.
 		_records.Children.Clear();
 		_tools.Children.Clear();
-		var view = new aut { lau = this, selectedId = selectedId, showArchived = showArchived };
-		ActionButton(_tools, "Назад", view.laz);
-		ActionButton(_tools, "Освежи", async () => { await view.lba(); });
-		ActionButton(_tools, "Нов период", async () => { if (await PeriodEditAsync(null)) await view.lba(); });
+		var view = new CenterPeriodsScope { page = this, selectedId = selectedId, showArchived = showArchived };
+		ActionButton(_tools, "Назад", view.GoHomeAsync);
+		ActionButton(_tools, "Освежи", async () => { await view.RefreshAsync(); });
+		ActionButton(_tools, "Нов период", async () => { if (await PeriodEditAsync(null)) await view.RefreshAsync(); });
 		_records.Children.Add(Text(T("Периоди"), 24));
 		var grid = new Grid { ColumnSpacing = 18 };
 		grid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(360) });
@@ -187,7 +187,7 @@ public sealed partial class NativeWorkspacePage {
 						await SaveAsync(new() { ["id"] = selected.Value<long>("id"), ["status"] = "published" }, "periods-status");
 						await CenterPeriodsAsync(selected.Value<long>("id"), includeArchived);
 					});
-					ActionButton(detail, "Дуплирај", async () => { if (await PeriodEditAsync(null, selected.Value<long>("id"))) await view.lba(); });
+					ActionButton(detail, "Дуплирај", async () => { if (await PeriodEditAsync(null, selected.Value<long>("id"))) await view.RefreshAsync(); });
 					bool referenced = selected.Value<bool>("referenced");
 					ActionButton(detail, referenced ? "Избриши од администрација" : "Избриши", async () => {
 						// Periods that other records use need the stronger danger confirmation.

@@ -30,7 +30,7 @@ public sealed partial class NativeWorkspacePage :
     public string action;
     public Newtonsoft.Json.Linq.JObject period;
 
-    public aut lbs;
+    public CenterPeriodsScope lbs;
 
     [AsyncStateMachine(typeof(bwb))]
     internal Task lbt()
@@ -94,9 +94,9 @@ public sealed partial class NativeWorkspacePage :
     }
   }
 
-  private sealed class aut
+  private sealed class CenterPeriodsScope
   {
-    public NativeWorkspacePage lau;
+    public NativeWorkspacePage page;
     public long? selectedId;
     public bool showArchived;
     public bool binding;
@@ -106,31 +106,31 @@ public sealed partial class NativeWorkspacePage :
     public StackPanel detail;
     public CheckBox archived;
 
-    internal Task laz()
+    internal Task GoHomeAsync()
     {
-      return lau.Run(lau.HomeAsync, showLoading: true);
+      return page.Run(page.HomeAsync, showLoading: true);
     }
 
-    internal Task lba()
+    internal Task RefreshAsync()
     {
-      return lau.Run(ReloadAsync, showLoading: true);
+      return page.Run(ReloadAsync, showLoading: true);
     }
 
     internal Task ReloadAsync()
     {
-      return lau.CenterPeriodsAsync(selectedId, showArchived);
+      return page.CenterPeriodsAsync(selectedId, showArchived);
     }
 
-    internal Task lbc()
+    internal Task NewPeriodAsync()
     {
-      return lbg("period_save");
+      return ChangeAsync("period_save");
     }
 
     /// <summary>
     /// The binding flag stays true while the list is rebuilt, so selection changes raised by Clear
-    /// and by setting SelectedItem do not reload the detail pane through lbp.
+    /// and by setting SelectedItem do not reload the detail pane through ListSelectionChanged.
     /// </summary>
-    internal void lbd()
+    internal void BindList()
     {
       binding = true;
       list.Items.Clear();
@@ -140,10 +140,10 @@ public sealed partial class NativeWorkspacePage :
         {
           HorizontalContentAlignment = HorizontalAlignment.Stretch,
           Tag = period,
-          Content = lau.PeriodRow(
+          Content = page.PeriodRow(
             period.Value<string>("name") ?? "",
-          lau.DisplayDate(period, "start"),
-          lau.DisplayDate(period, "end"))
+          page.DisplayDate(period, "start"),
+          page.DisplayDate(period, "end"))
         });
 
       // This keeps the previously selected period if it is still visible, and otherwise falls back
@@ -169,20 +169,20 @@ public sealed partial class NativeWorkspacePage :
 selectedId.HasValue;
     }
 
-    internal Task lbg(string action, Newtonsoft.Json.Linq.JObject period = null)
+    internal Task ChangeAsync(string action, Newtonsoft.Json.Linq.JObject period = null)
     {
       auu lInstance = new auu();
       lInstance.lbs = this;
       lInstance.action = action;
       lInstance.period = period;
-      return lau.Run(lInstance.lbt, showLoading: false);
+      return page.Run(lInstance.lbt, showLoading: false);
     }
 
     /// <summary>
     /// True when no loaded period shares the item's id. Ids are compared as strings, so two rows
     /// that both lack an id count as a match.
     /// </summary>
-    internal bool lbh(Newtonsoft.Json.Linq.JObject item)
+    internal bool IsNew(Newtonsoft.Json.Linq.JObject item)
     {
       return !periods.OfType<Newtonsoft.Json.Linq.JObject>().Any(old =>
       old["id"]?.ToString() ==
@@ -193,7 +193,7 @@ selectedId.HasValue;
     /// This rebuilds the detail pane for the current selection and records the view for history and
     /// refresh, even when nothing is selected.
     /// </summary>
-    internal async Task lbi()
+    internal async Task ShowDetailAsync()
     {
       var state = new PeriodScope();
       state.owner = this;
@@ -202,17 +202,17 @@ selectedId.HasValue;
       selectedId = state.period?.Value<long>("id");
       // Both closures read selectedId and showArchived when they run, not when they are created,
       // so later toggles change what a refresh loads.
-      lau.RememberView(() => lau.CenterPeriodsAsync(selectedId, showArchived));
-      lau._refresh = () => lau.CenterPeriodsAsync(selectedId, showArchived);
+      page.RememberView(() => page.CenterPeriodsAsync(selectedId, showArchived));
+      page._refresh = () => page.CenterPeriodsAsync(selectedId, showArchived);
       if (state.period == null) return;
 
       state.name = state.period.Value<string>("name") ?? "";
-      detail.Children.Add(lau.Text(state.name, 22));
-      detail.Children.Add(lau.Text(
-        lau.DisplayDate(state.period, "start") + " – " + lau.DisplayDate(state.period, "end") +
+      detail.Children.Add(page.Text(state.name, 22));
+      detail.Children.Add(page.Text(
+        page.DisplayDate(state.period, "start") + " – " + page.DisplayDate(state.period, "end") +
         (state.period.Value<bool>("current")
-          ? " · " + lau.T("Тековен")
-          : state.period.Value<bool>("archived") ? " · " + lau.T("Архивиран") : ""),
+          ? " · " + page.T("Тековен")
+          : state.period.Value<bool>("archived") ? " · " + page.T("Архивиран") : ""),
         15));
       var actions = new FlowPanel
       {
@@ -222,12 +222,12 @@ selectedId.HasValue;
       // Archived periods cannot change their dates or become current. A current period cannot be
       // archived, and so never gets the archive or restore button.
       if (!state.period.Value<bool>("archived"))
-        lau.ActionButton(actions, "Датуми", state.SaveAsync);
+        page.ActionButton(actions, "Датуми", state.SaveAsync);
       if (!state.period.Value<bool>("current"))
       {
         if (!state.period.Value<bool>("archived"))
-          lau.ActionButton(actions, "Постави како тековен", state.MakeCurrentAsync);
-        lau.ActionButton(actions,
+          page.ActionButton(actions, "Постави како тековен", state.MakeCurrentAsync);
+        page.ActionButton(actions,
           state.period.Value<bool>("archived") ? "Врати" : "Архивирај",
           state.ArchiveAsync);
       }
@@ -263,14 +263,14 @@ selectedId.HasValue;
         // the default tuple gives null and the section is skipped.
         var enrollments = results.FirstOrDefault(result => result.Item1 == "ec_enrollments").Item3;
         if (enrollments != null &&
-            SensitiveDataAccess.CanOpenModule(lau._navigation.School.Role, "ec_children"))
+            SensitiveDataAccess.CanOpenModule(page._navigation.School.Role, "ec_children"))
         {
           var children = new IdFilter();
           children.ids = enrollments.Select(ChildId).Where(id => id.Length > 0).ToHashSet();
           // With no child ids from enrollments, the fetch of all children is skipped.
           var rows = children.ids.Count == 0
             ? new List<Newtonsoft.Json.Linq.JObject>()
-            : (await lau.AllAsync("ec_children", "")).Where(children.Contains).ToList();
+            : (await page.AllAsync("ec_children", "")).Where(children.Contains).ToList();
           AddSection("Деца", rows.Select<Newtonsoft.Json.Linq.JObject, string>(NativeChildIdentity.Name));
         }
 
@@ -288,24 +288,24 @@ selectedId.HasValue;
     (string Module, string) item)
     {
       return SensitiveDataAccess.CanOpenModule(
-              lau._navigation.School.Role,
+              page._navigation.School.Role,
               item.Module);
     }
 
     internal string ChildId(Newtonsoft.Json.Linq.JObject row)
     {
-      return lau.F(row, "child_id");
+      return page.F(row, "child_id");
     }
 
     internal string Summary(Newtonsoft.Json.Linq.JObject row)
     {
-      var title = lau.F(row, "title");
+      var title = page.F(row, "title");
       // An untitled row falls back to its id, for example "#42". Date and a start–end time range
       // are added only when present, for example "Math · 2024-01-10 · 09:00–10:00".
       if (string.IsNullOrWhiteSpace(title)) title = $"#{row["id"]}";
-      var date = lau.F(row, "date");
-      var start = lau.F(row, "start_time");
-      var end = lau.F(row, "end_time");
+      var date = page.F(row, "date");
+      var start = page.F(row, "start_time");
+      var end = page.F(row, "end_time");
       return string.Join(" · ", new[]
       {
       title,
@@ -321,10 +321,10 @@ selectedId.HasValue;
       {
         Spacing = 6
       };
-      foreach (var value in items) children.Children.Add(lau.Text(value, 15));
+      foreach (var value in items) children.Children.Add(page.Text(value, 15));
       detail.Children.Add(new Expander
       {
-        Header = $"{lau.T(label)} · {items.Length}",
+        Header = $"{page.T(label)} · {items.Length}",
         Content = children,
         IsExpanded = items.Length > 0 &&
             (label == "Деца" || label == "Програми по група и предмет"),
@@ -335,26 +335,26 @@ selectedId.HasValue;
     /// <summary>
     /// Async void event handler. Errors are dealt with inside Run, which reports them.
     /// </summary>
-    internal async void lbp(
+    internal async void ListSelectionChanged(
     object sender,
     SelectionChangedEventArgs args)
     {
-      if (!binding) await lau.Run(lbi, showLoading: false);
+      if (!binding) await page.Run(ShowDetailAsync, showLoading: false);
     }
 
-    internal async void lbq(
+    internal async void ArchivedClick(
     object sender,
     RoutedEventArgs args)
     {
-      await lau.Run(ToggleArchivedAsync, showLoading: false);
+      await page.Run(ToggleArchivedAsync, showLoading: false);
     }
 
     internal async Task ToggleArchivedAsync()
     {
       // An indeterminate checkbox counts as unchecked.
       showArchived = archived.IsChecked.GetValueOrDefault();
-      lbd();
-      await lbi();
+      BindList();
+      await ShowDetailAsync();
     }
   }
 

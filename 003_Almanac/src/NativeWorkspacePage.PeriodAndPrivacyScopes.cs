@@ -37,21 +37,21 @@ private sealed partial class auu
 /// returned id not present in the old list. A null list means the dialog produced no change, so
 /// nothing is refreshed.
 /// </summary>
-internal async Task ChangeAsync(){var dataTask=CenterPeriodDialogs.ChangeAsync(lbs.lau._service,lbs.lau.XamlRoot,lbs.lau.ActualTheme,lbs.lau._language,action,period);var list=await dataTask;if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!lbs.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await lbs.lau.CenterPeriodsAsync(id,lbs.showArchived);}}
+internal async Task ChangeAsync(){var dataTask=CenterPeriodDialogs.ChangeAsync(lbs.page._service,lbs.page.XamlRoot,lbs.page.ActualTheme,lbs.page._language,action,period);var list=await dataTask;if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!lbs.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await lbs.page.CenterPeriodsAsync(id,lbs.showArchived);}}
 }
 private sealed class PeriodScope
 {
 public JObject period;
 public string name;
-public aut owner;
-internal Task SaveAsync()=>owner.lbg("period_save",period);
-internal Task MakeCurrentAsync()=>owner.lbg("period_current",period);
-internal Task ArchiveAsync()=>owner.lbg("period_archive",period);
+public CenterPeriodsScope owner;
+internal Task SaveAsync()=>owner.ChangeAsync("period_save",period);
+internal Task MakeCurrentAsync()=>owner.ChangeAsync("period_current",period);
+internal Task ArchiveAsync()=>owner.ChangeAsync("period_archive",period);
 /// <summary>
 /// Starts the load before awaiting so the table and module keys travel back with the rows they
 /// belong to.
 /// </summary>
-internal async Task<System.ValueTuple<string,string,List<JObject>>> LoadAsync((string,string)item){var(table,module)=item;var dataTask=owner.lau.AllAsync(table,name);return(table,module,await dataTask);}
+internal async Task<System.ValueTuple<string,string,List<JObject>>> LoadAsync((string,string)item){var(table,module)=item;var dataTask=owner.page.AllAsync(table,name);return(table,module,await dataTask);}
 }
 private sealed class IdFilter
 {
