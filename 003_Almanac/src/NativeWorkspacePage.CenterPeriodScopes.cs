@@ -25,33 +25,33 @@ public sealed partial class NativeWorkspacePage :
   Page,
   IComponentConnector
 {
-  private sealed partial class auu
+  private sealed partial class PeriodChangeScope
   {
     public string action;
     public Newtonsoft.Json.Linq.JObject period;
 
-    public CenterPeriodsScope lbs;
+    public CenterPeriodsScope owner;
 
-    [AsyncStateMachine(typeof(bwb))]
-    internal Task lbt()
+    [AsyncStateMachine(typeof(ChangeStateMachine))]
+    internal Task RunAsync()
     {
-      bwb lInstance = default;
-      lInstance.qnf = AsyncTaskMethodBuilder.Create();
-      lInstance.qng = this;
-      lInstance.qne = -1;
-      lInstance.qnf.Start(ref lInstance);
-      return lInstance.qnf.Task;
+      ChangeStateMachine stateMachine = default;
+      stateMachine.builder = AsyncTaskMethodBuilder.Create();
+      stateMachine.scope = this;
+      stateMachine.state = -1;
+      stateMachine.builder.Start(ref stateMachine);
+      return stateMachine.builder.Task;
     }
 
     [StructLayout(LayoutKind.Auto)]
-    internal partial struct bwb : IAsyncStateMachine
+    internal partial struct ChangeStateMachine : IAsyncStateMachine
     {
-      public int qne;
-      public AsyncTaskMethodBuilder qnf;
-      public auu qng;
-      private TaskAwaiter<Newtonsoft.Json.Linq.JArray> qnh;
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public PeriodChangeScope scope;
+      private TaskAwaiter<Newtonsoft.Json.Linq.JArray> listAwaiter;
 
-      private TaskAwaiter qni;
+      private TaskAwaiter changeAwaiter;
 
       /// <summary>
       /// Drives ChangeAsync: state -1 starts it, 0 resumes after it, -2 is finished.
@@ -61,20 +61,20 @@ public sealed partial class NativeWorkspacePage :
         try
         {
           TaskAwaiter awaiter;
-          if (qne == 0)
+          if (state == 0)
           {
-            awaiter = qni;
-            qni = default;
-            qne = -1;
+            awaiter = changeAwaiter;
+            changeAwaiter = default;
+            state = -1;
           }
           else
           {
-            awaiter = qng.ChangeAsync().GetAwaiter();
+            awaiter = scope.ChangeAsync().GetAwaiter();
             if (!awaiter.IsCompleted)
             {
-              qne = 0;
-              qni = awaiter;
-              qnf.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+              state = 0;
+              changeAwaiter = awaiter;
+              builder.AwaitUnsafeOnCompleted(ref awaiter, ref this);
               return;
             }
           }
@@ -82,15 +82,15 @@ public sealed partial class NativeWorkspacePage :
         }
         catch (Exception exception)
         {
-          qne = -2;
-          qnf.SetException(exception);
+          state = -2;
+          builder.SetException(exception);
           return;
         }
-        qne = -2;
-        qnf.SetResult();
+        state = -2;
+        builder.SetResult();
       }
 
-      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) => qnf.SetStateMachine(stateMachine);
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) => builder.SetStateMachine(stateMachine);
     }
   }
 
@@ -171,11 +171,11 @@ selectedId.HasValue;
 
     internal Task ChangeAsync(string action, Newtonsoft.Json.Linq.JObject period = null)
     {
-      auu lInstance = new auu();
-      lInstance.lbs = this;
-      lInstance.action = action;
-      lInstance.period = period;
-      return page.Run(lInstance.lbt, showLoading: false);
+      PeriodChangeScope change = new PeriodChangeScope();
+      change.owner = this;
+      change.action = action;
+      change.period = period;
+      return page.Run(change.RunAsync, showLoading: false);
     }
 
     /// <summary>

@@ -30,14 +30,14 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage : Page
 {
-private sealed partial class auu
+private sealed partial class PeriodChangeScope
 {
 /// <summary>
 /// After a change, the period to reselect is the edited one; for a new period it is the first
 /// returned id not present in the old list. A null list means the dialog produced no change, so
 /// nothing is refreshed.
 /// </summary>
-internal async Task ChangeAsync(){var dataTask=CenterPeriodDialogs.ChangeAsync(lbs.page._service,lbs.page.XamlRoot,lbs.page.ActualTheme,lbs.page._language,action,period);var list=await dataTask;if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!lbs.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await lbs.page.CenterPeriodsAsync(id,lbs.showArchived);}}
+internal async Task ChangeAsync(){var dataTask=CenterPeriodDialogs.ChangeAsync(owner.page._service,owner.page.XamlRoot,owner.page.ActualTheme,owner.page._language,action,period);var list=await dataTask;if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!owner.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await owner.page.CenterPeriodsAsync(id,owner.showArchived);}}
 }
 private sealed class PeriodScope
 {
