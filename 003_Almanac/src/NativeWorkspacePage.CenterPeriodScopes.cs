@@ -360,26 +360,26 @@ selectedId.HasValue;
 
   private sealed partial class RunPageAction
   {
-    [AsyncStateMachine(typeof(bvt))]
+    [AsyncStateMachine(typeof(RunStateMachine))]
     internal Task RunAsync()
     {
-      bvt lInstance = default;
-      lInstance.qlt = AsyncTaskMethodBuilder.Create();
-      lInstance.qlu = this;
-      lInstance.qls = -1;
-      lInstance.qlt.Start(ref lInstance);
-      return lInstance.qlt.Task;
+      RunStateMachine stateMachine = default;
+      stateMachine.builder = AsyncTaskMethodBuilder.Create();
+      stateMachine.owner = this;
+      stateMachine.state = -1;
+      stateMachine.builder.Start(ref stateMachine);
+      return stateMachine.builder.Task;
     }
 
     [StructLayout(LayoutKind.Auto)]
-    internal partial struct bvt : IAsyncStateMachine
+    internal partial struct RunStateMachine : IAsyncStateMachine
     {
-      public int qls;
-      public AsyncTaskMethodBuilder qlt;
-      public RunPageAction qlu;
-      private NativeForm qlv;
-      private TaskAwaiter<bool> qlw;
-      private TaskAwaiter qlx;
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public RunPageAction owner;
+      private NativeForm form;
+      private TaskAwaiter<bool> backAwaiter;
+      private TaskAwaiter actionAwaiter;
 
       /// <summary>
       /// Resumes the toolbar-button flow: state -1 starts it, 0 resumes after TryGoBackAsync, 1
@@ -388,29 +388,29 @@ selectedId.HasValue;
       /// </summary>
       void IAsyncStateMachine.MoveNext()
       {
-        int lng = qls;
-        RunPageAction lInstance = qlu;
+        int step = state;
+        RunPageAction pageAction = owner;
         try
         {
-          if ((uint)lng > 1U)
+          if ((uint)step > 1U)
           {
             // Any new action other than back or refresh drops forward history. History replay also
             // leaves it, so stepping through remembered views does not erase itself.
-            if (lInstance.title != "Назад" &&
-              lInstance.title != "Освежи" &&
-            !lInstance.page._restoringHistory) lInstance.page._forwardHistory.Clear();
-            qlv = lInstance.parent as NativeForm;
+            if (pageAction.title != "Назад" &&
+              pageAction.title != "Освежи" &&
+            !pageAction.page._restoringHistory) pageAction.page._forwardHistory.Clear();
+            form = pageAction.parent as NativeForm;
             // A second click while the owning form is working ends at once, leaving button and
             // form untouched, so one form runs only one action at a time.
-            if (qlv?.IsWorking == true)
+            if (form?.IsWorking == true)
             {
-              qls = -2;
-              qlv = null;
-              qlt.SetResult();
+              state = -2;
+              form = null;
+              builder.SetResult();
               return;
             }
-            lInstance.button.IsEnabled = false;
-            if (qlv != null) qlv.IsWorking = true;
+            pageAction.button.IsEnabled = false;
+            if (form != null) form.IsWorking = true;
           }
 
           try
@@ -419,27 +419,27 @@ selectedId.HasValue;
             {
               // The back button always goes through TryGoBackAsync and never through its own
               // action delegate. The result of that call is ignored.
-              if (lng == 0 || (lng != 1 && lInstance.title == "Назад"))
+              if (step == 0 || (step != 1 && pageAction.title == "Назад"))
               {
                 TaskAwaiter<bool> awaiter;
-                if (lng == 0)
+                if (step == 0)
                 {
-                  awaiter = qlw;
-                  qlw = default;
+                  awaiter = backAwaiter;
+                  backAwaiter = default;
                   // Reset to -1 before GetResult so that, if the awaited work throws, the finally
                   // block still sees a non-suspended state and re-enables the button.
-                  lng = qls = -1;
+                  step = state = -1;
                 }
                 else
                 {
-                  awaiter = lInstance.page.TryGoBackAsync().GetAwaiter();
+                  awaiter = pageAction.page.TryGoBackAsync().GetAwaiter();
                   if (!awaiter.IsCompleted)
                   {
                     // Suspending with a non-negative state makes the finally block skip the
                     // re-enable; the button stays disabled until the resumed call completes.
-                    lng = qls = 0;
-                    qlw = awaiter;
-                    qlt.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+                    step = state = 0;
+                    backAwaiter = awaiter;
+                    builder.AwaitUnsafeOnCompleted(ref awaiter, ref this);
                     return;
                   }
                 }
@@ -449,20 +449,20 @@ selectedId.HasValue;
               else
               {
                 TaskAwaiter awaiter2;
-                if (lng == 1)
+                if (step == 1)
                 {
-                  awaiter2 = qlx;
-                  qlx = default;
-                  lng = qls = -1;
+                  awaiter2 = actionAwaiter;
+                  actionAwaiter = default;
+                  step = state = -1;
                 }
                 else
                 {
-                  awaiter2 = lInstance.action().GetAwaiter();
+                  awaiter2 = pageAction.action().GetAwaiter();
                   if (!awaiter2.IsCompleted)
                   {
-                    lng = qls = 1;
-                    qlx = awaiter2;
-                    qlt.AwaitUnsafeOnCompleted(ref awaiter2, ref this);
+                    step = state = 1;
+                    actionAwaiter = awaiter2;
+                    builder.AwaitUnsafeOnCompleted(ref awaiter2, ref this);
                     return;
                   }
                 }
@@ -475,44 +475,44 @@ selectedId.HasValue;
               // Errors show in the form's own InfoBar when it has one, with the message passed
               // through T. Otherwise they go to the page-wide Error handler. Either way the
               // exception is handled here, so the returned task still completes normally.
-              InfoBar infoBar = qlv?.Children.OfType<InfoBar>().FirstOrDefault();
+              InfoBar infoBar = form?.Children.OfType<InfoBar>().FirstOrDefault();
               if (infoBar != null)
               {
-                infoBar.Message = lInstance.page.T(ex.Message);
+                infoBar.Message = pageAction.page.T(ex.Message);
                 infoBar.IsOpen = true;
                 infoBar.Severity = InfoBarSeverity.Error;
               }
-              else lInstance.page.Error(ex);
+              else pageAction.page.Error(ex);
             }
           }
           finally
           {
             // Only a finished run (state below zero) restores the button and IsWorking; a
             // suspension must keep them locked.
-            if (lng < 0)
+            if (step < 0)
             {
-              if (qlv != null) qlv.IsWorking = false;
-              lInstance.button.IsEnabled = true;
+              if (form != null) form.IsWorking = false;
+              pageAction.button.IsEnabled = true;
             }
           }
         }
         catch (Exception exception)
         {
-          qls = -2;
-          qlv = null;
-          qlt.SetException(exception);
+          state = -2;
+          form = null;
+          builder.SetException(exception);
           return;
         }
 
-        qls = -2;
-        qlv = null;
-        qlt.SetResult();
+        state = -2;
+        form = null;
+        builder.SetResult();
       }
 
       [DebuggerHidden]
       void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
       {
-        qlt.SetStateMachine(stateMachine);
+        builder.SetStateMachine(stateMachine);
       }
     }
   }
