@@ -22,7 +22,7 @@ namespace Almanac
                 .Where(p => p.Status != "archived")
                 .Select(p => (p.Id.ToString("D"), VersionLabel(p.Title, p.Version))), prior?.ProgramId.ToString("D") ?? "", true);
             // An empty or unparsable choice becomes null, which clears the group's assignment.
-            if (!await EditAsync("Додели програма на група", form, v => UpdateGroupAssignment(groupId, Guid.TryParse((string?)v["program"], out var id) ? id : (Guid?)null))) return;
+            if (!await EditAsync("Додели програма на група", form, v => UpdateGroupAssignment(groupId, Guid.TryParse((string?)v["program"], out var id) ? id : null))) return;
             await Run(GroupCurriculumPreviewAsync);
         }
     }
