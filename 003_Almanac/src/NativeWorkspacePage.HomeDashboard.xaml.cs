@@ -50,9 +50,9 @@ public sealed partial class NativeWorkspacePage {
             JObject[] entities = NativeWorkspacePage.Items(data, source).OfType<JObject>().ToArray();
             // Entity ids must be unique before they become choice keys.
             ProfileLinkSelection.RequireUnique(entities, "id");
-            form.SetChoices("entity", entities.Select(r => (((object)r["id"]).ToString(), (r.Value<string>("name") ?? string.Join(" ", r.Value<string>("first_name"), r.Value<string>("last_name"))) + " (#" + ((object)r["id"])?.ToString() + ")")), "");
+            form.SetChoices("entity", entities.Select(r => (r["id"].ToString(), (r.Value<string>("name") ?? string.Join(" ", r.Value<string>("first_name"), r.Value<string>("last_name"))) + " (#" + r["id"]?.ToString() + ")")), "");
             // Only accounts whose role matches the selected kind are offered for linking.
-            form.SetChoices("userId", users.Where(r => r.Value<int>("role") == ProfileLinkSelection.SchoolRole(selectedKind)).Select(r => (((object)r["userId"]).ToString(), $"{r["name"]} ({r["username"]}) · #{r["userId"]}")), "");
+            form.SetChoices("userId", users.Where(r => r.Value<int>("role") == ProfileLinkSelection.SchoolRole(selectedKind)).Select(r => (r["userId"].ToString(), $"{r["name"]} ({r["username"]}) · #{r["userId"]}")), "");
         }
 
         internal void OnKindChanged(object a, SelectionChangedEventArgs b) => LoadChoices();
@@ -75,7 +75,7 @@ public sealed partial class NativeWorkspacePage {
     private sealed class IdentityLinkMatch {
         public JObject values;
         public NativeWorkspacePage.IdentityLinkForm owner;
-        internal bool Matches(JObject r) => ((object)r["userId"]).ToString() == values.Value<string>("userId")&&r.Value<int>("role") == ProfileLinkSelection.SchoolRole(owner.form.Value("kind"));
+        internal bool Matches(JObject r) => r["userId"].ToString() == values.Value<string>("userId")&&r.Value<int>("role") == ProfileLinkSelection.SchoolRole(owner.form.Value("kind"));
     }private sealed class HomeDashboard {
         public NativeWorkspacePage page;
         public TextBox search;
@@ -99,7 +99,7 @@ public sealed partial class NativeWorkspacePage {
         /// The selected item's Tag becomes the page year; a missing selection or Tag clears the
         /// year to an empty string before the home view reloads.
         /// </summary>
-        internal bool IsSelectedYear(ComboBoxItem i) => ((object)i.Tag).ToString()==page._year;internal async void OnPeriodChanged(object a,SelectionChangedEventArgs b) {page._year=(period.SelectedItem as ComboBoxItem)?.Tag?.ToString()??"";await page.Run(page.HomeAsync,true);}
+        internal bool IsSelectedYear(ComboBoxItem i) => i.Tag.ToString()==page._year;internal async void OnPeriodChanged(object a,SelectionChangedEventArgs b) {page._year=(period.SelectedItem as ComboBoxItem)?.Tag?.ToString()??"";await page.Run(page.HomeAsync,true);}
         internal async Task LoadSourceAsync(string key) {
             List<JObject> result = null;
             var match = new ModuleKeyMatch{key=key,owner=this};
@@ -120,7 +120,7 @@ public sealed partial class NativeWorkspacePage {
             // If any reference has an empty child id or points at a child missing from the loaded
             // list, the whole result is null rather than a partial list; duplicate ids count once
             // because of Distinct.
-            return ids.Any<string>(id=>id==""||!sources["children"].Any<JObject>(c=>((object)c["id"]).ToString()==id))?null:sources["children"].Where<JObject>(c=>ids.Contains<string>(((object)c["id"]).ToString())).ToList();
+            return ids.Any<string>(id=>id==""||!sources["children"].Any<JObject>(c=>c["id"].ToString()==id))?null:sources["children"].Where<JObject>(c=>ids.Contains<string>(c["id"].ToString())).ToList();
         }
 
         internal string ChildIdOf(JObject r) => page.F(r,"child_id");
@@ -137,7 +137,7 @@ public sealed partial class NativeWorkspacePage {
         /// <summary>
         /// A booking counts only when its status is "booked" and its term is among today's terms.
         /// </summary>
-        internal bool IsBookedToday(JObject r) => page.F(r,"status")=="booked"&&todayTerms.Any(t=>((object)t["id"]).ToString()==page.F(r,"term_id"));
+        internal bool IsBookedToday(JObject r) => page.F(r,"status")=="booked"&&todayTerms.Any(t=>t["id"].ToString()==page.F(r,"term_id"));
         internal List<JObject> BookedChildren(List<JObject> rows) {
             if(rows==null||sources["enrollments"]==null)return null;
             var enrollments=rows.Select(EnrollmentFor).ToArray();
@@ -179,7 +179,7 @@ public sealed partial class NativeWorkspacePage {
         /// An entry with no child id, or whose group is not in the loaded groups, counts as
         /// ungrouped; unloaded groups make every entry ungrouped.
         /// </summary>
-        internal bool IsUngrouped(JObject e) => page.F(e,"child_id")==""||!(sources["groups"] ?? new List<JObject>()).Any<JObject>(g=>((object)g["id"]).ToString()==page.F(e,"group_id"));internal SchoolCount CountOf(string k) {string metric = page.T(k is "children" ? "Деца" : k is "groups" ? "Групи" : k is "enrollments" ? "Запишувања" : k is "guardians" ? "Родители / старатели" : k is "staff" ? "Наставници" : "Портфолија");List<JObject> rows = sources.GetValueOrDefault<string, List<JObject>>(k);return new SchoolCount(metric, rows?.Count.ToString()??"—");}
+        internal bool IsUngrouped(JObject e) => page.F(e,"child_id")==""||!(sources["groups"] ?? new List<JObject>()).Any<JObject>(g=>g["id"].ToString()==page.F(e,"group_id"));internal SchoolCount CountOf(string k) {string metric = page.T(k is "children" ? "Деца" : k is "groups" ? "Групи" : k is "enrollments" ? "Запишувања" : k is "guardians" ? "Родители / старатели" : k is "staff" ? "Наставници" : "Портфолија");List<JObject> rows = sources.GetValueOrDefault<string, List<JObject>>(k);return new SchoolCount(metric, rows?.Count.ToString()??"—");}
     }
     private sealed class ModuleKeyMatch {
         public string key;
