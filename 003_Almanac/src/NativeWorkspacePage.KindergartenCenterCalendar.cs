@@ -196,7 +196,7 @@ public sealed partial class NativeWorkspacePage
             {
                 Terms=rows.Select(rowToIndependentTerm).ToArray(),AllBookings=bookings.Select(rowToIndependentBooking).ToArray(),
                 Assets=resourceAssets.Select(rowToIndependentAsset).ToArray(),Bindings=resourceBindings.Select(rowToIndependentBinding).ToArray(),SourceRows=visibleTerms,
-                ItemSelected=(termId,_)=>CenterTermDetailsAsync((JObject)byId["ec_terms"][termId],scope.lhi("ec_programs",byId["ec_terms"][termId],"program_id"),bookings.Where(b=>F(b,"term_id")==termId).ToArray(),t,scope.lhi)
+                ItemSelected=(termId,_)=>CenterTermDetailsAsync(byId["ec_terms"][termId],scope.lhi("ec_programs",byId["ec_terms"][termId],"program_id"),bookings.Where(b=>F(b,"term_id")==termId).ToArray(),t,scope.lhi)
             });
         }
         // Every filter, the week and cancelled boxes and the date picker rebuild the view through
