@@ -44,7 +44,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal ValueTuple<string, string> ToIdTitle(JObject t)
 		{
-			return new ValueTuple<string, string>(((object)t["id"]).ToString(), page.F(t, "title"));
+			return new ValueTuple<string, string>(t["id"].ToString(), page.F(t, "title"));
 		}
 
 		/// <summary>
@@ -104,7 +104,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal void RenderMaterials()
 		{
-			((Panel)materialsHost).Children.Clear();
+			materialsHost.Children.Clear();
 			using IEnumerator<JObject> enumerator = System.Linq.Enumerable.OfType<JObject>(NativeWorkspacePage.Items(row, "materials")).GetEnumerator();
 			while (enumerator.MoveNext())
 			{
@@ -113,12 +113,12 @@ public sealed partial class NativeWorkspacePage : Page
 				{
 					Spacing = 8.0
 				};
-				stackPanel.Children.Add((UIElement)page.Text(page.F(material, "title"), 18.0));
-				stackPanel.Children.Add((UIElement)page.Text(page.F(material, "kind"), 15.0));
+				stackPanel.Children.Add(page.Text(page.F(material, "title"), 18.0));
+				stackPanel.Children.Add(page.Text(page.F(material, "kind"), 15.0));
 				// Each material's editor is given the reload callback, so closing it refetches the
 				// lesson's materials.
 				page.ActionButton(stackPanel, "Преглед / промена", () => page.MaterialAsync(row, material, readOnly, new Func<Task>(ReloadMaterialsAsync)));
-				((Panel)materialsHost).Children.Add((UIElement)stackPanel);
+				materialsHost.Children.Add(stackPanel);
 			}
 		}
 
@@ -148,11 +148,11 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		internal Task InsertPlaceholder()
 		{
-			if (((Selector)placeholders).SelectedItem is ComboBoxItem { } comboBoxItem && ((FrameworkElement)comboBoxItem).Tag is JObject { } jObject)
+			if (placeholders.SelectedItem is ComboBoxItem { } comboBoxItem && comboBoxItem.Tag is JObject { } jObject)
 			{
-				string text = jObject.Value<string>((object)"key");
+				string text = jObject.Value<string>("key");
 				// The display label falls back to the key when the item has no "mk" value.
-				string text2 = jObject.Value<string>((object)"mk") ?? jObject.Value<string>((object)"key");
+				string text2 = jObject.Value<string>("mk") ?? jObject.Value<string>("key");
 				editor.InsertField(text, text2);
 			}
 			return Task.CompletedTask;
@@ -168,7 +168,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task InsertCustomFieldAsync(JObject values)
 		{
-			string text = "custom_" + ((JToken)values).Value<string>((object)"key");
+			string text = "custom_" + values.Value<string>("key");
 			// The "custom_" prefix is added before the check, so the user key must be 1 to 50
 			// characters of lowercase Latin letters, digits or underscores; "Grade 1" fails and
 			// "grade_1" becomes "custom_grade_1".
@@ -176,7 +176,7 @@ public sealed partial class NativeWorkspacePage : Page
 			{
 				throw new InvalidOperationException(klk.T("Користете мали латинични букви, бројки и долна црта."));
 			}
-			editor.InsertField(text, ((JToken)values).Value<string>((object)"label"));
+			editor.InsertField(text, values.Value<string>("label"));
 			return Task.CompletedTask;
 		}
 
@@ -223,10 +223,10 @@ public sealed partial class NativeWorkspacePage : Page
 		{
 			// An id above zero means a stored template that must be fetched; otherwise the row is
 			// a new template and is cloned so the editor does not share it with the caller.
-			JObject financialAid = ((((JToken)row).Value<long>((object)"id") > 0L) ? (await klk._service.PortalAsync("admission_template_get", new JObject
+			JObject financialAid = ((row.Value<long>("id") > 0L) ? (await klk._service.PortalAsync("admission_template_get", new JObject
 			{
 				["id"] = row["id"]
-			})) : ((JObject)((JToken)row).DeepClone()));
+			})) : ((JObject)row.DeepClone()));
 			JObject obj = await klk._service.PortalAsync("admission_template_page", null);
 			JObject termsArray = obj;
 			await klk.TemplateEditorAsync(financialAid, termsArray);
@@ -284,7 +284,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal void RenderOutline()
 		{
-			((Microsoft.UI.Xaml.Controls.Panel)outline).Children.Clear();
+			outline.Children.Clear();
 			List<JObject> list = Enumerable.ToList(Enumerable.OfType<JObject>(NativeWorkspacePage.Items(data, "topics")));
 			// The synthetic group with id 0 is appended last, so unassigned lessons always render
 			// after the real topics.
@@ -303,7 +303,7 @@ public sealed partial class NativeWorkspacePage : Page
 				// or unparsable topic_id counts as 0, so it falls under the synthetic "no topic"
 				// group. With a search term, a lesson passes if its own title or its topic's title
 				// contains the term, ignoring case.
-				JObject[] source = Enumerable.ToArray(Enumerable.Where(Enumerable.OfType<JObject>(NativeWorkspacePage.Items(data, "lessons")), (JObject l) => (long.TryParse(page.F(l, "topic_id"), out long result) ? result : 0) == ((JToken)topic).Value<long>((object)"id") && (term == "" || page.F(l, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase) || page.F(topic, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase))));
+				JObject[] source = Enumerable.ToArray(Enumerable.Where(Enumerable.OfType<JObject>(NativeWorkspacePage.Items(data, "lessons")), (JObject l) => (long.TryParse(page.F(l, "topic_id"), out long result) ? result : 0) == topic.Value<long>("id") && (term == "" || page.F(l, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase) || page.F(topic, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase))));
 				// While searching, topics with no matching lessons are hidden; with an empty term
 				// every topic shows, even when it is empty.
 				if (term != "" && source.Length == 0)
@@ -321,10 +321,10 @@ public sealed partial class NativeWorkspacePage : Page
 					HorizontalAlignment = HorizontalAlignment.Stretch,
 					IsExpanded = (term != "" || (page._navigation.SubjectId > 0 && source.Length != 0))
 				};
-				((Microsoft.UI.Xaml.Controls.Panel)outline).Children.Add((UIElement)c);
+				outline.Children.Add(c);
 				// The synthetic group has id 0 and is not a stored topic, so it gets no edit
 				// button.
-				if (((JToken)topic).Value<long>((object)"id") > 0)
+				if (topic.Value<long>("id") > 0)
 				{
 					page.ActionButton(stackPanel, "Уреди тема", () => page.TopicEditAsync(topic));
 				}
