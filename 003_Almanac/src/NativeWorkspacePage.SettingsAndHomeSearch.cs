@@ -155,16 +155,16 @@ public sealed partial class NativeWorkspacePage
         bool closed = row is not null && !Admin && row.Value<string>("status")!="new";
         // Only periods that are open now are offered. A _complaintPeriodId of 0 means no
         // preselection. The period cannot be changed after the complaint is created.
-        form.Choice("periodId", "Период",Items(_listing,"periods").OfType<JObject>().Where(p=>p.Value<bool?>("isOpenNow")==true).Select(p=>(((JToken)p["id"]!).ToString(), p.Value<string>("name")??"")),row?["periodId"]?.ToString()??(_complaintPeriodId==0?"":_complaintPeriodId.ToString()),true);if(row is not null)form.Inputs["periodId"].IsEnabled=false;
+        form.Choice("periodId", "Период",Items(_listing,"periods").OfType<JObject>().Where(p=>p.Value<bool?>("isOpenNow")==true).Select(p=>(p["id"]!.ToString(), p.Value<string>("name")??"")),row?["periodId"]?.ToString()??(_complaintPeriodId==0?"":_complaintPeriodId.ToString()),true);if(row is not null)form.Inputs["periodId"].IsEnabled=false;
         form.Text("title","Наслов",row?.Value<string>("title")??"",true,false,Admin||closed);form.Text("description","Опис",row?.Value<string>("description")??"",true,true,Admin||closed);
         form.Choice("targetKind","Тип на поплака",[("general",T("Општа")),("teacher",T("Наставник")),("student",T("Дете"))],row?.Value<string>("targetKind")??"general");
         var people=Items(_listing,"people").OfType<JObject>().ToList();
         var targets=form.Choice("targetId","Лице",[],row?["targetId"]?.ToString()??"");
-        ((ComboBox)form.Inputs["targetKind"]).SelectionChanged+=(_,__)=>form.SetChoices("targetId",people.Where(p=>F(p,"kind")==((ComboBoxItem)((ComboBox)form.Inputs["targetKind"]).SelectedItem).Tag?.ToString()).Select(p=>(((JToken)p["id"]!).ToString(),NativeChildIdentity.Name(p))));
-        form.SetChoices("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")).Select(p=>(((JToken)p["id"]!).ToString(),NativeChildIdentity.Name(p))));
+        ((ComboBox)form.Inputs["targetKind"]).SelectionChanged+=(_,__)=>form.SetChoices("targetId",people.Where(p=>F(p,"kind")==((ComboBoxItem)((ComboBox)form.Inputs["targetKind"]).SelectedItem).Tag?.ToString()).Select(p=>(p["id"]!.ToString(),NativeChildIdentity.Name(p))));
+        form.SetChoices("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")).Select(p=>(p["id"]!.ToString(),NativeChildIdentity.Name(p))));
         // A term shorter than 3 characters does not filter, so it lists everyone of the selected
         // kind.
-        form.Text("search","Пребарај лице (најмалку 3 знаци)","");ActionButton(form,"Пребарај",()=>{var term=form.Value("search");form.SetChoices("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")&&(term.Length<3||NativeChildIdentity.Name(p).Contains(term,StringComparison.OrdinalIgnoreCase))).Select(p=>(((JToken)p["id"]!).ToString(),NativeChildIdentity.Name(p))));return Task.CompletedTask;});
+        form.Text("search","Пребарај лице (најмалку 3 знаци)","");ActionButton(form,"Пребарај",()=>{var term=form.Value("search");form.SetChoices("targetId",people.Where(p=>F(p,"kind")==form.Value("targetKind")&&(term.Length<3||NativeChildIdentity.Name(p).Contains(term,StringComparison.OrdinalIgnoreCase))).Select(p=>(p["id"]!.ToString(),NativeChildIdentity.Name(p))));return Task.CompletedTask;});
         if(row is not null)
         {
             form.Choice("status","Статус",[("new",T("Нова")),("review",T("Во разгледување")),("resolved",T("Решена"))],row.Value<string>("status")??"new");form.Inputs["status"].IsEnabled=Admin;
