@@ -92,13 +92,13 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal async Task ReloadMaterialsAsync()
 		{
-			JObject obj = await page._service.PortalAsync("center_lesson_get", new JObject
+			JObject lesson = await page._service.PortalAsync("center_lesson_get", new JObject
 			{
 				["id"] = row["id"]
 			});
 			// A response without materials yields an empty array, so the list is cleared instead
 			// of keeping stale items.
-			row["materials"] = obj["materials"]?.DeepClone() ?? new JArray();
+			row["materials"] = lesson["materials"]?.DeepClone() ?? new JArray();
 			RenderMaterials();
 		}
 
@@ -117,7 +117,7 @@ public sealed partial class NativeWorkspacePage : Page
 				stackPanel.Children.Add(page.Text(page.F(material, "kind"), 15.0));
 				// Each material's editor is given the reload callback, so closing it refetches the
 				// lesson's materials.
-				page.ActionButton(stackPanel, "Преглед / промена", () => page.MaterialAsync(row, material, readOnly, new Func<Task>(ReloadMaterialsAsync)));
+				page.ActionButton(stackPanel, "Преглед / промена", () => page.MaterialAsync(row, material, readOnly, ReloadMaterialsAsync));
 				materialsHost.Children.Add(stackPanel);
 			}
 		}
@@ -135,7 +135,7 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task AddMaterialAsync()
 		{
-			return page.MaterialAsync(row, null, false, new Func<Task>(ReloadMaterialsAsync));
+			return page.MaterialAsync(row, null, false, ReloadMaterialsAsync);
 		}
 
 		internal Task ReloadLessonsAsync()
@@ -148,35 +148,33 @@ public sealed partial class NativeWorkspacePage : Page
 	{
 		internal Task InsertPlaceholder()
 		{
-			if (placeholders.SelectedItem is ComboBoxItem { } comboBoxItem && comboBoxItem.Tag is JObject { } jObject)
+			if (placeholders.SelectedItem is ComboBoxItem { } item && item.Tag is JObject { } placeholder)
 			{
-				string text = jObject.Value<string>("key");
 				// The display label falls back to the key when the item has no "mk" value.
-				string text2 = jObject.Value<string>("mk") ?? jObject.Value<string>("key");
-				editor.InsertField(text, text2);
+				editor.InsertField(placeholder.Value<string>("key"), placeholder.Value<string>("mk") ?? placeholder.Value<string>("key"));
 			}
 			return Task.CompletedTask;
 		}
 
 		internal async Task AddCustomFieldAsync()
 		{
-			NativeForm newSchemapainted = new NativeForm(klk._language);
-			newSchemapainted.Text("key", "Ознака на полето (латиница)", "", true, false, false);
-			newSchemapainted.Text("label", "Назив", "", true, false, false);
-			await klk.EditAsync("Дополнително поле", newSchemapainted, klp ?? (klp = InsertCustomFieldAsync), "Зачувај", false, 360.0);
+			NativeForm fieldForm = new NativeForm(klk._language);
+			fieldForm.Text("key", "Ознака на полето (латиница)", "", true, false, false);
+			fieldForm.Text("label", "Назив", "", true, false, false);
+			await klk.EditAsync("Дополнително поле", fieldForm, klp ?? (klp = InsertCustomFieldAsync), "Зачувај", false, 360.0);
 		}
 
 		internal Task InsertCustomFieldAsync(JObject values)
 		{
-			string text = "custom_" + values.Value<string>("key");
+			string key = "custom_" + values.Value<string>("key");
 			// The "custom_" prefix is added before the check, so the user key must be 1 to 50
 			// characters of lowercase Latin letters, digits or underscores; "Grade 1" fails and
 			// "grade_1" becomes "custom_grade_1".
-			if (!Regex.IsMatch(text, "^custom_[a-z0-9_]{1,50}$"))
+			if (!Regex.IsMatch(key, "^custom_[a-z0-9_]{1,50}$"))
 			{
 				throw new InvalidOperationException(klk.T("Користете мали латинични букви, бројки и долна црта."));
 			}
-			editor.InsertField(text, values.Value<string>("label"));
+			editor.InsertField(key, values.Value<string>("label"));
 			return Task.CompletedTask;
 		}
 
@@ -188,15 +186,14 @@ public sealed partial class NativeWorkspacePage : Page
 		internal async Task SaveCoreAsync()
 		{
 			JObject values = form.Values();
-			JObject obj = editor.Document;
-			JObject tempSchemaAndUri = NativeWorkspacePage.Request(row);
-			tempSchemaAndUri["name"] = values["name"];
-			tempSchemaAndUri["language"] = values["language"];
-			tempSchemaAndUri["active"] = form.Value("active") == "yes";
-			tempSchemaAndUri["document"] = obj;
+			JObject request = NativeWorkspacePage.Request(row);
+			request["name"] = values["name"];
+			request["language"] = values["language"];
+			request["active"] = form.Value("active") == "yes";
+			request["document"] = editor.Document;
 			// The saved row replaces the local one, so later saves send whatever the service
 			// returned, such as a new id.
-			row = await klk._service.PortalAsync("admission_template_save", tempSchemaAndUri);
+			row = await klk._service.PortalAsync("admission_template_save", request);
 			// Clean state is marked only after the save call returns; if it throws, the page stays
 			// dirty.
 			editor.MarkSaved();
@@ -223,13 +220,12 @@ public sealed partial class NativeWorkspacePage : Page
 		{
 			// An id above zero means a stored template that must be fetched; otherwise the row is
 			// a new template and is cloned so the editor does not share it with the caller.
-			JObject financialAid = ((row.Value<long>("id") > 0L) ? (await klk._service.PortalAsync("admission_template_get", new JObject
+			JObject template = ((row.Value<long>("id") > 0L) ? (await klk._service.PortalAsync("admission_template_get", new JObject
 			{
 				["id"] = row["id"]
 			})) : ((JObject)row.DeepClone()));
-			JObject obj = await klk._service.PortalAsync("admission_template_page", null);
-			JObject termsArray = obj;
-			await klk.TemplateEditorAsync(financialAid, termsArray);
+			JObject options = await klk._service.PortalAsync("admission_template_page", null);
+			await klk.TemplateEditorAsync(template, options);
 		}
 	}
 
@@ -257,15 +253,13 @@ public sealed partial class NativeWorkspacePage : Page
 
 		internal Task NewLessonAsync()
 		{
-			JObject jObject = new JObject();
+			JObject lesson = new JObject();
 			// Id 0 marks an unsaved lesson; subject_id is stored as a string in the fields.
-			jObject["id"] = 0;
-			jObject["revision"] = 0;
-			jObject["state"] = "draft";
-			JObject jObject2 = new JObject();
-			jObject2["subject_id"] = subjectId.ToString();
-			jObject["fields"] = jObject2;
-			return page.LessonEditorAsync(jObject, data);
+			lesson["id"] = 0;
+			lesson["revision"] = 0;
+			lesson["state"] = "draft";
+			lesson["fields"] = new JObject { ["subject_id"] = subjectId.ToString() };
+			return page.LessonEditorAsync(lesson, data);
 		}
 
 		internal async void OnBackClick(object sender, RoutedEventArgs e)
@@ -303,10 +297,10 @@ public sealed partial class NativeWorkspacePage : Page
 				// or unparsable topic_id counts as 0, so it falls under the synthetic "no topic"
 				// group. With a search term, a lesson passes if its own title or its topic's title
 				// contains the term, ignoring case.
-				JObject[] source = Enumerable.ToArray(Enumerable.Where(Enumerable.OfType<JObject>(NativeWorkspacePage.Items(data, "lessons")), (JObject l) => (long.TryParse(page.F(l, "topic_id"), out long result) ? result : 0) == topic.Value<long>("id") && (term == "" || page.F(l, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase) || page.F(topic, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase))));
+				JObject[] lessons = Enumerable.ToArray(Enumerable.Where(Enumerable.OfType<JObject>(NativeWorkspacePage.Items(data, "lessons")), (JObject l) => (long.TryParse(page.F(l, "topic_id"), out long result) ? result : 0) == topic.Value<long>("id") && (term == "" || page.F(l, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase) || page.F(topic, "title").Contains(term, StringComparison.CurrentCultureIgnoreCase))));
 				// While searching, topics with no matching lessons are hidden; with an empty term
 				// every topic shows, even when it is empty.
-				if (term != "" && source.Length == 0)
+				if (term != "" && lessons.Length == 0)
 				{
 					continue;
 				}
@@ -314,31 +308,31 @@ public sealed partial class NativeWorkspacePage : Page
 				{
 					Spacing = 8.0
 				};
-				Microsoft.UI.Xaml.Controls.Expander c = new Microsoft.UI.Xaml.Controls.Expander
+				Microsoft.UI.Xaml.Controls.Expander expander = new Microsoft.UI.Xaml.Controls.Expander
 				{
-					Header = page.F(topic, "title") + " · " + source.Length,
+					Header = page.F(topic, "title") + " · " + lessons.Length,
 					Content = stackPanel,
 					HorizontalAlignment = HorizontalAlignment.Stretch,
-					IsExpanded = (term != "" || (page._navigation.SubjectId > 0 && source.Length != 0))
+					IsExpanded = (term != "" || (page._navigation.SubjectId > 0 && lessons.Length != 0))
 				};
-				outline.Children.Add(c);
+				outline.Children.Add(expander);
 				// The synthetic group has id 0 and is not a stored topic, so it gets no edit
 				// button.
 				if (topic.Value<long>("id") > 0)
 				{
 					page.ActionButton(stackPanel, "Уреди тема", () => page.TopicEditAsync(topic));
 				}
-				foreach (JObject locator in source)
+				foreach (JObject lessonRow in lessons)
 				{
 					// Each button fetches the full lesson by id rather than opening the outline
 					// row, so the editor works on the service's current copy.
-					page.ActionButton(stackPanel, page.F(locator, "title"), () => page.Run(async delegate
+					page.ActionButton(stackPanel, page.F(lessonRow, "title"), () => page.Run(async delegate
 					{
-						JObject input = await page._service.PortalAsync("center_lesson_get", new JObject
+						JObject lesson = await page._service.PortalAsync("center_lesson_get", new JObject
 						{
-							["id"] = locator["id"]
+							["id"] = lessonRow["id"]
 						});
-						await page.LessonEditorAsync(input, data);
+						await page.LessonEditorAsync(lesson, data);
 					}, true));
 				}
 			}
