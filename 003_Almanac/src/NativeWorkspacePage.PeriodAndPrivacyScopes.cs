@@ -37,7 +37,7 @@ private sealed partial class PeriodChangeScope
 /// returned id not present in the old list. A null list means the dialog produced no change, so
 /// nothing is refreshed.
 /// </summary>
-internal async Task ChangeAsync(){var dataTask=CenterPeriodDialogs.ChangeAsync(owner.page._service,owner.page.XamlRoot,owner.page.ActualTheme,owner.page._language,action,period);var list=await dataTask;if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!owner.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await owner.page.CenterPeriodsAsync(id,owner.showArchived);}}
+internal async Task ChangeAsync(){var list=await CenterPeriodDialogs.ChangeAsync(owner.page._service,owner.page.XamlRoot,owner.page.ActualTheme,owner.page._language,action,period);if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!owner.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await owner.page.CenterPeriodsAsync(id,owner.showArchived);}}
 }
 private sealed class PeriodScope
 {
@@ -48,10 +48,9 @@ internal Task SaveAsync()=>owner.ChangeAsync("period_save",period);
 internal Task MakeCurrentAsync()=>owner.ChangeAsync("period_current",period);
 internal Task ArchiveAsync()=>owner.ChangeAsync("period_archive",period);
 /// <summary>
-/// Starts the load before awaiting so the table and module keys travel back with the rows they
-/// belong to.
+/// The table and module keys travel back with the rows they belong to.
 /// </summary>
-internal async Task<System.ValueTuple<string,string,List<JObject>>> LoadAsync((string,string)item){var(table,module)=item;var dataTask=owner.page.AllAsync(table,name);return(table,module,await dataTask);}
+internal async Task<System.ValueTuple<string,string,List<JObject>>> LoadAsync((string,string)item){var(table,module)=item;return(table,module,await owner.page.AllAsync(table,name));}
 }
 private sealed class IdFilter
 {
