@@ -29,12 +29,11 @@ namespace Almanac
                 ("private", "Приватна"),
             })
             {
-                var value = key;
-                var item = new ComboBoxItem { Content = t(label), Tag = value };
+                var item = new ComboBoxItem { Content = t(label), Tag = key };
                 ownership.Items.Add(item);
                 // Leaves nothing selected when the stored ownership is missing or matches neither
                 // key; the save then asks for the required field.
-                if (data["settings"]?.Value<string>("ownership") == value)
+                if (data["settings"]?.Value<string>("ownership") == key)
                 {
                     ownership.SelectedItem = item;
                 }
