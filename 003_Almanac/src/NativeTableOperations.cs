@@ -24,8 +24,8 @@ internal static class NativeTableOperations
         else if(action is "row" or "column") { bool row=action=="row"; int at=row?active.Row:active.Column; if(row?tableRows<=1:columns<=1)return; var next=new List<Cell>(); foreach(var c in cells){int start=row?c.Row:c.Column,span=row?c.Rows:c.Columns; if(at>=start&&at<start+span) {if(span!=1) next.Add(row?c with{Rows=c.Rows-1}:c with{Columns=c.Columns-1});} else next.Add(start<=at?c:row?c with{Row=c.Row-1}:c with{Column=c.Column-1});} cells=next; if(row) tableRows--;}
         // Rows are rebuilt from scratch with spans written back; colwidth is dropped because
         // widths no longer match after a change.
-        var content2=new JArray(); for(int r=0;r<tableRows;r++){var rowContent=new JArray();foreach(var c in cells.Where(c=>c.Row==r).OrderBy(c=>c.Column)){var attrs=c.Node["attrs"] as JObject ?? new JObject();attrs["rowspan"]=c.Rows;attrs["colspan"]=c.Columns;attrs.Remove("colwidth");c.Node["attrs"]=attrs;rowContent.Add(c.Node.DeepClone());}content2.Add(new JObject{["type"]="tableRow",["content"]=rowContent});}
-        table["content"]=content2;
+        var tableContent=new JArray(); for(int r=0;r<tableRows;r++){var rowContent=new JArray();foreach(var c in cells.Where(c=>c.Row==r).OrderBy(c=>c.Column)){var attrs=c.Node["attrs"] as JObject ?? new JObject();attrs["rowspan"]=c.Rows;attrs["colspan"]=c.Columns;attrs.Remove("colwidth");c.Node["attrs"]=attrs;rowContent.Add(c.Node.DeepClone());}tableContent.Add(new JObject{["type"]="tableRow",["content"]=rowContent});}
+        table["content"]=tableContent;
     }
     private static JObject Empty()=>new(){["type"]="tableCell",["content"]=new JArray(new JObject{["type"]="paragraph"})};
     private sealed record Cell(JObject Node,int Row,int Column,int Rows,int Columns);
