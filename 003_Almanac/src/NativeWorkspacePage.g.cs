@@ -19,8 +19,7 @@ namespace Almanac
                 {
                     var sharedScope = new NativeWorkspacePage.ParentEnrollments();
                     sharedScope.parentLink = linkScope;
-                    List<JObject> linkedParents = await LoadLinkedChildRecordsAsync(visible[sharedScope.parentLink.link.Parent]);
-                    sharedScope.parents = linkedParents;
+                    sharedScope.parents = await LoadLinkedChildRecordsAsync(visible[sharedScope.parentLink.link.Parent]);
                     if (sharedScope.parentLink.link.Module == "ec_programs")
                     {
                         if (sharedScope.parents.Count == 0)
@@ -42,17 +41,15 @@ namespace Almanac
                     return shared.Where(sharedScope.IsLinked).ToList();
                 }
 
-                HashSet<long> parentIds;
                 if (linkScope.link.Parent == module)
                 {
-                    parentIds = new HashSet<long> { childId };
+                    linkScope.parentIds = new HashSet<long> { childId };
                 }
                 else
                 {
                     List<JObject> parentRows = await LoadLinkedChildRecordsAsync(visible[linkScope.link.Parent]);
-                    parentIds = parentRows.Select(row => row.Value<long>("id")).ToHashSet();
+                    linkScope.parentIds = parentRows.Select(row => row.Value<long>("id")).ToHashSet();
                 }
-                linkScope.parentIds = parentIds;
                 if (linkScope.parentIds.Count == 0)
                 {
                     return new List<JObject>();
