@@ -229,10 +229,10 @@ public sealed partial class NativeWorkspacePage : Page
 					? string.Join(" ", list.scope.page.F(edit.row, "first_name"), list.scope.page.F(edit.row, "last_name"))
 					: list.scope.page.F(edit.row, "title"), 18.0));
 				// The amount line appears only for rows that carry a "_metricAmount" value.
-				JToken jToken = edit.row["_metricAmount"];
-				if (jToken != null)
+				JToken amount = edit.row["_metricAmount"];
+				if (amount != null)
 				{
-					stackPanel.Children.Add(list.scope.page.Text(list.scope.page.T(list.label) + ": " + $"{jToken}", 15.0));
+					stackPanel.Children.Add(list.scope.page.Text(list.scope.page.T(list.label) + ": " + $"{amount}", 15.0));
 				}
 				stackPanel.Children.Add(list.scope.page.FieldsView(edit.row["fields"] as JObject ?? new JObject()));
 				list.scope.page.ActionButton(stackPanel, "Преглед / промена", edit.EditAsync);
@@ -331,7 +331,7 @@ public sealed partial class NativeWorkspacePage : Page
 		/// </summary>
 		internal Task BackAsync()
 		{
-			return page.Run(back ?? new Func<Task>(ReturnToListAsync), true);
+			return page.Run(back ?? ReturnToListAsync, true);
 		}
 
 		internal Task ReturnToListAsync()
