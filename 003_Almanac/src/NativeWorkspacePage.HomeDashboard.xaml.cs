@@ -46,8 +46,7 @@ public sealed partial class NativeWorkspacePage {
                     collection = "guardians";
                     break;
             }
-            string source = collection;
-            JObject[] entities = NativeWorkspacePage.Items(data, source).OfType<JObject>().ToArray();
+            JObject[] entities = NativeWorkspacePage.Items(data, collection).OfType<JObject>().ToArray();
             // Entity ids must be unique before they become choice keys.
             ProfileLinkSelection.RequireUnique(entities, "id");
             form.SetChoices("entity", entities.Select(r => (r["id"].ToString(), (r.Value<string>("name") ?? string.Join(" ", r.Value<string>("first_name"), r.Value<string>("last_name"))) + " (#" + r["id"]?.ToString() + ")")), "");
