@@ -117,7 +117,7 @@ public sealed partial class NativeWorkspacePage
         var ownership=new NativeForm(_language);
         ownership.Choice("ownership","Јавна / приватна установа",[("public",T("Јавна")),("private",T("Приватна"))],options["settings"]?.Value<string>("ownership")??"",true);_records.Children.Add(ownership);
         ActionButton(ownership,"Зачувај",async()=>{var request=new JObject{["ownership"]=ownership.Value("ownership"),["_requestId"]=Guid.NewGuid()};await _service.PortalAsync("group_ownership_save",request);await Run(SettingsAsync);});
-        var languages=Card(T("Јазици на групите"),null);this.languages=languages;await LanguagesAsync();
+        languages=Card(T("Јазици на групите"),null);await LanguagesAsync();
     }
 
     async Task LanguagesAsync()
