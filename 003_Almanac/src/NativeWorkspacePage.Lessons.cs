@@ -142,12 +142,12 @@ public sealed partial class NativeWorkspacePage
         form.Children.Clear();
         void AddRow(NativeForm target,(string Key,double Width)[] columns)
         {
-            var row2=new Grid{ColumnSpacing=12};
+            var rowGrid=new Grid{ColumnSpacing=12};
             // Keys without an input are skipped, and each kept input takes the next column index,
             // so the columns stay contiguous. For example, title at weight 2 and topic_id at
             // weight 1 split the row 2:1.
-            foreach(var column in columns){if(!target.Inputs.TryGetValue(column.Key,out var columnInput))continue;Grid.SetColumn(columnInput,row2.ColumnDefinitions.Count);row2.ColumnDefinitions.Add(new ColumnDefinition{Width=new GridLength(column.Width,GridUnitType.Star)});row2.Children.Add(columnInput);}
-            target.Children.Add(row2);
+            foreach(var column in columns){if(!target.Inputs.TryGetValue(column.Key,out var columnInput))continue;Grid.SetColumn(columnInput,rowGrid.ColumnDefinitions.Count);rowGrid.ColumnDefinitions.Add(new ColumnDefinition{Width=new GridLength(column.Width,GridUnitType.Star)});rowGrid.Children.Add(columnInput);}
+            target.Children.Add(rowGrid);
         }
         AddRow(form,[("title",2),("topic_id",1)]);
         var detailsLeft=new StackPanel{Spacing=8};
