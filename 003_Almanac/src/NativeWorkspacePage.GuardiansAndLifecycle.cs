@@ -232,14 +232,14 @@ public sealed partial class NativeWorkspacePage
         {
             var panel = Card(F(row, "name"), F(row, "start_date") + " — " + F(row, "end_date") + " · " + T(row.Value<string>("state") ?? ""));
             panel.Children.Add(Text(T("Поплаки") + ": " + (row["complaints_count"]?.ToString() ?? "—"), 15));
-            var row2 = new FlowPanel { Spacing = 8 }; panel.Children.Add(row2);
-            ActionButton(row2, "Преглед / промена", () => EditYearAsync(row));
-            ActionButton(row2, "Листа за завршување", () => YearPreflightAsync(Id(row)));
-            ActionButton(row2, "Историја", () => HistoryAsync("year_history", row));
+            var actions = new FlowPanel { Spacing = 8 }; panel.Children.Add(actions);
+            ActionButton(actions, "Преглед / промена", () => EditYearAsync(row));
+            ActionButton(actions, "Листа за завршување", () => YearPreflightAsync(Id(row)));
+            ActionButton(actions, "Историја", () => HistoryAsync("year_history", row));
             // Years move from preparation to open, then to closing, then to the locked state. Any
             // other state, including unknown ones, offers no next step.
             var next = row.Value<string>("state") switch { "preparation" => "year_open", "open" => "year_finish", "closing" => "year_close", _ => null };
-            if (next != null) ActionButton(row2, next == "year_open" ? "Отвори воспитна година" : next == "year_finish" ? "Започни завршување" : "Заклучи воспитна година", () => NextYearActionAsync(Id(row), row, next));
+            if (next != null) ActionButton(actions, next == "year_open" ? "Отвори воспитна година" : next == "year_finish" ? "Започни завршување" : "Заклучи воспитна година", () => NextYearActionAsync(Id(row), row, next));
         }
     }
 
