@@ -220,11 +220,11 @@ public sealed partial class NativeWorkspacePage : Page
                         } else {
                             // The guardian title falls back from full_name, to the split name
                             // fields, to a generic label.
-                            var title3 = F(item, "full_name");
-                            if (string.IsNullOrWhiteSpace(title3)) title3 = NativeChildIdentity.Name(item);
-                            if (string.IsNullOrWhiteSpace(title3)) title3 = T("Родител / старател");
+                            var guardianTitle = F(item, "full_name");
+                            if (string.IsNullOrWhiteSpace(guardianTitle)) guardianTitle = NativeChildIdentity.Name(item);
+                            if (string.IsNullOrWhiteSpace(guardianTitle)) guardianTitle = T("Родител / старател");
                             var relationship = F(item, "relationship");
-                            AddChildDossierCard(panel, link.Glyph, title3, string.IsNullOrWhiteSpace(relationship) ? [] : [key == "ec_guardians" ? GuardianRelationshipEditor.Display(relationship, T) : T(relationship)], async () => { ShowChildWriteForm(link.Module, await Schema(link.Module, "edit"), item); });
+                            AddChildDossierCard(panel, link.Glyph, guardianTitle, string.IsNullOrWhiteSpace(relationship) ? [] : [key == "ec_guardians" ? GuardianRelationshipEditor.Display(relationship, T) : T(relationship)], async () => { ShowChildWriteForm(link.Module, await Schema(link.Module, "edit"), item); });
                         }
                     }
                     // Applications are listed under the enrollments, and their callback reloads
