@@ -448,26 +448,26 @@ selectedId.HasValue;
               }
               else
               {
-                TaskAwaiter awaiter2;
+                TaskAwaiter runAwaiter;
                 if (step == 1)
                 {
-                  awaiter2 = actionAwaiter;
+                  runAwaiter = actionAwaiter;
                   actionAwaiter = default;
                   step = state = -1;
                 }
                 else
                 {
-                  awaiter2 = pageAction.action().GetAwaiter();
-                  if (!awaiter2.IsCompleted)
+                  runAwaiter = pageAction.action().GetAwaiter();
+                  if (!runAwaiter.IsCompleted)
                   {
                     step = state = 1;
-                    actionAwaiter = awaiter2;
-                    builder.AwaitUnsafeOnCompleted(ref awaiter2, ref this);
+                    actionAwaiter = runAwaiter;
+                    builder.AwaitUnsafeOnCompleted(ref runAwaiter, ref this);
                     return;
                   }
                 }
 
-                awaiter2.GetResult();
+                runAwaiter.GetResult();
               }
             }
             catch (Exception ex)
