@@ -25,33 +25,33 @@ public sealed partial class NativeWorkspacePage :
   Page,
   IComponentConnector
 {
-  private sealed partial class auu
+  private sealed partial class PeriodChangeScope
   {
     public string action;
     public Newtonsoft.Json.Linq.JObject period;
 
-    public aut lbs;
+    public CenterPeriodsScope owner;
 
-    [AsyncStateMachine(typeof(bwb))]
-    internal Task lbt()
+    [AsyncStateMachine(typeof(ChangeStateMachine))]
+    internal Task RunAsync()
     {
-      bwb lInstance = default;
-      lInstance.qnf = AsyncTaskMethodBuilder.Create();
-      lInstance.qng = this;
-      lInstance.qne = -1;
-      lInstance.qnf.Start(ref lInstance);
-      return lInstance.qnf.Task;
+      ChangeStateMachine stateMachine = default;
+      stateMachine.builder = AsyncTaskMethodBuilder.Create();
+      stateMachine.scope = this;
+      stateMachine.state = -1;
+      stateMachine.builder.Start(ref stateMachine);
+      return stateMachine.builder.Task;
     }
 
     [StructLayout(LayoutKind.Auto)]
-    internal partial struct bwb : IAsyncStateMachine
+    internal partial struct ChangeStateMachine : IAsyncStateMachine
     {
-      public int qne;
-      public AsyncTaskMethodBuilder qnf;
-      public auu qng;
-      private TaskAwaiter<Newtonsoft.Json.Linq.JArray> qnh;
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public PeriodChangeScope scope;
+      private TaskAwaiter<Newtonsoft.Json.Linq.JArray> listAwaiter;
 
-      private TaskAwaiter qni;
+      private TaskAwaiter changeAwaiter;
 
       /// <summary>
       /// Drives ChangeAsync: state -1 starts it, 0 resumes after it, -2 is finished.
@@ -61,20 +61,20 @@ public sealed partial class NativeWorkspacePage :
         try
         {
           TaskAwaiter awaiter;
-          if (qne == 0)
+          if (state == 0)
           {
-            awaiter = qni;
-            qni = default;
-            qne = -1;
+            awaiter = changeAwaiter;
+            changeAwaiter = default;
+            state = -1;
           }
           else
           {
-            awaiter = qng.ChangeAsync().GetAwaiter();
+            awaiter = scope.ChangeAsync().GetAwaiter();
             if (!awaiter.IsCompleted)
             {
-              qne = 0;
-              qni = awaiter;
-              qnf.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+              state = 0;
+              changeAwaiter = awaiter;
+              builder.AwaitUnsafeOnCompleted(ref awaiter, ref this);
               return;
             }
           }
@@ -82,21 +82,21 @@ public sealed partial class NativeWorkspacePage :
         }
         catch (Exception exception)
         {
-          qne = -2;
-          qnf.SetException(exception);
+          state = -2;
+          builder.SetException(exception);
           return;
         }
-        qne = -2;
-        qnf.SetResult();
+        state = -2;
+        builder.SetResult();
       }
 
-      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) => qnf.SetStateMachine(stateMachine);
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) => builder.SetStateMachine(stateMachine);
     }
   }
 
-  private sealed class aut
+  private sealed class CenterPeriodsScope
   {
-    public NativeWorkspacePage lau;
+    public NativeWorkspacePage page;
     public long? selectedId;
     public bool showArchived;
     public bool binding;
@@ -106,31 +106,31 @@ public sealed partial class NativeWorkspacePage :
     public StackPanel detail;
     public CheckBox archived;
 
-    internal Task laz()
+    internal Task GoHomeAsync()
     {
-      return lau.Run(lau.HomeAsync, showLoading: true);
+      return page.Run(page.HomeAsync, showLoading: true);
     }
 
-    internal Task lba()
+    internal Task RefreshAsync()
     {
-      return lau.Run(ReloadAsync, showLoading: true);
+      return page.Run(ReloadAsync, showLoading: true);
     }
 
     internal Task ReloadAsync()
     {
-      return lau.CenterPeriodsAsync(selectedId, showArchived);
+      return page.CenterPeriodsAsync(selectedId, showArchived);
     }
 
-    internal Task lbc()
+    internal Task NewPeriodAsync()
     {
-      return lbg("period_save");
+      return ChangeAsync("period_save");
     }
 
     /// <summary>
     /// The binding flag stays true while the list is rebuilt, so selection changes raised by Clear
-    /// and by setting SelectedItem do not reload the detail pane through lbp.
+    /// and by setting SelectedItem do not reload the detail pane through ListSelectionChanged.
     /// </summary>
-    internal void lbd()
+    internal void BindList()
     {
       binding = true;
       list.Items.Clear();
@@ -140,10 +140,10 @@ public sealed partial class NativeWorkspacePage :
         {
           HorizontalContentAlignment = HorizontalAlignment.Stretch,
           Tag = period,
-          Content = lau.PeriodRow(
+          Content = page.PeriodRow(
             period.Value<string>("name") ?? "",
-          lau.DisplayDate(period, "start"),
-          lau.DisplayDate(period, "end"))
+          page.DisplayDate(period, "start"),
+          page.DisplayDate(period, "end"))
         });
 
       // This keeps the previously selected period if it is still visible, and otherwise falls back
@@ -169,20 +169,20 @@ public sealed partial class NativeWorkspacePage :
 selectedId.HasValue;
     }
 
-    internal Task lbg(string action, Newtonsoft.Json.Linq.JObject period = null)
+    internal Task ChangeAsync(string action, Newtonsoft.Json.Linq.JObject period = null)
     {
-      auu lInstance = new auu();
-      lInstance.lbs = this;
-      lInstance.action = action;
-      lInstance.period = period;
-      return lau.Run(lInstance.lbt, showLoading: false);
+      PeriodChangeScope change = new PeriodChangeScope();
+      change.owner = this;
+      change.action = action;
+      change.period = period;
+      return page.Run(change.RunAsync, showLoading: false);
     }
 
     /// <summary>
     /// True when no loaded period shares the item's id. Ids are compared as strings, so two rows
     /// that both lack an id count as a match.
     /// </summary>
-    internal bool lbh(Newtonsoft.Json.Linq.JObject item)
+    internal bool IsNew(Newtonsoft.Json.Linq.JObject item)
     {
       return !periods.OfType<Newtonsoft.Json.Linq.JObject>().Any(old =>
       old["id"]?.ToString() ==
@@ -193,7 +193,7 @@ selectedId.HasValue;
     /// This rebuilds the detail pane for the current selection and records the view for history and
     /// refresh, even when nothing is selected.
     /// </summary>
-    internal async Task lbi()
+    internal async Task ShowDetailAsync()
     {
       var state = new PeriodScope();
       state.owner = this;
@@ -202,17 +202,17 @@ selectedId.HasValue;
       selectedId = state.period?.Value<long>("id");
       // Both closures read selectedId and showArchived when they run, not when they are created,
       // so later toggles change what a refresh loads.
-      lau.RememberView(() => lau.CenterPeriodsAsync(selectedId, showArchived));
-      lau._refresh = () => lau.CenterPeriodsAsync(selectedId, showArchived);
+      page.RememberView(() => page.CenterPeriodsAsync(selectedId, showArchived));
+      page._refresh = () => page.CenterPeriodsAsync(selectedId, showArchived);
       if (state.period == null) return;
 
       state.name = state.period.Value<string>("name") ?? "";
-      detail.Children.Add(lau.Text(state.name, 22));
-      detail.Children.Add(lau.Text(
-        lau.DisplayDate(state.period, "start") + " – " + lau.DisplayDate(state.period, "end") +
+      detail.Children.Add(page.Text(state.name, 22));
+      detail.Children.Add(page.Text(
+        page.DisplayDate(state.period, "start") + " – " + page.DisplayDate(state.period, "end") +
         (state.period.Value<bool>("current")
-          ? " · " + lau.T("Тековен")
-          : state.period.Value<bool>("archived") ? " · " + lau.T("Архивиран") : ""),
+          ? " · " + page.T("Тековен")
+          : state.period.Value<bool>("archived") ? " · " + page.T("Архивиран") : ""),
         15));
       var actions = new FlowPanel
       {
@@ -222,12 +222,12 @@ selectedId.HasValue;
       // Archived periods cannot change their dates or become current. A current period cannot be
       // archived, and so never gets the archive or restore button.
       if (!state.period.Value<bool>("archived"))
-        lau.ActionButton(actions, "Датуми", state.SaveAsync);
+        page.ActionButton(actions, "Датуми", state.SaveAsync);
       if (!state.period.Value<bool>("current"))
       {
         if (!state.period.Value<bool>("archived"))
-          lau.ActionButton(actions, "Постави како тековен", state.MakeCurrentAsync);
-        lau.ActionButton(actions,
+          page.ActionButton(actions, "Постави како тековен", state.MakeCurrentAsync);
+        page.ActionButton(actions,
           state.period.Value<bool>("archived") ? "Врати" : "Архивирај",
           state.ArchiveAsync);
       }
@@ -263,14 +263,14 @@ selectedId.HasValue;
         // the default tuple gives null and the section is skipped.
         var enrollments = results.FirstOrDefault(result => result.Item1 == "ec_enrollments").Item3;
         if (enrollments != null &&
-            SensitiveDataAccess.CanOpenModule(lau._navigation.School.Role, "ec_children"))
+            SensitiveDataAccess.CanOpenModule(page._navigation.School.Role, "ec_children"))
         {
           var children = new IdFilter();
           children.ids = enrollments.Select(ChildId).Where(id => id.Length > 0).ToHashSet();
           // With no child ids from enrollments, the fetch of all children is skipped.
           var rows = children.ids.Count == 0
             ? new List<Newtonsoft.Json.Linq.JObject>()
-            : (await lau.AllAsync("ec_children", "")).Where(children.Contains).ToList();
+            : (await page.AllAsync("ec_children", "")).Where(children.Contains).ToList();
           AddSection("Деца", rows.Select<Newtonsoft.Json.Linq.JObject, string>(NativeChildIdentity.Name));
         }
 
@@ -288,24 +288,24 @@ selectedId.HasValue;
     (string Module, string) item)
     {
       return SensitiveDataAccess.CanOpenModule(
-              lau._navigation.School.Role,
+              page._navigation.School.Role,
               item.Module);
     }
 
     internal string ChildId(Newtonsoft.Json.Linq.JObject row)
     {
-      return lau.F(row, "child_id");
+      return page.F(row, "child_id");
     }
 
     internal string Summary(Newtonsoft.Json.Linq.JObject row)
     {
-      var title = lau.F(row, "title");
+      var title = page.F(row, "title");
       // An untitled row falls back to its id, for example "#42". Date and a start–end time range
       // are added only when present, for example "Math · 2024-01-10 · 09:00–10:00".
       if (string.IsNullOrWhiteSpace(title)) title = $"#{row["id"]}";
-      var date = lau.F(row, "date");
-      var start = lau.F(row, "start_time");
-      var end = lau.F(row, "end_time");
+      var date = page.F(row, "date");
+      var start = page.F(row, "start_time");
+      var end = page.F(row, "end_time");
       return string.Join(" · ", new[]
       {
       title,
@@ -321,10 +321,10 @@ selectedId.HasValue;
       {
         Spacing = 6
       };
-      foreach (var value in items) children.Children.Add(lau.Text(value, 15));
+      foreach (var value in items) children.Children.Add(page.Text(value, 15));
       detail.Children.Add(new Expander
       {
-        Header = $"{lau.T(label)} · {items.Length}",
+        Header = $"{page.T(label)} · {items.Length}",
         Content = children,
         IsExpanded = items.Length > 0 &&
             (label == "Деца" || label == "Програми по група и предмет"),
@@ -335,51 +335,51 @@ selectedId.HasValue;
     /// <summary>
     /// Async void event handler. Errors are dealt with inside Run, which reports them.
     /// </summary>
-    internal async void lbp(
+    internal async void ListSelectionChanged(
     object sender,
     SelectionChangedEventArgs args)
     {
-      if (!binding) await lau.Run(lbi, showLoading: false);
+      if (!binding) await page.Run(ShowDetailAsync, showLoading: false);
     }
 
-    internal async void lbq(
+    internal async void ArchivedClick(
     object sender,
     RoutedEventArgs args)
     {
-      await lau.Run(ToggleArchivedAsync, showLoading: false);
+      await page.Run(ToggleArchivedAsync, showLoading: false);
     }
 
     internal async Task ToggleArchivedAsync()
     {
       // An indeterminate checkbox counts as unchecked.
       showArchived = archived.IsChecked.GetValueOrDefault();
-      lbd();
-      await lbi();
+      BindList();
+      await ShowDetailAsync();
     }
   }
 
   private sealed partial class RunPageAction
   {
-    [AsyncStateMachine(typeof(bvt))]
+    [AsyncStateMachine(typeof(RunStateMachine))]
     internal Task RunAsync()
     {
-      bvt lInstance = default;
-      lInstance.qlt = AsyncTaskMethodBuilder.Create();
-      lInstance.qlu = this;
-      lInstance.qls = -1;
-      lInstance.qlt.Start(ref lInstance);
-      return lInstance.qlt.Task;
+      RunStateMachine stateMachine = default;
+      stateMachine.builder = AsyncTaskMethodBuilder.Create();
+      stateMachine.owner = this;
+      stateMachine.state = -1;
+      stateMachine.builder.Start(ref stateMachine);
+      return stateMachine.builder.Task;
     }
 
     [StructLayout(LayoutKind.Auto)]
-    internal partial struct bvt : IAsyncStateMachine
+    internal partial struct RunStateMachine : IAsyncStateMachine
     {
-      public int qls;
-      public AsyncTaskMethodBuilder qlt;
-      public RunPageAction qlu;
-      private NativeForm qlv;
-      private TaskAwaiter<bool> qlw;
-      private TaskAwaiter qlx;
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public RunPageAction owner;
+      private NativeForm form;
+      private TaskAwaiter<bool> backAwaiter;
+      private TaskAwaiter actionAwaiter;
 
       /// <summary>
       /// Resumes the toolbar-button flow: state -1 starts it, 0 resumes after TryGoBackAsync, 1
@@ -388,29 +388,29 @@ selectedId.HasValue;
       /// </summary>
       void IAsyncStateMachine.MoveNext()
       {
-        int lng = qls;
-        RunPageAction lInstance = qlu;
+        int step = state;
+        RunPageAction pageAction = owner;
         try
         {
-          if ((uint)lng > 1U)
+          if ((uint)step > 1U)
           {
             // Any new action other than back or refresh drops forward history. History replay also
             // leaves it, so stepping through remembered views does not erase itself.
-            if (lInstance.title != "Назад" &&
-              lInstance.title != "Освежи" &&
-            !lInstance.page._restoringHistory) lInstance.page._forwardHistory.Clear();
-            qlv = lInstance.parent as NativeForm;
+            if (pageAction.title != "Назад" &&
+              pageAction.title != "Освежи" &&
+            !pageAction.page._restoringHistory) pageAction.page._forwardHistory.Clear();
+            form = pageAction.parent as NativeForm;
             // A second click while the owning form is working ends at once, leaving button and
             // form untouched, so one form runs only one action at a time.
-            if (qlv?.IsWorking == true)
+            if (form?.IsWorking == true)
             {
-              qls = -2;
-              qlv = null;
-              qlt.SetResult();
+              state = -2;
+              form = null;
+              builder.SetResult();
               return;
             }
-            lInstance.button.IsEnabled = false;
-            if (qlv != null) qlv.IsWorking = true;
+            pageAction.button.IsEnabled = false;
+            if (form != null) form.IsWorking = true;
           }
 
           try
@@ -419,27 +419,27 @@ selectedId.HasValue;
             {
               // The back button always goes through TryGoBackAsync and never through its own
               // action delegate. The result of that call is ignored.
-              if (lng == 0 || (lng != 1 && lInstance.title == "Назад"))
+              if (step == 0 || (step != 1 && pageAction.title == "Назад"))
               {
                 TaskAwaiter<bool> awaiter;
-                if (lng == 0)
+                if (step == 0)
                 {
-                  awaiter = qlw;
-                  qlw = default;
+                  awaiter = backAwaiter;
+                  backAwaiter = default;
                   // Reset to -1 before GetResult so that, if the awaited work throws, the finally
                   // block still sees a non-suspended state and re-enables the button.
-                  lng = qls = -1;
+                  step = state = -1;
                 }
                 else
                 {
-                  awaiter = lInstance.page.TryGoBackAsync().GetAwaiter();
+                  awaiter = pageAction.page.TryGoBackAsync().GetAwaiter();
                   if (!awaiter.IsCompleted)
                   {
                     // Suspending with a non-negative state makes the finally block skip the
                     // re-enable; the button stays disabled until the resumed call completes.
-                    lng = qls = 0;
-                    qlw = awaiter;
-                    qlt.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+                    step = state = 0;
+                    backAwaiter = awaiter;
+                    builder.AwaitUnsafeOnCompleted(ref awaiter, ref this);
                     return;
                   }
                 }
@@ -448,26 +448,26 @@ selectedId.HasValue;
               }
               else
               {
-                TaskAwaiter awaiter2;
-                if (lng == 1)
+                TaskAwaiter runAwaiter;
+                if (step == 1)
                 {
-                  awaiter2 = qlx;
-                  qlx = default;
-                  lng = qls = -1;
+                  runAwaiter = actionAwaiter;
+                  actionAwaiter = default;
+                  step = state = -1;
                 }
                 else
                 {
-                  awaiter2 = lInstance.action().GetAwaiter();
-                  if (!awaiter2.IsCompleted)
+                  runAwaiter = pageAction.action().GetAwaiter();
+                  if (!runAwaiter.IsCompleted)
                   {
-                    lng = qls = 1;
-                    qlx = awaiter2;
-                    qlt.AwaitUnsafeOnCompleted(ref awaiter2, ref this);
+                    step = state = 1;
+                    actionAwaiter = runAwaiter;
+                    builder.AwaitUnsafeOnCompleted(ref runAwaiter, ref this);
                     return;
                   }
                 }
 
-                awaiter2.GetResult();
+                runAwaiter.GetResult();
               }
             }
             catch (Exception ex)
@@ -475,44 +475,44 @@ selectedId.HasValue;
               // Errors show in the form's own InfoBar when it has one, with the message passed
               // through T. Otherwise they go to the page-wide Error handler. Either way the
               // exception is handled here, so the returned task still completes normally.
-              InfoBar infoBar = qlv?.Children.OfType<InfoBar>().FirstOrDefault();
+              InfoBar infoBar = form?.Children.OfType<InfoBar>().FirstOrDefault();
               if (infoBar != null)
               {
-                infoBar.Message = lInstance.page.T(ex.Message);
+                infoBar.Message = pageAction.page.T(ex.Message);
                 infoBar.IsOpen = true;
                 infoBar.Severity = InfoBarSeverity.Error;
               }
-              else lInstance.page.Error(ex);
+              else pageAction.page.Error(ex);
             }
           }
           finally
           {
             // Only a finished run (state below zero) restores the button and IsWorking; a
             // suspension must keep them locked.
-            if (lng < 0)
+            if (step < 0)
             {
-              if (qlv != null) qlv.IsWorking = false;
-              lInstance.button.IsEnabled = true;
+              if (form != null) form.IsWorking = false;
+              pageAction.button.IsEnabled = true;
             }
           }
         }
         catch (Exception exception)
         {
-          qls = -2;
-          qlv = null;
-          qlt.SetException(exception);
+          state = -2;
+          form = null;
+          builder.SetException(exception);
           return;
         }
 
-        qls = -2;
-        qlv = null;
-        qlt.SetResult();
+        state = -2;
+        form = null;
+        builder.SetResult();
       }
 
       [DebuggerHidden]
       void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
       {
-        qlt.SetStateMachine(stateMachine);
+        builder.SetStateMachine(stateMachine);
       }
     }
   }

@@ -30,28 +30,27 @@ namespace Almanac;
 
 public sealed partial class NativeWorkspacePage : Page
 {
-private sealed partial class auu
+private sealed partial class PeriodChangeScope
 {
 /// <summary>
 /// After a change, the period to reselect is the edited one; for a new period it is the first
 /// returned id not present in the old list. A null list means the dialog produced no change, so
 /// nothing is refreshed.
 /// </summary>
-internal async Task ChangeAsync(){var dataTask=CenterPeriodDialogs.ChangeAsync(lbs.lau._service,lbs.lau.XamlRoot,lbs.lau.ActualTheme,lbs.lau._language,action,period);var list=await dataTask;if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!lbs.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await lbs.lau.CenterPeriodsAsync(id,lbs.showArchived);}}
+internal async Task ChangeAsync(){var list=await CenterPeriodDialogs.ChangeAsync(owner.page._service,owner.page.XamlRoot,owner.page.ActualTheme,owner.page._language,action,period);if(list!=null){long? id=period==null?list.OfType<JObject>().FirstOrDefault(item=>!owner.periods.OfType<JObject>().Any(old=>old["id"]?.ToString()==item["id"]?.ToString()))?.Value<long>("id"):period.Value<long>("id");await owner.page.CenterPeriodsAsync(id,owner.showArchived);}}
 }
 private sealed class PeriodScope
 {
 public JObject period;
 public string name;
-public aut owner;
-internal Task SaveAsync()=>owner.lbg("period_save",period);
-internal Task MakeCurrentAsync()=>owner.lbg("period_current",period);
-internal Task ArchiveAsync()=>owner.lbg("period_archive",period);
+public CenterPeriodsScope owner;
+internal Task SaveAsync()=>owner.ChangeAsync("period_save",period);
+internal Task MakeCurrentAsync()=>owner.ChangeAsync("period_current",period);
+internal Task ArchiveAsync()=>owner.ChangeAsync("period_archive",period);
 /// <summary>
-/// Starts the load before awaiting so the table and module keys travel back with the rows they
-/// belong to.
+/// The table and module keys travel back with the rows they belong to.
 /// </summary>
-internal async Task<System.ValueTuple<string,string,List<JObject>>> LoadAsync((string,string)item){var(table,module)=item;var dataTask=owner.lau.AllAsync(table,name);return(table,module,await dataTask);}
+internal async Task<System.ValueTuple<string,string,List<JObject>>> LoadAsync((string,string)item){var(table,module)=item;return(table,module,await owner.page.AllAsync(table,name));}
 }
 private sealed class IdFilter
 {
