@@ -103,7 +103,7 @@ internal static class CenterNoticeContract {
         long role = N(r, "actorRole", (int)User_Role.Owner, (int)User_Role.Parent); Check(N(r, "actorUserId", 1, int.MaxValue) == q.Value<long>("expectedActorUserId") && role == q.Value<long>("expectedActorRole"));
         // Manage rights must match the role class. Publishing also needs a licence that is not
         // read-only.
-        bool admin = role <= (int)User_Role.Manager; Check(B(r, "canManage") == admin); bool ro = B(r, "licenseReadOnly");
+        bool admin = role <= 3; Check(B(r, "canManage") == admin); bool ro = B(r, "licenseReadOnly");
         Check(B(r, "canPublish") == (admin && !ro)); bool ack = B(r, "canAcknowledge"); Check(!ack || (!admin && !ro));
         // Roles 23 and 25 can acknowledge exactly when the licence is writable. Role 24 may have
         // either value, and a manager never can.
