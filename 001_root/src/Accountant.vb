@@ -14,16 +14,16 @@ Public Class Accountant
 
         Dim SQL As String
 
-        SQL = "UPDATE connections SET title = '" & Name.Replace("'", "''") & "' WHERE id = " & id & ";"
+        SQL = "UPDATE connections SET title = '" & Name.Replace("\", "\\").Replace("'", "''") & "' WHERE id = " & id & ";"
 
-        SQL &= "UPDATE my_settings SET value = '" & Name.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'short_name / " & id & "';"
-        SQL &= "UPDATE my_settings SET value = '" & FullName.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'full_name / " & id & "';"
-        SQL &= "UPDATE my_settings SET value = '" & Address.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'address / " & id & "';"
-        SQL &= "UPDATE my_settings SET value = '" & Number.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'number / " & id & "';"
-        SQL &= "UPDATE my_settings SET value = '" & City.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'city / " & id & "';"
-        SQL &= "UPDATE my_settings SET value = '" & TaxNumber.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'tax_number / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & Name.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'short_name / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & FullName.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'full_name / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & Address.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'address / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & Number.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'number / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & City.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'city / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & TaxNumber.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'tax_number / " & id & "';"
         SQL &= "UPDATE my_settings SET value = '" & If(TaxObligated, 1, 0) & "' WHERE section = 'internal' AND key0 = 'tax_obligated / " & id & "';"
-        SQL &= "UPDATE my_settings SET value = '" & PID.Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'pid / " & id & "';"
+        SQL &= "UPDATE my_settings SET value = '" & PID.Replace("\", "\\").Replace("'", "''") & "' WHERE section = 'internal' AND key0 = 'pid / " & id & "';"
         SQL &= "UPDATE my_settings SET value = '" & SourceType & "' WHERE section = 'internal' AND key0 = 'source / " & id & "';"
         SQL &= "UPDATE my_settings SET value = '" & Accountant_Plan & "' WHERE section = 'internal' AND key0 = 'plan_type / " & id & "';"
         SQL &= "UPDATE my_settings SET value = '" & Konten_Plan_Source & "' WHERE section = 'internal' AND key0 = 'plan_source / " & id & "';"
@@ -83,7 +83,7 @@ Public Class Accountant
     End Function
 
     Public Sub Update_Warrant_Item(Company As Company, Column As String, Value As Object, ID As Integer)
-        RunQuery(String.Format("update {0}warrant_items set `{1}` = '{2}' where id = {3}", Company.Prefix, Column.Replace("`", "``"), Convert.ToString(Value).Replace("'", "''"), ID), "", "")
+        RunQuery(String.Format("update {0}warrant_items set `{1}` = '{2}' where id = {3}", Company.Prefix, Column.Replace("`", "``"), Convert.ToString(Value).Replace("\", "\\").Replace("'", "''"), ID), "", "")
     End Sub
 
     Public Function Get_Plan(Plan As Account_Plan_Type) As List(Of Account_X)
