@@ -35,7 +35,7 @@ Public Class Accountant_Plan
         End If
     End Sub
     Public Sub RegisterItem(Plan As Account_Plan_Type, Number As String, SubType As SubAccountType, Name As String, Description As String)
-        Dim qry = "insert into " & XX.Prefix & "accountent_x_plan (`plan`, `number`, `sub_type`, `name`, `description`) values " &
+        Dim qry = "insert into " & pref & "accountent_x_plan (`plan`, `number`, `sub_type`, `name`, `description`) values " &
              "('" & Plan & "', '" & SqlText(Number) & "', '" & SubType & "', '" & SqlText(Name) & "', '" & SqlText(Description) & "'); "
         XX.RunQuery(qry.Replace("'NULL'", "NULL").Replace("'null'", "NULL"), "", "")
         Read(True)
