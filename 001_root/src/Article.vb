@@ -77,7 +77,7 @@ Public Class Article
             Return Is_Home_Made0
         End Get
         Set
-            Is_Home_Made0 = Value
+            Is_Home_Made0 = Value.GetValueOrDefault()
         End Set
     End Property
 
@@ -299,16 +299,19 @@ Retry:
     Public Sub UpdateBarcode(ByVal NewBarcode As String)
         Try
             Dim Table As String = String.Format("{0}articles", XX.Prefix)
-            XX.Update_Tables(New List(Of String) From {Table}, ID, Nothing, New List(Of Insert_Pair) From {New Insert_Pair("barcode", NewBarcode)})
+            Dim Result = XX.Update_Tables(New List(Of String) From {Table}, ID, Nothing, New List(Of Insert_Pair) From {New Insert_Pair("barcode", NewBarcode)})
+            If Not Result.Success Then Throw New Exception(Result.Message)
 
         Catch ex As Exception
             ' A rejected duplicate barcode is reported with the name of the local article that
             ' already holds it. The lookup uses the in-memory list, not the database.
             If ex.Message.StartsWith("Duplicate") = True Then
                 Dim Fund = XX.Articles.List.Find(Function(x) x.Barcode = NewBarcode)
+                If Fund Is Nothing Then Throw
                 Throw New Exception("Barcode '" & NewBarcode & "' is registered on article in you list, known as: '" & Fund.Name & "'.")
 
             End If
+            Throw
         End Try
     End Sub
 
@@ -326,6 +329,6 @@ Retry:
     End Function
 
     Public Sub AddVariation()
-        XX.RunQuery("insert into " & pref & "article_variations (article_id) values (" & ID & ")", "", "")
+        XX.RunQuery("insert into " & XX.Prefix & "article_variations (article_id) values (" & ID & ")", "", "")
     End Sub
 End Class
