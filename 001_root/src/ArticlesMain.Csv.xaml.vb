@@ -34,7 +34,7 @@ Partial Public Class ArticlesMain
                 csv.AppendLine(String.Join(",", ArticleCsvColumns.Select(Function(column) EscapeCsv(GetCsvColumnValue(article, column)))))
             Next
 
-            ' The byte order mark identifies the file as UTF-8, and File.ReadAllLines on import
+            ' The byte order mark identifies the file as UTF-8, and File.ReadAllText on import
             ' strips it again.
             File.WriteAllText(dialog.FileName, csv.ToString(), New UTF8Encoding(True))
             MessageBox.Show(String.Format(Tr("Експортирани се {0} артикли."), articles.Count), Tr("Експорт"), MessageBoxButton.OK, MessageBoxImage.Information)
@@ -78,7 +78,7 @@ Partial Public Class ArticlesMain
 
     Private Function ImportArticlesFromCsv(ByVal fileName As String) As (Integer, Integer)
         ' Blank lines are dropped, so a header plus at least one non-blank row is required.
-        Dim lines = File.ReadAllLines(fileName, Encoding.UTF8).Where(Function(line) Not String.IsNullOrWhiteSpace(line)).ToList()
+        Dim lines = SplitCsvRecords(File.ReadAllText(fileName, Encoding.UTF8)).Where(Function(line) Not String.IsNullOrWhiteSpace(line)).ToList()
         If lines.Count < 2 Then Throw New Exception(Tr("CSV фајлот нема податоци за импорт."))
 
         Dim headers = ParseCsvLine(lines(0)).Select(Function(header) header.Trim()).ToList()
@@ -236,6 +236,29 @@ Partial Public Class ArticlesMain
 
         values.Add(current.ToString())
         Return values
+    End Function
+
+    Private Shared Function SplitCsvRecords(ByVal text As String) As List(Of String)
+        Dim records As New List(Of String)()
+        Dim current As New StringBuilder()
+        Dim inQuotes As Boolean = False
+
+        For index = 0 To text.Length - 1
+            Dim currentChar = text(index)
+            If currentChar = """"c Then
+                inQuotes = Not inQuotes
+                current.Append(currentChar)
+            ElseIf (currentChar = ControlChars.Cr OrElse currentChar = ControlChars.Lf) AndAlso Not inQuotes Then
+                If currentChar = ControlChars.Cr AndAlso index + 1 < text.Length AndAlso text(index + 1) = ControlChars.Lf Then index += 1
+                records.Add(current.ToString())
+                current.Clear()
+            Else
+                current.Append(currentChar)
+            End If
+        Next
+
+        If current.Length > 0 Then records.Add(current.ToString())
+        Return records
     End Function
 
     Private Shared Function EscapeCsv(ByVal value As String) As String
