@@ -77,8 +77,8 @@ Partial Public Class ArticlesMain
         Dim updateDialogStatus As Action = Sub()
                                                Dim modelPreview = barcodeTextBox.Text
                                                Dim hasPreview = article.HasBarcodeChangePreview(modelPreview)
-                                               statusDot.Fill = Brushes.IndianRed
-                                               statusDot.Stroke = Brushes.IndianRed
+                                               statusDot.Fill = If(hasPreview, Brushes.MediumSeaGreen, Brushes.IndianRed)
+                                               statusDot.Stroke = If(hasPreview, Brushes.MediumSeaGreen, Brushes.IndianRed)
                                            End Sub
 
         AddHandler barcodeTextBox.TextChanged, Sub()
@@ -495,7 +495,7 @@ Partial Public Class ArticlesMain
                                                     pickerReady = True
                                                     pickerWindow.Close()
                                                 End Sub
-        AddHandler groupsGrid.KeyDown, Sub(s, e)
+        AddHandler groupsGrid.PreviewKeyDown, Sub(s, e)
                                            If e.Key = Key.Enter OrElse e.Key = Key.Return Then
                                                e.Handled = True
                                                Dim selected = TryCast(groupsGrid.SelectedItem, ArticleGroup)
