@@ -33,7 +33,7 @@ Public Class ArticlesPacketItem
     ''' The row is updated first. The local quantity changes only after RunQuery returns.
     ''' </summary>
     Public Sub ChangeQuantity(NewValue As Decimal)
-        XX.RunQuery("update " & pref & "articles_packet_items set quantity = " & NewValue & " where id = " & ID)
+        XX.RunQuery("update " & pref & "articles_packet_items set quantity = " & NewValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & " where id = " & ID)
         _Quantity = NewValue
     End Sub
 
