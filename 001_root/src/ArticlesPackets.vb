@@ -26,13 +26,13 @@ Public Class ArticlesPackets
     End Sub
 
     Public Sub DeleteClient(ID As Integer)
-        XX.RunQuery("delete from " & pref & "articles where id = " & ID)
+        XX.RunQuery("delete from " & pref & "articles_packets where id = " & ID)
     End Sub
 
     ''' <summary>
     ''' Single quotes in the name are doubled, so the name stays a single SQL string literal.
     ''' </summary>
     Sub AddNew(Name As String, Price As Decimal)
-        XX.RunQuery("insert into " & pref & "articles_packets (name, price) values ('" & Replace(Name, "'", "''") & "', '" & Price & "'); ")
+        XX.RunQuery("insert into " & pref & "articles_packets (name, price) values ('" & Replace(Name, "'", "''") & "', '" & Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & "'); ")
     End Sub
 End Class
