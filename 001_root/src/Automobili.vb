@@ -45,6 +45,7 @@ Public Class Buses
     End Sub
 
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
+        Data = If(Data, "").Replace("'", "''")
         If SpecificColumn = "" Then
             Return "plate_number like '*" & Data & "*' or brand like '*" & Data & "*' or model like '*" & Data & "*'"
         Else
