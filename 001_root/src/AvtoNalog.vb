@@ -60,7 +60,7 @@ Public Class AvtoNalog
 
 
     Public Function Change_Bus(New_Bus As Bus) As Boolean
-        If Me.Bus.Seats > New_Bus.Seats Then ' Ako e pomal avtobus da pogledna dali ima karti na sedista kje gi nema
+        If Me.Bus Is Nothing OrElse Me.Bus.Seats > New_Bus.Seats Then ' Ako e pomal avtobus da pogledna dali ima karti na sedista kje gi nema
             If XX.GetRecords("Select * from tickets_" & [Date].Year.ToString.Substring(2) & "_" & [Date].Month.ToString("00") & " where seat_number > " & New_Bus.Seats & " And nalog_id = " & ID).Rows.Count > 0 Then
                 Return False
             End If
