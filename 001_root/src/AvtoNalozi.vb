@@ -24,8 +24,10 @@ Reread:
         Catch ex As Exception
             ' A missing year table is created and the query runs again.
             If ex.Message.Contains("doesn't exist") Then
-                RL.XX.RunQuery("CREATE TABLE `avto_nalozi_" & DTM.Year & "` ( " & vbCrLf & "  `id` int NOT NULL AUTO_INCREMENT," & vbCrLf & "  `number` int DEFAULT NULL," & vbCrLf & "  `date` date DEFAULT NULL," & vbCrLf & "  `relation_id` int DEFAULT NULL," & vbCrLf & "  `ordinal_number` tinyint DEFAULT NULL," & vbCrLf & "  `bus_ident` varchar(16) CHARACTER SET utf8mb3 COLLATE utf8mb3_unicode_ci DEFAULT NULL," & vbCrLf & "  `direction` tinyint DEFAULT NULL," & vbCrLf & "  `free_seats` int DEFAULT '0'," & vbCrLf & "  `systime` datetime DEFAULT CURRENT_TIMESTAMP," & vbCrLf & "  PRIMARY KEY (`id`)," & vbCrLf & "  UNIQUE KEY `id_UNIQUE` (`id`)," & vbCrLf & "  UNIQUE KEY `bus_ident_UNIQUE` (`bus_ident`)" & vbCrLf & ") ENGINE=InnoDB;" & vbCrLf, "", "")
+                XX.RunQuery("CREATE TABLE `avto_nalozi_" & DTM.Year & "` ( " & vbCrLf & "  `id` int NOT NULL AUTO_INCREMENT," & vbCrLf & "  `number` int DEFAULT NULL," & vbCrLf & "  `date` date DEFAULT NULL," & vbCrLf & "  `relation_id` int DEFAULT NULL," & vbCrLf & "  `ordinal_number` tinyint DEFAULT NULL," & vbCrLf & "  `bus_ident` varchar(16) CHARACTER SET utf8mb3 COLLATE utf8mb3_unicode_ci DEFAULT NULL," & vbCrLf & "  `direction` tinyint DEFAULT NULL," & vbCrLf & "  `free_seats` int DEFAULT '0'," & vbCrLf & "  `systime` datetime DEFAULT CURRENT_TIMESTAMP," & vbCrLf & "  PRIMARY KEY (`id`)," & vbCrLf & "  UNIQUE KEY `id_UNIQUE` (`id`)," & vbCrLf & "  UNIQUE KEY `bus_ident_UNIQUE` (`bus_ident`)" & vbCrLf & ") ENGINE=InnoDB;" & vbCrLf, "", "")
                 GoTo Reread
+            Else
+                Throw
             End If
         End Try
         If DTT IsNot Nothing Then
@@ -61,7 +63,7 @@ Reread:
                 ' RegisterNalog writes bus_ident as relation, bus and date joined by dashes, so
                 ' the second part is the bus ID. For example, "12-7-" plus the date gives bus 7.
                 BS_L.AddRange(DR("bus_ident").ToString.Split("-"))
-                NN = New AvtoNalog(XX) With {.ID = DR("id"), .Date = DR("date"), .Bus = XX.Buses.List.Find(Function(x) x.ID = BS_L(1)), .Ordinal_Number = DR("ordinal_number"), .Direction = DR("direction"), .Relation_ID = DR("relation_id"), .Number = DR("number")}
+                NN = New AvtoNalog(XX) With {.ID = DR("id"), .Date = DR("date"), .Bus = XX.Buses.List.Find(Function(x) x.ID = BS_L(1)), .Ordinal_Number = If(DR("ordinal_number") Is DBNull.Value, List.Count + 1, DR("ordinal_number")), .Direction = DR("direction"), .Relation_ID = DR("relation_id"), .Number = DR("number")}
                 Try
                     NN.Sofer_1 = DR("sofer_1")
                 Catch ex As Exception
@@ -228,8 +230,8 @@ NextV:
                             .Date = DateTicket,
                             .Relation_DSP = DSP,
                             .Relation_ID = DR("relation_id"),
-                            .From_Station = XX.Stations.List.Find(Function(x) x.ID = CInt(DR("from_id"))),
-                            .To_Station = XX.Stations.List.Find(Function(x) x.ID = CInt(DR("to_id"))),
+                            .From_Station = XX.Stations.List.Find(Function(x) x.ID = FROM_ID),
+                            .To_Station = XX.Stations.List.Find(Function(x) x.ID = TO_ID),
                             .Tax = Tax_1
                         }
 
@@ -263,7 +265,7 @@ Again:
             ' Only the exact missing-table message for this database triggers creation; every
             ' other error is passed on.
             If ex.Message = "Table '" & XX.Parent_Connection.Database & "." & TBL_NAME & "' doesn't exist" Then
-                RL.XX.RunQuery("CREATE TABLE `" & TBL_NAME & "` (`id` int NOT NULL AUTO_INCREMENT, `number` int DEFAULT NULL, `date` date DEFAULT NULL, `relation_id` int DEFAULT NULL, `bus_ident` varchar(16), `direction` tinyint DEFAULT NULL, `free_seats` int DEFAULT '0', `systime` datetime DEFAULT CURRENT_TIMESTAMP, PRIMARY KEY (`id`), UNIQUE KEY `id_UNIQUE` (`id`), UNIQUE KEY `bus_ident_UNIQUE` (`bus_ident`)) ENGINE=InnoDB;", "", "")
+                RL.XX.RunQuery("CREATE TABLE `" & TBL_NAME & "` (`id` int NOT NULL AUTO_INCREMENT, `number` int DEFAULT NULL, `date` date DEFAULT NULL, `relation_id` int DEFAULT NULL, `ordinal_number` tinyint DEFAULT NULL, `bus_ident` varchar(16), `direction` tinyint DEFAULT NULL, `free_seats` int DEFAULT '0', `systime` datetime DEFAULT CURRENT_TIMESTAMP, PRIMARY KEY (`id`), UNIQUE KEY `id_UNIQUE` (`id`), UNIQUE KEY `bus_ident_UNIQUE` (`bus_ident`)) ENGINE=InnoDB;", "", "")
                 GoTo Again
             Else
 
