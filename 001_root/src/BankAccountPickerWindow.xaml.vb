@@ -94,8 +94,10 @@ Partial Public Class BankAccountPickerWindow
 
         ' Rounding up keeps fractional sizes from clipping the last pixel, for example 820.4
         ' becomes 821.
-        Dim width As Integer = CInt(Math.Ceiling(ActualWidth))
-        Dim height As Integer = CInt(Math.Ceiling(ActualHeight))
+        Dim scaleX As Double = source.CompositionTarget.TransformToDevice.M11
+        Dim scaleY As Double = source.CompositionTarget.TransformToDevice.M22
+        Dim width As Integer = CInt(Math.Ceiling(ActualWidth * scaleX))
+        Dim height As Integer = CInt(Math.Ceiling(ActualHeight * scaleY))
 
         If width <= 0 OrElse height <= 0 Then
             Return
