@@ -4,12 +4,12 @@ Imports System.Text
 Imports Newtonsoft.Json
 
 Public Class Books
-    Private _List As List(Of Books) = New List(Of Books)
-    Public Property List As List(Of Books)
+    Private _List As List(Of Book) = New List(Of Book)
+    Public Property List As List(Of Book)
         Get
             Return _List
         End Get
-        Set(ByVal value As List(Of Books))
+        Set(ByVal value As List(Of Book))
             _List = value
         End Set
     End Property
