@@ -49,9 +49,9 @@ Public Class BusTickets
                     Dim SFROM As String = If(Station Is Nothing, "", Station.Name)
                     Dim Stationt As StationX = XX.Stations.List.Find(Function(x) x.ID = ST.To_ID)
                     Dim STTo As String = If(Stationt Is Nothing, "", Stationt.Name)
-                    ' Price is the sum of Stanicna and Cena; the gender column is always written
-                    ' as DBNull here.
-                    .Rows.Add(ST.ID, ST.Number, DBNull.Value, ST.Seat_Number, ST.Ticket_Type, ST.From_ID, SFROM, ST.To_ID, STTo, ST.Stanicna + ST.Cena, ST.Passenger_Name, ST.Passenger_Passport)
+                    ' Price is the sum of Stanicna and Cena; the gender column is written as
+                    ' DBNull when no gender is set.
+                    .Rows.Add(ST.ID, ST.Number, If(ST.Gender.HasValue, CObj(ST.Gender.Value), DBNull.Value), ST.Seat_Number, ST.Ticket_Type, ST.From_ID, SFROM, ST.To_ID, STTo, ST.Stanicna + ST.Cena, ST.Passenger_Name, ST.Passenger_Passport)
                 Next
             End With
             Return DT
@@ -203,7 +203,7 @@ Public Class BusTicket
     Public ReadOnly Property Amount As Decimal
         Get
             ' Rate defaults to 1 when no rate is stored.
-            Dim Rate As Integer = 1
+            Dim Rate As Decimal = 1
             If Me.Rate IsNot Nothing Then
                 Rate = Me.Rate
             End If
