@@ -20,6 +20,7 @@ Public Class ButtonX
     ''' </summary>
     Private _hoverEntryAnimationUntil As Date = Date.MinValue
     Private _shapeEntryTimer As DispatcherTimer
+    Private _hitAreaLeftPressed As Boolean
 
     Public Shadows Event Click As RoutedEventHandler
 
@@ -515,6 +516,7 @@ Public Class ButtonX
     End Sub
 
     Private Sub HitArea_MouseLeave(sender As Object, e As MouseEventArgs)
+        _hitAreaLeftPressed = False
         ResetHoverAnimation()
     End Sub
 
@@ -560,6 +562,7 @@ Public Class ButtonX
     End Sub
 
     Private Sub HitArea_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs)
+        If e.ChangedButton = MouseButton.Left Then _hitAreaLeftPressed = True
         If Not AnimateHover OrElse Not InnerButton.IsEnabled Then Return
 
         ' Fires for any mouse button. The frame shrinks to 0.985 and moves up 1 px; PreviewMouseUp
@@ -583,7 +586,9 @@ Public Class ButtonX
     ''' InnerButton_Click, so one release raises Click once.
     ''' </summary>
     Private Sub HitArea_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
-        If Not InnerButton.IsEnabled Then Return
+        Dim wasPressed = _hitAreaLeftPressed
+        _hitAreaLeftPressed = False
+        If Not wasPressed OrElse Not InnerButton.IsEnabled Then Return
         If IsElementWithin(TryCast(e.OriginalSource, DependencyObject), InnerButton) Then Return
 
         ' Click is a plain CLR event, not a routed one. It does not bubble, so handlers must
@@ -815,7 +820,7 @@ Public Class ButtonX
 
         ' Flattening turns every curve into line and polyline segments, the only kinds the loop
         ' maps. Mapping just the end points of curves would not bend them with the shape.
-        Dim flattened = source.GetFlattenedPathGeometry(0.25, ToleranceType.Relative)
+        Dim flattened = source.GetFlattenedPathGeometry(0.25, ToleranceType.Absolute)
         Dim mappedGeometry As New PathGeometry
 
         For Each figure In flattened.Figures
