@@ -41,8 +41,8 @@ Public Class Cash_Item
         End Get
     End Property
     ''' <summary>
-    ''' A zero amount reads as DBNull, not 0. The setter rounds through CInt, e.g. 12.75 is stored
-    ''' as 13.
+    ''' A zero amount reads as DBNull, not 0. The setter converts through CDec, e.g. 12.75 is stored
+    ''' as 12.75.
     ''' </summary>
     Public Property Incoming As Object
         Get
@@ -50,20 +50,20 @@ Public Class Cash_Item
             Return _Incoming
         End Get
         Set(value As Object)
-            _Incoming = CInt(value)
+            _Incoming = CDec(value)
         End Set
     End Property
-    Private _Incoming As Integer
+    Private _Incoming As Decimal
     Public Property Outgoing As Object
         Get
             If _Outgoing = 0 Then Return DBNull.Value
             Return _Outgoing
         End Get
         Set(value As Object)
-            _Outgoing = CInt(value)
+            _Outgoing = CDec(value)
         End Set
     End Property
-    Private _Outgoing As Integer
+    Private _Outgoing As Decimal
     Public Property User_ID As Integer
     Public ReadOnly Property User As User
         Get
