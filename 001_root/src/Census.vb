@@ -31,6 +31,7 @@ Public Class Census_Items
         ' "zz_007_census_items_Y", filtered to this census.
         Dim response As String = CC.XX.Parent_Connection.Get_Records($"{pref}census_items_{CC.Until_Date.Year}", ("census_id = " & CC.ID), "", "")
         List = JsonConvert.DeserializeObject(Of List(Of Census_Item))(response)
+        If List Is Nothing Then List = New List(Of Census_Item)
 
         ' Articles are created on first use and reloaded every time, so names and codes reflect
         ' the current article list.
