@@ -102,15 +102,15 @@ Public Class Client
         Cash = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Cash_Item))(Parent_Company.Parent_Connection.Get_Records("cash_register", "client_id = " & ID))
         If Cash.Count > 0 Then
             ' Before is Date < From_Date, within includes both ends, and after is Date > To_Date.
-            ' Dates carry time, so a To_Date at midnight leaves out later entries that day. CInt
-            ' rounds each amount, halves to even: 2.5 sums as 2, 3.5 as 4.
-            Cash_Out_Before = Cash.FindAll(Function(x) x.Date < From_Date).Sum(Function(x) CInt(x.Outgoing))
-            Cash_Out = Cash.FindAll(Function(x) x.Date >= From_Date AndAlso x.Date <= To_Date AndAlso Not x.Outgoing Is DBNull.Value).Sum(Function(x) CInt(x.Outgoing))
-            Cash_Out_After = Cash.FindAll(Function(x) x.Date > To_Date).Sum(Function(x) CInt(x.Outgoing))
+            ' Dates carry time, so a To_Date at midnight leaves out later entries that day. CDec
+            ' keeps each amount's decimals.
+            Cash_Out_Before = Cash.FindAll(Function(x) x.Date < From_Date).Sum(Function(x) CDec(x.Outgoing))
+            Cash_Out = Cash.FindAll(Function(x) x.Date >= From_Date AndAlso x.Date <= To_Date AndAlso Not x.Outgoing Is DBNull.Value).Sum(Function(x) CDec(x.Outgoing))
+            Cash_Out_After = Cash.FindAll(Function(x) x.Date > To_Date).Sum(Function(x) CDec(x.Outgoing))
 
-            Cash_In_Before = Cash.FindAll(Function(x) x.Date < From_Date).Sum(Function(x) CInt(x.Incoming))
-            Cash_In = Cash.FindAll(Function(x) x.Date >= From_Date AndAlso x.Date <= To_Date AndAlso Not x.Incoming Is DBNull.Value).Sum(Function(x) CInt(x.Incoming))
-            Cash_In_After = Cash.FindAll(Function(x) x.Date > To_Date).Sum(Function(x) CInt(x.Incoming))
+            Cash_In_Before = Cash.FindAll(Function(x) x.Date < From_Date).Sum(Function(x) CDec(x.Incoming))
+            Cash_In = Cash.FindAll(Function(x) x.Date >= From_Date AndAlso x.Date <= To_Date AndAlso Not x.Incoming Is DBNull.Value).Sum(Function(x) CDec(x.Incoming))
+            Cash_In_After = Cash.FindAll(Function(x) x.Date > To_Date).Sum(Function(x) CDec(x.Incoming))
         End If
         ' Creates the company's article collection on first use so Reload can be called on it.
         If Parent_Company.Articles Is Nothing Then
