@@ -14,9 +14,10 @@ Public Class Client_States
     Sub Read()
 
 
-        ' Only History_Items is recreated here. The two document lists keep whatever they already
-        ' held.
+        ' History_Items is recreated here. The two document lists are cleared before reading.
         History_Items = New List(Of History_Item)
+        Sale_Documents.Clear()
+        Returning_Documents.Clear()
 
         Dim struct As New Get_Client_States_Data_In With {.Database = cl.Parent_Company.Parent_Connection.Database, .ID = cl.ID, .Prefix = cl.Parent_Company.Prefix}
         Dim DO1 = Get_Data(New Data_In(cl.Parent_Company.Parent_Connection.User, Operation_Type.Get_Client_States) With {.Get_Client_States = struct}, "")
@@ -74,16 +75,16 @@ Public Class Client_States
             Next
 
             ' Totals are computed only after every table is sorted, and sum all History_Items rows
-            ' sharing the document's UID. CInt rounds each row first, so 10.4 and 10.4 give 20,
-            ' not 21.
+            ' sharing the document's UID. Each row is summed as a Decimal, so 10.4 and 10.4 give
+            ' 20.8.
             For Each h_item In Sale_Documents
-                h_item.Incoming = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CInt(x.Incoming))
-                h_item.Outgoing = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CInt(x.Outgoing))
+                h_item.Incoming = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CDec(x.Incoming))
+                h_item.Outgoing = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CDec(x.Outgoing))
             Next
 
             For Each h_item In Returning_Documents
-                h_item.Incoming = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CInt(x.Incoming))
-                h_item.Outgoing = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CInt(x.Outgoing))
+                h_item.Incoming = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CDec(x.Incoming))
+                h_item.Outgoing = History_Items.FindAll(Function(x) x.UID = h_item.UID).Sum(Function(x) CDec(x.Outgoing))
             Next
         End If
 
