@@ -168,8 +168,11 @@ Partial Public Class CompanyProfileWindow
             Return
         End If
 
-        ' Enter in the tax number box, or anywhere outside the listed fields, triggers save.
-        SaveButton.RaiseEvent(New RoutedEventArgs(ButtonBase.ClickEvent))
+        ' Enter in the tax number box, or anywhere outside the listed fields, triggers save while
+        ' the save button is enabled.
+        If SaveButton.IsEnabled Then
+            SaveButton.RaiseEvent(New RoutedEventArgs(ButtonBase.ClickEvent))
+        End If
     End Sub
 
     Private Sub TitleBar_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
