@@ -91,8 +91,8 @@ Public Class On_Tables
                     Dim taxPercent As Decimal
                     ' The invariant culture is tried first, so "7.5" parses on any machine. The
                     ' current culture then catches values such as "7,5".
-                    If Decimal.TryParse(taxPercentToken.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, taxPercent) OrElse
-                       Decimal.TryParse(taxPercentToken.ToString(), NumberStyles.Any, CultureInfo.CurrentCulture, taxPercent) Then
+                    If Decimal.TryParse(taxPercentToken.ToString(), NumberStyles.Any And Not NumberStyles.AllowThousands, CultureInfo.InvariantCulture, taxPercent) OrElse
+                       Decimal.TryParse(taxPercentToken.ToString(), NumberStyles.Any And Not NumberStyles.AllowThousands, CultureInfo.CurrentCulture, taxPercent) Then
                         lst(i).Tax_Out = taxPercent
                         lst(i).Tax_Percent = taxPercent
                     End If
@@ -143,7 +143,7 @@ Public Class On_Tables
             Dim _Art = XX.Articles.List.Find(Function(x) x.ID = ITEM.Article_ID)
             ' The target table is monthly. In March the month part is "03". table_number 0 marks a
             ' direct sale, and each item also raises its article's out_hits.
-            Insert += "insert into sale_items_coffee_" & DateTime.Now.Year & "_" & DateTime.Now.Month.ToString("00") & " (table_number, number, article_id, client_id, waiter_id, quantity, price_in, price_base, price_out, tax_percent, created, note, prepared) values (0, " & Number & ", " & ITEM.Article_ID & ", " & If(Client Is Nothing, 0, Client.ID) & ", " & XX.ActiveWaiter.ID & ", " & ITEM.Quantity & ", " & _Art.Price_In & ", " & _Art.Price_Out & ", " & ITEM.Price_Out & ", " & ITEM.Tax_Out & ", '" & NowTimeSql() & "', '" & MySqlHelper.EscapeString(If(ITEM.Note, "")) & "', '" & NowTimeSql() & "'); update articles set out_hits = out_hits + 1 where id = " & ITEM.Article_ID & "; "
+            Insert += "insert into sale_items_coffee_" & DateTime.Now.Year & "_" & DateTime.Now.Month.ToString("00") & " (table_number, number, article_id, client_id, waiter_id, quantity, price_in, price_base, price_out, tax_percent, created, note, prepared) values (0, " & Number & ", " & ITEM.Article_ID & ", " & If(Client Is Nothing, 0, Client.ID) & ", " & If(Waiter Is Nothing, XX.ActiveWaiter.ID, Waiter.ID) & ", " & Convert.ToString(ITEM.Quantity, CultureInfo.InvariantCulture) & ", " & Convert.ToString(_Art.Price_In, CultureInfo.InvariantCulture) & ", " & Convert.ToString(_Art.Price_Out, CultureInfo.InvariantCulture) & ", " & Convert.ToString(ITEM.Price_Out, CultureInfo.InvariantCulture) & ", " & Convert.ToString(ITEM.Tax_Out, CultureInfo.InvariantCulture) & ", '" & NowTimeSql() & "', '" & MySqlHelper.EscapeString(If(ITEM.Note, "")) & "', '" & NowTimeSql() & "'); update articles set out_hits = out_hits + 1 where id = " & ITEM.Article_ID & "; "
             Insert += "CALL xnet_00_x.update_stat_article('"
         Next
         ' An empty list sends no query, although a bill number has already been fetched.
@@ -167,7 +167,7 @@ Public Class On_Tables
     Public Function From_Waiters_Count() As Integer
         Dim Bills As New List(Of Integer)
         For Each ITEM In lst
-            If Not Bills.Contains(ITEM.Waiter.ID) Then Bills.Add(ITEM.Waiter.ID)
+            If ITEM.Waiter IsNot Nothing AndAlso Not Bills.Contains(ITEM.Waiter.ID) Then Bills.Add(ITEM.Waiter.ID)
         Next
         Return Bills.Count
     End Function
@@ -175,7 +175,7 @@ Public Class On_Tables
     Public Function Tables_Count() As Integer
         Dim Bills As New List(Of Integer)
         For Each ITEM In lst
-            If Not Bills.Contains(ITEM.Table.Number) Then Bills.Add(ITEM.Table.Number)
+            If ITEM.Table IsNot Nothing AndAlso Not Bills.Contains(ITEM.Table.Number) Then Bills.Add(ITEM.Table.Number)
         Next
         Return Bills.Count
     End Function
