@@ -311,11 +311,12 @@ Namespace Controls.Incoming
             ' A missing property, or a missing token, reaches here as Nothing and becomes zero.
             If value Is Nothing Then Return 0D
             Dim result As Decimal
-            Dim textValue = value.ToString()
+            Dim textValue = Convert.ToString(value, CultureInfo.InvariantCulture)
             ' The invariant culture is tried first, so text that parses in both cultures takes the
-            ' invariant reading. NumberStyles.Any also accepts group separators, currency symbols
+            ' invariant reading. The invariant attempt accepts no group separators, so a comma
+            ' falls through to the current culture. NumberStyles.Any also accepts currency symbols
             ' and parentheses.
-            If Decimal.TryParse(textValue, NumberStyles.Any, CultureInfo.InvariantCulture, result) Then Return result
+            If Decimal.TryParse(textValue, NumberStyles.Any And Not NumberStyles.AllowThousands, CultureInfo.InvariantCulture, result) Then Return result
             If Decimal.TryParse(textValue, NumberStyles.Any, CultureInfo.CurrentCulture, result) Then Return result
             ' Text that neither culture can parse becomes zero rather than raising an error.
             Return 0D
