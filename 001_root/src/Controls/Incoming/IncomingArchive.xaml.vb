@@ -499,8 +499,8 @@ Partial Public Class IncomingArchive
             Return
         End If
 
-        ' The print window only handles forex receipts, with the same test as editing.
-        If selectedRow.Type_ID.GetValueOrDefault(0) <> 2 AndAlso selectedRow.Type_Label <> "Девизна" Then
+        ' The print window only handles forex receipts.
+        If Not IsForexDocument(selectedRow) Then
             MessageBox.Show("Формата за печатење е подготвена за девизни калкулации.",
                             "Печатење",
                             MessageBoxButton.OK,
