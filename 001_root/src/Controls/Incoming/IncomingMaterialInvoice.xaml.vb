@@ -97,6 +97,7 @@ Namespace Controls.Incoming
             If _company.Clients Is Nothing Then _company.Clients = New Clients(_company)
             _company.Clients.Read(False)
             ApplyLotTranslations()
+            ApplyTaxMode()
             HideArticleSearch()
             FocusArticleSearchInput()
         End Sub
@@ -287,6 +288,7 @@ Namespace Controls.Incoming
                         _company.Articles = New Articles(_company)
                     End If
                     _company.Articles.Reload(True)
+                    ApplyArticleLotSettings()
 
                     If articlePopup.SavedArticle IsNot Nothing Then
                         ApplyArticleRow(New IncomingArticlePreview With {
@@ -816,10 +818,12 @@ Namespace Controls.Incoming
         ''' <summary>
         ''' The flag stops EntryField_TextChanged from recalculating while a derived value is
         ''' written; without it, each write would start another round of updates. Equal text is
-        ''' skipped so no TextChanged is raised at all.
+        ''' skipped so no TextChanged is raised at all. The field that has keyboard focus keeps
+        ''' its typed text.
         ''' </summary>
         Private Sub SetEntryFieldText(textBox As TextBox, value As String)
             If textBox.Text = value Then Return
+            If textBox.IsKeyboardFocusWithin Then Return
             _isUpdatingEntryFields = True
             textBox.Text = value
             _isUpdatingEntryFields = False
@@ -900,6 +904,7 @@ Namespace Controls.Incoming
 
         Private Sub ItemsGrid_PreviewKeyDown(sender As Object, e As KeyEventArgs)
             If e.Key <> Key.Delete Then Return
+            If TypeOf e.OriginalSource Is TextBox Then Return
 
             Dim row = GetSelectedItemRow()
             If row Is Nothing Then Return
