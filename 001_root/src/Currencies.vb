@@ -39,10 +39,25 @@ Public Class Currencies
     Public Function Filter(ByVal Data As String, Optional SpecificColumn As String = "") As String
         Dim rez As String
         If SpecificColumn <> "" Then
-            rez = SpecificColumn & " like '*" & Data & "*'"
+            rez = SpecificColumn & " like '*" & EscapeLike(Data) & "*'"
         Else
-            rez = "name like '*" & Data & "*' or description like '*" & Data & "*' or id = " & Data & ""
+            rez = "name like '*" & EscapeLike(Data) & "*' or description like '*" & EscapeLike(Data) & "*' or convert(id, 'System.String') = '" & If(Data, "").Replace("'", "''") & "'"
         End If
         Return rez
+    End Function
+    Private Shared Function EscapeLike(value As String) As String
+        If value Is Nothing Then Return ""
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In value
+            Select Case c
+                Case "*"c, "%"c, "["c, "]"c
+                    sb.Append("[").Append(c).Append("]")
+                Case "'"c
+                    sb.Append("''")
+                Case Else
+                    sb.Append(c)
+            End Select
+        Next
+        Return sb.ToString()
     End Function
 End Class
