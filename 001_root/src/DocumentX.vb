@@ -272,11 +272,12 @@ Public Class DocumentX
 
     ''' <summary>
     ''' Removes rows with this UID from both the items and stavki tables. With Year_Sufix the names
-    ''' get "_" and the year of Date, so Date must have a value.
+    ''' get the Year_Sufix text, so Document_Date for Revizia_Begin, or Date otherwise, must have a
+    ''' value.
     ''' </summary>
     Sub Delete(Year_Sufix As Boolean)
-        Me.Parent_Documents.Parent_Connection.Company.Delete_Row(New List(Of String) From {Parent_Documents.Items_Table_Name & If(Year_Sufix, "_" & [Date].Value.Year, ""),
-                                         Parent_Documents.Stavki_Table_Name & If(Year_Sufix, "_" & [Date].Value.Year, "")},
+        Me.Parent_Documents.Parent_Connection.Company.Delete_Row(New List(Of String) From {Parent_Documents.Items_Table_Name & If(Year_Sufix, Me.Year_Sufix, ""),
+                                         Parent_Documents.Stavki_Table_Name & If(Year_Sufix, Me.Year_Sufix, "")},
                                          Nothing, Me.UID)
 
     End Sub
@@ -291,7 +292,7 @@ Public Class DocumentX
             If Percent Is Nothing Then
                 Return Items.Sum(Function(x) x.Amount_Out)
             Else
-                Return Items.FindAll(Function(x) x.Tax_Out = Percent).Sum(Function(x) x.Amount_Out)
+                Return Items.FindAll(Function(x) If(x.Tax_Out Is Nothing, False, x.Tax_Out = Percent)).Sum(Function(x) x.Amount_Out)
             End If
         End Get
     End Property
