@@ -136,7 +136,7 @@ Public Class DocumentXItem
     End Sub
     ReadOnly Property Additionally_Total As Decimal
         Get
-            Return CInt(Additionally) * Quantity
+            Return CDec(Additionally) * Quantity
         End Get
     End Property
     ''' <summary>
@@ -228,6 +228,7 @@ Public Class DocumentXItem
         Get
             Dim Tax As Decimal = 0D
             If Tax_Out IsNot Nothing Then Tax = Tax_Out
+            If Not Price_Out.HasValue Then Return 0D
             Return BaseFromTotal(Price_Out.Value, Tax, -1)
 
         End Get
@@ -352,7 +353,7 @@ Public Class DocumentXItem
             End Try
             If RateOut = 0D Then RateOut = 1D
 
-            Dim _Price_Out As Double = 0D
+            Dim _Price_Out As Decimal = 0D
             If Price_Out Is Nothing Then
             Else
                 _Price_Out = Price_Out.Value
