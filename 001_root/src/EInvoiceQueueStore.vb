@@ -20,12 +20,13 @@ Public NotInheritable Class EInvoiceQueueStore
         If String.IsNullOrWhiteSpace(draft.QueueId) Then
             draft.QueueId = Guid.NewGuid().ToString("N")
         End If
-        draft.CreatedAt = DateTime.Now
-
         Dim dir = GetCompanyDirectory(draft.CompanyKey)
         Directory.CreateDirectory(dir)
 
         Dim filePath = Path.Combine(dir, draft.QueueId & ".json")
+        If Not File.Exists(filePath) Then
+            draft.CreatedAt = DateTime.Now
+        End If
         Dim tmpPath = filePath & ".tmp"
 
         ' Atomic-ish write: write to temp then move.
