@@ -79,8 +79,9 @@ Partial Public Class HumanResourcesWindow
                 SelectedCompany.Staff.ReadAllUsers()
                 ' Only users with the Employee role become cards.
                 AllEmployees = SelectedCompany.Staff.AllUsers.FindAll(Function(x) x.Role = User_Role.Employee)
-            Catch
+            Catch ex As Exception
                 AllEmployees = New List(Of Staff_Unit)()
+                MessageBox.Show(ex.Message, "Човечки ресурси", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End If
 
@@ -348,6 +349,10 @@ Partial Public Class HumanResourcesWindow
         ' rather than cleared.
         If employee.Gross_Sallary.HasValue Then
             employeeColumns.Add(New Insert_Pair("gross_sallary", employee.Gross_Sallary.Value.ToString(CultureInfo.InvariantCulture)))
+        End If
+
+        If employee.Work_Hours.HasValue Then
+            employeeColumns.Add(New Insert_Pair("working_hours", employee.Work_Hours.Value.ToString(CultureInfo.InvariantCulture)))
         End If
 
         If employee.Employed_From.HasValue Then
