@@ -181,7 +181,7 @@ Public Class IntegerPromt
             parsedValue = 0
         End If
 
-        ValueTextBox.Text = (parsedValue + delta).ToString()
+        ValueTextBox.Text = CInt(Math.Max(Integer.MinValue, Math.Min(Integer.MaxValue, CLng(parsedValue) + delta))).ToString()
         ValueTextBox.Focus()
         ValueTextBox.SelectAll()
     End Sub
