@@ -88,7 +88,7 @@ Public Class Konto_Sema
                     "out_07 = '" & Esc(Out_07) & "', " &
                     "out_08 = '" & Esc(Out_08) & "', " &
                     "out_09 = '" & Esc(Out_09) & "', " &
-                    "out_10 = '" & Esc(Out_10.ToString) & "' where id = " & ID, "", "")
+                    "out_10 = '" & Esc(Out_10) & "' where id = " & ID, "", "")
         ' The properties are copied only after RunQuery returns, so if it throws, the object keeps
         ' its old values. A Nothing argument is kept as Nothing here, while the database holds ''.
         Me.In_01 = In_01
