@@ -151,6 +151,7 @@ Public Class DateOnlyJsonConverter
 
         ' A missing token value becomes an empty string, which both parses reject, so it also
         ' ends as Date.MinValue.
+        If TypeOf reader.Value Is Date Then Return DirectCast(reader.Value, Date)
         Dim text As String = If(reader.Value?.ToString(), String.Empty)
 
         Dim parsed As Date
