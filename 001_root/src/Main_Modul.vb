@@ -556,6 +556,7 @@ Public Module Main_Modul
                 End If
             End Using
         Catch ex As Exception
+            Return "Error: " & ex.Message
         End Try
         Return Response_str
     End Function
@@ -593,6 +594,7 @@ Public Module Main_Modul
                 End If
             End Using
         Catch ex As Exception
+            Return "Error: " & ex.Message
         End Try
         Return Response_str
     End Function
