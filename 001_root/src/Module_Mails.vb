@@ -51,8 +51,9 @@ Module Module_Mails
                 Optional ByVal attachments As List(Of String) = Nothing,
                 Optional ByVal isHtml As Boolean = False,
                 Optional ByVal fromDisplayName As String = "Info") As Boolean
+        Dim mail As MailMessage = Nothing
         Try
-            Dim mail As New MailMessage()
+            mail = New MailMessage()
             ' Постави From и To
             mail.From = New MailAddress("info@portal.example", fromDisplayName)
 
@@ -103,27 +104,29 @@ Module Module_Mails
             End If
 
             ' Конфигурирај SMTP клиент
-            Dim smtp As New SmtpClient("mail.portal.example", 465)
-            smtp.EnableSsl = True
-            smtp.UseDefaultCredentials = False
-            smtp.Credentials = New NetworkCredential("info@portal.example", "YOUR_PASSWORD_HERE")
-            smtp.DeliveryMethod = SmtpDeliveryMethod.Network
-            ' 30000 ms is 30 seconds.
-            smtp.Timeout = 30000
+            Using smtp As New MailKit.Net.Smtp.SmtpClient()
+                ' 30000 ms is 30 seconds.
+                smtp.Timeout = 30000
+                smtp.Connect("mail.portal.example", 465, SecureSocketOptions.SslOnConnect)
+                smtp.Authenticate("info@portal.example", "YOUR_PASSWORD_HERE")
 
-            smtp.Send(mail)
-            ' Attachments hold open file streams, and disposing them releases the files. These
-            ' Dispose calls run only after Send succeeds.
-            For Each mailAttachment In mail.Attachments
-                mailAttachment.Dispose()
-            Next
-            mail.Dispose()
-            smtp.Dispose()
+                smtp.Send(MimeMessage.CreateFromMailMessage(mail))
+                smtp.Disconnect(True)
+            End Using
             Return True
         Catch ex As Exception
             ' The error text goes only to the console; callers see just False.
             Console.WriteLine($"Error sending email: {ex.Message}")
             Return False
+        Finally
+            ' Attachments hold open file streams, and disposing them releases the files. These
+            ' Dispose calls run whether or not Send succeeds.
+            If mail IsNot Nothing Then
+                For Each mailAttachment In mail.Attachments
+                    mailAttachment.Dispose()
+                Next
+                mail.Dispose()
+            End If
         End Try
     End Function
 
@@ -132,8 +135,10 @@ Module Module_Mails
                                    ByVal subject As String,
                                    ByVal body As String,
                                    Optional ByVal isHtml As Boolean = False) As Boolean
+        Dim mail As MailMessage = Nothing
+        Dim smtpClient As System.Net.Mail.SmtpClient = Nothing
         Try
-            Dim mail As New MailMessage()
+            mail = New MailMessage()
             ' No display name or UTF-8 encodings are set here, unlike in the other two senders.
             mail.From = New MailAddress("info@portal.example")
             mail.To.Add(toAddress)
@@ -142,7 +147,7 @@ Module Module_Mails
             mail.IsBodyHtml = isHtml
 
 
-            Dim smtpClient As New SmtpClient("mail.portal.example", 2079)
+            smtpClient = New System.Net.Mail.SmtpClient("mail.portal.example", 2079)
 
             ' With EnableSsl False, this SMTP session on port 2079 uses no TLS.
             smtpClient.EnableSsl = False
@@ -152,13 +157,17 @@ Module Module_Mails
 
             smtpClient.Send(mail)
 
-            mail.Dispose()
-            smtpClient.Dispose()
-
             Return True
         Catch ex As Exception
             Console.WriteLine($"Error sending email: {ex.Message}")
             Return False
+        Finally
+            If mail IsNot Nothing Then
+                mail.Dispose()
+            End If
+            If smtpClient IsNot Nothing Then
+                smtpClient.Dispose()
+            End If
         End Try
     End Function
 
