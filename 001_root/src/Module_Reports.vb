@@ -31,6 +31,7 @@ Public Module Module_Reports
         End If
         ' The JSON round trip maps the DataTable columns onto BusTicket properties by name.
         Dim Tickets As List(Of BusTicket) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of BusTicket))(Newtonsoft.Json.JsonConvert.SerializeObject(dt))
+        If Tickets Is Nothing Then Tickets = New List(Of BusTicket)
         ' This order by Number replaces the systime order from the query.
         Tickets = (From x In Tickets Order By x.Number).ToList
 
@@ -46,7 +47,7 @@ Public Module Module_Reports
                 Case Ticket_Type.Normal
                     t.Tax = 18
                 Case Ticket_Type.Refund, Ticket_Type.D_Relation
-                    t.Tax = If(t.To_Station.Is_MC, 5, 0)
+                    t.Tax = If(t.To_Station IsNot Nothing AndAlso t.To_Station.Is_MC, 5, 0)
             End Select
             'ime ovog korisnika u tickets_
             user_added = False
@@ -57,9 +58,8 @@ Public Module Module_Reports
                 End If
             Next
             If Not user_added Then
-                ' Only a sale strictly between FromDate and ToDate creates a report entry, so rows
-                ' fetched from the extra day add no user here.
-                If t.Systime > FromDate AndAlso t.Systime < ToDate Then
+                ' Only a sale between FromDate and the end of the ToDate day creates a report entry.
+                If t.Systime > FromDate AndAlso t.Systime < ToDate.AddDays(1) Then
                     Dim UR As New User_Report(XX)
                     UR.User_ID = t.User_ID
                     OUT.Add(UR)
@@ -77,7 +77,7 @@ Public Module Module_Reports
                 End If
             Next
 
-            If t.Deleted_Time > FromDate AndAlso t.Deleted_Time < ToDate AndAlso t.Deleted.HasValue AndAlso t.Deleted Then
+            If t.Deleted_Time > FromDate AndAlso t.Deleted_Time < ToDate.AddDays(1) AndAlso t.Deleted.HasValue AndAlso t.Deleted Then
                 If Not u_del Then
                     Dim UR As New User_Report(XX)
                     UR.User_ID = t.Deleted_By_ID
@@ -90,10 +90,10 @@ Public Module Module_Reports
             For Each u In OUT
                 ' A ticket can go into two reports: once for the seller and once for the user who
                 ' refunded it.
-                Dim t_ok As Boolean = u.User_ID = t.User_ID AndAlso t.Systime > FromDate AndAlso t.Systime < ToDate
+                Dim t_ok As Boolean = u.User_ID = t.User_ID AndAlso t.Systime > FromDate AndAlso t.Systime < ToDate.AddDays(1)
                 ' A ticket sold and refunded by the same user is added to that report once,
                 ' because the two checks are combined with Or.
-                Dim t_ok_del As Boolean = If(t.Deleted, False) AndAlso u.User_ID = t.Deleted_By_ID AndAlso t.Deleted_Time > FromDate AndAlso t.Deleted_Time < ToDate
+                Dim t_ok_del As Boolean = If(t.Deleted, False) AndAlso u.User_ID = t.Deleted_By_ID AndAlso t.Deleted_Time > FromDate AndAlso t.Deleted_Time < ToDate.AddDays(1)
                 If t_ok Or t_ok_del Then u.Tickets.Add(t)
             Next
         Next
@@ -121,14 +121,15 @@ Public Module Module_Reports
             user_added = False
             m2.Name = XX.Markici.List.Find(Function(x) x.ID = m2.Markica_ID).Name
             For Each u In OUT
-                If m2.User_ID = u.User.ID Then
+                If m2.User_ID = u.User_ID Then
                     u.Markici.Add(m2)
                     user_added = True
                 End If
             Next
-            ' A stamp with no matching report gets its own entry with no User_ID set.
+            ' A stamp with no matching report gets a new entry for its user.
             If Not user_added Then
                 Dim us As New User_Report(XX)
+                us.User_ID = m2.User_ID
                 us.Markici.Add(m2)
                 OUT.Add(us)
             End If
