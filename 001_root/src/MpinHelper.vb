@@ -252,8 +252,9 @@ Public Class MpinXmlValidator
             Dim xmlContent As String = File.ReadAllText(xmlFilePath, Encoding.UTF8)
             Return ValidateXml(xmlContent, xsdSchemaPath)
         Catch ex As Exception
-            ' This path never reaches the Clear in ValidateXml, so the list still holds any
-            ' entries from an earlier call.
+            ' This path never reaches the Clear in ValidateXml, so entries from an earlier call
+            ' are cleared here.
+            validationErrors.Clear()
             validationErrors.Add("Грешка при читање на XML датотеката: " & ex.Message)
             Return False
         End Try
@@ -327,7 +328,7 @@ Public Class MpinGovernmentValidator
             errors.Add("BrojVraboteni does not match MpinCalculationSt count.")
         End If
 
-        ValidateTotals(mpin, items, errors)
+        ValidateTotals(mpin, items.Where(Function(i) i IsNot Nothing).ToList(), errors)
 
         For Each item In items
             ValidateItem(item, errors)
