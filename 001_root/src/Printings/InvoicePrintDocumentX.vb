@@ -217,6 +217,8 @@ Public Class InvoicePrintDocumentX
               smallFont As New Font("Arial", 8),
               titleBoxFont As New Font("Calibri", 13),
               numberFont As New Font("Calibri", 14, FontStyle.Bold),
+              dateFont As New Font("Consolas", 10),
+              clientAddressFont As New Font("Calibri", 12),
               borderPen As New Pen(Color.Black, 1),
               grayBrush As New SolidBrush(Color.Gainsboro)
 
@@ -260,8 +262,8 @@ Public Class InvoicePrintDocumentX
             ' Number, slash, and the year minus 2000, taken from DocumentDate; a missing Number
             ' prints 0.
             g.DrawString($"{SelectedDocument.Number.GetValueOrDefault()}/{DocumentDate().Year - 2000}", numberFont, Brushes.Black, 30, 218)
-            g.DrawString($"Датум: {FormatDate(DocumentDate())}", New Font("Consolas", 10), Brushes.Black, 30, 240)
-            g.DrawString($"Рок: {FormatDate(If(SelectedDocument.Expire_Date, DocumentDate()))}", New Font("Consolas", 10), Brushes.Black, 30, 255)
+            g.DrawString($"Датум: {FormatDate(DocumentDate())}", dateFont, Brushes.Black, 30, 240)
+            g.DrawString($"Рок: {FormatDate(If(SelectedDocument.Expire_Date, DocumentDate()))}", dateFont, Brushes.Black, 30, 255)
             DrawContract(g, borderPen, grayBrush, titleBoxFont, smallFont)
 
             g.FillRectangle(grayBrush, 450, 180, 340, 25)
@@ -276,10 +278,10 @@ Public Class InvoicePrintDocumentX
             Dim clientAddress = FirstText($"{client?.Address} {client?.Number}".Trim(), "")
             Dim clientPostalAndCity = FirstText($"{client?.Postal_Code} {client?.City}".Trim(), "")
             If String.IsNullOrWhiteSpace(clientDisplayName) Then
-                g.DrawString("без клиент", New Font("Calibri", 14, FontStyle.Bold), Brushes.Gray, New RectangleF(450, 210, 340, 110), StringCenter())
+                g.DrawString("без клиент", numberFont, Brushes.Gray, New RectangleF(450, 210, 340, 110), StringCenter())
             Else
-                g.DrawString(clientDisplayName, New Font("Calibri", 14, FontStyle.Bold), Brushes.Black, New RectangleF(455, 210, 330, 45), StringNear())
-                g.DrawString($"{clientAddress}{Environment.NewLine}{clientPostalAndCity}", New Font("Calibri", 12), Brushes.Black, New RectangleF(455, 255, 330, 60))
+                g.DrawString(clientDisplayName, numberFont, Brushes.Black, New RectangleF(455, 210, 330, 45), StringNear())
+                g.DrawString($"{clientAddress}{Environment.NewLine}{clientPostalAndCity}", clientAddressFont, Brushes.Black, New RectangleF(455, 255, 330, 60))
             End If
 
             g.DrawString($"Страна {pageNumber} / {PageCount}", smallFont, Brushes.Gray, New RectangleF(650, 136, 145, 16), StringFar())
@@ -297,9 +299,12 @@ Public Class InvoicePrintDocumentX
         DrawBoxMarker(g, 395, 205)
         g.DrawRectangle(borderPen, 230, 210, 190, 70)
 
-        g.DrawString($"Број: {SelectedContract.Number}", New Font("Calibri", 11, FontStyle.Bold), Brushes.Black, New RectangleF(235, 218, 180, 20))
-        g.DrawString($"Датум: {FormatDate(SelectedContract.From_Date.Value)}", New Font("Consolas", 10), Brushes.Black, 235, 240)
-        g.DrawString($"Истекува: {FormatDate(SelectedContract.To_Date.Value)}", New Font("Consolas", 10), Brushes.Black, 235, 258)
+        Using contractNumberFont As New Font("Calibri", 11, FontStyle.Bold),
+              contractDateFont As New Font("Consolas", 10)
+            g.DrawString($"Број: {SelectedContract.Number}", contractNumberFont, Brushes.Black, New RectangleF(235, 218, 180, 20))
+            g.DrawString($"Датум: {If(SelectedContract.From_Date.HasValue, FormatDate(SelectedContract.From_Date.Value), "")}", contractDateFont, Brushes.Black, 235, 240)
+            g.DrawString($"Истекува: {If(SelectedContract.To_Date.HasValue, FormatDate(SelectedContract.To_Date.Value), "")}", contractDateFont, Brushes.Black, 235, 258)
+        End Using
     End Sub
 
     Private Function DrawItems(g As Graphics, page As InvoicePrintPage) As Integer
@@ -530,6 +535,7 @@ Public Class InvoicePrintDocumentX
               propertyFont As New Font("Arial", 9),
               valueFont As New Font("Arial", 10),
               titleFont As New Font("Bahnschrift", 23, FontStyle.Bold),
+              clientNameFont As New Font("Arial", 10, FontStyle.Bold),
               grayPen As New Pen(Color.Gray, 0.5),
               bgBrush As New SolidBrush(Color.LightSteelBlue),
               grayBrush As New SolidBrush(Color.Gainsboro)
@@ -572,14 +578,14 @@ Public Class InvoicePrintDocumentX
                 ' Return leaves the whole title routine, so ID, phone, address and subject are
                 ' skipped for a nameless client.
                 If Not clientHasUsefulName Then
-                    g.DrawString("без клиент", New Font("Arial", 10, FontStyle.Bold), Brushes.Gray, recClient, StringCenter())
+                    g.DrawString("без клиент", clientNameFont, Brushes.Gray, recClient, StringCenter())
                     Return
                 End If
 
                 Dim clientId = If(client IsNot Nothing, client.ID.ToString(CultureInfo.InvariantCulture), "")
                 g.DrawString($"Client ID: {clientId}", valueFont, Brushes.White, clientNumberX + 1, 55)
                 g.DrawString($"Client ID: {clientId}", valueFont, Brushes.Black, clientNumberX, 54)
-                g.DrawString(clientDisplayName, New Font("Arial", 10, FontStyle.Bold), Brushes.Black, clientNumberX, 75)
+                g.DrawString(clientDisplayName, clientNameFont, Brushes.Black, clientNumberX, 75)
                 g.DrawString(FirstText(client?.Phone1, client?.Phone), propertyFont, Brushes.Black, clientNumberX, 90)
                 g.DrawString(FirstText(client?.Address), propertyFont, Brushes.Black, clientNumberX, 105)
 
@@ -1053,7 +1059,8 @@ Public Class InvoicePrintDocumentX
     ''' </summary>
     Private Shared Function FormatDeliveryQuantity(value As Decimal?) As String
         Dim numericValue As Decimal = If(value.HasValue, value.Value, 0D)
-        Return numericValue.ToString("N2", CultureInfo.CurrentCulture).Replace(".00", "")
+        Dim decimalZeros As String = CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator & "00"
+        Return numericValue.ToString("N2", CultureInfo.CurrentCulture).Replace(decimalZeros, "")
     End Function
 
     ''' <summary>
@@ -1071,16 +1078,20 @@ Public Class InvoicePrintDocumentX
         Return Not String.IsNullOrWhiteSpace(value) AndAlso value.Any(Function(ch) Char.IsLetterOrDigit(ch))
     End Function
 
+    Private Shared ReadOnly NearFormat As New StringFormat() With {.Alignment = StringAlignment.Near, .LineAlignment = StringAlignment.Center}
+    Private Shared ReadOnly FarFormat As New StringFormat() With {.Alignment = StringAlignment.Far, .LineAlignment = StringAlignment.Center}
+    Private Shared ReadOnly CenterFormat As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+
     Private Shared Function StringNear() As StringFormat
-        Return New StringFormat() With {.Alignment = StringAlignment.Near, .LineAlignment = StringAlignment.Center}
+        Return NearFormat
     End Function
 
     Private Shared Function StringFar() As StringFormat
-        Return New StringFormat() With {.Alignment = StringAlignment.Far, .LineAlignment = StringAlignment.Center}
+        Return FarFormat
     End Function
 
     Private Shared Function StringCenter() As StringFormat
-        Return New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+        Return CenterFormat
     End Function
 
     ''' <summary>
