@@ -75,8 +75,10 @@ Public Class RelationsX
                     Dim jsonParam As New MySqlParameter("relations", MySqlDbType.JSON)
                     jsonParam.Direction = ParameterDirection.Output
                     command.Parameters.Add(jsonParam)
-                    ' Any exception in this block is caught by the outer Catch, leaving the lists
-                    ' as far as they got.
+                    ' Any exception in this block is caught by the outer Catch, which puts back the
+                    ' previous relations and stations and passes the exception on to the caller.
+                    Dim Previous_Relations As RelationsX = XX.Relations
+                    Dim Previous_Stations As StationsX = XX.Stations
                     Try
                         command.ExecuteNonQuery
                         ' A new RelationsX replaces XX.Relations, so this instance's own List is
@@ -151,7 +153,9 @@ Public Class RelationsX
                         XX.Relations.List.Sort(new RelationComparer)
 
                     Catch ex As Exception
-
+                        XX.Relations = Previous_Relations
+                        XX.Stations = Previous_Stations
+                        Throw
                     End Try
 
                 End Using
