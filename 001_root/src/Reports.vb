@@ -128,7 +128,7 @@ Public Class Reports
         ' Groups are ordered by the numeric rate, which is read from the label after the percent
         ' sign is removed.
         result.By_Tax_Type = BuildGroupSummary(BuildTaxTypeSummary(normalizedItems).OrderBy(Function(x) Val(x.Label.Replace("%", ""))).ToList())
-        result.By_Service_Type = BuildGroupSummary(BuildServiceTypeSummary(normalizedItems).OrderBy(Function(x) Val(x.Label)).ToList())
+        result.By_Service_Type = BuildGroupSummary(BuildServiceTypeSummary(normalizedItems).OrderBy(Function(x) Val(x.Label.Replace(Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, ""))).ToList())
 
         Return result
     End Function
