@@ -68,7 +68,8 @@ Public Class Residents
         data_in.Insert_Data = insert_Data
 
         ' The list is not reloaded here; call Read(True) to see the new resident.
-        If Get_Data(data_in, "").Success Then
+        If Not Get_Data(data_in, "").Success Then
+            Throw New InvalidOperationException("The resident could not be registered.")
         End If
     End Sub
 
@@ -94,7 +95,8 @@ Public Class Residents
         update_Data.ID = ID
         data_in.Update_Data = update_Data
 
-        If Get_Data(data_in, "").Success Then
+        If Not Get_Data(data_in, "").Success Then
+            Throw New InvalidOperationException("The resident could not be updated.")
         End If
     End Sub
 
