@@ -8,6 +8,7 @@ Imports System.Reflection
 Imports System.Windows
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
+Imports Newtonsoft.Json.Serialization
 Imports MimeKit
 
 Partial Public Class SalaryWindow
@@ -95,7 +96,10 @@ Partial Public Class SalaryWindow
         }
         ' Each call rewrites the whole file with every entry collected so far, so the file grows
         ' until ResetJsonTrace clears the list.
-        File.WriteAllText(JsonTracePath(), JsonConvert.SerializeObject(traceFile, Formatting.Indented))
+        Try
+            File.WriteAllText(JsonTracePath(), JsonConvert.SerializeObject(traceFile, Formatting.Indented))
+        Catch
+        End Try
     End Sub
 
     Private Shared Function JsonTracePath() As String
@@ -110,10 +114,24 @@ Partial Public Class SalaryWindow
     Private Shared Function SnapshotJson(value As Object) As Newtonsoft.Json.Linq.JToken
         If value Is Nothing Then Return Newtonsoft.Json.Linq.JValue.CreateNull()
         Dim settings As New JsonSerializerSettings With {
-            .ReferenceLoopHandling = ReferenceLoopHandling.Ignore
+            .ReferenceLoopHandling = ReferenceLoopHandling.Ignore,
+            .ContractResolver = New TraceContractResolver()
         }
         Return Newtonsoft.Json.Linq.JToken.Parse(JsonConvert.SerializeObject(value, settings))
     End Function
+
+    Private Class TraceContractResolver
+        Inherits DefaultContractResolver
+
+        Protected Overrides Function CreateProperty(member As MemberInfo, memberSerialization As MemberSerialization) As JsonProperty
+            Dim prop = MyBase.CreateProperty(member, memberSerialization)
+            If (prop.PropertyType IsNot Nothing AndAlso GetType(User).IsAssignableFrom(prop.PropertyType)) OrElse
+               (prop.DeclaringType Is GetType(Data_In) AndAlso (prop.UnderlyingName = NameOf(Data_In.Username) OrElse prop.UnderlyingName = NameOf(Data_In.Password))) Then
+                prop.ShouldSerialize = Function(o) False
+            End If
+            Return prop
+        End Function
+    End Class
 
     ''' <summary>
     ''' This acts as the whitelist of editable properties. Any name not listed maps to an empty
@@ -165,7 +183,11 @@ Partial Public Class SalaryWindow
             ActiveSalarySettings = settingsWindow.Settings.Clone()
             ' Throws on a failed save. If no connection or key is found, saving is skipped, but
             ' the edited settings still stay in memory until the next load.
-            SaveActiveSalarySettings()
+            Try
+                SaveActiveSalarySettings()
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, "Плата", MessageBoxButton.OK, MessageBoxImage.Error)
+            End Try
             LoadSalaryView()
         End If
     End Sub
@@ -323,7 +345,7 @@ Partial Public Class SalaryWindow
     ''' employee selection is cleared so no row from the previous year stays selected.
     ''' </summary>
     Private Sub PreviousYearButton_Click(sender As Object, e As RoutedEventArgs)
-        YearTextBox.Text = (ParseYear() - 1).ToString(CultureInfo.InvariantCulture)
+        YearTextBox.Text = Math.Max(2025, ParseYear() - 1).ToString(CultureInfo.InvariantCulture)
         LoadSalaryStatuses()
         CompaniesGrid.Items.Refresh()
         ClearEmployeeSelection()
@@ -356,8 +378,7 @@ Partial Public Class SalaryWindow
     Private Function ParseYear() As Integer
         Dim year As Integer
         ' A year outside 2025..2099, or unparsable text, yields the current year. Stepping back
-        ' from 2025 shows 2024 in the box, but the next ParseYear call reads it as the current
-        ' year.
+        ' stops at 2025.
         If Integer.TryParse(YearTextBox.Text, year) AndAlso year >= 2025 AndAlso year <= 2099 Then
             Return year
         End If
