@@ -71,7 +71,7 @@ Partial Public Class SalaryWindow
             Dim workingHours = Aggregate detail In row.Details Into Sum(Money(detail.Hours))
             ' Total hours take the largest detail value, not the sum, while worked hours and gross
             ' are summed.
-            Dim totalHours = Aggregate detail In row.Details Into Max(Money(detail.Total_Hours))
+            Dim totalHours = If(row.Details.Count > 0, row.Details.Max(Function(detail) Money(detail.Total_Hours)), 0D)
             Dim stazDenovi = Aggregate detail In row.Details Into Sum(DetailDays(detail))
 
             ' Detail values replace the employee's own values only when positive. Without usable
@@ -237,7 +237,7 @@ Partial Public Class SalaryWindow
         If value Is Nothing OrElse value Is DBNull.Value Then
             Return 0D
         End If
-        Dim text = value.ToString().Trim()
+        Dim text = Convert.ToString(value, CultureInfo.InvariantCulture).Trim()
         If text = "" Then
             Return 0D
         End If
