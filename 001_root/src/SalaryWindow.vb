@@ -205,7 +205,11 @@ Partial Public Class SalaryWindow
                                                  pickerWindow.DialogResult = True
                                                  pickerWindow.Close()
                                              End Sub
-        AddHandler salaryCodeDataGrid.MouseDoubleClick, Sub()
+        AddHandler salaryCodeDataGrid.MouseDoubleClick, Sub(s, mouseEvent)
+                                                            ' Only a double-click on a data row confirms; headers, scroll bars
+                                                            ' and empty space are ignored.
+                                                            Dim clickedElement As DependencyObject = TryCast(mouseEvent.OriginalSource, DependencyObject)
+                                                            If clickedElement Is Nothing OrElse Not TypeOf ItemsControl.ContainerFromElement(salaryCodeDataGrid, clickedElement) Is DataGridRow Then Return
                                                             ' The result is assigned before the check. When no
                                                             ' row is selected it stays Nothing and the dialog
                                                             ' remains open.
@@ -214,7 +218,7 @@ Partial Public Class SalaryWindow
                                                                 closePickerAndReturn()
                                                             End If
                                                         End Sub
-        AddHandler salaryCodeDataGrid.KeyDown, Sub(s, keyEvent)
+        AddHandler salaryCodeDataGrid.PreviewKeyDown, Sub(s, keyEvent)
                                                    If keyEvent.Key = Input.Key.Enter OrElse keyEvent.Key = Input.Key.Return Then
                                                        selectedResult = TryCast(salaryCodeDataGrid.SelectedItem, SalaryCodeListEntry)
                                                        If selectedResult IsNot Nothing Then
