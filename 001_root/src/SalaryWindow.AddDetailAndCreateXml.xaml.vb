@@ -99,11 +99,12 @@ Partial Public Class SalaryWindow
         Try
             Dim year As Integer = ParseYear()
             Dim month As Integer = SelectedMonthOrCurrent()
-            Await Task.Run(Sub() SalaryCompanySettingsWindow.RefreshPersistedValues(ActiveCompany))
+            Dim targetCompany As SalaryCompanyRow = ActiveCompany
+            Await Task.Run(Sub() SalaryCompanySettingsWindow.RefreshPersistedValues(targetCompany))
 
-            ApplyCompanySalarySettings(ActiveCompany, ActiveCompany.Parent_Company)
+            ApplyCompanySalarySettings(targetCompany, targetCompany.Parent_Company)
 
-            Dim validationErrors = ValidateMpinSourceData(ActiveCompany, importedEmployees, year, month)
+            Dim validationErrors = ValidateMpinSourceData(targetCompany, importedEmployees, year, month)
             If validationErrors.Count > 0 Then
                 ' At most 40 errors are listed; with 55, the last line reads "... уште 15 ставки".
                 MessageBox.Show("MPIN XML не е креиран бидејќи недостасуваат податоци:" & Environment.NewLine & Environment.NewLine &
@@ -112,19 +113,19 @@ Partial Public Class SalaryWindow
                 Return
             End If
 
-            Dim xmlPayload As String = BuildMpinXml(ActiveCompany, importedEmployees, year, month)
+            Dim xmlPayload As String = BuildMpinXml(targetCompany, importedEmployees, year, month)
             Dim xsdValidationMessage As String = ValidateMpinXml(xmlPayload)
             If String.IsNullOrWhiteSpace(xsdValidationMessage) Then
                 If MpinXmlUploadAction IsNot Nothing Then
-                    Dim authorizedPerson As String = ActiveCompany.Parent_Company?.Tax_Number
+                    Dim authorizedPerson As String = targetCompany.Parent_Company?.Tax_Number
                     ' PID is used only when Tax_Number is Nothing, not when it is empty.
                     If authorizedPerson Is Nothing Then
-                        authorizedPerson = ActiveCompany.Parent_Company?.PID
+                        authorizedPerson = targetCompany.Parent_Company?.PID
                     End If
 
                     ' The month is marked uploaded only when the upload action returns True.
-                    If Await MpinXmlUploadAction(xmlPayload, DigitsOnly(authorizedPerson), ActiveCompany.Short_Name) Then
-                        MarkSalaryMonthUploaded(ActiveCompany, year, month)
+                    If Await MpinXmlUploadAction(xmlPayload, DigitsOnly(authorizedPerson), targetCompany.Short_Name) Then
+                        MarkSalaryMonthUploaded(targetCompany, year, month)
                     End If
                 Else
                     MessageBox.Show($"MPIN XML е креиран и XSD проверката помина успешно:{Environment.NewLine}{xmlPayload}", "Плата", MessageBoxButton.OK, MessageBoxImage.Information)
