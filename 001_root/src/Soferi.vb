@@ -38,7 +38,7 @@ Public Class Soferi
 
         Try
 
-            XX.RunQuery($"insert into users (name, surname, type) values ('{SqlText(Name)}', '{SqlText(Surname)}', 'driver')", "", "")
+            XX.RunQuery($"insert into {XX.Prefix}users (name, surname, type) values ('{SqlText(Name)}', '{SqlText(Surname)}', 'driver')", "", "")
 
             Return True
 
