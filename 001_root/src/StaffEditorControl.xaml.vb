@@ -73,8 +73,7 @@ Partial Public Class StaffEditorControl
         unit.Position = PositionTextBox.Text.Trim()
         unit.Municipality_Code = SelectedMunicipalityCode()
         unit.Bank_Account_Number = BankAccountTextBox.Text.Trim()
-        ' The field holds digits only, but "3000000000" fails Integer.TryParse. The salary then
-        ' becomes Nothing and is not rejected.
+        ' The field holds digits only, so the text is parsed as a whole Decimal value.
         unit.Gross_Sallary = ParseNullableInteger(GrossSalaryTextBox.Text)
         unit.Employed_From = EmployedFromDatePicker.SelectedDate
         unit.Role = User_Role.Employee
@@ -111,9 +110,8 @@ Partial Public Class StaffEditorControl
         PositionTextBox.Text = If(unit?.Position, "")
         SelectMunicipality(unit?.Municipality_Code)
         BankAccountTextBox.Text = If(unit?.Bank_Account_Number, "")
-        ' Decimal.ToInt32 drops the fraction, so a stored 1234.56 shows as "1234". A value outside
-        ' the Int32 range throws here.
-        GrossSalaryTextBox.Text = If((unit IsNot Nothing AndAlso unit.Gross_Sallary.HasValue), Decimal.ToInt32(unit.Gross_Sallary.Value).ToString(CultureInfo.InvariantCulture), "")
+        ' Decimal.Truncate drops the fraction, so a stored 1234.56 shows as "1234".
+        GrossSalaryTextBox.Text = If((unit IsNot Nothing AndAlso unit.Gross_Sallary.HasValue), Decimal.Truncate(unit.Gross_Sallary.Value).ToString("0", CultureInfo.InvariantCulture), "")
         EmployedFromDatePicker.SelectedDate = unit?.Employed_From
     End Sub
 
@@ -340,10 +338,10 @@ Partial Public Class StaffEditorControl
         ' Presmetka na izraz.
         If String.IsNullOrWhiteSpace(text) Then Return Nothing
 
-        Dim value As Integer
+        Dim value As Decimal
         Return If(
-            Integer.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, value),
-            New Decimal?(CDec(value)),
+            Decimal.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, value),
+            New Decimal?(value),
             Nothing)
     End Function
 
