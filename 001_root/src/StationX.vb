@@ -114,7 +114,7 @@ Public Class StationX
                 Case "price"
                     RL.XX.Prices.List.Find(
                         Function(x)
-                            Return x.ID = RL.ID & "-" & ID & "-" & StationID
+                            Return x.ID = RL.ID & "-" & StationID & "-" & ID
                         End Function).Price = Price
             End Select
         Catch ex As Exception
@@ -148,12 +148,12 @@ Public Class StationX
             Field = System.Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(Field)
             Field = Field.Replace(" ", "_")
             ' The database is already updated at this point. If no property matches, or the
-            ' property is not a TimeSpan, the error is swallowed and the object keeps its old
-            ' value.
+            ' property is not a TimeSpan, the error is passed on to the caller and the object keeps
+            ' its old value.
             Me.GetType.GetProperty(Field).SetValue(Me, value)
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Sub DeleteMe()
