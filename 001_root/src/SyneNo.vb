@@ -195,7 +195,7 @@ Public Class SyneNo
             Return _DefaultThermalPrinter
         End Get
         Set(value As Boolean)
-            If value <> _DefaultThermalPrinter Then
+            If value <> DefaultThermalPrinter Then
                 SaveSettings("default thermal printer", value)
                 _DefaultThermalPrinter = value
             End If
@@ -313,7 +313,7 @@ Public Class SyneNo
             Return _OnTableCloseMustPrint
         End Get
         Set(value As Boolean)
-            If value <> _OnTableCloseMustPrint Then
+            If value <> OnTableCloseMustPrint Then
                 SaveSettings("on table close must print", value)
                 _OnTableCloseMustPrint = value
             End If
@@ -527,14 +527,14 @@ Public Class SyneNo
     Public Sub VnesiPriliv(ByVal Datum As Date, ByVal Kelnerid As Integer, ByVal KelnerDSP As String, ByVal GrupaID As Integer, ByVal SubTip As Integer, ByVal SubID As Integer, ByVal SubDSP As String, ByVal user_id As Integer, ByVal UserDSP As String, ByVal Suma As Integer, ByVal Zabeleska As String)
 
         Dim Dodatok_Sekogas As String = ""
-        ' For a day other than today, systime is written as Datum plus 23 hours. For example, a
-        ' Datum at 00:00 on the 5th is stored as 23:00 on the 5th, but a Datum at 10:00 becomes
-        ' 09:00 on the 6th. For today, systime is left out of the insert.
+        ' For a day other than today, systime is written as Datum's day (DateToSql keeps the date
+        ' only), so a Datum at 10:00 on the 5th is stored on the 5th. For today, systime is left out
+        ' of the insert.
         If Datum.Date <> Date.Now.Date Then
-            Dodatok_Sekogas = "systime = '" & DateToSql(Datum.AddHours(23)) & "', "
+            Dodatok_Sekogas = "systime = '" & DateToSql(Datum.Date.AddHours(23)) & "', "
         End If
 
-        ' Any failure of this insert is caught and dropped, so the caller gets no error.
+        ' Any failure of this insert is passed on to the caller.
         Try
             RunQuery("insert into financial_expenses " & _
                 "set " & Dodatok_Sekogas & "" & _
@@ -549,7 +549,7 @@ Public Class SyneNo
                 "priliv = " & Suma & ", " & _
                 "zabeleska = '" & SqlText(Zabeleska) & "'", "", "")
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -561,7 +561,7 @@ Public Class SyneNo
     Public Sub VnesiOdliv(ByVal Datum As Date, ByVal Kelnerid As Integer, ByVal KelnerDSP As String, ByVal GrupaID As Integer, ByVal SubTip As Integer, ByVal SubID As Integer, ByVal SubDSP As String, ByVal user_id As Integer, ByVal UserDSP As String, ByVal Suma As Integer, ByVal Zabeleska As String)
         Dim Dodatok_Sekogas As String = ""
         If Datum.Date <> Date.Now.Date Then
-            Dodatok_Sekogas = "systime = '" & DateToSql(Datum.AddHours(23)) & "', "
+            Dodatok_Sekogas = "systime = '" & DateToSql(Datum.Date.AddHours(23)) & "', "
         End If
         RunQuery("insert into financial_expenses " & _
                 "set " & Dodatok_Sekogas & "" & _
