@@ -215,6 +215,7 @@ Public Class TempNotes
         End Try
 
         For Each R As DataRow In dt.Rows
+            If CInt(R("uid")) <> UID Then Continue For
             Dim T As New TempItem With {
                 .UID = R("uid"),
                 .Content = R("note")
