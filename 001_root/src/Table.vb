@@ -298,7 +298,7 @@ Public Class Table
         Dim ListNumbers As New List(Of Integer)
         For Each Row As DocumentXItemKitchen In List
             If Not ListNumbers.Contains(Row.Number) Then ListNumbers.Add(Row.Number)
-            MySql &= "insert into sale_items_coffee_" & Row.Created.Year & "_" & Row.Created.Month.ToString("00") & " (table_number, number, article_id, client_id, waiter_id, quantity, price_base, price_out, tax_percent, created, note, prepared) values (" & Number & ", " & Row.Number & ", " & Row.Article.ID & ", " & client_id & ", " & XX.ActiveWaiter.ID & ", " & Row.Quantity & ", " & Row.Price_Out_Base & ", " & Row.Price_Out & ", " & Row.Tax_Out & ", '" & Main_Modul.TimeToSql(Row.Systime) & "', '" & SqlText(Note) & "', " & If(Row.TimePrepared.Year > 2000, "'" & Main_Modul.TimeToSql(Row.TimePrepared) & "'", "NULL") & "); update articles set out_hits = out_hits + 1 where id = " & Row.Article.ID & ";"
+            MySql &= "insert into sale_items_coffee_" & Row.Created.Year & "_" & Row.Created.Month.ToString("00") & " (table_number, number, article_id, client_id, waiter_id, quantity, price_base, price_out, tax_percent, created, note, prepared) values (" & Number & ", " & Row.Number & ", " & Row.Article.ID & ", " & client_id & ", " & XX.ActiveWaiter.ID & ", " & Row.Quantity & ", " & Row.Price_Out_Base & ", " & Row.Price_Out & ", " & CInt(If(Row.Tax_Out, 0)) & ", '" & Main_Modul.TimeToSql(Row.Systime) & "', '" & SqlText(Row.Note) & "', " & If(Row.TimePrepared.Year > 2000, "'" & Main_Modul.TimeToSql(Row.TimePrepared) & "'", "NULL") & "); update articles set out_hits = out_hits + 1 where id = " & Row.Article.ID & ";"
             MySql_Delete &= "delete from on_tables where id = " & Row.ID & "; "
         Next
         XX.RunQuery(MySql, "", "")
