@@ -83,11 +83,14 @@ Public Class Time_Range_Campaigns
         If SpecificColumn <> "" Then
             Return SpecificColumn & " like '*" & Data & "*'"
         Else
-            ' Data sits unquoted after "id =", so it must be numeric text for this expression to
-            ' evaluate.
-            Return "name like '*" & Data & "*' or " _
-                & "id = " & Data & "" _
-                & ""
+            ' Data sits unquoted after "id =", so the id comparison is added only for numeric text.
+            Dim NumericData As Integer
+            If Integer.TryParse(Data, NumericData) Then
+                Return "name like '*" & Data & "*' or " _
+                    & "id = " & Data & "" _
+                    & ""
+            End If
+            Return "name like '*" & Data & "*'"
         End If
     End Function
 End Class
