@@ -30,7 +30,7 @@ Public Class TitledDropdownButtoned
                                                                   AddressOf OnSelectionOrWarningChanged))
 
     Public Shared ReadOnly DisplayMemberPathProperty As DependencyProperty =
-        DependencyProperty.Register(NameOf(DisplayMemberPath), GetType(String), GetType(TitledDropdownButtoned), New PropertyMetadata(String.Empty))
+        DependencyProperty.Register(NameOf(DisplayMemberPath), GetType(String), GetType(TitledDropdownButtoned), New PropertyMetadata(String.Empty, AddressOf OnSelectionOrWarningChanged))
 
     Public Shared ReadOnly SelectedValuePathProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(SelectedValuePath), GetType(String), GetType(TitledDropdownButtoned), New PropertyMetadata(String.Empty))
