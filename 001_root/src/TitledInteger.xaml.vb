@@ -342,7 +342,11 @@ Public Class TitledInteger
         ' Text that fails to parse, such as a number past the Integer range, is ignored until
         ' focus leaves. With Minimum 0 and Maximum 100, typing 250 stores 100.
         If Integer.TryParse(text, parsedValue) Then
+            ' The typed text is left as it is until focus leaves; only Value and the buttons follow.
+            targetControl.IsSyncing = True
             targetControl.Value = targetControl.CoerceIntegerValue(parsedValue)
+            targetControl.IsSyncing = False
+            targetControl.RefreshButtons()
         End If
     End Sub
 
