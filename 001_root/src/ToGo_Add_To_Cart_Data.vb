@@ -1,6 +1,6 @@
 Public Class ToGo_Add_To_Cart_Data
     Public Property Client_ID As Integer
-    Public Property Article_ID As System.Index
+    Public Property Article_ID As Integer
     ''' <summary>
     ''' Quantity is Decimal, so fractional amounts such as 0.5 are representable.
     ''' </summary>
