@@ -47,7 +47,7 @@ Public Class Transporter
 
     End Sub
     ''' <summary>
-    ''' Procedure failures are caught and dropped, so Ticket_ID and Notes keep the values passed in.
+    ''' Procedure failures are passed on to the caller, so Ticket_ID and Notes are only set on success.
     ''' Prim_Number is ByRef but only sent, never written back. user_id comes from
     ''' Parent_Connection, not the User argument.
     ''' </summary>
@@ -98,6 +98,7 @@ Public Class Transporter
                     ' keeps the caller's text.
                     If Not notesPar.Value Is DBNull.Value Then Notes = notesPar.Value
                 Catch ex As Exception
+                    Throw
 
                 End Try
 
