@@ -171,7 +171,9 @@ Public Class UserProfileWindow
         Else
             ' Enter anywhere outside the five text fields, such as on the dropdown or a button,
             ' triggers Save.
-            Me.SaveButton.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+            If Me.SaveButton.IsEnabled Then
+                Me.SaveButton.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+            End If
         End If
     End Sub
 
@@ -270,7 +272,9 @@ Public Class UserProfileWindow
 
         ' Reached only when the Try block completes. Failures return before this line, so the
         ' dialog stays open and shows the error.
-        Me.DialogResult = True
+        If Me.IsVisible Then
+            Me.DialogResult = True
+        End If
     End Sub
 
     Private Sub CancelButton_Click(sender As Object, e As RoutedEventArgs)
