@@ -55,7 +55,6 @@ Public Class User_Connection
     <JsonConverter(GetType(BooleanJsonConverter))>
     Public Property Cost As Short
 
-    <JsonConverter(GetType(BooleanJsonConverter))>
     Public Property Map_X As Decimal
     Public Property Map_Y As Decimal
 
