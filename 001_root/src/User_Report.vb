@@ -326,7 +326,7 @@ Public Class User_Report
 
     Public ReadOnly Property Base_0 As Decimal
         Get
-            Return Sold_Amount_0 / 1
+            Return If(Total_Amount_0, 0D) / 1
         End Get
     End Property
 
@@ -334,14 +334,14 @@ Public Class User_Report
         Get
             ' The rate is stripped from the gross amount. For example, 105.00 / 1.05 = 100.00
             ' base, and Tax_5 = 5.00.
-            Return Total_Amount_5 / 1.05
+            Return If(Total_Amount_5, 0D) / 1.05
         End Get
     End Property
 
     Public ReadOnly Property Base_18 As Decimal
         Get
             ' For example, 118.00 / 1.18 = 100.00 base, and Tax_18 = 18.00.
-            Return Total_Amount_18 / 1.18
+            Return If(Total_Amount_18, 0D) / 1.18
         End Get
     End Property
 
@@ -355,12 +355,12 @@ Public Class User_Report
 
     Public ReadOnly Property Tax_5 As Decimal
         Get
-            Return Total_Amount_5 - Base_5
+            Return If(Total_Amount_5, 0D) - Base_5
         End Get
     End Property
     Public ReadOnly Property Tax_18 As Decimal
         Get
-            Return Total_Amount_18 - Base_18
+            Return If(Total_Amount_18, 0D) - Base_18
         End Get
     End Property
 
