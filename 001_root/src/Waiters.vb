@@ -26,6 +26,12 @@ Public Class Waiters
     Sub Read(Reload As Boolean)
         If Not Loaded Or Reload Then
             Me.List = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Waiter))(XX.Parent_Connection.Get_Records("waiters", "", "", ""))
+            If Me.List IsNot Nothing Then
+                For Each W In Me.List
+                    W.XX = XX
+                Next
+            End If
+            _DataTable = XX.GetRecords("select * from waiters")
         End If
     End Sub
 
