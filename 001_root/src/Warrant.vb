@@ -27,7 +27,7 @@ Public Class Warrant
             UID = Data_Out.First_UID.Value
             Number = Data_Out.First_Number.Value
 
-            Items = New Warrant_Items(XX, UID, If(Year <= 0, Warrant_Date.Year, Year))
+            Items = New Warrant_Items(XX, UID, If(Year <= 0, .Warrant_Date.Year, Year))
 
             For Each item In Data_In.Financial_Warrant_Data.Items
                 Dim WI As New Warrant_Item With {
@@ -42,6 +42,7 @@ Public Class Warrant
                     .Note = item.Note,
                     .user_id = Company.Parent_Connection.User.ID
                 }
+                Items.List.Add(WI)
             Next
 
             Group = .Group
@@ -63,13 +64,13 @@ Public Class Warrant
     ''' </summary>
     Public ReadOnly Property Outgoing As Decimal
         Get
-            Return Items.List.Sum(Function(x) CInt(If(x.Outgoing IsNot Nothing AndAlso x.Outgoing.ToString <> "", x.Outgoing, 0)))
+            Return Items.List.Sum(Function(x) ToDecimal(x.Outgoing))
         End Get
 
     End Property
     Public ReadOnly Property Incoming As Decimal
         Get
-            Return Items.List.Sum(Function(x) CInt(If(x.Incoming IsNot Nothing AndAlso x.Incoming.ToString <> "", x.Incoming, 0)))
+            Return Items.List.Sum(Function(x) ToDecimal(x.Incoming))
         End Get
     End Property
     ''' <summary>
@@ -123,11 +124,11 @@ Public Class Warrant
             For Each SSUI In SI.List
                 Dim TempItems = Items.List.FindAll(Function(x) x.Account_X = SSUI.Account_X)
                 SSUI.Items_Count = TempItems.Count
-                SSUI.Incoming = TempItems.FindAll(Function(x) x.Incoming IsNot Nothing AndAlso x.Incoming.ToString <> "").Sum(Function(x) CInt(x.Incoming))
+                SSUI.Incoming = TempItems.FindAll(Function(x) x.Incoming IsNot Nothing AndAlso x.Incoming.ToString <> "").Sum(Function(x) ToDecimal(x.Incoming))
                 ' A zero total becomes DBNull, the same as zero amounts after Read, so it shows
                 ' blank.
                 If SSUI.Incoming.ToString = 0 Then SSUI.Incoming = DBNull.Value
-                SSUI.Outgoing = TempItems.FindAll(Function(x) x.Outgoing IsNot Nothing AndAlso x.Outgoing.ToString <> "").Sum(Function(x) CInt(x.Outgoing))
+                SSUI.Outgoing = TempItems.FindAll(Function(x) x.Outgoing IsNot Nothing AndAlso x.Outgoing.ToString <> "").Sum(Function(x) ToDecimal(x.Outgoing))
                 If SSUI.Outgoing.ToString = 0 Then SSUI.Outgoing = DBNull.Value
             Next
 
@@ -136,10 +137,10 @@ Public Class Warrant
     End Property
 
     ''' <summary>
-    ''' Year 0 makes Warrant_Items use the current calendar year's table.
+    ''' Reads the entries from the table of Year, or of Warrant_Date's year when Year is 0.
     ''' </summary>
     Public Sub ReadItems()
-        Items = New Warrant_Items(XX, UID, 0)
+        Items = New Warrant_Items(XX, UID, If(Year > 0, Year, Warrant_Date.Year))
         Items.Read(True)
     End Sub
 
@@ -191,6 +192,7 @@ Public Class Warrant
             Values.Add(New Insert_Pair With {.Column = "sub_group", .Value = Sub_Group})
             Values.Add(New Insert_Pair With {.Column = "note", .Value = Note})
             Data_Out = XX.Update_Tables(New List(Of String) From {XX.Warrant_Table(If(Year > 0, Year, Warrant_Date.Year))}, Nothing, UID, Values)
+            If Not Data_Out.Success Then Throw New Exception("Error while updating warrant:" & vbNewLine & Data_Out.Message)
 
             For Each item In Items.List
                 ' ID 0 marks an entry not yet in the database.
