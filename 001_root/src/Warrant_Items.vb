@@ -65,11 +65,11 @@ Public Class Warrant_Items
             "', '" & Sub_Account_Type &
             "', '" & Sub_Account_ID & "', '" &
             Year.ToString & "', '" & SqlText(Account_X) & "', '" & SqlText(Document_Number) & "', '" & SqlText(Document_Description) &
-            "', " & If(Document_Date.Year > 1900, "'" & DateToSql(Document_Date) & "'", "NULL") & ", '" & Incoming &
-            "', '" & Outgoing & "', '" & SqlText(Note) & "', '" & user_id & "'); "
+            "', " & If(Document_Date.Year > 1900, "'" & DateToSql(Document_Date) & "'", "NULL") & ", '" & Incoming.ToString(Globalization.CultureInfo.InvariantCulture) &
+            "', '" & Outgoing.ToString(Globalization.CultureInfo.InvariantCulture) & "', '" & SqlText(Note) & "', '" & user_id & "'); "
         ' Any quoted NULL text, including a text value that is exactly NULL, becomes a real SQL
         ' NULL.
-        XX.RunQuery(QRY.Replace("'NULL'", "NULL").Replace("'null'", "NULL"), "", "")
+        XX.RunQuery(Text.RegularExpressions.Regex.Replace(QRY, "(?<!')'(NULL|null)'(?!')", "NULL"), "", "")
         ' The reload brings the new row and its database ID into List.
         Me.Read(True)
     End Sub
