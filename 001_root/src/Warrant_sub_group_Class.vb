@@ -344,11 +344,12 @@ Public Class Warrant_Item
     End Sub
 
     ''' <summary>
-    ''' XX stays unset here; assign it before calling ChangeValue or reading Sub_Account_Name. Group
+    ''' XX is taken from Company here; ChangeValue and Sub_Account_Name rely on it. Group
     ''' arrives as an Integer and is stored as text, and a Sub_Account_ID of 0 later reads as
     ''' DBNull.
     ''' </summary>
     Sub New(ByVal Company As Company, ByVal ID As Integer, ByVal UID As Integer, ByVal Warrant_Number As Integer, ByVal Group As Integer, ByVal Sub_Group As String, ByVal Sub_Account_Type As SubAccountType, ByVal Sub_Account_ID As Integer, ByVal Year As Int16, ByVal Account_X As String, ByVal Document_Number As String, ByVal Document_description As String, ByVal Document_Date As Date, ByVal Incoming As Integer, ByVal Outgoing As Integer, ByVal Note As String, user_id As Integer)
+        XX = Company
         _ID = ID
         _UID = UID
         _Number = Warrant_Number
