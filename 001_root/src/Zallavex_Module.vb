@@ -376,8 +376,8 @@ Public Module Zallavex_Module
     End Function
 
     ''' <summary>
-    ''' All failures come back as Data_Out_Login with Success False. A NULL output parameter has no
-    ''' branch and returns Nothing. The password stays in plain text on the returned User.
+    ''' All failures come back as Data_Out_Login with Success False. A NULL output parameter is
+    ''' reported the same way. The password stays in plain text on the returned User.
     ''' </summary>
     Public Function Login(Username As String, Password As String, Optional Spetial_Login As Integer = 1, Optional Program_Code As String = "", Optional ServerAddress As String = "") As Data_Out_Login
         Dim user As Data_Out_Login = Nothing
@@ -436,6 +436,8 @@ Public Module Zallavex_Module
                         Else
                             user = New Data_Out_Login With {.Success = False, .Message = "No data returned from stored procedure"}
                         End If
+                    Else
+                        user = New Data_Out_Login With {.Success = False, .Message = "No data returned from stored procedure"}
                     End If
                 End Using
             End Using
