@@ -73,12 +73,17 @@ Public Class Hotels
         Return Value.Replace("\", "\\").Replace("'", "''")
     End Function
 
+    Private Function SqlValue(Value As String) As String
+        If Value = "NULL" OrElse Value = "null" Then Return "NULL"
+        Return $"'{SqlText(Value)}'"
+    End Function
+
     Public Sub RegisterItem(Name As String, Address As String, Number As String, City As String)
-        Dim Query As String = $"insert into hotels (`name`, `address`, `number`, `city`) values ('{SqlText(Name)}', '{SqlText(Address)}', '{SqlText(Number)}', '{SqlText(City)}'); "
+        Dim Query As String = $"insert into hotels (`name`, `address`, `number`, `city`) values ({SqlValue(Name)}, {SqlValue(Address)}, {SqlValue(Number)}, {SqlValue(City)}); "
 
         ' A value whose whole text is NULL or null is stored as SQL NULL. Other casings stay as
         ' text.
-        XX.RunQuery(Query.Replace("'NULL'", "NULL").Replace("'null'", "NULL"), "", "")
+        XX.RunQuery(Query, "", "")
         Read(True)
     End Sub
 
@@ -95,6 +100,7 @@ Public Class Hotels
         If Not SpecificColumn = "" Then
             Return SpecificColumn & " like '*" & Data & "*'"
         Else
+            If Not Integer.TryParse(Data, Nothing) Then Return "name like '*" & Data & "*'"
             Return "name like '*" & Data & "*' or id = " & Data & ""
         End If
     End Function
