@@ -74,7 +74,7 @@ Public Class Financial_Expense_Groups
     End Sub
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
         If Not SpecificColumn = "" Then
-            Return SpecificColumn & " like '*" & Data & "*'"
+            Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'"
         Else
             Return "id = " & Data & ""
         End If
