@@ -146,7 +146,7 @@ Public Class User
 
     Public Function Get_Sales(ByVal U As User, ByVal From_Date As Date, ByVal To_Date As Date) As List(Of DocumentX)
 
-        Dim company_id = If(Warehouse_ID, 0)
+        Dim company_id = If(U.Warehouse_ID, 0)
         Dim company_id_s = company_id.ToString("000")
 
         Dim xc = If(U.Warehouse_ID, 0) > 0
@@ -154,13 +154,15 @@ Public Class User
 
         Dim L As New List(Of DocumentX)
         Dim LI As New List(Of DocumentXItem)
-        L = JsonConvert.DeserializeObject(Of List(Of DocumentX))(Get_Data_From_Server(U.Username, U.Password, U.Connections(0).Database,
-                                                                   $"{c}sales_{From_Date.Year}",
-                                                                   $"date between '{TimeToSql(From_Date)}' and '{TimeToSql(To_Date)}'", "", ""))
+        For Y = From_Date.Year To To_Date.Year
+            L.AddRange(If(JsonConvert.DeserializeObject(Of List(Of DocumentX))(Get_Data_From_Server(U.Username, U.Password, U.Connections(0).Database,
+                                                                   $"{c}sales_{Y}",
+                                                                   $"date between '{TimeToSql(From_Date)}' and '{TimeToSql(To_Date)}'", "", "")), New List(Of DocumentX)))
 
-        LI = JsonConvert.DeserializeObject(Of List(Of DocumentXItem))(Get_Data_From_Server(U.Username, U.Password, U.Connections(0).Database,
-                                                                           $"{c}sale_items_{From_Date.Year}",
-                                                                           $"date between '{TimeToSql(From_Date)}' and '{TimeToSql(To_Date)}'", "", ""))
+            LI.AddRange(If(JsonConvert.DeserializeObject(Of List(Of DocumentXItem))(Get_Data_From_Server(U.Username, U.Password, U.Connections(0).Database,
+                                                                           $"{c}sale_items_{Y}",
+                                                                           $"date between '{TimeToSql(From_Date)}' and '{TimeToSql(To_Date)}'", "", "")), New List(Of DocumentXItem)))
+        Next
         For Each D In L
             Try
                 D.Items.AddRange(LI.FindAll(Function(x) x.UID = D.UID).ToList)
@@ -220,9 +222,9 @@ Public Class User
 
         Dim S_Language_ID = If(Language_ID Is Nothing, "", $"language_id={Language_ID}")
 
-        Dim S_Gross_Sallary = If(Gross_Sallary Is Nothing, "", $"gross_sallary={Gross_Sallary}")
-        Dim S_Hourly_Sallary = If(Hourly_Sallary Is Nothing, "", $"hourly_sallary={Hourly_Sallary}")
-        Dim S_Work_Hours = If(Work_Hours Is Nothing, "", $"working_hours={Work_Hours}")
+        Dim S_Gross_Sallary = If(Gross_Sallary Is Nothing, "", $"gross_sallary={Gross_Sallary.Value.ToString(Globalization.CultureInfo.InvariantCulture)}")
+        Dim S_Hourly_Sallary = If(Hourly_Sallary Is Nothing, "", $"hourly_sallary={Hourly_Sallary.Value.ToString(Globalization.CultureInfo.InvariantCulture)}")
+        Dim S_Work_Hours = If(Work_Hours Is Nothing, "", $"working_hours={Work_Hours.Value.ToString(Globalization.CultureInfo.InvariantCulture)}")
 
         Dim S = $"{S_Name},{S_Surname},{S_PID},{S_Address},{S_City},{S_Country},{S_Phone},{S_Email},{S_Birthday},{S_Language_ID}"
         Dim User_Result = Insert_Into_Table_On_Server(Username, Password, Database, "xnet_00_x", "users", S)
