@@ -87,7 +87,7 @@ Public Class Article
             Return Is_Service0
         End Get
         Set
-            Is_Service0 = Value
+            Is_Service0 = Value.GetValueOrDefault()
         End Set
     End Property
 
@@ -97,7 +97,7 @@ Public Class Article
             Return Is_Repro0
         End Get
         Set
-            Is_Repro0 = Value
+            Is_Repro0 = Value.GetValueOrDefault()
         End Set
     End Property
 
