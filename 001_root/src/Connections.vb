@@ -281,7 +281,7 @@ Public Class Tables
 
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
         ' Without a column name, the filter matches on id equal to Data.
-        If SpecificColumn <> "" Then Return SpecificColumn & " like '*" & Data & "*'" Else Return "id = " & Data & ""
+        If SpecificColumn <> "" Then Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'" Else Return "id = " & Data & ""
     End Function
 
     Public Sub AddTable()
