@@ -111,7 +111,7 @@ Public Class Financial_Expenses
     ''' </summary>
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
         If Not SpecificColumn = "" Then
-            Return SpecificColumn & " like '*" & Data & "*'"
+            Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'"
         Else
             Return "id = " & Data & ""
         End If
