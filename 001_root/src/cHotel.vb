@@ -98,9 +98,9 @@ Public Class Hotels
     ''' </summary>
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
         If Not SpecificColumn = "" Then
-            Return SpecificColumn & " like '*" & Data & "*'"
+            Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'"
         Else
-            If Not Integer.TryParse(Data, Nothing) Then Return "name like '*" & Data & "*'"
+            If Not Integer.TryParse(Data, Nothing) Then Return "name like '*" & If(Data, "").Replace("'", "''") & "*'"
             Return "name like '*" & Data & "*' or id = " & Data & ""
         End If
     End Function
