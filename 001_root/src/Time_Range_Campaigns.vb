@@ -81,7 +81,7 @@ Public Class Time_Range_Campaigns
     ''' </summary>
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
         If SpecificColumn <> "" Then
-            Return SpecificColumn & " like '*" & Data & "*'"
+            Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'"
         Else
             ' Data sits unquoted after "id =", so the id comparison is added only for numeric text.
             Dim NumericData As Integer
@@ -90,7 +90,7 @@ Public Class Time_Range_Campaigns
                     & "id = " & Data & "" _
                     & ""
             End If
-            Return "name like '*" & Data & "*'"
+            Return "name like '*" & If(Data, "").Replace("'", "''") & "*'"
         End If
     End Function
 End Class
