@@ -30,9 +30,9 @@ Public Class ArticlesPackets
     End Sub
 
     ''' <summary>
-    ''' Single quotes in the name are doubled, so the name stays a single SQL string literal.
+    ''' Backslashes and single quotes in the name are doubled, so the name stays a single SQL string literal.
     ''' </summary>
     Sub AddNew(Name As String, Price As Decimal)
-        XX.RunQuery("insert into " & pref & "articles_packets (name, price) values ('" & Replace(Name, "'", "''") & "', '" & Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & "'); ")
+        XX.RunQuery("insert into " & pref & "articles_packets (name, price) values ('" & Replace(Replace(Name, "\", "\\"), "'", "''") & "', '" & Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & "'); ")
     End Sub
 End Class
