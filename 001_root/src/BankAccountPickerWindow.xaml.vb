@@ -103,10 +103,10 @@ Partial Public Class BankAccountPickerWindow
             Return
         End If
 
-        Dim diameter As Integer = WindowCornerRadius * 2
+        Dim diameter As Integer = CInt(WindowCornerRadius * 2 * scaleX)
         ' The right and bottom edges are exclusive, so the +1 covers the last pixel row and
-        ' column. Diameter is 2 × 24 = 48. After a successful SetWindowRgn the system owns the
-        ' region handle.
+        ' column. Diameter is 2 × 24 = 48 at 100 percent scaling. After a successful SetWindowRgn
+        ' the system owns the region handle.
         Dim region As IntPtr = CreateRoundRectRgn(0, 0, width + 1, height + 1, diameter, diameter)
         SetWindowRgn(source.Handle, region, True)
     End Sub
