@@ -185,3 +185,20 @@ Public Class EInvoiceQueueStoreTests
     End Sub
 
 End Class
+
+Public Class AmountTests
+
+    <Fact>
+    Public Sub BusTicketAmountUsesAFractionalRate()
+        Dim ticket As New BusTicket(Nothing) With {.Stanicna = 20D, .Cena = 100D, .Rate = 1.5D}
+        Assert.Equal(180D, ticket.Amount)
+    End Sub
+
+    <Fact>
+    Public Sub CashEntryKeepsItsCents()
+        Dim entry = Assert.Single(Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Cash_Item))("[{""incoming"": 12.75, ""outgoing"": 0.5}]"))
+        Assert.Equal(Of Object)(12.75D, entry.Incoming)
+        Assert.Equal(Of Object)(0.5D, entry.Outgoing)
+    End Sub
+
+End Class
