@@ -91,4 +91,20 @@ Public Class RootDatabaseTests
 
         Assert.Equal("Охрид", hotels.List.Single(Function(hotel) hotel.Name = name).City)
     End Sub
+
+    <Fact>
+    Public Sub DeletingAPacketLeavesTheArticleWithTheSameID()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim company As New Company With {.Parent_Connection = connection}
+        Dim name = $"Пакет {Guid.NewGuid():N}"
+        company.RunQuery($"INSERT INTO articles (name) VALUES ('{name}'); INSERT INTO articles_packets (id, name, price) VALUES (LAST_INSERT_ID(), '{name}', 1);")
+        Dim id = CInt(company.GetRecords($"SELECT id FROM articles_packets WHERE name = '{name}'").Rows(0)(0))
+
+        Dim packets As New ArticlesPackets(company)
+        packets.DeleteClient(id)
+
+        Assert.Empty(company.GetRecords($"SELECT id FROM articles_packets WHERE id = {id}").Rows)
+        Assert.Single(company.GetRecords($"SELECT id FROM articles WHERE id = {id} AND name = '{name}'").Rows)
+        company.RunQuery($"DELETE FROM articles WHERE id = {id}")
+    End Sub
 End Class
