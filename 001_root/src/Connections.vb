@@ -280,8 +280,8 @@ Public Class Tables
     End Sub
 
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
-        ' Without a column name, the filter matches on id equal to Data.
-        If SpecificColumn <> "" Then Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'" Else Return "id = " & Data & ""
+        ' Without a column name, the filter matches on id equal to Data, compared as text.
+        If SpecificColumn <> "" Then Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'" Else Return "convert(id, 'System.String') = '" & If(Data, "").Replace("'", "''") & "'"
     End Function
 
     Public Sub AddTable()
