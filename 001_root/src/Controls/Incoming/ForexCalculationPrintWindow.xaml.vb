@@ -697,8 +697,8 @@ Public Class ForexCalculationPrintWindow
     Private Shared Function DecimalValue(ByVal value As Object) As Decimal
         If value Is Nothing Then Return 0D
         Dim amount As Decimal
-        Dim text As String = value.ToString()
-        If Decimal.TryParse(text, NumberStyles.Any, CultureInfo.InvariantCulture, amount) Then Return amount
+        Dim text As String = Convert.ToString(value, CultureInfo.InvariantCulture)
+        If Decimal.TryParse(text, NumberStyles.Any And Not NumberStyles.AllowThousands, CultureInfo.InvariantCulture, amount) Then Return amount
         If Decimal.TryParse(text, NumberStyles.Any, CultureInfo.CurrentCulture, amount) Then Return amount
         Return 0D
     End Function
