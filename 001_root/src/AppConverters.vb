@@ -72,7 +72,7 @@ Public Class VATColumnDecimalConverter
     Friend Shared Function ToDecimal(value As Object) As Decimal
         If value Is Nothing OrElse value Is DependencyProperty.UnsetValue OrElse TypeOf value Is DBNull Then Return 0D
         Dim result As Decimal
-        If Decimal.TryParse(value.ToString(), NumberStyles.Number, CultureInfo.InvariantCulture, result) Then Return result
+        If Decimal.TryParse(System.Convert.ToString(value, CultureInfo.InvariantCulture), NumberStyles.Number, CultureInfo.InvariantCulture, result) Then Return result
         Return 0D
     End Function
 
