@@ -161,7 +161,7 @@ Public Class DocumentX
     ''' <summary>
     ''' Percent 0 or Nothing gives the tax over all items as single tax times quantity. Any other
     ''' percent sums Tax_In_Amount of items whose Tax_In equals it, and items without Tax_In are
-    ''' skipped. The sum runs in Double and returns as Decimal.
+    ''' skipped.
     ''' </summary>
     ReadOnly Property Tax_In_Amount(Optional Percent As Decimal? = 0) As Decimal
         Get
@@ -169,7 +169,7 @@ Public Class DocumentX
                 Return Items.Sum(Function(x) x.Tax_In_Amount_Single * x.Quantity)
             End If
 
-            Dim amount As Double = 0
+            Dim amount As Decimal = 0
 
             For Each x As DocumentXItem In Items
                 If x.Tax_In Is Nothing Then Continue For
@@ -192,7 +192,7 @@ Public Class DocumentX
                 Return Items.Sum(Function(x) x.Amount_Out)
             Else
 
-                Dim Amount As Double = 0
+                Dim Amount As Decimal = 0
                 For Each x As DocumentXItem In Items
                     If x.Tax_Percent IsNot Nothing AndAlso Percent = x.Tax_Percent Then
 
@@ -247,7 +247,7 @@ Public Class DocumentX
     ''' </summary>
     ReadOnly Property Amount_In_Base As Decimal
         Get
-            Dim Sum As Double = 0
+            Dim Sum As Decimal = 0
             Sum = Me.Items.Sum(Function(x) CDec(x.Incoming_Base_Total))
             Return Sum
 
