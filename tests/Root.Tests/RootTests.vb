@@ -184,6 +184,46 @@ Public Class EInvoiceQueueStoreTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SavingADraftAgainKeepsItsCreationTime()
+        Dim companyKey = Guid.NewGuid().ToString("N")
+        Try
+            EInvoiceQueueStore.SaveDraft(New EInvoiceDraft With {.CompanyKey = companyKey, .InvoiceNumber = "F-2"})
+            Dim saved = Assert.Single(EInvoiceQueueStore.LoadDrafts(companyKey))
+            Dim createdAt = saved.CreatedAt
+
+            EInvoiceQueueStore.SaveDraft(saved)
+
+            Assert.Equal(createdAt, Assert.Single(EInvoiceQueueStore.LoadDrafts(companyKey)).CreatedAt)
+        Finally
+            Directory.Delete(EInvoiceQueueStore.GetCompanyDirectory(companyKey), True)
+        End Try
+    End Sub
+
+End Class
+
+Public Class DocumentAmountTests
+
+    <Fact>
+    Public Sub AdditionalCostTotalKeepsTheFraction()
+        Dim item As New DocumentXItem With {.Additionally = 2.5D, .Quantity = 2D}
+
+        Assert.Equal(5D, item.Additionally_Total)
+    End Sub
+
+    <Fact>
+    Public Sub ArchivedForexAmountsReadAlikeUnderACommaCulture()
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("mk-MK")
+        Try
+            Dim row As New Controls.Incoming.IncomingArchiveItemRow(Nothing, New DocumentXItem(), Newtonsoft.Json.Linq.JObject.Parse("{""Price_In_Foreign"": 7.5}"))
+
+            Assert.Equal(7.5D, row.Price_In_Foreign)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+    End Sub
+
 End Class
 
 Public Class AmountTests
