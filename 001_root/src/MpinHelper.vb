@@ -272,6 +272,7 @@ Public Class MpinXmlValidator
             ' Validacija na generiraniot XML
             Return ValidateXml(xmlContent, xsdSchemaPath)
         Catch ex As Exception
+            validationErrors.Clear()
             validationErrors.Add("Грешка при валидација на објект: " & ex.Message)
             Return False
         End Try
