@@ -107,4 +107,21 @@ Public Class RootDatabaseTests
         Assert.Single(company.GetRecords($"SELECT id FROM articles WHERE id = {id} AND name = '{name}'").Rows)
         company.RunQuery($"DELETE FROM articles WHERE id = {id}")
     End Sub
+
+    <Fact>
+    Public Sub UsersTurnoverCountsTicketsSoldOnTheLastDay()
+        Dim transporter As New Transporter(New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"})
+        transporter.Relations = New RelationsX(transporter)
+        transporter.Relations.List.Add(New RelationX(transporter) With {.ID = 1})
+        transporter.RunQuery("DROP TABLE IF EXISTS tickets_db_test; CREATE TABLE tickets_db_test (id INT PRIMARY KEY, number INT, user_id INT, relation_id INT, ticket_type SMALLINT, systime DATETIME, deleted_time DATETIME); " &
+                             "INSERT INTO tickets_db_test VALUES (1, 1, 7, 1, 0, '2026-03-10 14:00:00', NULL);")
+        Try
+            Dim report = Assert.Single(GetUsersPromet(transporter, #3/1/2026#, #3/10/2026#, 0, ""))
+
+            Assert.Equal(7, report.User_ID)
+            Assert.Single(report.Tickets)
+        Finally
+            transporter.RunQuery("DROP TABLE IF EXISTS tickets_db_test;")
+        End Try
+    End Sub
 End Class
