@@ -124,4 +124,21 @@ Public Class RootDatabaseTests
             transporter.RunQuery("DROP TABLE IF EXISTS tickets_db_test;")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub UsersTurnoverGathersTheStampsOfAUserWithoutTickets()
+        Dim transporter As New Transporter(New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"})
+        transporter.Markici = New Markici(transporter)
+        transporter.Markici.List.Add(New Markica With {.ID = 1, .Name = "Маркица"})
+        transporter.RunQuery("DROP TABLE IF EXISTS markici_db_test; CREATE TABLE markici_db_test (id INT PRIMARY KEY, markica_id INT, amount DECIMAL(18,2), user_id INT, systime DATETIME); " &
+                             "INSERT INTO markici_db_test VALUES (1, 1, 50, 9, '2026-03-05 09:00:00'), (2, 1, 50, 9, '2026-03-06 09:00:00');")
+        Try
+            Dim report = Assert.Single(GetUsersPromet(transporter, #3/1/2026#, #3/10/2026#, 0, ""))
+
+            Assert.Equal(9, report.User_ID)
+            Assert.Equal(100D, report.Markici_Amount)
+        Finally
+            transporter.RunQuery("DROP TABLE IF EXISTS markici_db_test;")
+        End Try
+    End Sub
 End Class
