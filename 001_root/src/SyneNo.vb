@@ -185,9 +185,8 @@ Public Class SyneNo
 
     ''' <summary>
     ''' Every settings property follows the same pattern. The getter always rereads the stored value
-    ''' and refreshes the backing field. The setter saves only when the value differs from the field
-    ''' as last read or written. A value equal to the field's initial default is therefore not saved
-    ''' until the getter has run.
+    ''' and refreshes the backing field. The setter reads it through the getter and saves only when
+    ''' the value differs from the stored one.
     ''' </summary>
     Public Property DefaultThermalPrinter As Boolean
         Get
@@ -208,7 +207,7 @@ Public Class SyneNo
             Return _DefaultThermalPrinterWidth
         End Get
         Set(value As Integer)
-            If value <> _DefaultThermalPrinterWidth Then
+            If value <> DefaultThermalPrinterWidth Then
                 SaveSettings("default thermal printer width", value)
                 _DefaultThermalPrinterWidth = value
             End If
@@ -221,7 +220,7 @@ Public Class SyneNo
             Return _PrinterKitchen
         End Get
         Set(value As String)
-            If value <> _PrinterKitchen Then
+            If value <> PrinterKitchen Then
                 SaveSettings("printer kitchen", value)
                 _PrinterKitchen = value
             End If
@@ -234,7 +233,7 @@ Public Class SyneNo
             Return _PrinterShank
         End Get
         Set(value As String)
-            If value <> _PrinterShank Then
+            If value <> PrinterShank Then
                 SaveSettings("printer shank", value)
                 _PrinterShank = value
             End If
@@ -247,7 +246,7 @@ Public Class SyneNo
             Return _PrinterA1
         End Get
         Set(value As String)
-            If value <> _PrinterA1 Then
+            If value <> PrinterA1 Then
                 SaveSettings("printer A1", value)
                 _PrinterA1 = value
             End If
@@ -260,7 +259,7 @@ Public Class SyneNo
             Return _WaiterOnEnter
         End Get
         Set(value As Integer)
-            If value <> _WaiterOnEnter Then
+            If value <> WaiterOnEnter Then
                 SaveSettings("waiter on enter", value)
                 _WaiterOnEnter = value
             End If
@@ -273,7 +272,7 @@ Public Class SyneNo
             Return _MoreTicketPrints
         End Get
         Set(value As Integer)
-            If value <> _MoreTicketPrints Then
+            If value <> MoreTicketPrints Then
                 SaveSettings("more ticket prints", value)
                 _MoreTicketPrints = value
             End If
@@ -286,7 +285,7 @@ Public Class SyneNo
             Return _PostPrint
         End Get
         Set(value As Boolean)
-            If value <> _PostPrint Then
+            If value <> PostPrint Then
                 SaveSettings("post print", value)
                 _PostPrint = value
             End If
@@ -300,7 +299,7 @@ Public Class SyneNo
             Return _MaxNumberOfTickets
         End Get
         Set(value As Integer)
-            If value <> _MaxNumberOfTickets Then
+            If value <> MaxNumberOfTickets Then
                 SaveSettings("max number of tickets", value)
                 _MaxNumberOfTickets = value
             End If
@@ -327,7 +326,7 @@ Public Class SyneNo
             Return _AllowThermalAfterNewBill
         End Get
         Set(value As Boolean)
-            If value <> _AllowThermalAfterNewBill Then
+            If value <> AllowThermalAfterNewBill Then
                 SaveSettings("allow thermal after new bill", value)
                 _AllowThermalAfterNewBill = value
             End If
@@ -340,7 +339,7 @@ Public Class SyneNo
             Return _PrintOnClose
         End Get
         Set(value As Boolean)
-            If value <> _PrintOnClose Then
+            If value <> PrintOnClose Then
                 SaveSettings("print on close", value)
                 _PrintOnClose = value
             End If
@@ -353,7 +352,7 @@ Public Class SyneNo
             Return _ShowDetailsOnTable
         End Get
         Set(value As Boolean)
-            If value <> _ShowDetailsOnTable Then
+            If value <> ShowDetailsOnTable Then
                 SaveSettings("show details on table", value)
                 _ShowDetailsOnTable = value
             End If
@@ -366,7 +365,7 @@ Public Class SyneNo
             Return _OnMainEnter
         End Get
         Set(value As Boolean)
-            If value <> _OnMainEnter Then
+            If value <> OnMainEnter Then
                 SaveSettings("on main enter", value)
                 _OnMainEnter = value
             End If
@@ -379,7 +378,7 @@ Public Class SyneNo
             Return _AutoPrintKitchen
         End Get
         Set(value As Boolean)
-            If value <> _AutoPrintKitchen Then
+            If value <> AutoPrintKitchen Then
                 SaveSettings("auto print kitchen", value)
                 _AutoPrintKitchen = value
             End If
@@ -392,7 +391,7 @@ Public Class SyneNo
             Return _AutoPrintShank
         End Get
         Set(value As Boolean)
-            If value <> _AutoPrintShank Then
+            If value <> AutoPrintShank Then
                 SaveSettings("auto print shank", value)
                 _AutoPrintShank = value
             End If
@@ -405,7 +404,7 @@ Public Class SyneNo
             Return _PrintPricesInKitchenTicket
         End Get
         Set(value As Boolean)
-            If value <> _PrintPricesInKitchenTicket Then
+            If value <> PrintPricesInKitchenTicket Then
                 SaveSettings("print prices in kitchen ticket", value)
                 _PrintPricesInKitchenTicket = value
             End If
@@ -418,7 +417,7 @@ Public Class SyneNo
             Return _PrintPricesInShankTicket
         End Get
         Set(value As Boolean)
-            If value <> _PrintPricesInShankTicket Then
+            If value <> PrintPricesInShankTicket Then
                 SaveSettings("print prices in shank ticket", value)
                 _PrintPricesInShankTicket = value
             End If
@@ -433,7 +432,7 @@ Public Class SyneNo
             Return _CutEmptinessInShankTicket
         End Get
         Set(value As Boolean)
-            If value <> _CutEmptinessInShankTicket Then
+            If value <> CutEmptinessInShankTicket Then
                 SaveSettings("cut emptines in shank ticket", value)
                 _CutEmptinessInShankTicket = value
             End If
@@ -446,7 +445,7 @@ Public Class SyneNo
             Return _CutEmptinessInKitchenTicket
         End Get
         Set(value As Boolean)
-            If value <> _CutEmptinessInKitchenTicket Then
+            If value <> CutEmptinessInKitchenTicket Then
                 SaveSettings("cut emptiness in kitchen ticket", value)
                 _CutEmptinessInKitchenTicket = value
             End If
@@ -459,7 +458,7 @@ Public Class SyneNo
             Return _PrintByGroups
         End Get
         Set(value As Integer)
-            If value <> _PrintByGroups Then
+            If value <> PrintByGroups Then
                 SaveSettings("print by groups", value)
                 _PrintByGroups = value
             End If
