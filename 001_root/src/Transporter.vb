@@ -305,7 +305,7 @@ Public Class Transporter
     Public Sub Register_Sofer(U As Sofer)
         ' Username and Password must not be Nothing, since Trim is called on them. A blank one
         ' after trimming is stored as SQL NULL; a password is hashed by MySQL sha2 with 256 bits.
-        RunQuery("insert into users set type = 'driver', name = '" & Esc(U.Name) & "', surname = '" & Esc(U.Surname) &
+        RunQuery("insert into " & Prefix & "users set type = 'driver', name = '" & Esc(U.Name) & "', surname = '" & Esc(U.Surname) &
                  "', pid = '" & Esc(U.PID) & "', address = '" & Esc(U.Address) & "', city = '" & Esc(U.City) &
                  "', phone = '" & Esc(U.Phone) & "', email = '" & Esc(U.Email) & "', user = " & If(U.Username.Trim <> "", "'" & Esc(U.Username) & "'", "NULL") &
                  ", passw = " & If(U.Password.Trim <> "", "sha2('" & Esc(U.Password) & "', 256)", "NULL"), "", "")
