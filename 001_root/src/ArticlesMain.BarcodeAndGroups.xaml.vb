@@ -482,7 +482,11 @@ Partial Public Class ArticlesMain
         AddHandler cancelButton.Click, Sub()
                                            pickerWindow.Close()
                                        End Sub
-        AddHandler groupsGrid.MouseDoubleClick, Sub()
+        AddHandler groupsGrid.MouseDoubleClick, Sub(s, mouseEvent)
+                                                    ' Only a double-click on a data row confirms; headers, scroll bars
+                                                    ' and empty space are ignored.
+                                                    Dim clickedElement As DependencyObject = TryCast(mouseEvent.OriginalSource, DependencyObject)
+                                                    If clickedElement Is Nothing OrElse Not TypeOf ItemsControl.ContainerFromElement(groupsGrid, clickedElement) Is DataGridRow Then Return
                                                     Dim selected = TryCast(groupsGrid.SelectedItem, ArticleGroup)
                                                     If selected Is Nothing AndAlso filteredGroups.Any() Then
                                                         groupsGrid.SelectedItem = filteredGroups(0)
