@@ -382,6 +382,8 @@ Partial Public Class CompanyProfileWindow
             Return
         End Try
 
-        DialogResult = True
+        If IsVisible Then
+            DialogResult = True
+        End If
     End Sub
 End Class
