@@ -141,4 +141,17 @@ Public Class RootDatabaseTests
             transporter.RunQuery("DROP TABLE IF EXISTS markici_db_test;")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub InflowForAPastDayIsStoredOnThatDay()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim company As New SyneNo With {.Parent_Connection = connection}
+        Dim note = $"Прилив {Guid.NewGuid():N}"
+        Dim day = Date.Today.AddDays(-3)
+
+        company.VnesiPriliv(day.AddHours(10), 1, "Келнер", 1, 1, 1, "Каса", 1, "Корисник", 500, note)
+
+        Dim rows = company.GetRecords($"select systime from financial_expenses where zabeleska = '{note}'").Rows
+        Assert.Equal(day, CDate(Assert.Single(rows.Cast(Of DataRow)())("systime")).Date)
+    End Sub
 End Class

@@ -242,3 +242,25 @@ Public Class AmountTests
     End Sub
 
 End Class
+
+Public Class RootDataTests
+
+    <Fact>
+    Public Sub ConnectionReadsItsMapCoordinates()
+        Dim connection = Newtonsoft.Json.JsonConvert.DeserializeObject(Of User_Connection)("{""Map_X"": 41.99, ""Map_Y"": 21.43}")
+
+        Assert.Equal({41.99D, 21.43D}, {connection.Map_X, connection.Map_Y})
+    End Sub
+
+    <Fact>
+    Public Sub CampaignFilterFindsACampaignByName()
+        Dim campaigns As New Time_Range_Campaigns(Nothing)
+        campaigns.AddItem(New Time_Range_Campaign(Nothing) With {.ID = 1, .Name = "Летна акција"})
+        campaigns.AddItem(New Time_Range_Campaign(Nothing) With {.ID = 2, .Name = "Зимска акција"})
+
+        Dim view As New DataView(campaigns.ItemsToDatatable()) With {.RowFilter = campaigns.Filter("Летна")}
+
+        Assert.Equal(1, CInt(Assert.Single(view.Cast(Of DataRowView)())("id")))
+    End Sub
+
+End Class
