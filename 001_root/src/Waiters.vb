@@ -56,6 +56,7 @@ Public Class Waiters
 
         Dim L = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Waiter))(XX.Parent_Connection.Get_Records("waiters", "passw = sha2('" & SqlText(Password) & "', 256)", "", ""))
         If L.Count > 0 Then
+            L(0).XX = XX
             Return L(0)
         Else
             Return Nothing
