@@ -150,7 +150,7 @@ Public Class Warrant
     ''' </summary>
     Public Sub Correct_Warrant(Optional ByRef Incoming As Decimal = 0, Optional ByRef Outgoing As Decimal = 0)
 
-        If Items Is Nothing Then Items = New Warrant_Items(XX, UID, 0)
+        If Items Is Nothing Then Items = New Warrant_Items(XX, UID, If(Year > 0, Year, Warrant_Date.Year))
         ' Entries are loaded from the database only when none are in memory, so unsaved edits in
         ' the list are totalled as they stand.
         If Items.List.Count = 0 AndAlso UID > 0 Then Items.Read(True)
