@@ -62,7 +62,7 @@ Public Class Warrants
             Next
 
             For Each Warrant_X In List
-                Warrant_X.Items = New Warrant_Items(XX, Warrant_X.UID, Warrant_X.Year)
+                Warrant_X.Items = New Warrant_Items(XX, Warrant_X.UID, If(Warrant_X.Year > 0, Warrant_X.Year, Warrant_X.Warrant_Date.Year))
                 ' Lines are matched to a warrant by UID alone.
                 Warrant_X.Items.List.AddRange(Stavki.FindAll(Function(x) x.UID = Warrant_X.UID))
             Next
