@@ -64,7 +64,7 @@ Public Class Financial_Expense_Groups
     Public Sub RegisterItem(Name As String, Sub_Type As Integer)
         Dim qu = "insert into financial_expense_groups (`name`, `sub_type`) values ('" & MySqlHelper.EscapeString(If(Name, "")) & "', '" & Sub_Type & "'); "
         ' A Name of exactly NULL or null is stored as SQL NULL.
-        XX.RunQuery(qu.Replace("'NULL'", "NULL").Replace("'null'", "NULL"), "", "")
+        XX.RunQuery(Text.RegularExpressions.Regex.Replace(qu, "(?<!\\)'(NULL|null)'", "NULL"), "", "")
         Me.Read(True)
     End Sub
     Public Sub DeleteItem(ID As Integer)
