@@ -96,7 +96,7 @@ Public Class Financial_Expenses
     Public Sub RegisterItem(waiter_id As Integer, group_id As Integer, Sub_Type As Short, SubID As Integer, Incoming As Decimal, Outgoing As Decimal, Have_Document As Boolean, Note As String)
         Dim qu = "insert into financial_expenses (`waiter_id`, `group_id`, `sub_type`, `sub_id`, `incoming`, `outgoing`, `have_document`, `note`) values ('" & waiter_id & "', '" & group_id & "', '" & Sub_Type & "', '" & SubID & "', '" & Incoming.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', '" & Outgoing.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', '" & If(Have_Document, 1, 0) & "', '" & MySqlHelper.EscapeString(If(Note, "")) & "'); "
         ' Quoted NULL text becomes SQL NULL, so a Note of exactly NULL or null is stored as NULL.
-        XX.RunQuery(qu.Replace("'NULL'", "NULL").Replace("'null'", "NULL"), "", "")
+        XX.RunQuery(Text.RegularExpressions.Regex.Replace(qu, "(?<!\\)'(NULL|null)'", "NULL"), "", "")
         ' Reloads with the stored range. Before any read, both dates are Date's default value.
         Me.Read(True, Me.FromDate, Me.ToDate)
     End Sub
