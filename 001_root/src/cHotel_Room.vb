@@ -71,7 +71,7 @@ Public Class Hotel_Rooms
         Dim Query As String = $"insert into hotel_rooms (`hotelID`, `number`, `persons`, `cost`, `note`) values ('{HotelID}', '{Number}', '{Persons}', '{Cost}', '{SqlText(Note)}'); "
 
         ' A note whose whole text is exactly NULL or null is stored as SQL NULL.
-        XX.RunQuery(Query.Replace("'NULL'", "NULL").Replace("'null'", "NULL"), "", "")
+        XX.RunQuery(Text.RegularExpressions.Regex.Replace(Query, "(?<!')'(NULL|null)'(?!')", "NULL"), "", "")
         ' Reloads so that List picks up the new row with its database id.
         Read(True)
     End Sub
