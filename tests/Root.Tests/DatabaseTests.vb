@@ -154,4 +154,23 @@ Public Class RootDatabaseTests
         Dim rows = company.GetRecords($"select systime from financial_expenses where zabeleska = '{note}'").Rows
         Assert.Equal(day, CDate(Assert.Single(rows.Cast(Of DataRow)())("systime")).Date)
     End Sub
+
+    <Fact>
+    Public Sub ExpenseWithCentsAndADocumentIsStoredUnderACommaCulture()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim expenses As New Financial_Expenses(New Company With {.Parent_Connection = connection})
+        Dim note = $"Трошок {Guid.NewGuid():N}"
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("mk-MK")
+        Try
+            expenses.Read(True, Date.Today.AddDays(-1), Date.Today.AddDays(2))
+            expenses.RegisterItem(0, 0, 0, 0, 12.5D, 0D, True, note)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+
+        Dim added = expenses.List.Single(Function(expense) expense.Note = note)
+        Assert.Equal(12.5D, added.Incoming)
+        Assert.True(added.Have_Document)
+    End Sub
 End Class

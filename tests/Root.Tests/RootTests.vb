@@ -264,3 +264,26 @@ Public Class RootDataTests
     End Sub
 
 End Class
+
+Public Class TotalsTests
+
+    <Fact>
+    Public Sub ClerkReportWithoutFivePercentTicketsGivesBaseAndTax()
+        Dim report As New User_Report(Nothing) With {.User_ID = 7}
+        report.Tickets.Add(New BusTicket(Nothing) With {.User_ID = 7, .Tax = 18, .Stanicna = 0, .Cena = 118})
+
+        Assert.Equal(100D, report.Base_Amount)
+        Assert.Equal(18D, report.Tax_Amount)
+    End Sub
+
+    <Fact>
+    Public Sub VoucherTotalsKeepTheCents()
+        Dim voucher As New Warrant With {.Items = New Warrant_Items(Nothing, 0)}
+        voucher.Items.List.Add(New Warrant_Item With {.Incoming = 10.25D})
+        voucher.Items.List.Add(New Warrant_Item With {.Incoming = 20.25D, .Outgoing = 0.5D})
+
+        Assert.Equal(30.5D, voucher.Incoming)
+        Assert.Equal(0.5D, voucher.Outgoing)
+    End Sub
+
+End Class
