@@ -77,8 +77,8 @@ Partial Public Class ArticlesMain
         Dim updateDialogStatus As Action = Sub()
                                                Dim modelPreview = barcodeTextBox.Text
                                                Dim hasPreview = article.HasBarcodeChangePreview(modelPreview)
-                                               statusDot.Fill = Brushes.IndianRed
-                                               statusDot.Stroke = Brushes.IndianRed
+                                               statusDot.Fill = If(hasPreview, Brushes.MediumSeaGreen, Brushes.IndianRed)
+                                               statusDot.Stroke = If(hasPreview, Brushes.MediumSeaGreen, Brushes.IndianRed)
                                            End Sub
 
         AddHandler barcodeTextBox.TextChanged, Sub()
@@ -482,7 +482,11 @@ Partial Public Class ArticlesMain
         AddHandler cancelButton.Click, Sub()
                                            pickerWindow.Close()
                                        End Sub
-        AddHandler groupsGrid.MouseDoubleClick, Sub()
+        AddHandler groupsGrid.MouseDoubleClick, Sub(s, mouseEvent)
+                                                    ' Only a double-click on a data row confirms; headers, scroll bars
+                                                    ' and empty space are ignored.
+                                                    Dim clickedElement As DependencyObject = TryCast(mouseEvent.OriginalSource, DependencyObject)
+                                                    If clickedElement Is Nothing OrElse Not TypeOf ItemsControl.ContainerFromElement(groupsGrid, clickedElement) Is DataGridRow Then Return
                                                     Dim selected = TryCast(groupsGrid.SelectedItem, ArticleGroup)
                                                     If selected Is Nothing AndAlso filteredGroups.Any() Then
                                                         groupsGrid.SelectedItem = filteredGroups(0)
@@ -495,7 +499,7 @@ Partial Public Class ArticlesMain
                                                     pickerReady = True
                                                     pickerWindow.Close()
                                                 End Sub
-        AddHandler groupsGrid.KeyDown, Sub(s, e)
+        AddHandler groupsGrid.PreviewKeyDown, Sub(s, e)
                                            If e.Key = Key.Enter OrElse e.Key = Key.Return Then
                                                e.Handled = True
                                                Dim selected = TryCast(groupsGrid.SelectedItem, ArticleGroup)

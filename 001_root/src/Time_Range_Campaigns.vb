@@ -81,13 +81,16 @@ Public Class Time_Range_Campaigns
     ''' </summary>
     Public Function Filter(Data As String, Optional SpecificColumn As String = "") As String
         If SpecificColumn <> "" Then
-            Return SpecificColumn & " like '*" & Data & "*'"
+            Return SpecificColumn & " like '*" & If(Data, "").Replace("'", "''") & "*'"
         Else
-            ' Data sits unquoted after "id =", so it must be numeric text for this expression to
-            ' evaluate.
-            Return "name like '*" & Data & "*' or " _
-                & "id = " & Data & "" _
-                & ""
+            ' Data sits unquoted after "id =", so the id comparison is added only for numeric text.
+            Dim NumericData As Integer
+            If Integer.TryParse(Data, NumericData) Then
+                Return "name like '*" & Data & "*' or " _
+                    & "id = " & Data & "" _
+                    & ""
+            End If
+            Return "name like '*" & If(Data, "").Replace("'", "''") & "*'"
         End If
     End Function
 End Class

@@ -47,7 +47,7 @@ Public Class Transporter
 
     End Sub
     ''' <summary>
-    ''' Procedure failures are caught and dropped, so Ticket_ID and Notes keep the values passed in.
+    ''' Procedure failures are passed on to the caller, so Ticket_ID and Notes are only set on success.
     ''' Prim_Number is ByRef but only sent, never written back. user_id comes from
     ''' Parent_Connection, not the User argument.
     ''' </summary>
@@ -98,6 +98,7 @@ Public Class Transporter
                     ' keeps the caller's text.
                     If Not notesPar.Value Is DBNull.Value Then Notes = notesPar.Value
                 Catch ex As Exception
+                    Throw
 
                 End Try
 
@@ -304,7 +305,7 @@ Public Class Transporter
     Public Sub Register_Sofer(U As Sofer)
         ' Username and Password must not be Nothing, since Trim is called on them. A blank one
         ' after trimming is stored as SQL NULL; a password is hashed by MySQL sha2 with 256 bits.
-        RunQuery("insert into users set type = 'driver', name = '" & Esc(U.Name) & "', surname = '" & Esc(U.Surname) &
+        RunQuery("insert into " & Prefix & "users set type = 'driver', name = '" & Esc(U.Name) & "', surname = '" & Esc(U.Surname) &
                  "', pid = '" & Esc(U.PID) & "', address = '" & Esc(U.Address) & "', city = '" & Esc(U.City) &
                  "', phone = '" & Esc(U.Phone) & "', email = '" & Esc(U.Email) & "', user = " & If(U.Username.Trim <> "", "'" & Esc(U.Username) & "'", "NULL") &
                  ", passw = " & If(U.Password.Trim <> "", "sha2('" & Esc(U.Password) & "', 256)", "NULL"), "", "")

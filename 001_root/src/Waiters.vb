@@ -26,6 +26,12 @@ Public Class Waiters
     Sub Read(Reload As Boolean)
         If Not Loaded Or Reload Then
             Me.List = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Waiter))(XX.Parent_Connection.Get_Records("waiters", "", "", ""))
+            If Me.List IsNot Nothing Then
+                For Each W In Me.List
+                    W.XX = XX
+                Next
+            End If
+            _DataTable = XX.GetRecords("select * from waiters")
         End If
     End Sub
 
@@ -50,6 +56,7 @@ Public Class Waiters
 
         Dim L = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Waiter))(XX.Parent_Connection.Get_Records("waiters", "passw = sha2('" & SqlText(Password) & "', 256)", "", ""))
         If L.Count > 0 Then
+            L(0).XX = XX
             Return L(0)
         Else
             Return Nothing

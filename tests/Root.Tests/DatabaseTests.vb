@@ -91,4 +91,86 @@ Public Class RootDatabaseTests
 
         Assert.Equal("Охрид", hotels.List.Single(Function(hotel) hotel.Name = name).City)
     End Sub
+
+    <Fact>
+    Public Sub DeletingAPacketLeavesTheArticleWithTheSameID()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim company As New Company With {.Parent_Connection = connection}
+        Dim name = $"Пакет {Guid.NewGuid():N}"
+        company.RunQuery($"INSERT INTO articles (name) VALUES ('{name}'); INSERT INTO articles_packets (id, name, price) VALUES (LAST_INSERT_ID(), '{name}', 1);")
+        Dim id = CInt(company.GetRecords($"SELECT id FROM articles_packets WHERE name = '{name}'").Rows(0)(0))
+
+        Dim packets As New ArticlesPackets(company)
+        packets.DeleteClient(id)
+
+        Assert.Empty(company.GetRecords($"SELECT id FROM articles_packets WHERE id = {id}").Rows)
+        Assert.Single(company.GetRecords($"SELECT id FROM articles WHERE id = {id} AND name = '{name}'").Rows)
+        company.RunQuery($"DELETE FROM articles WHERE id = {id}")
+    End Sub
+
+    <Fact>
+    Public Sub UsersTurnoverCountsTicketsSoldOnTheLastDay()
+        Dim transporter As New Transporter(New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"})
+        transporter.Relations = New RelationsX(transporter)
+        transporter.Relations.List.Add(New RelationX(transporter) With {.ID = 1})
+        transporter.RunQuery("DROP TABLE IF EXISTS tickets_db_test; CREATE TABLE tickets_db_test (id INT PRIMARY KEY, number INT, user_id INT, relation_id INT, ticket_type SMALLINT, systime DATETIME, deleted_time DATETIME); " &
+                             "INSERT INTO tickets_db_test VALUES (1, 1, 7, 1, 0, '2026-03-10 14:00:00', NULL);")
+        Try
+            Dim report = Assert.Single(GetUsersPromet(transporter, #3/1/2026#, #3/10/2026#, 0, ""))
+
+            Assert.Equal(7, report.User_ID)
+            Assert.Single(report.Tickets)
+        Finally
+            transporter.RunQuery("DROP TABLE IF EXISTS tickets_db_test;")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UsersTurnoverGathersTheStampsOfAUserWithoutTickets()
+        Dim transporter As New Transporter(New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"})
+        transporter.Markici = New Markici(transporter)
+        transporter.Markici.List.Add(New Markica With {.ID = 1, .Name = "Маркица"})
+        transporter.RunQuery("DROP TABLE IF EXISTS markici_db_test; CREATE TABLE markici_db_test (id INT PRIMARY KEY, markica_id INT, amount DECIMAL(18,2), user_id INT, systime DATETIME); " &
+                             "INSERT INTO markici_db_test VALUES (1, 1, 50, 9, '2026-03-05 09:00:00'), (2, 1, 50, 9, '2026-03-06 09:00:00');")
+        Try
+            Dim report = Assert.Single(GetUsersPromet(transporter, #3/1/2026#, #3/10/2026#, 0, ""))
+
+            Assert.Equal(9, report.User_ID)
+            Assert.Equal(100D, report.Markici_Amount)
+        Finally
+            transporter.RunQuery("DROP TABLE IF EXISTS markici_db_test;")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InflowForAPastDayIsStoredOnThatDay()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim company As New SyneNo With {.Parent_Connection = connection}
+        Dim note = $"Прилив {Guid.NewGuid():N}"
+        Dim day = Date.Today.AddDays(-3)
+
+        company.VnesiPriliv(day.AddHours(10), 1, "Келнер", 1, 1, 1, "Каса", 1, "Корисник", 500, note)
+
+        Dim rows = company.GetRecords($"select systime from financial_expenses where zabeleska = '{note}'").Rows
+        Assert.Equal(day, CDate(Assert.Single(rows.Cast(Of DataRow)())("systime")).Date)
+    End Sub
+
+    <Fact>
+    Public Sub ExpenseWithCentsAndADocumentIsStoredUnderACommaCulture()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim expenses As New Financial_Expenses(New Company With {.Parent_Connection = connection})
+        Dim note = $"Трошок {Guid.NewGuid():N}"
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("mk-MK")
+        Try
+            expenses.Read(True, Date.Today.AddDays(-1), Date.Today.AddDays(2))
+            expenses.RegisterItem(0, 0, 0, 0, 12.5D, 0D, True, note)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+
+        Dim added = expenses.List.Single(Function(expense) expense.Note = note)
+        Assert.Equal(12.5D, added.Incoming)
+        Assert.True(added.Have_Document)
+    End Sub
 End Class

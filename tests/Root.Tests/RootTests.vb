@@ -184,4 +184,106 @@ Public Class EInvoiceQueueStoreTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SavingADraftAgainKeepsItsCreationTime()
+        Dim companyKey = Guid.NewGuid().ToString("N")
+        Try
+            EInvoiceQueueStore.SaveDraft(New EInvoiceDraft With {.CompanyKey = companyKey, .InvoiceNumber = "F-2"})
+            Dim saved = Assert.Single(EInvoiceQueueStore.LoadDrafts(companyKey))
+            Dim createdAt = saved.CreatedAt
+
+            EInvoiceQueueStore.SaveDraft(saved)
+
+            Assert.Equal(createdAt, Assert.Single(EInvoiceQueueStore.LoadDrafts(companyKey)).CreatedAt)
+        Finally
+            Directory.Delete(EInvoiceQueueStore.GetCompanyDirectory(companyKey), True)
+        End Try
+    End Sub
+
+End Class
+
+Public Class DocumentAmountTests
+
+    <Fact>
+    Public Sub AdditionalCostTotalKeepsTheFraction()
+        Dim item As New DocumentXItem With {.Additionally = 2.5D, .Quantity = 2D}
+
+        Assert.Equal(5D, item.Additionally_Total)
+    End Sub
+
+    <Fact>
+    Public Sub ArchivedForexAmountsReadAlikeUnderACommaCulture()
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("mk-MK")
+        Try
+            Dim row As New Controls.Incoming.IncomingArchiveItemRow(Nothing, New DocumentXItem(), Newtonsoft.Json.Linq.JObject.Parse("{""Price_In_Foreign"": 7.5}"))
+
+            Assert.Equal(7.5D, row.Price_In_Foreign)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+    End Sub
+
+End Class
+
+Public Class AmountTests
+
+    <Fact>
+    Public Sub BusTicketAmountUsesAFractionalRate()
+        Dim ticket As New BusTicket(Nothing) With {.Stanicna = 20D, .Cena = 100D, .Rate = 1.5D}
+        Assert.Equal(180D, ticket.Amount)
+    End Sub
+
+    <Fact>
+    Public Sub CashEntryKeepsItsCents()
+        Dim entry = Assert.Single(Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Cash_Item))("[{""incoming"": 12.75, ""outgoing"": 0.5}]"))
+        Assert.Equal(Of Object)(12.75D, entry.Incoming)
+        Assert.Equal(Of Object)(0.5D, entry.Outgoing)
+    End Sub
+
+End Class
+
+Public Class RootDataTests
+
+    <Fact>
+    Public Sub ConnectionReadsItsMapCoordinates()
+        Dim connection = Newtonsoft.Json.JsonConvert.DeserializeObject(Of User_Connection)("{""Map_X"": 41.99, ""Map_Y"": 21.43}")
+
+        Assert.Equal({41.99D, 21.43D}, {connection.Map_X, connection.Map_Y})
+    End Sub
+
+    <Fact>
+    Public Sub CampaignFilterFindsACampaignByName()
+        Dim campaigns As New Time_Range_Campaigns(Nothing)
+        campaigns.AddItem(New Time_Range_Campaign(Nothing) With {.ID = 1, .Name = "Летна акција"})
+        campaigns.AddItem(New Time_Range_Campaign(Nothing) With {.ID = 2, .Name = "Зимска акција"})
+
+        Dim view As New DataView(campaigns.ItemsToDatatable()) With {.RowFilter = campaigns.Filter("Летна")}
+
+        Assert.Equal(1, CInt(Assert.Single(view.Cast(Of DataRowView)())("id")))
+    End Sub
+
+End Class
+
+Public Class TotalsTests
+
+    <Fact>
+    Public Sub ClerkReportWithoutFivePercentTicketsGivesBaseAndTax()
+        Dim report As New User_Report(Nothing) With {.User_ID = 7}
+        report.Tickets.Add(New BusTicket(Nothing) With {.User_ID = 7, .Tax = 18, .Stanicna = 0, .Cena = 118})
+
+        Assert.Equal(100D, report.Base_Amount)
+        Assert.Equal(18D, report.Tax_Amount)
+    End Sub
+
+    <Fact>
+    Public Sub VoucherTotalsKeepTheCents()
+        Dim voucher As New Warrant With {.Items = New Warrant_Items(Nothing, 0)}
+        voucher.Items.List.Add(New Warrant_Item With {.Incoming = 10.25D})
+        voucher.Items.List.Add(New Warrant_Item With {.Incoming = 20.25D, .Outgoing = 0.5D})
+
+        Assert.Equal(30.5D, voucher.Incoming)
+        Assert.Equal(0.5D, voucher.Outgoing)
+    End Sub
+
 End Class
