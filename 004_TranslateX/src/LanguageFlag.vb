@@ -101,7 +101,7 @@ Public Class LanguageFlag
         Dim center = New Point(bounds.X + bounds.Width / 2, bounds.Y + bounds.Height / 2)
         Dim gold = ColorBrush("#FFE600")
         ' Eight rays: the four corners and the four edge midpoints.
-        Dim corners As Point() = {
+        Dim rayEnds As Point() = {
             New Point(bounds.Left, bounds.Top),
             New Point(bounds.Right, bounds.Top),
             New Point(bounds.Right, bounds.Bottom),
@@ -112,9 +112,9 @@ Public Class LanguageFlag
             New Point(center.X, bounds.Bottom)
         }
 
-        For Each corner In corners
+        For Each rayEnd In rayEnds
             ' Ray width is 12% of the height but never under 1.4. At 16 high that is 1.92.
-            dc.DrawLine(New Pen(gold, Math.Max(1.4, bounds.Height * 0.12)), center, corner)
+            dc.DrawLine(New Pen(gold, Math.Max(1.4, bounds.Height * 0.12)), center, rayEnd)
         Next
 
         ' Central disc radius is 0.18 × height, 2.88 at 16 high.
@@ -171,10 +171,10 @@ Public Class LanguageFlag
 
         ' The canton is a square of side 5/9 of the height, covering the top five stripes. Its
         ' cross arms are 20% wide, spanning 40–60% of the side.
-        Dim cross = New Rect(bounds.X, bounds.Y, bounds.Height * 5 / 9, bounds.Height * 5 / 9)
-        dc.DrawRectangle(blue, Nothing, cross)
-        dc.DrawRectangle(Brushes.White, Nothing, New Rect(cross.X, cross.Y + cross.Height * 0.4, cross.Width, cross.Height * 0.2))
-        dc.DrawRectangle(Brushes.White, Nothing, New Rect(cross.X + cross.Width * 0.4, cross.Y, cross.Width * 0.2, cross.Height))
+        Dim canton = New Rect(bounds.X, bounds.Y, bounds.Height * 5 / 9, bounds.Height * 5 / 9)
+        dc.DrawRectangle(blue, Nothing, canton)
+        dc.DrawRectangle(Brushes.White, Nothing, New Rect(canton.X, canton.Y + canton.Height * 0.4, canton.Width, canton.Height * 0.2))
+        dc.DrawRectangle(Brushes.White, Nothing, New Rect(canton.X + canton.Width * 0.4, canton.Y, canton.Width * 0.2, canton.Height))
     End Sub
 
     Private Shared Sub DrawChineseFlag(dc As DrawingContext, bounds As Rect)
