@@ -92,9 +92,7 @@ internal static class CalculatorContextMenu
   {
     // Only the primary subtag is used, so "de-AT" and "de_CH" both map to "de". A blank language
     // falls back to the UI culture.
-    string current = string.IsNullOrWhiteSpace(language) ? CultureInfo.CurrentUICulture.TwoLetterISOLanguageName : language.Split(['-', '_'])[0];
-
-    return current.ToLowerInvariant();
+    return (string.IsNullOrWhiteSpace(language) ? CultureInfo.CurrentUICulture.TwoLetterISOLanguageName : language.Split(['-', '_'])[0]).ToLowerInvariant();
   }
 
   private static MenuLabels Labels(string language) => language switch
