@@ -71,7 +71,7 @@ public sealed partial class RootTitledField
     {
         // Dependency-property defaults can raise Changed before InitializeComponent has assigned
         // the named parts, so Refresh must bail out until FieldFrame exists.
-        if (FieldFrame is null) return; // not yet built by InitializeComponent
+        if (FieldFrame is null) return;
         TitleText.Text = Title;
         // A negative TitleWidth is clamped to 0 instead of producing an invalid GridLength.
         TitleColumn.Width = new GridLength(UseInlineTitle ? Math.Max(0, TitleWidth) : 0);
