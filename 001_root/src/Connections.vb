@@ -165,19 +165,19 @@ Public Class On_Tables
     End Function
 
     Public Function From_Waiters_Count() As Integer
-        Dim Bills As New List(Of Integer)
+        Dim Waiter_IDs As New List(Of Integer)
         For Each ITEM In lst
-            If ITEM.Waiter IsNot Nothing AndAlso Not Bills.Contains(ITEM.Waiter.ID) Then Bills.Add(ITEM.Waiter.ID)
+            If ITEM.Waiter IsNot Nothing AndAlso Not Waiter_IDs.Contains(ITEM.Waiter.ID) Then Waiter_IDs.Add(ITEM.Waiter.ID)
         Next
-        Return Bills.Count
+        Return Waiter_IDs.Count
     End Function
 
     Public Function Tables_Count() As Integer
-        Dim Bills As New List(Of Integer)
+        Dim Table_Numbers As New List(Of Integer)
         For Each ITEM In lst
-            If ITEM.Table IsNot Nothing AndAlso Not Bills.Contains(ITEM.Table.Number) Then Bills.Add(ITEM.Table.Number)
+            If ITEM.Table IsNot Nothing AndAlso Not Table_Numbers.Contains(ITEM.Table.Number) Then Table_Numbers.Add(ITEM.Table.Number)
         Next
-        Return Bills.Count
+        Return Table_Numbers.Count
     End Function
 
     Public Function Total_Articles() As Integer
