@@ -247,9 +247,7 @@ Public Class DocumentX
     ''' </summary>
     ReadOnly Property Amount_In_Base As Decimal
         Get
-            Dim Sum As Decimal = 0
-            Sum = Me.Items.Sum(Function(x) CDec(x.Incoming_Base_Total))
-            Return Sum
+            Return Me.Items.Sum(Function(x) CDec(x.Incoming_Base_Total))
 
         End Get
     End Property
