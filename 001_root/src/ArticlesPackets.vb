@@ -25,7 +25,7 @@ Public Class ArticlesPackets
 
     End Sub
 
-    Public Sub DeleteClient(ID As Integer)
+    Public Sub DeletePacket(ID As Integer)
         XX.RunQuery("delete from " & pref & "articles_packets where id = " & ID)
     End Sub
 

@@ -101,7 +101,7 @@ Public Class RootDatabaseTests
         Dim id = CInt(company.GetRecords($"SELECT id FROM articles_packets WHERE name = '{name}'").Rows(0)(0))
 
         Dim packets As New ArticlesPackets(company)
-        packets.DeleteClient(id)
+        packets.DeletePacket(id)
 
         Assert.Empty(company.GetRecords($"SELECT id FROM articles_packets WHERE id = {id}").Rows)
         Assert.Single(company.GetRecords($"SELECT id FROM articles WHERE id = {id} AND name = '{name}'").Rows)
