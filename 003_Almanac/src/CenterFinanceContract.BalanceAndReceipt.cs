@@ -8,24 +8,24 @@ namespace Almanac {
 internal static partial class CenterFinanceContract {
 private static JObject Balance(JObject o,JObject item,JArray allocations=null){
  long total=Money(S(o,"total",12,false),true);
- long rev=o.ContainsKey("recovered")?Money(S(o,"recovered",12,false),true):0;
- long recov=o.ContainsKey("recoverable")?Money(S(o,"recoverable",12,false),true):((string)item["entity"]=="refund"&&(string)item["state"]=="posted")?total:0;
+ long recovered=o.ContainsKey("recovered")?Money(S(o,"recovered",12,false),true):0;
+ long recoverable=o.ContainsKey("recoverable")?Money(S(o,"recoverable",12,false),true):((string)item["entity"]=="refund"&&(string)item["state"]=="posted")?total:0;
  // Only a posted refund carries a recoverable amount, equal to total minus recovered; for example,
  // total 100.00 with 30.00 recovered leaves 70.00. Every other entity must show zero recovered.
- Check(rev<=total&&recov==((string)item["entity"]=="refund"&&(string)item["state"]=="posted"?total-rev:0)&&((string)item["entity"]=="refund"||rev==0));
+ Check(recovered<=total&&recoverable==((string)item["entity"]=="refund"&&(string)item["state"]=="posted"?total-recovered:0)&&((string)item["entity"]=="refund"||recovered==0));
  long credited=o.ContainsKey("credited")?Money(S(o,"credited",12,false),true):0;
  long allocated=Money(S(o,"allocated",12,false),true);
- long refunded0=Money(S(o,"refunded",12,false),true);
+ long refunded=Money(S(o,"refunded",12,false),true);
  long available=Money(S(o,"available",12,false),true);
  long outstanding=Money(S(o,"outstanding",12,false),true);
  // Credited, allocated and refunded amounts are nested inside the total, so their sum can never
  // exceed it.
- Check(total==Money((string)item["payload"]["amount"],true)&&credited<=total&&allocated<=total-credited&&refunded0<=total-allocated-credited);
+ Check(total==Money((string)item["payload"]["amount"],true)&&credited<=total&&allocated<=total-credited&&refunded<=total-allocated-credited);
  // A credit always covers a whole charge or invoice, never part of one.
  Check(credited==0||(((string)item["entity"]=="charge"||(string)item["entity"]=="invoice")&&credited==total));
  // Only a posted payment has anything available, for example 200.00 total, 150.00 allocated and
  // 20.00 refunded leaves 30.00. Every other entity must report zero.
- Check(available==(((string)item["entity"]=="payment"&&(string)item["state"]=="posted")?total-allocated-refunded0:0));
+ Check(available==(((string)item["entity"]=="payment"&&(string)item["state"]=="posted")?total-allocated-refunded:0));
  // Only an issued charge or invoice is outstanding; drafts and other states must report zero.
  Check(outstanding==((((string)item["entity"]=="charge"||(string)item["entity"]=="invoice")&&(string)item["state"]=="issued")?total-allocated-credited:0));
  // Reversed allocations are left out, so allocated equals the sum of active allocations only.
@@ -43,8 +43,8 @@ private static JObject Balance(JObject o,JObject item,JArray allocations=null){
  // Amounts are kept as integer cents and written with two decimals in the invariant culture, so
  // 12345 becomes "123.45".
  r["payable"]=(payable/100m).ToString("0.00",CultureInfo.InvariantCulture);
- r["recovered"]=(rev/100m).ToString("0.00",CultureInfo.InvariantCulture);
- r["recoverable"]=(recov/100m).ToString("0.00",CultureInfo.InvariantCulture);
+ r["recovered"]=(recovered/100m).ToString("0.00",CultureInfo.InvariantCulture);
+ r["recoverable"]=(recoverable/100m).ToString("0.00",CultureInfo.InvariantCulture);
  r["credited"]=(credited/100m).ToString("0.00",CultureInfo.InvariantCulture);
  r["unitCapacity"]=unitCapacity;
  r["usedUnits"]=usedUnits;
