@@ -239,10 +239,10 @@ namespace Almanac
                             Check(fields["options"] is JArray);
                             Options((JArray)fields["options"], k, true);
                             Check(d["childIds"] is JArray array && array.Count >= 1 && array.Count <= 200);
-                            HashSet<long> ak = new HashSet<long>();
+                            HashSet<long> children = new HashSet<long>();
                             foreach (JToken id in (JArray)d["childIds"])
                             {
-                                Check(id.Type == JTokenType.Integer && long.TryParse(id.ToString(), out long x) && x > 0 && ak.Add(x));
+                                Check(id.Type == JTokenType.Integer && long.TryParse(id.ToString(), out long x) && x > 0 && children.Add(x));
                                 EntityId.Read(Scope(d), "ec_children", id);
                             }
                         }
@@ -259,10 +259,10 @@ namespace Almanac
                         Hash(d, "expectedActivityScope");
                         Entity(d, "childId", "ec_children");
                         N(d, "expectedResponseRevision", 0, int.MaxValue - 1);
-                        string ak2 = S(d, "choice", 32, true);
-                        string at = S(d, "text", 1000, true);
+                        string choice = S(d, "choice", 32, true);
+                        string text = S(d, "text", 1000, true);
                         // Exactly one of choice and text must be non-blank.
-                        Check(string.IsNullOrWhiteSpace(ak2) != string.IsNullOrWhiteSpace(at));
+                        Check(string.IsNullOrWhiteSpace(choice) != string.IsNullOrWhiteSpace(text));
                         break;
                     case "center_activity_review":
                         keys.UnionWith(["expectedStaffScope", "childId", "expectedResponseRevision", "feedback", "internalNote", "decision"]);
@@ -278,22 +278,22 @@ namespace Almanac
                         keys.UnionWith(["expectedActivityScope", "childId", "kind", "detail"]);
                         Hash(d, "expectedActivityScope");
                         Entity(d, "childId", "ec_children");
-                        string rk = S(d, "kind", 24);
-                        Check(rk is "technical" or "inappropriate" or "help" or "other");
+                        string reportKind = S(d, "kind", 24);
+                        Check(reportKind is "technical" or "inappropriate" or "help" or "other");
                         S(d, "detail", 1000, true);
                         break;
                     case "center_activity_moderate":
                         keys.UnionWith(["command", "reason", "reportId", "expectedReportRevision", "reply", "childId"]);
-                        string mc = S(d, "command", 24);
-                        Check(mc is "withdraw" or "resolve_report");
+                        string moderationCommand = S(d, "command", 24);
+                        Check(moderationCommand is "withdraw" or "resolve_report");
                         S(d, "reason", 1000);
-                        long rid = Entity(d, "reportId", "center_activity_reports", mc == "withdraw" ? 0 : 1);
-                        long rev = N(d, "expectedReportRevision", mc == "withdraw" ? 0 : 1, int.MaxValue - 1);
-                        long cid = Entity(d, "childId", "ec_children", mc == "withdraw" ? 0 : 1);
-                        string rep = S(d, "reply", 1000, mc == "withdraw");
+                        long reportId = Entity(d, "reportId", "center_activity_reports", moderationCommand == "withdraw" ? 0 : 1);
+                        long reportRevision = N(d, "expectedReportRevision", moderationCommand == "withdraw" ? 0 : 1, int.MaxValue - 1);
+                        long childId = Entity(d, "childId", "ec_children", moderationCommand == "withdraw" ? 0 : 1);
+                        string reply = S(d, "reply", 1000, moderationCommand == "withdraw");
                         // Withdraw sends zero report, revision and child and an empty reply;
                         // resolve_report requires all of them.
-                        if (mc == "withdraw") Check(rid == 0 && rev == 0 && cid == 0 && rep.Length == 0);
+                        if (moderationCommand == "withdraw") Check(reportId == 0 && reportRevision == 0 && childId == 0 && reply.Length == 0);
                         break;
                 }
             }
@@ -777,9 +777,9 @@ namespace Almanac
                     string opKind = S(payload, "kind", 24);
                     safe["options"] = Options(options, opKind, false);
                 }
-                JObject output2 = Keep(item, "id", "childId", "actorId", "actorRole", "kind", "activityRevision", "responseRevision", "at");
-                output2["payload"] = safe;
-                items.Add(output2);
+                JObject entry = Keep(item, "id", "childId", "actorId", "actorRole", "kind", "activityRevision", "responseRevision", "at");
+                entry["payload"] = safe;
+                items.Add(entry);
             }
             // History pages hold at most 20 items in descending id order; when more remain,
             // nextBeforeId must be the last id on this page so the next request continues after
