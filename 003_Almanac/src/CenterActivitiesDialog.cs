@@ -17,7 +17,7 @@ namespace Almanac;
 
 internal sealed class CenterActivitiesDialog
 {
-    private readonly SchoolModuleNavigation _n;
+    private readonly SchoolModuleNavigation _navigation;
     private readonly LanguageX _language;
     private readonly CenterActivityService _service;
     private readonly ContentDialog _dialog;
@@ -29,13 +29,13 @@ internal sealed class CenterActivitiesDialog
     private bool _busy, _dirty, _closed;
     private int _page;
     private JObject? _list;
-    private int Role => (int)_n.School.Role;
+    private int Role => (int)_navigation.School.Role;
     internal static string Translate(string text, LanguageX language) => KindergartenService.Translate(text, language);
     private string T(string text) => Translate(text, _language);
 
     internal CenterActivitiesDialog(SchoolModuleNavigation navigation, LanguageX language, XamlRoot root, ElementTheme theme, string date = "", long term = 0)
     {
-        _n = navigation;
+        _navigation = navigation;
         _language = language;
         _service = new(navigation.User, navigation.School, date, term);
         // Write recovery is keyed by user, module, company and action, so a pending write from

@@ -12,7 +12,7 @@ namespace Almanac;
 
 internal sealed class CenterSafetyDialog
 {
-    private readonly SchoolModuleNavigation _n;
+    private readonly SchoolModuleNavigation _navigation;
     private readonly LanguageX _language;
     private readonly CenterSafetyService _service;
     private readonly JObject? _staff;
@@ -28,7 +28,7 @@ internal sealed class CenterSafetyDialog
     private string T(string text) => KindergartenService.Translate(text, _language);
     internal CenterSafetyDialog(SchoolModuleNavigation navigation, LanguageX language, XamlRoot root, ElementTheme theme, JObject? staff = null)
     {
-        _n = navigation; _language = language; _staff = staff;
+        _navigation = navigation; _language = language; _staff = staff;
         _service = new(navigation.User, navigation.School);
         _scope = WriteRecovery.Scope(navigation.User.Username, "almanac.kindergarten", new JObject { ["companyGuid"] = navigation.School.Company_ID, ["action"] = "center_safety_status" });
         var panel = new StackPanel { Spacing = 12 };
