@@ -367,7 +367,7 @@ internal sealed class CenterActivitiesDialog
         Reset();
         Add(T("Нацртот не им се прикажува на децата до објавување."));
         var kind = Choice("Вид активност", "ActivityKind", [("poll", "Анкета"), ("selfassessment", "Самопроцена"), ("challenge", "Предизвик")], activity?.Value<string>("kind") ?? "selfassessment");
-        var tb = Field("Наслов", "ActivityDraftTitle", 150, activity?.Value<string>("title") ?? "");
+        var title = Field("Наслов", "ActivityDraftTitle", 150, activity?.Value<string>("title") ?? "");
         var instructions = Field("Упатство", "ActivityDraftInstructions", 4000, activity?.Value<string>("instructions") ?? "", true);
         var setting = Choice("Место", "ActivitySetting", [("center", "Во центарот"), ("home", "Дома")], activity?.Value<string>("setting") ?? "center");
         // Due dates travel as "yyyy-MM-dd", parsed invariantly. For example "2024-03-05" becomes 5
@@ -384,8 +384,8 @@ internal sealed class CenterActivitiesDialog
         kind.SelectionChanged += (_, _) => options.Visibility = Selected(kind) == "poll" ? Visibility.Visible : Visibility.Collapsed;
         Add(T("Избери деца"));
         // Only a detail payload has target ids. A new draft starts with no children checked.
-        var ids0 = detail?["targetIds"] as JArray;
-        var ids = ids0 != null ? ids0.Select(i => i.Value<long>()).ToHashSet() : new HashSet<long>();
+        var targetIds = detail?["targetIds"] as JArray;
+        var ids = targetIds != null ? targetIds.Select(i => i.Value<long>()).ToHashSet() : new HashSet<long>();
         var choices = new List<CheckBox>();
         // Targets that left the permitted scope have no checkbox here, so saving keeps only the
         // checked children still in the roster.
@@ -414,8 +414,8 @@ internal sealed class CenterActivitiesDialog
             var selected = new JArray(choices.Where(c => c.IsChecked == true).Select(c => (long)c.Tag!));
             // At least one child, a title and instructions are required. Poll options were already
             // checked above.
-            if (selected.Count == 0 || string.IsNullOrWhiteSpace(tb.Text) || string.IsNullOrWhiteSpace(instructions.Text)) throw new AlmanacValueException(false);
-            var draft = new JObject { ["kind"] = selectedKind, ["title"] = tb.Text, ["instructions"] = instructions.Text, ["setting"] = Selected(setting), ["dueDate"] = due.Date == null ? "" : AlmanacValues.WireDate(due.Date), ["options"] = opts };
+            if (selected.Count == 0 || string.IsNullOrWhiteSpace(title.Text) || string.IsNullOrWhiteSpace(instructions.Text)) throw new AlmanacValueException(false);
+            var draft = new JObject { ["kind"] = selectedKind, ["title"] = title.Text, ["instructions"] = instructions.Text, ["setting"] = Selected(setting), ["dueDate"] = due.Date == null ? "" : AlmanacValues.WireDate(due.Date), ["options"] = opts };
             var saved = await _service.DraftAsync(activity, draft, selected);
             await List();
             // The saved activity is opened only if it appears on the current list page. Otherwise
