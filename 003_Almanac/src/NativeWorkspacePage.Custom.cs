@@ -98,22 +98,22 @@ public sealed partial class NativeWorkspacePage
         public List<JObject>? groups;
         public RecordEditScope scope = null!;
 
-        internal JObject GroupOf(JObject e)
+        internal JObject GroupOf(JObject entry)
         {
             // Returns null when no group matches the entry's group_id.
-            return groups!.FirstOrDefault(new RecordGroupMatch { lookup = this, e = e }.Matches)!;
+            return groups!.FirstOrDefault(new RecordGroupMatch { lookup = this, entry = entry }.Matches)!;
         }
     }
     private sealed class RecordGroupMatch
     {
-        public JObject? e;
+        public JObject? entry;
         public RecordGroupLookup lookup = null!;
 
         /// <summary>
         /// Group ids are compared as strings, so the numeric id and the stored text must format
         /// identically.
         /// </summary>
-        internal bool Matches(JObject g) => g["id"]!.ToString() == lookup.scope.owner.F(e!, "group_id");
+        internal bool Matches(JObject g) => g["id"]!.ToString() == lookup.scope.owner.F(entry!, "group_id");
     }
     private sealed class BackupJobActions
     {

@@ -36,37 +36,37 @@ public sealed partial class NativeWorkspacePage : Page
 
 	private sealed class EntryGroupMatch
 	{
-		public JObject e;
+		public JObject entry;
 
 		public HomeDashboard scope;
 
 		internal bool Matches(JObject g)
 		{
-			return g["id"].ToString() == scope.page.F(e, "group_id");
+			return g["id"].ToString() == scope.page.F(entry, "group_id");
 		}
 	}
 
 	private sealed class TermMatch
 	{
-		public JObject r;
+		public JObject booking;
 
 		public HomeDashboard scope;
 
 		internal bool Matches(JObject t)
 		{
-			return t["id"].ToString() == scope.page.F(r, "term_id");
+			return t["id"].ToString() == scope.page.F(booking, "term_id");
 		}
 	}
 
 	private sealed class EnrollmentMatch
 	{
-		public JObject b;
+		public JObject booking;
 
 		public HomeDashboard scope;
 
 		internal bool Matches(JObject e)
 		{
-			return e["id"].ToString() == scope.page.F(b, "enrollment_id");
+			return e["id"].ToString() == scope.page.F(booking, "enrollment_id");
 		}
 	}
 
@@ -90,24 +90,24 @@ public sealed partial class NativeWorkspacePage : Page
 			return false;
 		}
 
-		internal bool HasEntry(JObject b)
+		internal bool HasEntry(JObject booking)
 		{
 			BookingEntryMatch match = new BookingEntryMatch();
 			match.filter = this;
-			match.b = b;
+			match.booking = booking;
 			return entries.Any(match.Matches);
 		}
 	}
 
 	private sealed class BookingEntryMatch
 	{
-		public JObject b;
+		public JObject booking;
 
 		public BookingFilter filter;
 
 		internal bool Matches(JObject e)
 		{
-			return filter.scope.page.F(e, "booking_id") == b["id"].ToString();
+			return filter.scope.page.F(e, "booking_id") == booking["id"].ToString();
 		}
 	}
 
