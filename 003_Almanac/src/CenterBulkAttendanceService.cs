@@ -63,13 +63,13 @@ internal sealed class CenterBulkAttendanceService
     /// </summary>
     internal static void ValidateSaved(JObject preview,JObject result)
     {Same(preview["term"]["id"],result["termId"]);Same(preview["scope"],result["scope"]);Same(preview["changedCount"],result["changedCount"]);
-     var left=(JArray)preview["rows"];var ch=(JArray)preview["changes"];var right=(JArray)result["rows"];
-     if(left.Count!=right.Count||ch.Count!=right.Count)throw new AlmanacContractException(Incompatible,false);
+     var left=(JArray)preview["rows"];var changes=(JArray)preview["changes"];var right=(JArray)result["rows"];
+     if(left.Count!=right.Count||changes.Count!=right.Count)throw new AlmanacContractException(Incompatible,false);
      for(int i=0;i<right.Count;i++)
      {foreach(string k in new[]{"bookingId","bookingRevision","enrollmentId","enrollmentRevision","childId","childRevision","childName"})Same(left[i][k],right[i][k]);
-      Same(ch[i]["changed"],right[i]["changed"]);Same(ch[i]["status"],right[i]["status"]);Same(ch[i]["nextRevision"],right[i]["attendanceRevision"]);
+      Same(changes[i]["changed"],right[i]["changed"]);Same(changes[i]["status"],right[i]["status"]);Same(changes[i]["nextRevision"],right[i]["attendanceRevision"]);
       // An attendance id may differ only for a row that had no attendance yet and was changed by
       // this save.
-      if(left[i].Value<long>("attendanceId")>0||!ch[i].Value<bool>("changed"))Same(left[i]["attendanceId"],right[i]["attendanceId"]);}}
+      if(left[i].Value<long>("attendanceId")>0||!changes[i].Value<bool>("changed"))Same(left[i]["attendanceId"],right[i]["attendanceId"]);}}
     internal static void Same(JToken left,JToken right){if(!JToken.DeepEquals(left,right))throw new AlmanacContractException(Incompatible,false);}
 }

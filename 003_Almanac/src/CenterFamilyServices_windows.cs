@@ -138,7 +138,7 @@ internal static class CenterFamilyContracts
             }
             if (action == "center_publication_history")
             {
-                Check(N(result, "sourceId", max: long.MaxValue) == N(request, "sourceId", max: long.MaxValue)); Flag(result, "hasMore"); N(result, "nextBeforeId", 0, long.MaxValue); Check(result["items"] is JArray rev && rev.Count <= 50);
+                Check(N(result, "sourceId", max: long.MaxValue) == N(request, "sourceId", max: long.MaxValue)); Flag(result, "hasMore"); N(result, "nextBeforeId", 0, long.MaxValue); Check(result["items"] is JArray history && history.Count <= 50);
                 var list = new JArray();
                 HashSet<long> seen = []; long previous = long.MaxValue;
                 foreach (JToken item in (JArray)result["items"])

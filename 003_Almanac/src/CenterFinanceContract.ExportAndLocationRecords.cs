@@ -108,8 +108,8 @@ internal static partial class CenterFinanceContract
             N(row, "payer_id", 0, long.MaxValue); S(row, "reason", 1_000, false); Digest(row, "snapshot_sha256");
             rows.Add(row.DeepClone());
             var key = entity + '/' + command + '/' + state;
-            var key0 = rebuilt.TryGetValue(key, out var prior) ? prior : (Count: 0, Amount: 0L);
-            rebuilt[key] = (key0.Count + 1, checked(key0.Amount + amount));
+            var tally = rebuilt.TryGetValue(key, out var prior) ? prior : (Count: 0, Amount: 0L);
+            rebuilt[key] = (tally.Count + 1, checked(tally.Amount + amount));
         }
         Check(N(r, "firstEventId", 0, long.MaxValue) == (count == 0 ? 0 : rows.First!.Value<long>("event_id"))
             && N(r, "lastEventId", 0, long.MaxValue) == (count == 0 ? 0 : rows.Last!.Value<long>("event_id")));

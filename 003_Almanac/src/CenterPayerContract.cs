@@ -310,7 +310,7 @@ internal static class CenterPayerContract
         var command = S(r, "command", 16);
         Check(command is "create" or "update" or "approve" or "withdraw");
         // The receipt item must be an object, and effects may hold at most one entry.
-        Check(r["item"] is Newtonsoft.Json.Linq.JObject && r["effects"] is Newtonsoft.Json.Linq.JArray e1 && e1.Count <= 1);
+        Check(r["item"] is Newtonsoft.Json.Linq.JObject && r["effects"] is Newtonsoft.Json.Linq.JArray replyEffects && replyEffects.Count <= 1);
         var item = Item((Newtonsoft.Json.Linq.JObject)r["item"]!);
         var state = item.Value<string>("state");
         // The resulting state follows the command: create and update give draft, approve gives

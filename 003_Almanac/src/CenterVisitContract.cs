@@ -392,12 +392,12 @@ internal static class CenterVisitContract
         foreach (var t in (JArray)r["guardians"]!)
         {
             Check(t is JObject);
-            var rr = Recipient((JObject)t, header.Value<string>("businessDate")!);
+            var recipient = Recipient((JObject)t, header.Value<string>("businessDate")!);
             // Guardians must come in strictly ascending id order, which also rules out duplicates.
             // The first id only needs to be positive.
-            Check(rr.Value<long>("id") > last);
-            last = rr.Value<long>("id");
-            guardians.Add(rr);
+            Check(recipient.Value<long>("id") > last);
+            last = recipient.Value<long>("id");
+            guardians.Add(recipient);
         }
         // An archived child may not list any guardians.
         Check(!archived || guardians.Count == 0);
