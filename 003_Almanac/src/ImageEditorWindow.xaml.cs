@@ -107,12 +107,12 @@ public sealed partial class ImageEditorWindow : Window
         reader.ReadBytes(bytes);
         return bytes;
     }
-    private string E(string key) => ImageEditorStrings.Get(_language, key);
+    private string EditorText(string key) => ImageEditorStrings.Get(_language, key);
     /// <summary>
     /// Only "save" maps to the apply text; every other key gives the cancel text.
     /// </summary>
-    private string P(string key) => KindergartenService.Translate(key == "save" ? "Примени" : "Откажи", _language);
-    private string T(string key) => LocalizationService.Get(_language, key == "minimize" ? "Minimize" : "Close");
+    private string ButtonText(string key) => KindergartenService.Translate(key == "save" ? "Примени" : "Откажи", _language);
+    private string CaptionText(string key) => LocalizationService.Get(_language, key == "minimize" ? "Minimize" : "Close");
     private async void ImageEditorWindow_Loaded(object sender, Microsoft.UI.Xaml.RoutedEventArgs e)
     {
         // The handler detaches itself so that the image loads only once, even if the surface is
@@ -128,17 +128,17 @@ public sealed partial class ImageEditorWindow : Window
     {
         Title = TitleBox.Title = "Almanac";
         Surface.FlowDirection = _language == TranslateX.LanguageX.Arapski ? Microsoft.UI.Xaml.FlowDirection.RightToLeft : Microsoft.UI.Xaml.FlowDirection.LeftToRight;
-        TitleBox.Subtitle = E("title");
-        InstructionText.Text = E("instruction"); CropModeBox.Header = E("cropMode");
-        SquareCropItem.Content = E("square"); FreeCropItem.Content = E("free");
-        RotateLeftText.Text = E("rotateLeft"); RotateRightText.Text = E("rotateRight"); FlipText.Text = E("flip"); ResetText.Text = E("reset");
+        TitleBox.Subtitle = EditorText("title");
+        InstructionText.Text = EditorText("instruction"); CropModeBox.Header = EditorText("cropMode");
+        SquareCropItem.Content = EditorText("square"); FreeCropItem.Content = EditorText("free");
+        RotateLeftText.Text = EditorText("rotateLeft"); RotateRightText.Text = EditorText("rotateRight"); FlipText.Text = EditorText("flip"); ResetText.Text = EditorText("reset");
         ChooseImageButton.Content = KindergartenService.Translate("Избери слика", _language);
         RemoveImageButton.Content = KindergartenService.Translate("Отстрани слика", _language);
         RemoveImageButton.Visibility = _openExisting ? Microsoft.UI.Xaml.Visibility.Visible : Microsoft.UI.Xaml.Visibility.Collapsed;
-        ApplyButton.Content = P("save");
-        CancelButton.Content = P("cancel");
-        SetCaption(MinimizeButton, T("minimize"));
-        SetCaption(CloseButton, T("close"));
+        ApplyButton.Content = ButtonText("save");
+        CancelButton.Content = ButtonText("cancel");
+        SetCaption(MinimizeButton, CaptionText("minimize"));
+        SetCaption(CloseButton, CaptionText("close"));
     }
     private void RemoveImage_Click(object sender, Microsoft.UI.Xaml.RoutedEventArgs e)
     {
@@ -483,11 +483,11 @@ public sealed partial class ImageEditorWindow : Window
     /// <summary>
     /// _busy is the guard that every handler checks before starting work.
     /// </summary>
-    private void SetBusy(bool busy) { _busy = busy; LoadingOverlay.SetStatus(E("processing"), null); LoadingOverlay.IsActive = busy; }
+    private void SetBusy(bool busy) { _busy = busy; LoadingOverlay.SetStatus(EditorText("processing"), null); LoadingOverlay.IsActive = busy; }
     private void ShowError()
     {
         if (_closed) return;
-        Status.Message = E("error");
+        Status.Message = EditorText("error");
         Status.IsOpen = true;
     }
     private static void SetCaption(Button button, string text)
