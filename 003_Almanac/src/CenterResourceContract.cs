@@ -234,13 +234,13 @@ internal static class CenterResourceContract
 						foreach (var k in new[] { "termId", "expectedTermRevision", "locationId", "expectedLocationRevision", "roomId", "expectedRoomRevision" })
 							N(f, k, 1, k.StartsWith("expected", StringComparison.Ordinal) ? int.MaxValue : long.MaxValue);
 						Check(f["equipment"] is JArray && ((JArray)f["equipment"]!).Count <= 20);
-						var eq = new HashSet<long>();
+						var equipmentIds = new HashSet<long>();
 						foreach (var t in (JArray)f["equipment"]!)
 						{
 							Check(t is JObject);
 							var item = (JObject)t;
 							Keys(item, ["id", "expectedRevision", "quantity"]);
-							Check(eq.Add(N(item, "id")));
+							Check(equipmentIds.Add(N(item, "id")));
 							N(item, "expectedRevision", 1, int.MaxValue);
 							N(item, "quantity", 1, 100000);
 						}
