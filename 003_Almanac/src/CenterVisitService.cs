@@ -152,16 +152,16 @@ internal sealed class CenterVisitService
 		}
 		var saved=await Send(q);
 		var item=(JObject)saved["item"]!["payload"]!;
-		var one=(JObject)preview["proposal"]!;
+		var proposal=(JObject)preview["proposal"]!;
 		// An arrival creates the visit, so its proposal holds the source directly; other commands
 		// wrap an existing item whose stored parts must come back unchanged.
 		if (command=="arrive")
 		{
-			RequireEcho(item["source"],one["source"]);
+			RequireEcho(item["source"],proposal["source"]);
 		}
 		else
 		{
-			var payload=one["item"]!["payload"]!;
+			var payload=proposal["item"]!["payload"]!;
 			RequireEcho(item["source"],payload["source"]);
 			RequireEcho(item["arrival"],payload["arrival"]);
 			// A departure adds the departure, so its departure is not compared with the old item.
@@ -179,8 +179,8 @@ internal sealed class CenterVisitService
 		if (command=="depart"||command=="correct_departure")
 		{
 			var attendance=item[command=="depart"?"departure":"lastCorrection"]!;
-			RequireEcho(attendance["recipient"],one["recipient"]);
-			RequireEcho(attendance["attendance"],one["attendance"]);
+			RequireEcho(attendance["recipient"],proposal["recipient"]);
+			RequireEcho(attendance["attendance"],proposal["attendance"]);
 		}
 		return saved;
 	}
