@@ -266,7 +266,7 @@ public sealed partial class SecurityCenterPage : Microsoft.UI.Xaml.Controls.Page
             // the current login, so that branch never asks for a password.
             if(!PortableSchoolArchive.IsPortable(package))
             {
-                var old=await Task.Run(()=>AlmanacBackupService.Verify(package,_user,_school));
+                await Task.Run(()=>AlmanacBackupService.Verify(package,_user,_school));
                 await audit.CompleteAsync();
                 ShowStatus(T("Legacy пакетот се дешифрира со тековната најава. Нема потврден институциски опфат или restore."),false);
             }
