@@ -43,5 +43,5 @@ public sealed class SchoolPortalService {
     /// The username comparison ignores case, and the role must be unchanged. Reading CompanyGuid
     /// also runs its institution check.
     /// </summary>
-    void RequireIdentity() { if(!string.Equals(_username,_user.Username,StringComparison.OrdinalIgnoreCase)||_school.Role!=_role) throw new DesktopAccessException(); var unused=CompanyGuid; }
+    void RequireIdentity() { if(!string.Equals(_username,_user.Username,StringComparison.OrdinalIgnoreCase)||_school.Role!=_role) throw new DesktopAccessException(); _=CompanyGuid; }
 }
