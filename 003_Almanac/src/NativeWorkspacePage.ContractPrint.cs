@@ -59,10 +59,10 @@ namespace Almanac
             }
             // Unknown or empty language codes fall back to Macedonian.
             LanguageX printLanguage = language switch { "en" => LanguageX.Angliski, "sq" => LanguageX.Albanski, "ro" => LanguageX.Romanski, _ => LanguageX.Makedonski };
-            string Lt(string s) => new EmbeddedPrintScope { page = this, printLanguage = printLanguage }.TranslateForPrint(s);
+            string PrintText(string s) => new EmbeddedPrintScope { page = this, printLanguage = printLanguage }.TranslateForPrint(s);
             // A confirmation reads confirmationEnrolled as a bool, so that flag must be present
             // for confirmations.
-            string title = Lt(confirmation ? ((bool)data["confirmationEnrolled"] == true ? "Потврда за запишување" : "Потврда за одобрен прием") :
+            string title = PrintText(confirmation ? ((bool)data["confirmationEnrolled"] == true ? "Потврда за запишување" : "Потврда за одобрен прием") :
                 ((string?)data["kind"]) switch { "application" => "Барање за запишување", "admission" => "Одлука за прием на дете", "annex" => "Анекс на договор", "termination" => "Одлука за предвремен прекин на престојот", _ => "Договор" });
             // Works on a copy so pruning never alters the fields object in data.
             JObject fallback = (JObject)(data["fields"]?.DeepClone() ?? new JObject());
@@ -92,7 +92,7 @@ namespace Almanac
                     new JObject { ["type"] = "tableHeader", ["content"] = new JArray(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = Label(p.Name, printLanguage) }) }) },
                     new JObject { ["type"] = "tableCell", ["content"] = new JArray(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = p.Value?.ToString() }) }) }) });
             content.Add(new JObject { ["type"] = "table", ["content"] = rows });
-            content.Add(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = Lt("Родител / старател") + " __________________     " + Lt("Директор / управител") + " __________________" }) });
+            content.Add(new JObject { ["type"] = "paragraph", ["content"] = new JArray(new JObject { ["type"] = "text", ["text"] = PrintText("Родител / старател") + " __________________     " + PrintText("Директор / управител") + " __________________" }) });
             // The generic table always prints in the record's language, unlike the template path.
             await PrintNativeAsync(NativeDocumentSchema.ForPrint(new JObject { ["type"] = "doc", ["content"] = content }, title, language));
         }
