@@ -33,7 +33,6 @@ using Windows.Storage.Pickers;
 using Windows.Storage.Streams;
 using Windows.Services.Maps;
 using Windows.System;
-using AlmanacCardBorder    = Microsoft.UI.Xaml.Controls.Border;
 using CalendarDatePicker   = Microsoft.UI.Xaml.Controls.CalendarDatePicker;
 using CalendarView         = Microsoft.UI.Xaml.Controls.CalendarView;
 using ComboBox             = Microsoft.UI.Xaml.Controls.ComboBox;

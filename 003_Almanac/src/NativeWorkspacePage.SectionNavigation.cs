@@ -10,7 +10,6 @@ using Microsoft.UI.Xaml.Navigation;
 using Newtonsoft.Json.Linq;
 using TranslateX;
 using root;
-using WinR = Windows.Foundation;
 
 namespace Almanac;
 #pragma warning disable CS0612

@@ -5,7 +5,6 @@ using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
 using Microsoft.UI.Xaml.Media.Animation;
 using Newtonsoft.Json.Linq;
-using WindowsExplorer = Microsoft.Win32;
 
 
 namespace Almanac;

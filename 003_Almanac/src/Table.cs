@@ -34,7 +34,6 @@ using System.Net.Http;
 using System.Reflection;
 using System;
 using System.Collections.Generic;
-using WindowsExplorer = Microsoft.Win32;
 using LanguageX = TranslateX.LanguageX;
 
 namespace Almanac;
