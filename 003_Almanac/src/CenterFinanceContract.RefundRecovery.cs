@@ -5,7 +5,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Security.Cryptography;
 using root;
-using J = Newtonsoft.Json.Linq.JToken;
 
 namespace Almanac {
  internal static partial class CenterFinanceContract {
@@ -41,9 +40,9 @@ namespace Almanac {
     var refund=InputFields("refund",(JObject)d["fields"]);
     Check(e.Value<string>("entity")=="refund"&&e.Value<string>("state")=="posted"&&
      e.Value<long>("createdBy")==actor&&e.Value<long>("approvedBy")==actor&&
-     J.DeepEquals(refund,e["payload"]["input"])&&
+     JToken.DeepEquals(refund,e["payload"]["input"])&&
      e["payload"]["source"].Value<int>("paymentRevision")==item.Value<int>("revision")-1);
-    if(q.Value<string>("action")=="center_finance_save")Check(J.DeepEquals(refund,q["fields"]));
+    if(q.Value<string>("action")=="center_finance_save")Check(JToken.DeepEquals(refund,q["fields"]));
     return;
    }
    Check(e.Value<string>("entity")=="charge"&&e.Value<string>("state")=="issued"&&N(d,"chargeId",1,long.MaxValue)==e.Value<long>("id"));
@@ -91,11 +90,11 @@ namespace Almanac {
     Check(s["returnedRefund"].Value<long>("id")==item.Value<long>("id")&&s["returnedRefund"].Value<int>("revision")==item.Value<int>("revision")-1&&
      s["returnedRefund"].Value<string>("number")==item.Value<string>("number")&&
      s["returnedRefund"].Value<string>("amount")==item["payload"].Value<string>("amount")&&s["returnedRefund"].Value<long>("paymentId")==item.Value<long>("parentId"));
-    foreach(var name in new[]{"date","amount","method","bankAccount","reference"})Check(J.DeepEquals(recovery["payload"]["input"][name],f[name]));
-    foreach(var name in new[]{"basisReference","basisSha256","fundsReceived"})Check(J.DeepEquals(s[name],f[name]));
+    foreach(var name in new[]{"date","amount","method","bankAccount","reference"})Check(JToken.DeepEquals(recovery["payload"]["input"][name],f[name]));
+    foreach(var name in new[]{"basisReference","basisSha256","fundsReceived"})Check(JToken.DeepEquals(s[name],f[name]));
     Check(N(d,"refundId",1,long.MaxValue)==item.Value<long>("id")&&N(d,"returnedPaymentId",1,long.MaxValue)==recovery.Value<long>("id")&&
      recovery["payload"]["input"].Value<long>("payerId")==item["payload"]["source"]["payer"].Value<long>("id"));
-    if(q.Value<string>("action")=="center_finance_save")Check(J.DeepEquals(f,q["fields"]));
+    if(q.Value<string>("action")=="center_finance_save")Check(JToken.DeepEquals(f,q["fields"]));
     return;
    }
    var origin=(JObject)item["payload"]["source"]["returnedRefund"];
@@ -110,7 +109,7 @@ namespace Almanac {
    Check(r["item"] is JObject&&r["proposal"] is JObject);
    var item=Item((JObject)r["item"]);var p=(JObject)r["proposal"];
    Check(item.Value<string>("entity")=="refund"&&item.Value<string>("state")=="posted"&&item.Value<long>("id")==q.Value<long>("id")&&
-    p["refund"] is JObject&&J.DeepEquals(Item((JObject)p["refund"]),item)&&J.DeepEquals(p["input"],q["fields"]));
+    p["refund"] is JObject&&JToken.DeepEquals(Item((JObject)p["refund"]),item)&&JToken.DeepEquals(p["input"],q["fields"]));
    var amount=Money(item["payload"].Value<string>("amount"));var recovered=Money(S(p,"recovered",12,false),true);
    var recoverable=Money(S(p,"recoverable",12,false),true);var proposed=Money(S(p,"amount",12,false));
    // The refund amount splits exactly into recovered and recoverable, e.g. 100.00 = 30.00 + 70.00,
@@ -162,7 +161,7 @@ namespace Almanac {
     Check(i.Value<string>("entity")=="payment"||i.Value<string>("entity")=="refund");
     var expected=(JObject)source[i.Value<string>("entity")];
     Check(ids.Add(i.Value<long>("id"))&&i.Value<long>("id")==expected.Value<long>("id")&&
-     J.DeepEquals(i["payload"],expected["payload"])&&
+     JToken.DeepEquals(i["payload"],expected["payload"])&&
      (i.Value<string>("entity")=="refund"?
       i.Value<string>("state")==(withdraw?"posted":"voided")&&i.Value<int>("revision")==expected.Value<int>("revision")+(withdraw?2:1):
       i.Value<string>("state")=="posted"&&(withdraw?i.Value<int>("revision")>=expected.Value<int>("revision")+2:i.Value<int>("revision")==expected.Value<int>("revision")+1)));
@@ -180,15 +179,15 @@ namespace Almanac {
     payment.Value<long>("id")==source["payment"].Value<long>("id")&&
     refund.Value<int>("revision")==source["refund"].Value<int>("revision")+1&&
     payment.Value<int>("revision")>=source["payment"].Value<int>("revision")+1&&
-    J.DeepEquals(refund["payload"],source["refund"]["payload"])&&
-    J.DeepEquals(payment["payload"],source["payment"]["payload"]));
+    JToken.DeepEquals(refund["payload"],source["refund"]["payload"])&&
+    JToken.DeepEquals(payment["payload"],source["payment"]["payload"]));
    // Reversing the correction re-posts the refund, so the payment must still have at least the
    // refund amount available.
    Check(Money(Balance((JObject)p["paymentBalance"],payment).Value<string>("available"),true)
     >=Money(item["payload"].Value<string>("amount")));
   }
   private static void DraftPreview(JObject q,JObject r){
-   var p=r["proposal"] as JObject;Check(p!=null&&J.DeepEquals(p["input"],q["fields"]));
+   var p=r["proposal"] as JObject;Check(p!=null&&JToken.DeepEquals(p["input"],q["fields"]));
    // A new draft has id 0 in the query, so the preview is validated as if it were record 1.
    Item(new JObject{["id"]=q.Value<long>("id")==0?1:q.Value<long>("id"),["revision"]=1,["entity"]=q.Value<string>("entity"),["state"]="draft",["number"]="",
     ["createdBy"]=q.Value<int>("expectedActorUserId"),["approvedBy"]=0,["parentId"]=0,["payload"]=r["proposal"].DeepClone()});
