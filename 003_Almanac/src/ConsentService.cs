@@ -7,10 +7,9 @@ using System.Text.RegularExpressions;
 using static System.Text.RegularExpressions.Regex;
 using static Almanac.AlmanacContract;
 using static Almanac.AlmanacValues;
-using r=root;
 
 namespace Almanac;
-internal sealed class ConsentService{private r.User _user;private r.User_Connection _school;private readonly string _company;private readonly int _role;private JObject? _snapshot,_choices;public ConsentService(r.User user,r.User_Connection school){_user=user;_school=school;_company=_school.Company_ID;_role=(int)_school.Role;}
+internal sealed class ConsentService{private root.User _user;private root.User_Connection _school;private readonly string _company;private readonly int _role;private JObject? _snapshot,_choices;public ConsentService(root.User user,root.User_Connection school){_user=user;_school=school;_company=_school.Company_ID;_role=(int)_school.Role;}
 private const string ContractDetail="Серверскиот одговор не е компатибилен со оваа верзија на апликацијата. Освежете или побарајте усогласување на верзиите.";
 internal void Invalidate(){_snapshot=_choices=null;}
 private static readonly string[] CreateFields={"purpose","scope","basis","validFrom","validTo","signedOn","originalReference","originalSha256","originalConfirmed"};
@@ -64,7 +63,7 @@ internal static void ValidateInput(JObject d)
  if(action=="history")return;
  if(!Guid.TryParse(d.Value<string>("requestId"),out var requestId)||requestId==Guid.Empty||d.Value<string>("institutionType") is not ("school" or "kindergarten" or "education_center"))throw new AlmanacValueException();
  // Revision is kept below int.MaxValue so the server's revision + 1 still fits in an int.
- IdentifierNumber.Read(d["expectedActorUserId"],false,int.MaxValue);if(d.Value<int>("expectedActorRole") is < (int)r.User_Role.Owner or > (int)r.User_Role.Manager||d["revision"]?.Type!=JTokenType.Integer||d.Value<long>("revision") is < 0 or >= int.MaxValue)throw new DesktopAccessException();
+ IdentifierNumber.Read(d["expectedActorUserId"],false,int.MaxValue);if(d.Value<int>("expectedActorRole") is < (int)root.User_Role.Owner or > (int)root.User_Role.Manager||d["revision"]?.Type!=JTokenType.Integer||d.Value<long>("revision") is < 0 or >= int.MaxValue)throw new DesktopAccessException();
  // Withdrawing needs an existing record, whose revision is at least 1; a create always sends
  // revision 0.
  if(action=="withdraw"){if(d.Value<int>("revision")<1)throw new AlmanacValueException();Text("withdrawalBasis",2000);return;}
@@ -100,7 +99,7 @@ internal static JObject Validate(JObject request,JObject result,bool uncertain)
  return Pick(row,new[]{"id","revision","childId","guardianId","childName","guardianName","purpose","scope","basis","validFrom","validTo","signedOn","originalReference","originalSha256","originalConfirmed","signerPolicyRevision","createdBy","createdAt","withdrawnAt","withdrawnBy","withdrawalBasis","status","effective"});
  }
  var action=request.Value<string>("action");var commonKeys=new[]{"consentVersion","companyGuid","institutionType","actorUserId","actorRole","action"};
- Ensure(Supports(result,"consentVersion")&&T(result,"action",uncertain,2000)==action&&T(result,"institutionType",uncertain,2000) is "school" or "kindergarten" or "education_center",uncertain);InstitutionId.Read(T(result,"companyGuid",uncertain));AlmanacIdentityContract.RequireSameInstitution(result.Value<string>("companyGuid"),request.Value<string>("companyGuid"));Ensure(I(result["actorUserId"],uncertain) is <= int.MaxValue&&result["actorRole"]?.Type==JTokenType.Integer&&result.Value<int>("actorRole") is >= (int)r.User_Role.Owner and <= (int)r.User_Role.Manager,uncertain);
+ Ensure(Supports(result,"consentVersion")&&T(result,"action",uncertain,2000)==action&&T(result,"institutionType",uncertain,2000) is "school" or "kindergarten" or "education_center",uncertain);InstitutionId.Read(T(result,"companyGuid",uncertain));AlmanacIdentityContract.RequireSameInstitution(result.Value<string>("companyGuid"),request.Value<string>("companyGuid"));Ensure(I(result["actorUserId"],uncertain) is <= int.MaxValue&&result["actorRole"]?.Type==JTokenType.Integer&&result.Value<int>("actorRole") is >= (int)root.User_Role.Owner and <= (int)root.User_Role.Manager,uncertain);
  // A saved change must echo the requestId, actor, role and institution type sent, and return
  // revision one higher than the request, e.g. withdraw at revision 3 expects 4.
  if(action is "create" or "withdraw"){Ensure(result["saved"]?.Type==JTokenType.Boolean&&result.Value<bool>("saved")&&T(result,"requestId",uncertain)==request.Value<string>("requestId")&&result.Value<int>("actorUserId")==request.Value<int>("expectedActorUserId")&&result.Value<int>("actorRole")==request.Value<int>("expectedActorRole")&&result.Value<string>("institutionType")==request.Value<string>("institutionType"),uncertain);Ensure(I(result["id"],uncertain)>0&&I(result["revision"],uncertain)==request.Value<int>("revision")+1,uncertain);if(action=="withdraw")Ensure(result.Value<long>("id")==request.Value<long>("id"),uncertain);return Pick(result,commonKeys.Concat(new[]{"saved","requestId","id","revision"}));}
