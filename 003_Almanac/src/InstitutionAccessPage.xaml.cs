@@ -10,7 +10,6 @@ using Microsoft.UI.Xaml.Navigation;
 using Newtonsoft.Json.Linq;
 using TranslateX;
 using Page = Microsoft.UI.Xaml.Controls.Page;
-using String = System.String;
 
 namespace Almanac;
 
