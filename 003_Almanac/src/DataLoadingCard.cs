@@ -1,7 +1,6 @@
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
 using TranslateX;
-using App = Microsoft.UI.Xaml.Application;
 
 namespace Almanac;
 
@@ -25,7 +24,7 @@ public sealed class DataLoadingCard : UserControl
         MinHeight = 160;
         Content = new Border
         {
-            Style = (Style)App.Current.Resources["AlmanacCardStyle"],
+            Style = (Style)Application.Current.Resources["AlmanacCardStyle"],
             Padding = new Thickness(28),
             MinHeight = 160,
             Child = new StackPanel { Spacing = 16, VerticalAlignment = VerticalAlignment.Center, Children = { _ring,_message }
