@@ -78,7 +78,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 			async Task RefreshDataAsync(){if(refreshing)return;refreshing=true;try{await RefreshCurriculumAsync();await RefreshAgeAndGroupAsync();}finally{refreshing=false;}}
 			async Task RefreshCurriculumAsync(){
 				if(!hasLegacySubject){
-					var group=Items(_listing,"groups").OfType<JObject>().SingleOrDefault(row=>F(row,"id")==values.Value<string>("group_id"));
+					var group=Items(_listing,"groups").OfType<JObject>().SingleOrDefault(row=>F(row,"id")==form.Value("group_id"));
 					if(group==null||B(group,"archived")){curriculum.Visibility=Visibility.Collapsed;return;}
 					// The group's programs come from the listing's choices.
 					// An empty or missing curriculum list shows the note that active current
