@@ -350,9 +350,7 @@ public sealed partial class NativeWorkspacePage
                             // again, so ShowProgram rebuilds the flyout and detail for the updated
                             // program.
                             list.SelectedIndex = -1;
-                            // Selects the last row rather than the edited one; with several
-                            // programs this moves the selection away from the row just updated.
-                            list.SelectedIndex = list.Items.Count - 1;
+                            list.SelectedIndex = selected;
                             IdentitySaved();
                             return Task.CompletedTask;
                         }));
@@ -364,7 +362,7 @@ public sealed partial class NativeWorkspacePage
                 // Same reset as after an import: clearing first guarantees a SelectionChanged even
                 // when the target index equals the current one.
                 list.SelectedIndex = -1;
-                list.SelectedIndex = list.Items.Count - 1;
+                list.SelectedIndex = selected;
                 await SubjectCurriculumAsync();
             }, lessonPanel, () =>
             {
