@@ -244,8 +244,8 @@ public sealed partial class NativeWorkspacePage
         content.Children.Add(error);
         content.Children.Add(entries);
         content.Children.Add(more);
-        // The button is disabled while a page loads; on failure the counter has already advanced
-        // and the button is re-enabled for a retry.
+        // The button is disabled while a page loads; on failure the counter steps back and the
+        // button is re-enabled, so a retry asks for the same page.
         more.Click += async (_, _) =>
         {
             try
@@ -254,7 +254,7 @@ public sealed partial class NativeWorkspacePage
                 page++;
                 await Load();
             }
-            catch (Exception exception) { Error(error, exception); more.IsEnabled = true; }
+            catch (Exception exception) { page--; Error(error, exception); more.IsEnabled = true; }
         };
         // Each page is appended below the earlier ones rather than replacing them.
         async Task Load()
