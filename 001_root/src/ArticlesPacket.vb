@@ -11,10 +11,10 @@ Public Class ArticlesPacket
 
     Public Sub New(Company As Company)
         XX = Company
-        ' JSON sources use table names without the company prefix.
+        ' MSSQL sources use table names without the company prefix.
         pref = XX.Prefix
         Select Case XX.SourceType
-            Case DataSourceType.JSON
+            Case DataSourceType.MSSQL
                 pref = ""
         End Select
     End Sub

@@ -109,6 +109,20 @@ Public Class RootDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub MssqlPacketKeepsItsArticlesInTheTableWithoutPrefix()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim company As New Company With {.Parent_Connection = connection, .Prefix = "zz_0000099_", .SourceType = DataSourceType.MSSQL}
+        Dim name = $"Пакет {Guid.NewGuid():N}"
+        company.RunQuery($"INSERT INTO articles_packets (name, price) VALUES ('{name}', 1);")
+        Dim packet As New ArticlesPacket(company) With {.ID = CInt(company.GetRecords($"SELECT id FROM articles_packets WHERE name = '{name}'").Rows(0)(0))}
+
+        packet.AddNew(5, 2.5D)
+
+        Dim item = Assert.Single(packet.GetArticles())
+        Assert.Equal({5D, 2.5D}, {CDec(item.ArtID), item.Quantity})
+    End Sub
+
+    <Fact>
     Public Sub UsersTurnoverCountsTicketsSoldOnTheLastDay()
         Dim transporter As New Transporter(New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"})
         transporter.Relations = New RelationsX(transporter)
