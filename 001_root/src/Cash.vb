@@ -59,7 +59,7 @@ Public Class Cash
             .Insert_Data = insert_data
         }
 
-        Dim data_out As Data_Out = Get_Data(data_in, "")
+        Dim data_out As Data_Out = Get_Data(data_in, XX.Parent_Connection.Server_Address)
         data_out.First_Number = newNumber
         Return data_out
     End Function
@@ -92,7 +92,7 @@ Public Class Cash
             .Insert_Data = insert_data
         }
 
-        Dim data_out As Data_Out = Get_Data(data_in, "")
+        Dim data_out As Data_Out = Get_Data(data_in, XX.Parent_Connection.Server_Address)
         data_out.First_Number = newNumber
         Return data_out
     End Function

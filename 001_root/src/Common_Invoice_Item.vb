@@ -26,7 +26,7 @@ Public Class Common_Invoice_Item
         update_data.Columns = lit
         update_data.ID = ID
         data_in.Update_Data = update_data
-        If Get_Data(data_in, "").Success Then
+        If Get_Data(data_in, Parent_Connection.Server_Address).Success Then
             Archived = Not Archived
         End If
     End Sub

@@ -25,7 +25,7 @@ Public Class Common_Invoice_Items_Maps
         ' Built from the owning object's ID. For example, ID 12 gives "object_id=12".
         table_To_Read.Filter = "object_id=" & OO.ID
         data_in.Tables_To_Read.Add(table_To_Read)
-        Dim data_out As Data_Out = Get_Data(data_in, "")
+        Dim data_out As Data_Out = Get_Data(data_in, OO.Parent_Connection.Server_Address)
         If data_out.Success Then
             List = JsonConvert.DeserializeObject(Of List(Of Common_Invoice_Items_Map))(data_out.Tables_Data(0).Data.ToString)
             For Each x In List
@@ -53,7 +53,7 @@ Public Class Common_Invoice_Items_Maps
         insert_Data.List = lit
         Dim data_in As New Data_In(OO.Parent_Connection.User, Operation_Type.Insert)
         data_in.Insert_Data = insert_Data
-        If Get_Data(data_in, "").Success Then
+        If Get_Data(data_in, OO.Parent_Connection.Server_Address).Success Then
             'reload 
             Read(True)
         End If
@@ -70,7 +70,7 @@ Public Class Common_Invoice_Items_Maps
         delete_data.ID = ID
         Dim data_in As New Data_In(OO.Parent_Connection.User, Operation_Type.Delete)
         data_in.Delete_Data = delete_data
-        If Get_Data(data_in, "").Success Then
+        If Get_Data(data_in, OO.Parent_Connection.Server_Address).Success Then
             Read(True)
         End If
     End Sub

@@ -24,7 +24,7 @@ Public Class Common_invoice_Items
             table_To_Read.Database_Name = Parent_Connection.Database
             table_To_Read.Table_Name = "common_invoice_items"
             data_in.Tables_To_Read.Add(table_To_Read)
-            Dim data_out As Data_Out = Get_Data(data_in, "")
+            Dim data_out As Data_Out = Get_Data(data_in, Parent_Connection.Server_Address)
             If data_out.Success Then
                 List = JsonConvert.DeserializeObject(Of List(Of Common_Invoice_Item))(data_out.Tables_Data(0).Data.ToString)
                 ' Deserialized items carry no connection, so each one gets it here before
@@ -51,7 +51,7 @@ Public Class Common_invoice_Items
         insert_Data.Table = "common_invoice_items"
         insert_Data.List = lit
         data_in.Insert_Data = insert_Data
-        If Get_Data(data_in, "").Success Then
+        If Get_Data(data_in, Parent_Connection.Server_Address).Success Then
             Read(True)
         End If
     End Sub

@@ -26,7 +26,7 @@ Public Class Currencies
                 .Table = "foreign_currencies",
                 .List = lst
             }
-        Dim A = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = cmd}, "")
+        Dim A = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = cmd}, XX.Parent_Connection.Server_Address)
         If A.Success Then
             Read(True)
         Else

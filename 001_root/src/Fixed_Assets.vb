@@ -38,7 +38,7 @@ Public Class Fixed_Assets
                 .List = lst
             }
 
-        Dim aa = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = data}, "")
+        Dim aa = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = data}, XX.Parent_Connection.Server_Address)
         Reload()
         Return aa
     End Function

@@ -21,7 +21,7 @@ Public Class Managed_Object_Payments
         Dim data_in As New Data_In(Parent_Connection.User, Operation_Type.ReadData)
         data_in.Tables_To_Read = tables_To_Read
         'get data
-        Dim data_out As Data_Out = Get_Data(data_in, "")
+        Dim data_out As Data_Out = Get_Data(data_in, Parent_Connection.Server_Address)
         'check
         If data_out.Success Then
             List = JsonConvert.DeserializeObject(Of List(Of Managed_Object_Payment))(data_out.Tables_Data(0).Data.ToString)

@@ -23,7 +23,7 @@ Public Class Managed_Objects
             table_To_Read.Database_Name = Parent_Connection.Database
             table_To_Read.Table_Name = "managed_objects"
             data_in.Tables_To_Read.Add(table_To_Read)
-            Dim data_out As Data_Out = Get_Data(data_in, "")
+            Dim data_out As Data_Out = Get_Data(data_in, Parent_Connection.Server_Address)
             ' Checked before Tables_Data is touched, so a failed response never reaches
             ' deserialization.
             If data_out.Success = 0 Then
@@ -56,7 +56,7 @@ Public Class Managed_Objects
         insert_Data.Table = "managed_objects"
         insert_Data.List = lit
         data_in.Insert_Data = insert_Data
-        If Get_Data(data_in, "").Success Then
+        If Get_Data(data_in, Parent_Connection.Server_Address).Success Then
             Read(True)
         End If
     End Sub

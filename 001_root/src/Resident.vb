@@ -47,7 +47,7 @@ Public Class Resident
             }
         }
 
-        Dim Response = Get_Data(Result_Data_In, "")
+        Dim Response = Get_Data(Result_Data_In, Parent_Object.Parent_Connection.Server_Address)
         If Response.Success = True Then
             ' The local flag flips only after a successful update, so a failed call leaves it
             ' matching the stored value.
@@ -72,7 +72,7 @@ Public Class Resident
 
         ' The update is sent for any column name. Only the five cases below are copied into
         ' the local properties, matched case-insensitively.
-        If Get_Data(Result_Data_In, "").Success = True Then
+        If Get_Data(Result_Data_In, Parent_Object.Parent_Connection.Server_Address).Success = True Then
             Select Case Column.ToLower
                 Case "name"
                     Name = Value.ToString

@@ -30,7 +30,7 @@ Public Class Residents
             table_To_Read.Table_Name = "residents"
             data_in.Tables_To_Read.Add(table_To_Read)
             'get data
-            Dim data_out As Data_Out = Get_Data(data_in, "")
+            Dim data_out As Data_Out = Get_Data(data_in, Parent_Connection.Server_Address)
             'check
             If data_out.Success Then
                 List = JsonConvert.DeserializeObject(Of List(Of Resident))(data_out.Tables_Data(0).Data.ToString)
@@ -68,7 +68,7 @@ Public Class Residents
         data_in.Insert_Data = insert_Data
 
         ' The list is not reloaded here; call Read(True) to see the new resident.
-        If Not Get_Data(data_in, "").Success Then
+        If Not Get_Data(data_in, Parent_Object.Parent_Connection.Server_Address).Success Then
             Throw New InvalidOperationException("The resident could not be registered.")
         End If
     End Sub
@@ -95,7 +95,7 @@ Public Class Residents
         update_Data.ID = ID
         data_in.Update_Data = update_Data
 
-        If Not Get_Data(data_in, "").Success Then
+        If Not Get_Data(data_in, Parent_Object.Parent_Connection.Server_Address).Success Then
             Throw New InvalidOperationException("The resident could not be updated.")
         End If
     End Sub

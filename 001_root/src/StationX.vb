@@ -233,7 +233,7 @@ Public Class StationX
         .Columns = New List(Of Insert_Pair) From {New Insert_Pair("ordinal_number", ordinalNumber.ToString)}
     }
 
-        Dim res = Zallavex_Module.Get_Data(New Data_In(RL.XX.Parent_Connection.User, Operation_Type.Update) With {.Update_Data = transferData}, "")
+        Dim res = Zallavex_Module.Get_Data(New Data_In(RL.XX.Parent_Connection.User, Operation_Type.Update) With {.Update_Data = transferData}, RL.XX.Parent_Connection.Server_Address)
 
         ' A missing or failed response throws, using the server's message when there is one.
         If res Is Nothing OrElse Not res.Success Then

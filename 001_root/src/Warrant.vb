@@ -219,7 +219,7 @@ Public Class Warrant
                 .List = Val,
                 .Table = XX.Warrant_Items_Table(If(Year > 0, Year, Warrant_Date.Year))
             }
-                    Dim Data_Out_Item = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = Insert_Item}, "")
+                    Dim Data_Out_Item = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.Insert) With {.Insert_Data = Insert_Item}, XX.Parent_Connection.Server_Address)
                     If Data_Out_Item.Success Then
                         ' Storing the new ID makes a later Update change this row instead of
                         ' inserting it again.

@@ -31,7 +31,7 @@ Public Class Warrants
 
         Dim R = Get_Data(New Data_In(XX.Parent_Connection.User, Operation_Type.ReadDocuments) With {
                  .Documents_Data = New List(Of Document_Data_In) From {WH}
-             }, "")
+             }, XX.Parent_Connection.Server_Address)
 
         If (R.Success) Then
             Dim Treh = R.Documents_Result.Base_Tables

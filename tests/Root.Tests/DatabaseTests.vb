@@ -82,6 +82,31 @@ Public Class RootDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub InvoiceItemStatusIsWrittenOnlyOnItsConnectionsServer()
+        Dim connection = SignIn()
+        Dim name = $"Ставка {Guid.NewGuid():N}"
+        Dim company As New Company With {.Parent_Connection = New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}}
+        company.RunQuery($"INSERT INTO common_invoice_items (name, price, tax, archived) VALUES ('{name}', 100, 18, 0);")
+        Dim items As New Common_invoice_Items(connection)
+        items.Read(True)
+        Dim item = items.List.Single(Function(x) x.Name = name)
+
+        ' The same company on a server that does not answer here: its status cannot change, and
+        ' the row on the default server must stay as it is.
+        item.Parent_Connection = New User_Connection With {.User = connection.User, .Database = connection.Database, .Server_Address = "127.0.0.2"}
+        item.ChangeStatus()
+
+        Assert.False(item.Archived)
+        items.Read(True)
+        Assert.False(items.List.Single(Function(x) x.Name = name).Archived)
+
+        item.Parent_Connection = connection
+        item.ChangeStatus()
+        items.Read(True)
+        Assert.True(items.List.Single(Function(x) x.Name = name).Archived)
+    End Sub
+
+    <Fact>
     Public Sub CompanyDirectSqlWritesAndReadsHotels()
         Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
         Dim hotels As New Hotels(New Company With {.Parent_Connection = connection})
