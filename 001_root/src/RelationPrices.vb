@@ -37,8 +37,8 @@ Public Class RelationPrices
         Dim reversed_id_ As String = ID2 & "-" & Id1
         ' Invalid age returns 0 before any lookup.
         If Vozrast = PatnikVozrast.Invalid Then Return 0
-        ' Only adult and child pick a column here. The student columns are never read by this
-        ' method.
+        ' Adult, child and student pick a column of one-way or return tickets. Any other ticket
+        ' type has no price column, so it returns 0; Transporter.Get_Price sets no fare for it either.
         Dim PriceColumnName As String = ""
         Select Case Pravci
             Case Ticket_Type.EdenPravec
@@ -47,6 +47,8 @@ Public Class RelationPrices
                         PriceColumnName = "price"
                     Case PatnikVozrast.Dete
                         PriceColumnName = "price_child"
+                    Case PatnikVozrast.Student
+                        PriceColumnName = "price_student"
                 End Select
             Case Ticket_Type.Povratna
                 Select Case Vozrast
@@ -54,7 +56,11 @@ Public Class RelationPrices
                         PriceColumnName = "returning"
                     Case PatnikVozrast.Dete
                         PriceColumnName = "returning_child"
+                    Case PatnikVozrast.Student
+                        PriceColumnName = "returning_student"
                 End Select
+            Case Else
+                Return 0
         End Select
 
         ' Each call rebuilds the table, so each lookup costs a full pass over List.

@@ -241,6 +241,16 @@ Public Class AmountTests
         Assert.Equal(Of Object)(0.5D, entry.Outgoing)
     End Sub
 
+    <Fact>
+    Public Sub RelationPriceForAStudentOrAnotherTicketType()
+        Dim prices As New RelationPrices
+        prices.List.Add(New RelationPrice With {.ID = "3-7", .Price = 300D, .Price_Student = 200D, .Returning_Student = 350D})
+
+        Assert.Equal(200D, prices.GetPrice(7, 3, Ticket_Type.EdenPravec, PatnikVozrast.Student))
+        Assert.Equal(350D, prices.GetPrice(3, 7, Ticket_Type.Povratna, PatnikVozrast.Student))
+        Assert.Equal(0D, prices.GetPrice(3, 7, Ticket_Type.Rezervacija, PatnikVozrast.Vozrasen))
+    End Sub
+
 End Class
 
 Public Class RootDataTests
