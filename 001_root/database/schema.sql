@@ -145,6 +145,6 @@ CREATE TABLE managed_objects (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(20
   number VARCHAR(20), city VARCHAR(100), country VARCHAR(100));
 CREATE TABLE managed_object_payments (id INT AUTO_INCREMENT PRIMARY KEY, date DATE);
 CREATE TABLE common_invoice_items (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), price DECIMAL(18,2),
-  tax DECIMAL(9,2), archived TINYINT);
+  tax DECIMAL(9,2), archived TINYINT DEFAULT 0);
 CREATE TABLE common_invoice_items_map (id INT AUTO_INCREMENT PRIMARY KEY, object_id INT, item_id INT,
   price DECIMAL(18,2), account VARCHAR(50));
