@@ -510,12 +510,13 @@ Public Class ForexCalculationPrintWindow
         Dim copies As Integer = ReadCopies()
         PrintDoc.PrinterSettings.Copies = CShort(copies)
         PrintAllPages = ShouldPrintAllPages()
+        Dim previousCurrentPage As Integer = CurrentPage
         If PrintAllPages Then CurrentPage = 1
         Try
             PrintDoc.Print()
         Finally
             PrintAllPages = False
-            CurrentPage = 1
+            CurrentPage = previousCurrentPage
         End Try
     End Sub
 
@@ -524,12 +525,13 @@ Public Class ForexCalculationPrintWindow
         Dim copies As Integer = ReadCopies()
         PrintDoc.PrinterSettings.Copies = CShort(copies)
         PrintAllPages = ShouldPrintAllPages()
+        Dim previousCurrentPage As Integer = CurrentPage
         If PrintAllPages Then CurrentPage = 1
         Try
             PrintDoc.Print()
         Finally
             PrintAllPages = False
-            CurrentPage = 1
+            CurrentPage = previousCurrentPage
         End Try
     End Sub
 
