@@ -211,7 +211,7 @@ Public Class DocumentXItem
 
     ReadOnly Property Tax_In_Value As Decimal
         Get
-            If Tax_In Is Nothing Then Return 0
+            If Tax_In Is Nothing OrElse Price_In Is Nothing Then Return 0
             Dim basePrice As Decimal = BaseFromTotal(Price_In, Tax_In, -1)
             Return Price_In - basePrice
         End Get
@@ -297,7 +297,7 @@ Public Class DocumentXItem
     Property Price_In_With_Customs_And_Excise_Tax
     Property Expenses_2 As Decimal
     ''' <summary>
-    ''' Unlike Tax_In_Value, this returns 0 when either Price_In or Tax_In is missing.
+    ''' Like Tax_In_Value, this returns 0 when either Price_In or Tax_In is missing.
     ''' </summary>
     ReadOnly Property Tax_In_Amount_Single As Decimal
         Get

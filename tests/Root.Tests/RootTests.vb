@@ -224,6 +224,13 @@ Public Class DocumentAmountTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ItemWithATaxRateButNoPurchasePriceHasNoInputTax()
+        Dim item As New DocumentXItem With {.Tax_In = 18D, .Quantity = 2D}
+
+        Assert.Equal(0D, item.Tax_In_Amount)
+    End Sub
+
 End Class
 
 Public Class AmountTests
