@@ -537,16 +537,16 @@ Public Class SyneNo
         Try
             RunQuery("insert into financial_expenses " & _
                 "set " & Dodatok_Sekogas & "" & _
-                "kelnerid = " & Kelnerid & ", " & _
-                "kelnerdsp = '" & SqlText(KelnerDSP) & "', " & _
-                "grupaid = '" & GrupaID & "', " & _
-                "subtip = '" & SubTip & "', " & _
+                "waiter_id = " & Kelnerid & ", " & _
+                "waiter_dsp = '" & SqlText(KelnerDSP) & "', " & _
+                "group_id = '" & GrupaID & "', " & _
+                "sub_type = '" & SubTip & "', " & _
                 "sub_id = '" & SubID & "', " & _
-                "subdsp = '" & SqlText(SubDSP) & "', " & _
+                "sub_type_dsp = '" & SqlText(SubDSP) & "', " & _
                 "user_id = " & user_id & ", " & _
-                "userdsp = '" & SqlText(UserDSP) & "', " & _
-                "priliv = " & Suma & ", " & _
-                "zabeleska = '" & SqlText(Zabeleska) & "'", "", "")
+                "user_dsp = '" & SqlText(UserDSP) & "', " & _
+                "incoming = " & Suma & ", " & _
+                "note = '" & SqlText(Zabeleska) & "'", "", "")
         Catch ex As Exception
             Throw
         End Try

@@ -190,8 +190,21 @@ Public Class RootDatabaseTests
 
         company.VnesiPriliv(day.AddHours(10), 1, "Келнер", 1, 1, 1, "Каса", 1, "Корисник", 500, note)
 
-        Dim rows = company.GetRecords($"select systime from financial_expenses where zabeleska = '{note}'").Rows
+        Dim rows = company.GetRecords($"select systime from financial_expenses where note = '{note}'").Rows
         Assert.Equal(day, CDate(Assert.Single(rows.Cast(Of DataRow)())("systime")).Date)
+    End Sub
+
+    <Fact>
+    Public Sub InflowIsReadBackAsAnIncomingExpense()
+        Dim connection As New User_Connection With {.Server_Address = Fixture.Server, .Database = "company_1"}
+        Dim company As New SyneNo With {.Parent_Connection = connection}
+        Dim note = $"Прилив {Guid.NewGuid():N}"
+
+        company.VnesiPriliv(Date.Today.AddDays(-2), 1, "Келнер", 1, 1, 1, "Каса", 1, "Корисник", 500, note)
+
+        Dim expenses As New Financial_Expenses(company)
+        expenses.Read(True, Date.Today.AddDays(-2), Date.Today)
+        Assert.Equal(500D, expenses.List.Single(Function(expense) expense.Note = note).Incoming)
     End Sub
 
     <Fact>
