@@ -122,10 +122,15 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector
         // Falls back to reloading the section when no view was remembered, so forward can always
         // rebuild the location being left.
         var current = _restoreCurrentView ?? (() => LoadSectionAsync(previousMode));
-        // Pushed before navigating, so the location is kept even if the back action then fails
-        // inside Run.
+        // Pushed before navigating, so the location is kept even if the back action then fails.
         _forwardHistory.Push(new ForwardLocation(previousMode, current));
-        if (back is not null) await back();
+        if (back is not null)
+        {
+            // Not wrapped in Run: most back actions call Run themselves, and a nested Run is
+            // dropped. A failure is shown as Run shows it, so it does not throw into the host.
+            try { await back(); }
+            catch (Exception error) { Error(error); }
+        }
         else
         {
             var target = _sectionHistory.Count > 0 ? _sectionHistory.Peek() : "home";
