@@ -173,7 +173,7 @@ public sealed partial class NativeWorkspacePage : Page, IComponentConnector {
 				if(data.ContainsKey("notes")){data["comment"]=data["notes"];data.Remove("notes");}
 				// Only "mk" or an unset language gives the national programme alone. Any other
 				// language also adds the bilingual programme.
-				if(data.ContainsKey("service_type"))data["service_type"]=new JArray(values.Value<string>("language")==null?new[]{"Национална програма"}:(values.Value<string>("language")=="mk"?new[]{"Национална програма"}:new[]{"Национална програма","Билингвална програма"}));
+				if(data.ContainsKey("service_type"))data["service_type"]=new JArray(data.Value<string>("language")==null?new[]{"Национална програма"}:(data.Value<string>("language")=="mk"?new[]{"Национална програма"}:new[]{"Национална програма","Билингвална програма"}));
 				await editor.SaveAsync(data);
 			}
 		} ,"Зачувај нацрт",fixedChild!=null,kind=="application"?620:360)) {
