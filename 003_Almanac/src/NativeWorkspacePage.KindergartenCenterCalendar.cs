@@ -173,14 +173,14 @@ public sealed partial class NativeWorkspacePage
         async Task today(){_calendarDate=DateOnly.FromDateTime(DateTime.Today);date.Date=AlmanacValues.ForPicker(_calendarDate);await Task.CompletedTask;}
         async Task refresh()
         {
-            _calendarDate=DateOnly.FromDateTime(date.Date!.Value.DateTime);_calendarWeek=week.IsChecked==true;_calendarCancelled=cancelled.IsChecked==true;_calendarGroup=(group.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTeacher=(teacher.SelectedItem as ComboBoxItem)?.Tag as string;_calendarChild=(child.SelectedItem as ComboBoxItem)?.Tag as string;_calendarRoom=(room.SelectedItem as ComboBoxItem)?.Tag as string;_calendarLocation=(location.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTypedRoom=(typedRoom.SelectedItem as ComboBoxItem)?.Tag as string;
+            _calendarDate=DateOnly.FromDateTime(date.Date!.Value.DateTime);_calendarWeek=week.IsChecked==true;_calendarCancelled=cancelled.IsChecked==true;_year=(period.SelectedItem as ComboBoxItem)?.Tag as string??"";_calendarGroup=(group.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTeacher=(teacher.SelectedItem as ComboBoxItem)?.Tag as string;_calendarChild=(child.SelectedItem as ComboBoxItem)?.Tag as string;_calendarRoom=(room.SelectedItem as ComboBoxItem)?.Tag as string;_calendarLocation=(location.SelectedItem as ComboBoxItem)?.Tag as string;_calendarTypedRoom=(typedRoom.SelectedItem as ComboBoxItem)?.Tag as string;
             // The picker value is read before MinDate and MaxDate change, because changing the
             // bounds can move the picker's date.
             var boundaryDate=date.Date!.Value.DateTime;
             // Archived terms were already dropped; cancelled terms stay only when the cancelled
-            // box is ticked, and a null filter means no restriction on that field.
+            // box is ticked, and a null filter (an empty period) means no restriction on that field.
             var rows=visibleTerms.Where(r=>_calendarCancelled||F(r,"state")!="cancelled")
-                .Where(r=>(_calendarGroup==null||F(scope.FindRow("ec_programs",r,"program_id"),"group_id")==_calendarGroup)&&(_calendarTeacher==null||F(r,"teacher_id")==_calendarTeacher)&&(_calendarRoom==null||F(r,"room")==_calendarRoom)&&(_calendarChild==null||t["ec_bookings"].Any(b=>!b.Value<bool>("archived")&&scope.ChildId(b).ToString()==_calendarChild&&new TermReservationFilter{term=r,scope=scope}.Matches(b)))&&(_calendarLocation==null||scope.ResourceBound(_calendarLocation,r))&&(_calendarTypedRoom==null||scope.ResourceBound(_calendarTypedRoom,r)))
+                .Where(r=>(_year==""||F(r,"year")==_year)&&(_calendarGroup==null||F(scope.FindRow("ec_programs",r,"program_id"),"group_id")==_calendarGroup)&&(_calendarTeacher==null||F(r,"teacher_id")==_calendarTeacher)&&(_calendarRoom==null||F(r,"room")==_calendarRoom)&&(_calendarChild==null||t["ec_bookings"].Any(b=>!b.Value<bool>("archived")&&scope.ChildId(b).ToString()==_calendarChild&&new TermReservationFilter{term=r,scope=scope}.Matches(b)))&&(_calendarLocation==null||scope.ResourceBound(_calendarLocation,r))&&(_calendarTypedRoom==null||scope.ResourceBound(_calendarTypedRoom,r)))
                 .OrderBy(r=>F(r,"date")).ThenBy(r=>F(r,"start_time")).ToArray();
             // The handler is detached while the picker bounds and date are rewritten, so these
             // assignments cannot re-enter refresh; it is reattached only after the date is
