@@ -145,6 +145,11 @@ public sealed partial class NativeWorkspacePage
         }
         // Id 0 opens the editor for a new language.
         ActionButton(languages, "Додај јазик", () => { _languageId = 0; _languageView = "editor"; return LanguagesAsync(); });
+        if (_languageView != "editor") return;
+        // The editor adds a language by name; once saved, the rebuilt list shows it.
+        _languageView = null;
+        var form = new NativeForm(_language); form.Text("name", "Јазик", "", true);
+        if (await EditAsync("Додај јазик", form, fields => _service.PortalAsync("language_add", new JObject { ["name"] = fields["name"] }))) await LanguagesAsync();
     }
 
     private async Task ComplaintEditorAsync(JObject? row)
