@@ -187,9 +187,13 @@ Public Module WpfTranslationService
     Private Sub TranslateTextBlock(ByVal block As TextBlock)
 
         ' An empty TextBlock records no original, so its first non-empty text becomes the
-        ' original.
+        ' original. A TextBlock made of inline elements, such as bold runs or hyperlinks, is left
+        ' whole, because setting Text would replace them all with one plain run; the tree walk
+        ' translates its runs one by one. Its logical children are read rather than Inlines,
+        ' which would turn plain text into a run.
         If HasBinding(block, TextBlock.TextProperty) OrElse
-           String.IsNullOrEmpty(block.Text) Then
+           String.IsNullOrEmpty(block.Text) OrElse
+           LogicalTreeHelper.GetChildren(block).OfType(Of Inline)().Any() Then
             Return
         End If
 
