@@ -349,6 +349,13 @@ Public Module WpfTranslationService
     Private Sub ObserveProperty(ByVal target As DependencyObject, ByVal observedProperty As DependencyProperty, ByVal propertyName As String)
 
         Dim bag = ObservedValues.GetValue(target, Function(key) New ObservedValueBag())
+        Dim resumeObserving As Action = Nothing
+
+        ' A handler let go while its element was unloaded is attached again first, so a value set
+        ' meanwhile is taken up before the caller reads the original.
+        If bag.ResumeActions.TryGetValue(propertyName, resumeObserving) Then
+            resumeObserving()
+        End If
 
         ' Only one change handler is attached per element and property name, however often Apply
         ' runs.
@@ -362,7 +369,7 @@ Public Module WpfTranslationService
             Return
         End If
 
-        descriptor.AddValueChanged(target, Sub(sender, args)
+        Dim valueChanged As EventHandler = Sub(sender, args)
                                                Dim source = TryCast(sender, DependencyObject)
 
                                                If source Is Nothing Then
@@ -396,7 +403,55 @@ Public Module WpfTranslationService
                                                End If
 
                                                SetTranslatedValue(source, Sub() source.SetValue(observedProperty, translatedValue))
-                                           End Sub)
+                                           End Sub
+
+        Dim element = TryCast(target, FrameworkElement)
+        Dim contentElement = TryCast(target, FrameworkContentElement)
+
+        ' The descriptor holds every element it watches. An object that never loads or unloads
+        ' keeps its handler for good.
+        If element Is Nothing AndAlso contentElement Is Nothing Then
+            descriptor.AddValueChanged(target, valueChanged)
+            Return
+        End If
+
+        ' Other elements are watched only while loaded, so a closed window and its controls can be
+        ' collected: the handler goes when the element unloads and comes back when it loads again
+        ' or Apply reaches it. A text found then that is neither the value it unloaded with nor
+        ' this service's translation was set from outside meanwhile and is taken up as if seen.
+        Dim isObserving = False
+        Dim pausedValue = target.GetValue(observedProperty)
+
+        resumeObserving = Sub()
+                              If isObserving OrElse Not If(element IsNot Nothing, element.IsLoaded, contentElement.IsLoaded) Then
+                                  Return
+                              End If
+
+                              isObserving = True
+                              descriptor.AddValueChanged(target, valueChanged)
+                              Dim currentValue = TryCast(target.GetValue(observedProperty), String)
+
+                              If currentValue IsNot Nothing AndAlso
+                                 Not Object.Equals(currentValue, pausedValue) AndAlso
+                                 Not String.Equals(currentValue, TextTranslationData.Translate(GetOriginal(target, propertyName, currentValue), TranslationManager.CurrentLanguage), StringComparison.Ordinal) Then
+                                  valueChanged(target, EventArgs.Empty)
+                              End If
+                          End Sub
+
+        Dim pauseObserving As RoutedEventHandler = Sub(sender, args)
+                                                       If Not isObserving Then
+                                                           Return
+                                                       End If
+
+                                                       isObserving = False
+                                                       descriptor.RemoveValueChanged(target, valueChanged)
+                                                       pausedValue = target.GetValue(observedProperty)
+                                                   End Sub
+
+        bag.ResumeActions(propertyName) = resumeObserving
+        DirectCast(target, IInputElement).AddHandler(FrameworkElement.LoadedEvent, New RoutedEventHandler(Sub(sender, args) resumeObserving()))
+        DirectCast(target, IInputElement).AddHandler(FrameworkElement.UnloadedEvent, pauseObserving)
+        resumeObserving()
     End Sub
 
     Private Sub SetTranslatedValue(ByVal target As DependencyObject, ByVal setter As Action)
@@ -455,6 +510,7 @@ Public Module WpfTranslationService
 
     Private NotInheritable Class ObservedValueBag
         Public ReadOnly ObservedProperties As New HashSet(Of String)(StringComparer.Ordinal)
+        Public ReadOnly ResumeActions As New Dictionary(Of String, Action)(StringComparer.Ordinal)
         Public Property IsApplying As Boolean
     End Class
 
