@@ -118,8 +118,7 @@ CREATE TABLE financial_expense_groups (id INT AUTO_INCREMENT PRIMARY KEY, name V
 CREATE TABLE financial_expenses (id INT AUTO_INCREMENT PRIMARY KEY, systime DATETIME DEFAULT CURRENT_TIMESTAMP,
   waiter_id INT, waiter_dsp VARCHAR(200), group_id INT, sub_type INT, sub_type_dsp VARCHAR(200), sub_id INT,
   incoming DECIMAL(18,2), outgoing DECIMAL(18,2), have_document TINYINT, note TEXT, user_id INT,
-  user_dsp VARCHAR(200), kelnerid INT, kelnerdsp VARCHAR(200), grupaid INT, subtip INT, subdsp VARCHAR(200),
-  userdsp VARCHAR(200), priliv DECIMAL(18,2), zabeleska TEXT);
+  user_dsp VARCHAR(200));
 CREATE TABLE campaign_time_range (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), start_date DATETIME,
   end_date DATETIME);
 CREATE TABLE hotels (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(200), address VARCHAR(200),
