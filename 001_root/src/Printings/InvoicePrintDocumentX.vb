@@ -436,7 +436,9 @@ Public Class InvoicePrintDocumentX
             End If
 
             ' The base for each rate is the taxed amount minus its tax. Example: 118.00 at 18%
-            ' with 18.00 tax gives a base of 100.00. The 0% row always prints zeros.
+            ' with 18.00 tax gives a base of 100.00. The 0% row holds the items whose rate is 0,
+            ' which carry no tax, so its base is their whole amount.
+            Dim taxBase0 = SelectedDocument.Items.Where(Function(x) TaxPercent(x) = 0D).Sum(Function(x) x.Amount_Out)
             Dim taxBase5 = SelectedDocument.Amount_Out(5) - CDec(SelectedDocument.Tax_Out_Amount(5))
             Dim taxAmount5 = CDec(SelectedDocument.Tax_Out_Amount(5))
             Dim taxBase18 = SelectedDocument.Amount_Out(18) - CDec(SelectedDocument.Tax_Out_Amount(18))
@@ -452,7 +454,7 @@ Public Class InvoicePrintDocumentX
             y += 18
             DrawTaxRow(g, "5%", taxBase5, taxAmount5, taxBase5 + taxAmount5, y, recapX2)
             DrawTaxRow(g, "18%", taxBase18, taxAmount18, taxBase18 + taxAmount18, y + 15, recapX2)
-            DrawTaxRow(g, "0%", 0, 0, 0, y + 30, recapX2)
+            DrawTaxRow(g, "0%", taxBase0, 0, taxBase0, y + 30, recapX2)
             g.DrawRectangle(innerPen, recapX2, y, 270, 46)
 
             Dim taxBase = SelectedDocument.Amount_Out - CDec(SelectedDocument.Tax_Out_Amount())
@@ -513,9 +515,9 @@ Public Class InvoicePrintDocumentX
         Dim y = DrawLegacyBillItems(g, page)
 
         If page.HasRecap Then
-            ' The total box starts 8 above its y, and signatures sit 48 further down.
+            ' The total box starts 8 above its y, and the note and signatures sit 48 further down.
             DrawLegacyBillTotal(g, y + 20)
-            DrawLegacyBillSignatures(g, y + 68)
+            DrawLegacyDeliveryRecap(g, y + 68)
         End If
     End Sub
 
@@ -620,7 +622,8 @@ Public Class InvoicePrintDocumentX
               titleBoldFont As New Font("Segoe UI", 10, FontStyle.Bold),
               valueFont As New Font("Segoe UI", 10),
               numberFont As New Font("Lekton", 10),
-              numberBoldFont As New Font("Lekton", 10, FontStyle.Bold)
+              numberBoldFont As New Font("Lekton", 10, FontStyle.Bold),
+              noteFont As New Font("Calibri", 9)
 
             Dim columns = LegacyBillColumns()
             Dim headerHeight = 30
@@ -654,6 +657,15 @@ Public Class InvoicePrintDocumentX
                 g.DrawString(FormatBillPrintNumber(item.Price_Out * item.Quantity), numberBoldFont, Brushes.Black, New RectangleF(columns(5).X + 3, y + 2, columns(5).Width - 6, itemHeight - 4), StringFar())
 
                 y += itemHeight
+
+                ' A note gets its own full-width row under the item, as on delivery notes.
+                Dim noteHeight = LegacyDeliveryItemNoteHeight(g, item)
+                If noteHeight > 0 Then
+                    g.DrawRectangle(numberboxPen, 10, y, 780, noteHeight)
+                    g.DrawString("┗ " & item.Note, noteFont, Brushes.Black, New RectangleF(13, y + 1, 774, noteHeight - 2), StringNear())
+                    y += noteHeight
+                End If
+
                 rb += 1
             Next
         End Using
